@@ -429,12 +429,12 @@ Public Class TinPostProc
             End Using
         End If
 
-        Dim SzrTxt As String = File.ReadAllText(HdrFil)
+        Dim SzrTxt As String = File.ReadAllText(HdrFil, Encoding.Default)
         If SzrTxt.Contains("NUMTRI=???") Then
             ' Fills the placeholder with the count, including 0. If the placeholder is absent the
             ' header is left unchanged.
             SzrTxt = SzrTxt.Replace("NUMTRI=???", "NUMTRI=" & CStr(TriCou))
-            File.WriteAllText(HdrFil, SzrTxt)
+            File.WriteAllText(HdrFil, SzrTxt, Encoding.Default)
         End If
 
         If File.Exists(PntFil) AndAlso File.Exists(HdrFil) AndAlso File.Exists(TriFil) Then
@@ -503,6 +503,7 @@ Public Class TinPostProc
             xc = P1.X
             yc = P1.Y
             r = Single.MaxValue
+            Exit Sub
         ElseIf (Dint1 < 0.000001F) Then
             m2 = -((P3.X - P2.X) / (P3.Y - P2.Y))
             mx2 = CSng((P2.X + P3.X) * 0.5)
@@ -523,6 +524,7 @@ Public Class TinPostProc
                 xc = P1.X
                 yc = P1.Y
                 r = Single.MaxValue
+                Exit Sub
             Else
                 mx1 = CSng((P1.X + P2.X) * 0.5)
                 mx2 = CSng((P2.X + P3.X) * 0.5)
