@@ -18,7 +18,7 @@ class FileGDBIMP
     static void Main(string[] args)
     {
         // Make sure that command line arguments were passed into the program.
-        if (args.Length > 0)
+        if (args.Length > 1)
         {
             DateTime StartTime = DateTime.Now;
             Console.Write("DS> Extracting Content ... ");
