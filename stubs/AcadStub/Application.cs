@@ -89,6 +89,9 @@ namespace Autodesk.AutoCAD.ApplicationServices
         public static Window MainWindow { get; } = new Window();
         public static string Version => "24.3";
         internal static readonly Queue<string> PendingCommands = new Queue<string>();
+        /// <summary>Commands sent with SendStringToExecute, run by the host runner after the current one.</summary>
+        public static int PendingCommandCount => PendingCommands.Count;
+        public static string NextPendingCommand() => PendingCommands.Dequeue();
         /// <summary>Session variables that a drawing does not hold.</summary>
         static readonly Dictionary<string, object> session = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase)
         { ["COLORTHEME"] = (short)0, ["ACADVER"] = "24.3s", ["PRODUCT"] = "Host", ["PROGRAM"] = "host", ["LOCALE"] = "ENU" };

@@ -1,0 +1,212 @@
+// The host runner: does the host's part for the plug-in. It loads the plug-in, calls Initialize on its
+// IExtensionApplication classes, finds every CommandMethod (public or not, Shared or instance, in modules too)
+// and runs a script against an in-memory drawing.
+//
+// Script lines (# starts a comment):
+//   open DRAWING        load a drawing in the stand-in's text format (see stubs/AcadStub/DrawingFile.cs)
+//   command NAME        run a command
+//   > ANSWER            queue the answer to the next prompt (keyword, text, number, point x,y[,z], entities by
+//                       handle, empty = Enter, ESC = cancel)
+//   set CONTROL VALUE   set a control of the dialog open at that moment (found by Name, or by Text)
+//   click CONTROL       click a button (by Name or Text) of the open dialog; also answers message boxes
+//   cursor x,y[,z]      move the cursor there (raises Editor.PointMonitor)
+//   save FILE           write the drawing in the text format
+//   list                print the drawing
+// Paths are taken relative to the script's folder.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Windows.Forms;
+using Autodesk.AutoCAD.DatabaseServices;
+using Autodesk.AutoCAD.EditorInput;
+using Autodesk.AutoCAD.Runtime;
+using AcApp = Autodesk.AutoCAD.ApplicationServices.Application;
+
+namespace AcadHost
+{
+    public class Runner
+    {
+        readonly TextWriter output;
+        readonly Dictionary<string, MethodInfo> commands = new Dictionary<string, MethodInfo>(StringComparer.OrdinalIgnoreCase);
+        readonly Dictionary<Type, object> instances = new Dictionary<Type, object>();
+        readonly Queue<string> lines = new Queue<string>();
+        string folder = ".";
+        /// <summary>Errors met while running (a failed command, a control not found ...).</summary>
+        public readonly List<string> Errors = new List<string>();
+
+        public Runner(TextWriter output) { this.output = output; Editor.Out = output; }
+        public IEnumerable<string> Commands => commands.Keys.OrderBy(k => k);
+
+        public void Load(string pluginPath) => Load(Assembly.LoadFrom(pluginPath));
+        public void Load(Assembly plugin)
+        {
+            Type[] types;
+            try { types = plugin.GetTypes(); } catch (ReflectionTypeLoadException e) { types = e.Types.Where(t => t != null).ToArray(); }
+            if (AcApp.DocumentManager.MdiActiveDocument == null) AcApp.DocumentManager.Add(new Database());
+            foreach (var t in types.Where(t => typeof(IExtensionApplication).IsAssignableFrom(t) && !t.IsAbstract && !t.IsInterface))
+            {
+                var app = (IExtensionApplication)Activator.CreateInstance(t, true);
+                app.Initialize(); output.WriteLine("Initialized " + t.FullName);
+            }
+            const BindingFlags all = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Static | BindingFlags.Instance | BindingFlags.DeclaredOnly;
+            foreach (var t in types)
+                foreach (var m in t.GetMethods(all))
+                    foreach (CommandMethodAttribute a in m.GetCustomAttributes(typeof(CommandMethodAttribute), false))
+                        commands[a.GlobalName] = m;
+            output.WriteLine("Commands: " + string.Join(" ", Commands));
+        }
+
+        public void RunFile(string script) { folder = Path.GetDirectoryName(Path.GetFullPath(script)); Run(File.ReadAllLines(script)); }
+        public void Run(IEnumerable<string> script, string baseFolder = null)
+        {
+            if (baseFolder != null) folder = baseFolder;
+            foreach (var l in script) lines.Enqueue(l);
+            while (lines.Count > 0) Step(lines.Dequeue());
+            CloseForms();
+        }
+        string PathOf(string p) => Path.IsPathRooted(p) ? p : Path.Combine(folder, p);
+
+        void Step(string raw)
+        {
+            var line = raw.Trim();
+            if (line == "" || line.StartsWith("#")) return;
+            if (line.StartsWith(">")) { Editor.Answers.Enqueue(line.Length > 1 && line[1] == ' ' ? line.Substring(2) : line.Substring(1)); return; }
+            int sp = line.IndexOf(' '); var verb = sp < 0 ? line : line.Substring(0, sp); var arg = sp < 0 ? "" : line.Substring(sp + 1).Trim();
+            switch (verb.ToLowerInvariant())
+            {
+                case "open":
+                    var db = new Database(false, true); db.ReadDwgFile(PathOf(arg), FileShare.Read, true, ""); AcApp.DocumentManager.Add(db);
+                    output.WriteLine("Opened " + arg); break;
+                case "command": RunCommand(arg); break;
+                case "set": case "click": DialogLine(verb.ToLowerInvariant(), arg); break;
+                case "cursor":
+                    var tip = AcApp.DocumentManager.MdiActiveDocument.Editor.MoveCursor((Autodesk.AutoCAD.Geometry.Point3d)DrawingFile.Parse(arg, typeof(Autodesk.AutoCAD.Geometry.Point3d), null));
+                    if (tip != "") output.WriteLine("Tooltip: " + tip); break;
+                case "save": DrawingFile.Save(AcApp.DocumentManager.MdiActiveDocument.Database, PathOf(arg)); output.WriteLine("Saved " + arg); break;
+                case "list": output.Write(DrawingFile.Text(AcApp.DocumentManager.MdiActiveDocument.Database)); break;
+                default: Error("unknown script line: " + line); break;
+            }
+        }
+
+        void Error(string m) { Errors.Add(m); output.WriteLine("** " + m); }
+
+        public void RunCommand(string name)
+        {
+            if (!commands.TryGetValue(name, out var m)) { Error("unknown command " + name); return; }
+            output.WriteLine("Command: " + name);
+            var timer = new Timer { Interval = 30 };
+            timer.Tick += (s, e) => ServeDialog();
+            timer.Start();
+            try
+            {
+                object target = null;
+                if (!m.IsStatic && !instances.TryGetValue(m.DeclaringType, out target)) instances[m.DeclaringType] = target = Activator.CreateInstance(m.DeclaringType, true);
+                m.Invoke(target, null);
+            }
+            catch (TargetInvocationException e) { Error("command " + name + " failed: " + e.InnerException); }
+            finally { timer.Stop(); timer.Dispose(); }
+            while (AcApp.PendingCommandCount > 0) RunCommand(AcApp.NextPendingCommand());
+        }
+
+        static Form TopForm() => Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible);
+        bool serving;
+        /// <summary>While a modal dialog is open, takes the script's dialog lines (set, click, >) and acts on it.</summary>
+        void ServeDialog()
+        {
+            if (serving) return;
+            var f = TopForm(); if (f == null || !f.Modal) return;
+            serving = true;
+            try
+            {
+                while (lines.Count > 0)
+                {
+                    var l = lines.Peek().Trim();
+                    if (l == "" || l.StartsWith("#")) { lines.Dequeue(); continue; }
+                    if (l.StartsWith(">")) { Step(lines.Dequeue()); continue; }
+                    if (l.StartsWith("set ") || l.StartsWith("click ")) { lines.Dequeue(); Step(l); if (l.StartsWith("click ")) return; continue; }
+                    break;
+                }
+                Error("dialog '" + f.Text + "' left open by the script: cancelled");
+                f.DialogResult = DialogResult.Cancel; f.Close();
+            }
+            finally { serving = false; }
+        }
+
+        static IEnumerable<Control> Controls(Control c) { foreach (Control k in c.Controls) { yield return k; foreach (var d in Controls(k)) yield return d; } }
+        static string Plain(string s) => (s ?? "").Replace("&", "").Trim();
+
+        /// <summary>Finds a control by Name, then by Text; also ToolStrip items and DataGridView cells (GRID[row,col]).</summary>
+        void DialogLine(string verb, string arg)
+        {
+            var f = TopForm();
+            if (f == null) { Error("no dialog open for: " + verb + " " + arg); return; }
+            var name = verb == "set" ? arg.Split(' ')[0] : arg; var value = verb == "set" && arg.Length > name.Length ? arg.Substring(name.Length + 1) : "";
+            if (MessageText(f) is string msg) output.WriteLine("[" + f.Text + "] " + msg);
+            int cell = name.IndexOf('[');
+            var ctlName = cell < 0 ? name : name.Substring(0, cell);
+            var c = Controls(f).FirstOrDefault(k => k.Name == ctlName) ?? Controls(f).FirstOrDefault(k => Plain(k.Text) == Plain(ctlName) && (k is ButtonBase || verb == "set"));
+            if (c == null)
+            {
+                var item = Controls(f).OfType<ToolStrip>().SelectMany(t => Items(t.Items)).FirstOrDefault(i => i.Name == name || Plain(i.Text) == Plain(name));
+                if (item != null && verb == "click") { item.PerformClick(); return; }
+                if (FileDialogLine(f, verb, name, value)) return;
+                Error("no control " + name + " in dialog '" + f.Text + "'"); return;
+            }
+            if (verb == "click")
+            {
+                if (c is Button b) b.PerformClick(); else InvokeOn(c, "OnClick");
+                return;
+            }
+            switch (c)
+            {
+                case DataGridView g when cell > 0:
+                    var rc = name.Substring(cell + 1).TrimEnd(']').Split(','); int r = int.Parse(rc[0]); var col = rc[1];
+                    while (g.Rows.Count <= r + (g.AllowUserToAddRows ? 1 : 0)) g.Rows.Add();
+                    var gc = int.TryParse(col, out var ci) ? g.Rows[r].Cells[ci] : g.Rows[r].Cells[col];
+                    g.CurrentCell = gc; gc.Value = value; g.EndEdit(); break;
+                case CheckBox k: k.Checked = bool.Parse(value); break;
+                case RadioButton rb: rb.Checked = bool.Parse(value); break;
+                case NumericUpDown n: n.Value = decimal.Parse(value, System.Globalization.CultureInfo.InvariantCulture); break;
+                case ComboBox cb when cb.DropDownStyle == ComboBoxStyle.DropDownList:
+                    int idx = cb.FindStringExact(value); if (idx < 0) Error("no item " + value + " in " + name); else cb.SelectedIndex = idx; break;
+                case ListBox lb: int li = lb.FindStringExact(value); if (li < 0) Error("no item " + value + " in " + name); else lb.SelectedIndex = li; break;
+                default: c.Text = value; InvokeOn(c, "OnValidated"); break;
+            }
+        }
+        static IEnumerable<ToolStripItem> Items(ToolStripItemCollection items)
+        {
+            foreach (ToolStripItem i in items) { yield return i; if (i is ToolStripDropDownItem d) foreach (var j in Items(d.DropDownItems)) yield return j; }
+        }
+        static void InvokeOn(Control c, string method) => c.GetType().GetMethod(method, BindingFlags.Instance | BindingFlags.NonPublic, null, new[] { typeof(EventArgs) }, null)?.Invoke(c, new object[] { EventArgs.Empty });
+        /// <summary>The text of a message box (Mono draws it, so it is read from the form).</summary>
+        static string MessageText(Form f) => f.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(f) as string;
+        /// <summary>File dialogs: "set FileName PATH" types the file name, "click Open/Save" accepts.</summary>
+        bool FileDialogLine(Form f, string verb, string name, string value)
+        {
+            if (verb != "set" || name != "FileName") return false;
+            var combo = Controls(f).OfType<ComboBox>().FirstOrDefault(k => k.GetType().Name.Contains("FileName") || k.Name.Contains("fileName")) ?? Controls(f).OfType<ComboBox>().FirstOrDefault();
+            if (combo == null) return false;
+            combo.Text = PathOf(value); return true;
+        }
+
+        void CloseForms()
+        {
+            foreach (var f in Application.OpenForms.Cast<Form>().ToList()) if (!f.Modal) f.Close();
+        }
+    }
+
+    public static class Program
+    {
+        [STAThread]
+        public static int Main(string[] args)
+        {
+            if (args.Length < 1) { Console.Error.WriteLine("usage: AcadHost.exe PLUGIN.dll [SCRIPT]"); return 2; }
+            var r = new Runner(Console.Out);
+            r.Load(Path.GetFullPath(args[0]));
+            if (args.Length > 1) r.RunFile(args[1]);
+            return r.Errors.Count == 0 ? 0 : 1;
+        }
+    }
+}
