@@ -499,8 +499,7 @@ Module FeaCmdUtils
                                                     aSurface.FindElevationAtXY(aPt2.X, aPt2.Y)
 
                                                 ' This point carries the surface elevation at the
-                                                ' snapped XY position. It is used only as the query
-                                                ' point for the next closest-point lookup.
+                                                ' snapped XY position.
                                                 Dim aPt2New As Point3d = New Point3d(aPt2.X, aPt2.Y, aElevDes)
 
                                                 Dim aPt3 As Point3d = _
@@ -509,9 +508,9 @@ Module FeaCmdUtils
                                                 'The actual point insertion command.  Trap errors
                                                 'to avoid creating points that are not so easy to delete.
                                                 Try
-                                                    ' The insertion uses the point returned by the
-                                                    ' closest-point query, not aPt2New directly.
-                                                    aFeatureline.InsertElevationPoint(aPt3)
+                                                    ' The point goes in at the closest XY on the line,
+                                                    ' with the surface elevation.
+                                                    aFeatureline.InsertElevationPoint(New Point3d(aPt3.X, aPt3.Y, aElevDes))
                                                 Catch ex As Exception
                                                     Call SupExtEditor.EchoString(ActEdt, _
                                                         "DS> Unable to add point at (" & _
@@ -686,13 +685,12 @@ Module FeaCmdUtils
 
                                 'Get the points from the featureline.
                                 Dim aPoints As Point3dCollection = _
-                                    aFeatureline.GetPoints(Autodesk.Civil.FeatureLinePointType.PIPoint)
+                                    aFeatureline.GetPoints(Autodesk.Civil.FeatureLinePointType.ElevationPoint)
 
                                 For Each acPt3d As Point3d In aPoints
 
-                                    ' Each point from the PIPoint query is passed straight to
-                                    ' DeleteElevationPoint. No Try guards this call, so one
-                                    ' failure ends the command without reaching Commit.
+                                    ' No Try guards this call, so one failure ends the command
+                                    ' without reaching Commit.
                                     aFeatureline.DeleteElevationPoint(acPt3d)
 
                                 Next 'acPt3d

@@ -258,8 +258,8 @@ Partial Friend Module FigCmdUtils
                                 CurAzmIn = SupGenMath.AzimuthNormal(SupGenDouble.Add(SupGenMath.Azimuth(CurPnt, CurPntGet), 180.0))
                                 CurAzmOt = SupGenMath.Azimuth(CurPnt, CurPntNxt)
 
-                                'check if current point can be removed
-                                If SupGenDouble.FuzzEqual(CurAzmIn, CurAzmOt, CurTolRes.Value) Then CurFltLst.Add(j)
+                                'check if current point can be removed (difference taken across north)
+                                If SupGenDouble.FuzzEqual(Abs(((CurAzmIn - CurAzmOt + 540.0) Mod 360.0) - 180.0), 0.0, CurTolRes.Value) Then CurFltLst.Add(j)
                             End If
 
                             'remember previous point
