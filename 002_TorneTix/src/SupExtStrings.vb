@@ -381,6 +381,7 @@ Public Module SupExtStrings
         Return String.IsNullOrEmpty(PrcStr)
     End Function
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function IsValid(ByVal PrcStr As String) As Boolean
         Return Not String.IsNullOrEmpty(PrcStr)
     End Function
@@ -966,6 +967,7 @@ Public Module SupExtStrings
     ''' <summary>
     ''' Convert string to double
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function ToDouble(ByVal PrcStr As String) As Double
         Dim RetDbl As Double = 0
         If IsValid(PrcStr) Then
@@ -978,6 +980,7 @@ Public Module SupExtStrings
     ''' <summary>
     ''' Convert string to integer
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function ToInteger(ByVal PrcStr As String) As Integer
         If IsValid(PrcStr) Then
             If IsNumeric(PrcStr) Then

@@ -1,0 +1,12 @@
+Public Module SupExtBoolean
+    ''' <summary>Two flags (e.g. import and export allowed).</summary>
+    Public Structure BooleanPair
+        Public Item1 As Boolean
+        Public Item2 As Boolean
+
+        Public Sub New(ByVal ValOne As Boolean, ByVal ValTwo As Boolean)
+            Item1 = ValOne
+            Item2 = ValTwo
+        End Sub
+    End Structure
+End Module
