@@ -156,3 +156,22 @@ namespace Autodesk.AutoCAD.Geometry
 {
     public partial class Curve3d : IDisposable { public void Dispose() { } }
 }
+
+namespace Autodesk.AutoCAD.GraphicsInterface
+{
+    public enum TransientDrawingMode { DirectShortTerm = 0, Highlight = 1, DirectTopmost = 2, Main = 3, Contrast = 4 }
+
+    /// <summary>Keeps the transient graphics added to the view (the runner's drawing has no screen).</summary>
+    public partial class TransientManager
+    {
+        public static TransientManager CurrentTransientManager { get; } = new TransientManager();
+        public readonly List<Drawable> Transients = new List<Drawable>();
+        public bool AddTransient(Drawable d, TransientDrawingMode mode, int subMode, Autodesk.AutoCAD.Geometry.IntegerCollection viewports) { Transients.Add(d); return true; }
+        public bool EraseTransient(Drawable d, Autodesk.AutoCAD.Geometry.IntegerCollection viewports) => Transients.Remove(d);
+    }
+}
+
+namespace Autodesk.AutoCAD.Geometry
+{
+    public partial class IntegerCollection : List<int> { }
+}
