@@ -24,4 +24,14 @@ End Class
 ''' </summary>
 Partial Public Module AppCommand
 
+    <CommandMethod("C3DTools", "ProExtOpt", CommandFlags.Modal)>
+    Public Sub ProExtOpt()
+        ProCmdUtils.ExportFile()
+    End Sub
+
+    <CommandMethod("C3DTools", "ProGenPln", CommandFlags.Modal)>
+    Public Sub ProGenPln()
+        ProCmdUtils.GenCommands()
+    End Sub
+
 End Module

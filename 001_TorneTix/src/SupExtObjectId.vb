@@ -3,6 +3,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 
 Public Module SupExtObjectId
     ''' <summary>The id as a field code names it (%&lt;\_ObjId N&gt;%).</summary>
+    <Extension()>
     Public Function AsString(ByVal ObjOid As ObjectId) As String
         Return ObjOid.OldIdPtr.ToString
     End Function

@@ -80,9 +80,8 @@ Module ProCmdUtils
                     Case "Type"
                         Dim kyFrmt As New PromptKeywordOptions(vbCrLf & "DS> Format:")
                         kyFrmt.Keywords.Add("Csv") : kyFrmt.Keywords.Add("dXf") : kyFrmt.Keywords.Add("dWg")
-                        ' The default comes from the OutOpt value, not from the current type,
-                        ' which is saved as FilTyp.
-                        kyFrmt.Keywords.Default = RegGetValue("C3DTools", sKy, "OutOpt", "dXf")
+                        ' The default is the saved type (FilTyp), so the choice follows the user.
+                        kyFrmt.Keywords.Default = RegGetValue("C3DTools", sKy, "FilTyp", "dXf")
                         Dim kyOut As PromptResult = ActEdt.GetKeywords(kyFrmt)
                         ' The spellings Csv, dXf and dWg are compared directly when exporting; a
                         ' type that matches none of them makes Proceed write no file.
@@ -104,9 +103,9 @@ Module ProCmdUtils
                         ' Each version keyword is passed unchanged to DwgVersEnum when the file is
                         ' written.
                         kyVers.Keywords.Add("2000") : kyVers.Keywords.Add("2004") : kyVers.Keywords.Add("2007") : kyVers.Keywords.Add("2010") : kyVers.Keywords.Add("2013") : kyVers.Keywords.Add("2018")
-                        ' The default comes from VerOpt, falling back to the current version; the
+                        ' The default is the saved version, falling back to the current version; the
                         ' choice is saved as DwgVer.
-                        kyVers.Keywords.Default = RegGetValue("C3DTools", sKy, "VerOpt", sDwgVer)
+                        kyVers.Keywords.Default = RegGetValue("C3DTools", sKy, "DwgVer", sDwgVer)
                         Dim kyVer As PromptResult = ActEdt.GetKeywords(kyVers)
                         If kyVer.Status = PromptStatus.OK Or kyVer.Status = PromptStatus.Keyword Then sDwgVer = kyVer.StringResult : RegPutValue("C3DTools", sKy, "DwgVer", sDwgVer)
 

@@ -36,7 +36,15 @@ namespace AcadHost
         /// <summary>Errors met while running (a failed command, a control not found ...).</summary>
         public readonly List<string> Errors = new List<string>();
 
-        public Runner(TextWriter output) { this.output = output; Editor.Out = output; }
+        public Runner(TextWriter output) { this.output = output; Editor.Out = output; Editor.NextAnswer = NextAnswer; }
+        /// <summary>The next script line when it is an answer ("> ..."), else nothing.</summary>
+        string NextAnswer()
+        {
+            while (lines.Count > 0 && (lines.Peek().Trim() == "" || lines.Peek().Trim().StartsWith("#"))) lines.Dequeue();
+            if (lines.Count == 0 || !lines.Peek().Trim().StartsWith(">")) return null;
+            var l = lines.Dequeue().Trim();
+            return l.Length > 1 && l[1] == ' ' ? l.Substring(2) : l.Substring(1);
+        }
         public IEnumerable<string> Commands => commands.Keys.OrderBy(k => k);
 
         public void Load(string pluginPath) => Load(Assembly.LoadFrom(pluginPath));

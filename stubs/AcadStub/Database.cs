@@ -69,7 +69,9 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal Dictionary<string, object> Bag = new Dictionary<string, object>();
         internal Database Db; internal long H; OpenMode mode = OpenMode.ForWrite;
 
-        protected T Get<T>([CallerMemberName] string name = null) => Bag.TryGetValue(name, out var v) && v != null ? (T)v : default(T);
+        /// <summary>Keeps Get&lt;string&gt;("default") from binding its default to the property name.</summary>
+        protected struct NoDefault { }
+        protected T Get<T>(NoDefault none = default(NoDefault), [CallerMemberName] string name = null) => Bag.TryGetValue(name, out var v) && v != null ? (T)v : default(T);
         protected T Get<T>(T dflt, [CallerMemberName] string name = null) => Bag.TryGetValue(name, out var v) && v != null ? (T)v : dflt;
         protected void Set(object value, [CallerMemberName] string name = null) { AssertWriteEnabled(); Bag[name] = value; }
         /// <summary>A list kept in the bag, created on first use (the caller writes to it only after AssertWriteEnabled).</summary>
@@ -295,7 +297,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
     }
 
     public enum FileOpenMode { OpenForReadAndAllShare = 3, OpenForReadAndReadShare = 1, OpenForReadAndWriteNoShare = 2, OpenTryForReadShare = 4 }
-    public enum DwgVersion { Current = 0, AC1015 = 23, AC1021 = 27, AC1024 = 29, AC1027 = 31, AC1032 = 33, Newest = 33 }
+    public enum DwgVersion { Current = 0, AC1015 = 23, AC1018 = 25, AC1021 = 27, AC1024 = 29, AC1027 = 31, AC1032 = 33, Newest = 33 }
     public enum UnitsValue { Undefined = 0, Inches = 1, Feet = 2, Miles = 3, Millimeters = 4, Centimeters = 5, Meters = 6, Kilometers = 7, Yards = 10, USSurveyFeet = 21 }
 
     public partial class HostApplicationServices

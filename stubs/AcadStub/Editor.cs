@@ -232,6 +232,8 @@ namespace Autodesk.AutoCAD.EditorInput
         /// <summary>Answers for the next prompts, filled by the host runner.</summary>
         public static readonly Queue<string> Answers = new Queue<string>();
         public static System.IO.TextWriter Out = Console.Out;
+        /// <summary>Where answers come from when the queue is empty (the runner's script: its next "> " line).</summary>
+        public static Func<string> NextAnswer;
         public Autodesk.AutoCAD.ApplicationServices.Document Document => Doc;
         public event PointMonitorEventHandler PointMonitor;
         /// <summary>The runner moves the cursor: raises PointMonitor at that point.</summary>
@@ -245,8 +247,9 @@ namespace Autodesk.AutoCAD.EditorInput
         string Next(string message)
         {
             WriteMessage(message ?? "");
-            if (Answers.Count == 0) { WriteMessage(" <no answer queued: ESC>\n"); return null; }
-            var a = Answers.Dequeue(); WriteMessage(" " + a + "\n");
+            var a = Answers.Count > 0 ? Answers.Dequeue() : NextAnswer?.Invoke();
+            if (a == null) { WriteMessage(" <no answer queued: ESC>\n"); return null; }
+            WriteMessage(" " + a + "\n");
             return a.Equals("ESC", StringComparison.OrdinalIgnoreCase) ? null : a;
         }
         static bool Num(string a, out double d) => double.TryParse(a, NumberStyles.Float, CultureInfo.InvariantCulture, out d);

@@ -118,8 +118,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
     public partial class AttributeReference
     {
-        public bool HasFields => !Get<ObjectId>("FieldId").IsNull;
-        public ObjectId GetField() => Get<ObjectId>("FieldId");
+        public bool HasFields => !Get<ObjectId>(name: "FieldId").IsNull;
+        public ObjectId GetField() => Get<ObjectId>(name: "FieldId");
     }
 
     /// <summary>A filled 2-D shape of four corners (stored in the host's zigzag order).</summary>
