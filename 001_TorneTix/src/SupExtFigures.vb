@@ -1,56 +1,56 @@
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
-Imports Autodesk.Civil.DatabaseServices
 
-''' <summary>
-''' Vertex data (point and bulge) of figures: lines, arcs, polylines, 3D polylines, feature lines and other curves.
-''' </summary>
 Public Module SupExtFigures
-
-    ''' <summary>Vertices of the figure in order; the bulge is that of the segment starting at the vertex.</summary>
-    Public Function GetData(ByVal EntObj As Autodesk.AutoCAD.DatabaseServices.Entity) As List(Of Vertex3d)
-        Dim VtxLst As New List(Of Vertex3d)
-        If TypeOf EntObj Is Polyline Then
-            Dim PlnObj As Polyline = CType(EntObj, Polyline)
-            For i As Integer = 0 To PlnObj.NumberOfVertices - 1
-                VtxLst.Add(New Vertex3d With {.Point = PlnObj.GetPoint3dAt(i), .Bulge = PlnObj.GetBulgeAt(i)})
-            Next
-        ElseIf TypeOf EntObj Is FeatureLine Then
-            For Each PntObj As Point3d In CType(EntObj, FeatureLine).GetPoints(Autodesk.Civil.FeatureLinePointType.AllPoints)
-                VtxLst.Add(New Vertex3d With {.Point = PntObj})
-            Next
-        ElseIf TypeOf EntObj Is Arc Then
-            Dim ArcObj As Arc = CType(EntObj, Arc)
-            VtxLst.Add(New Vertex3d With {.Point = ArcObj.StartPoint, .Bulge = Math.Tan(ArcObj.TotalAngle / 4.0)})
-            VtxLst.Add(New Vertex3d With {.Point = ArcObj.EndPoint})
-        ElseIf TypeOf EntObj Is Curve Then
-            Dim CrvObj As Curve = CType(EntObj, Curve)
-            If TypeOf EntObj Is Line Then
-                VtxLst.Add(New Vertex3d With {.Point = CrvObj.StartPoint})
-                VtxLst.Add(New Vertex3d With {.Point = CrvObj.EndPoint})
+    ''' <summary>
+    ''' The vertices of a figure (any curve, a feature line or survey figure too), each with the bulge of the segment
+    ''' that starts at it. A closed figure does not repeat its first vertex; the last vertex of an open one has bulge 0.
+    ''' </summary>
+    Public Function GetData(ByVal EntObj As Entity) As List(Of Vertex3d)
+        Dim RetLst As New List(Of Vertex3d)
+        Dim PrtCol As New DBObjectCollection
+        EntObj.Explode(PrtCol)
+        Dim CurPnt As Point3d = If(TypeOf EntObj Is Curve, CType(EntObj, Curve).StartPoint, Point3d.Origin)
+        Dim EndPnt As Point3d
+        For Each PrtObj As DBObject In PrtCol
+            Dim BegPnt As Point3d, BlgVal As Double = 0
+            If TypeOf PrtObj Is Arc Then
+                Dim ArcObj As Arc = PrtObj
+                BlgVal = Math.Tan(ArcObj.TotalAngle / 4)
+                BegPnt = ArcObj.StartPoint : EndPnt = ArcObj.EndPoint
+                ' An exploded arc always runs counter-clockwise: one that starts at the far end runs the other way.
+                If ArcObj.EndPoint.DistanceTo(CurPnt) < ArcObj.StartPoint.DistanceTo(CurPnt) Then
+                    BlgVal = -BlgVal : BegPnt = ArcObj.EndPoint : EndPnt = ArcObj.StartPoint
+                End If
+            ElseIf TypeOf PrtObj Is Curve Then
+                BegPnt = CType(PrtObj, Curve).StartPoint : EndPnt = CType(PrtObj, Curve).EndPoint
             Else
-                For i As Integer = CInt(CrvObj.StartParam) To CInt(Math.Floor(CrvObj.EndParam))
-                    VtxLst.Add(New Vertex3d With {.Point = CrvObj.GetPointAtParameter(i)})
-                Next
+                Continue For
             End If
+            RetLst.Add(New Vertex3d With {.Point = BegPnt, .Bulge = BlgVal})
+            CurPnt = EndPnt
+            PrtObj.Dispose()
+        Next
+        If RetLst.Count > 0 AndAlso Not (TypeOf EntObj Is Curve AndAlso CType(EntObj, Curve).Closed) Then
+            RetLst.Add(New Vertex3d With {.Point = CurPnt, .Bulge = 0})
         End If
-        Return VtxLst
+        Return RetLst
     End Function
 
-    ''' <summary>Writes the vertices back to a polyline or feature line (opened for write if needed).</summary>
-    Public Sub SetData(ByVal EntObj As Autodesk.AutoCAD.DatabaseServices.Entity, ByVal VtxLst As List(Of Vertex3d))
+    ''' <summary>Writes the vertices back to the figure (opened for write here when it is open for read).</summary>
+    Public Sub SetData(ByVal EntObj As Entity, ByVal VtxLst As List(Of Vertex3d))
         If Not EntObj.IsWriteEnabled Then EntObj.UpgradeOpen()
         If TypeOf EntObj Is Polyline Then
-            Dim PlnObj As Polyline = CType(EntObj, Polyline)
-            For i As Integer = PlnObj.NumberOfVertices - 1 To 0 Step -1
-                PlnObj.RemoveVertexAt(i)
+            Dim PlyObj As Polyline = EntObj
+            For VtxIdx As Integer = PlyObj.NumberOfVertices - 1 To 0 Step -1
+                PlyObj.RemoveVertexAt(VtxIdx)
             Next
-            For i As Integer = 0 To VtxLst.Count - 1
-                PlnObj.AddVertexAt(i, New Point2d(VtxLst(i).Point.X, VtxLst(i).Point.Y), VtxLst(i).Bulge, 0, 0)
+            For VtxIdx As Integer = 0 To VtxLst.Count - 1
+                PlyObj.AddVertexAt(VtxIdx, New Point2d(VtxLst(VtxIdx).Point.X, VtxLst(VtxIdx).Point.Y), VtxLst(VtxIdx).Bulge, 0, 0)
             Next
-        ElseIf TypeOf EntObj Is FeatureLine Then
-            CType(EntObj, FeatureLine).SetPoints(New Point3dCollection(VtxLst.Select(Function(v) v.Point).ToArray))
+        ElseIf TypeOf EntObj Is Line AndAlso VtxLst.Count > 1 Then
+            CType(EntObj, Line).StartPoint = VtxLst(0).Point
+            CType(EntObj, Line).EndPoint = VtxLst(VtxLst.Count - 1).Point
         End If
     End Sub
-
 End Module
