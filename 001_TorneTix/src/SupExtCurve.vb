@@ -40,6 +40,11 @@ Public Module SupExtCurve
         Return RetPly
     End Function
 
+    ''' <summary>Flattened copy of the curve with this id (a feature line's BaseCurve).</summary>
+    Public Function Flattened(ByVal CrvOid As ObjectId) As Curve
+        Return Flattened(CType(CrvOid.GetObject(OpenMode.ForRead), Entity))
+    End Function
+
     ''' <summary>True when the curve is closed (or ends where it starts).</summary>
     Public Function IsClosed(ByVal EntObj As Entity) As Boolean
         If Not TypeOf EntObj Is Curve Then Return False

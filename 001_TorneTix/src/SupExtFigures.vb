@@ -48,6 +48,14 @@ Public Module SupExtFigures
             For VtxIdx As Integer = 0 To VtxLst.Count - 1
                 PlyObj.AddVertexAt(VtxIdx, New Point2d(VtxLst(VtxIdx).Point.X, VtxLst(VtxIdx).Point.Y), VtxLst(VtxIdx).Bulge, 0, 0)
             Next
+        ElseIf TypeOf EntObj Is Autodesk.Civil.DatabaseServices.FeatureLine Then
+            ' A feature line keeps its points: those no longer listed are deleted (elevation points or PIs).
+            Dim FeaObj As Autodesk.Civil.DatabaseServices.FeatureLine = EntObj
+            Dim ElvCol As Point3dCollection = FeaObj.GetPoints(Autodesk.Civil.FeatureLinePointType.ElevationPoint)
+            For Each PntObj As Point3d In FeaObj.GetPoints(Autodesk.Civil.FeatureLinePointType.AllPoints)
+                If VtxLst.Exists(Function(v) v.Point.IsEqualTo(PntObj)) Then Continue For
+                If ElvCol.Contains(PntObj) Then FeaObj.DeleteElevationPoint(PntObj) Else FeaObj.DeletePI(PntObj)
+            Next
         ElseIf TypeOf EntObj Is Line AndAlso VtxLst.Count > 1 Then
             CType(EntObj, Line).StartPoint = VtxLst(0).Point
             CType(EntObj, Line).EndPoint = VtxLst(VtxLst.Count - 1).Point

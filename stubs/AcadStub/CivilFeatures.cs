@@ -71,8 +71,13 @@ namespace Autodesk.Civil.DatabaseServices
             if (i < 0) throw new Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.InvalidInput, "not an elevation point");
             Elvs.RemoveAt(i);
         }
-        /// <summary>Sets all points (PI points only) from a list, as a figure's data is written back.</summary>
-        public void SetPoints(Point3dCollection pts) { AssertWriteEnabled(); Elvs.Clear(); Pts.Clear(); Pts.AddRange(pts); }
+        public void DeletePI(Point3d p)
+        {
+            AssertWriteEnabled();
+            int i = Pts.FindIndex(q => q.DistanceTo(p) < 1e-6);
+            if (i < 0 || Pts.Count < 3) throw new Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.InvalidInput, "not a PI point that can go");
+            Pts.RemoveAt(i);
+        }
     }
 }
 
