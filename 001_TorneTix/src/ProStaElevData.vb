@@ -476,7 +476,7 @@ Public Class ProStaElevData
                     Dim Val As New List(Of String)(Prv.Split(","c))
 
                     'Check for valid data
-                    If ToDouble(Val(0).Trim) <= 0.0 Then Continue While
+                    If ToDouble(Val(0).Trim) < 0.0 Then Continue While
                     If ToDouble(Val(1).Trim) <= 0.0 Then Continue While
 
                     ' Loaded rows are added after the existing rows; the grid is not cleared
