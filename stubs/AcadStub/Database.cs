@@ -69,8 +69,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal Dictionary<string, object> Bag = new Dictionary<string, object>();
         internal Database Db; internal long H; OpenMode mode = OpenMode.ForWrite;
 
-        protected T Get<T>([CallerMemberName] string name = null) => Bag.TryGetValue(name, out var v) && v != null ? (T)v : default(T);
-        protected T Get<T>(T dflt, [CallerMemberName] string name = null) => Bag.TryGetValue(name, out var v) && v != null ? (T)v : dflt;
+        protected T Get<T>(T dflt = default(T), [CallerMemberName] string name = null) => Bag.TryGetValue(name, out var v) && v != null ? (T)v : dflt;
         protected void Set(object value, [CallerMemberName] string name = null) { AssertWriteEnabled(); Bag[name] = value; }
         /// <summary>A list kept in the bag, created on first use (the caller writes to it only after AssertWriteEnabled).</summary>
         protected List<T> List<T>([CallerMemberName] string name = null)

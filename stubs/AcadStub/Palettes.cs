@@ -1,0 +1,42 @@
+// Stand-in for the host's palettes (Autodesk.AutoCAD.Windows.PaletteSet: a modeless window holding the plug-in's
+// panels) and for the end-of-command event of a document (the host runner calls Document.EndCommand after each
+// command it runs, so that panels listening to CommandEnded see it).
+using System;
+using System.Drawing;
+using System.Windows.Forms;
+
+namespace Autodesk.AutoCAD.ApplicationServices
+{
+    public partial class CommandEventArgs : EventArgs
+    {
+        public CommandEventArgs(string globalCommandName) { GlobalCommandName = globalCommandName; }
+        public string GlobalCommandName { get; }
+    }
+
+    public partial class Document
+    {
+        /// <summary>Raises CommandEnded for the command just run.</summary>
+        public void EndCommand(string globalCommandName) => CommandEnded?.Invoke(this, new CommandEventArgs(globalCommandName));
+    }
+}
+
+namespace Autodesk.AutoCAD.Windows
+{
+    /// <summary>A palette: a tool window whose panels are added as tabs-in-order (docked fill, one shown at a time).</summary>
+    public partial class PaletteSet : IDisposable
+    {
+        readonly Form form;
+        public PaletteSet(string name) { form = new Form { Text = name, Name = name, FormBorderStyle = FormBorderStyle.SizableToolWindow, ShowInTaskbar = false }; }
+        public PaletteSet(string name, Guid toolId) : this(name) { }
+        public string Name { get => form.Text; set => form.Text = value; }
+        public Size Size { get => form.Size; set => form.Size = value; }
+        public Size MinimumSize { get => form.MinimumSize; set => form.MinimumSize = value; }
+        public void Add(string name, Control control)
+        {
+            foreach (Control c in form.Controls) c.Visible = false;
+            control.Dock = DockStyle.Fill; form.Controls.Add(control);
+        }
+        public bool Visible { get => form.Visible; set { if (value) form.Show(); else form.Hide(); } }
+        public void Dispose() => form.Dispose();
+    }
+}
