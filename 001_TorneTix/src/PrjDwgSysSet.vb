@@ -14,7 +14,7 @@ Public Class PrjDwgSysSet
 
     Private Sub Accept_Click(sender As Object, e As EventArgs) Handles Accept.Click
         If IsValid(SysNam.Text) Then
-            ' Validation failure still reaches T.Commit, so any change DwgCodeSet made is kept.
+            ' Validation failure leaves before T.Commit, so any change DwgCodeSet made is rolled back.
             ' The dialog only closes on full success, so the user can correct the entry and retry.
             Using T As Transaction = ActDbs.TransactionManager.StartTransaction()
                 Using AcBlkTblRecSpc As BlockTableRecord = ModelSpace(ActDbs, OpenMode.ForWrite)
@@ -85,6 +85,7 @@ Public Class PrjDwgSysSet
                             Close()
                         Else
                             MsgBox("Invalid System Specified", vbExclamation)
+                            Exit Sub
                         End If
                     Else
                         MsgBox("Unable to save system", vbExclamation, Text)
@@ -201,9 +202,6 @@ Public Class PrjDwgSysSet
                 SysNam.Text = PrjDatRec.AutCod
                 SysNum.Text = CStr(PrjDatRec.EpsCod)
                 SysDes.Text = PrjDatRec.DesStr
-                ' This reads SysUni.Text before the select below rewrites it for this system.
-                If IsValid(SysUni.Text) Then SysDes.Text += " " & ToCase(SysUni.Text, CaseMethod.Title)
-                If IsValid(PrjDatRec.SysRef) Then SysDes.Text += " / " & PrjDatRec.SysRef
                 If PrjDatRec.SysTyp = "P" Then
                     Select Case PrjDatRec.UniVal
                         Case 2
@@ -219,8 +217,11 @@ Public Class PrjDwgSysSet
                     ' store 0, so SetUni gives INSUNITS 0.
                     SysUni.Tag = PrjDatRec.UniVal
                 Else
+                    SysUni.Text = ""
                     SysUni.Tag = 0
                 End If
+                If IsValid(SysUni.Text) Then SysDes.Text += " " & ToCase(SysUni.Text, CaseMethod.Title)
+                If IsValid(PrjDatRec.SysRef) Then SysDes.Text += " / " & PrjDatRec.SysRef
             End If
         Else
             SysNum.Text = ""

@@ -305,8 +305,6 @@ Public Class PrjAltGrid
                 'Update Boxes
                 SysNam.Text = SysDat.AutCod
                 SysDes.Text = SysDat.DesStr
-                If IsValid(SysUni.Text) Then SysDes.Text &= " " & ToCase(SysUni.Text, CaseMethod.Title)
-                If IsValid(SysDat.SysRef) Then SysDes.Text &= " / " & SysDat.SysRef
 
                 ' The interval list is rebuilt so it matches the system type. Projected intervals
                 ' are in drawing units and geographic intervals are in seconds.
@@ -346,6 +344,9 @@ Public Class PrjAltGrid
                     LatLon = True
 
                 End If
+
+                If IsValid(SysUni.Text) Then SysDes.Text &= " " & ToCase(SysUni.Text, CaseMethod.Title)
+                If IsValid(SysDat.SysRef) Then SysDes.Text &= " / " & SysDat.SysRef
 
                 'Lets Turn on CrdFrm
                 CrdFrm.Enabled = True
@@ -424,6 +425,7 @@ Public Class PrjAltGrid
                         ' in TbrSav_Click. Any field added there has to be added here at the same
                         ' position.
                         SysNam.Text = CStr(CType(XDatArr(2), TypedValue).Value)
+                        SysNam_Validated(Nothing, Nothing)
                         LowNor.Text = CStr(CType(XDatArr(3), TypedValue).Value)
                         LowEas.Text = CStr(CType(XDatArr(4), TypedValue).Value)
                         HghNor.Text = CStr(CType(XDatArr(5), TypedValue).Value)
@@ -470,6 +472,8 @@ Public Class PrjAltGrid
     Private Sub TbrSav_Click(sender As Object, e As EventArgs) Handles TbrSav.Click
 
         If IsValid(SysNam.Text) Then
+
+            If CDbl(IntVal.Tag) <= 0 Then MsgBox("Interval Not Set", vbExclamation, Me.Text) : Return
 
             If WinPik = True Then
 
@@ -619,7 +623,7 @@ Public Class PrjAltGrid
             EstVal = CInt(EstVal / SndInc) * SndInc
 
             'Resnap GrdInt to 5 Seconds
-            GrdInt = CInt(GrdInt / SndInc) * SndInc
+            GrdInt = Math.Max(1, CInt(GrdInt / SndInc)) * SndInc
 
         End If
 

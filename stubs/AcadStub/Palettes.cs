@@ -2,7 +2,6 @@
 // panels) and for the end-of-command event of a document (the host runner calls Document.EndCommand after each
 // command it runs, so that panels listening to CommandEnded see it).
 using System;
-using System.Drawing;
 using System.Windows.Forms;
 
 namespace Autodesk.AutoCAD.ApplicationServices
@@ -22,21 +21,20 @@ namespace Autodesk.AutoCAD.ApplicationServices
 
 namespace Autodesk.AutoCAD.Windows
 {
-    /// <summary>A palette: a tool window whose panels are added as tabs-in-order (docked fill, one shown at a time).</summary>
-    public partial class PaletteSet : IDisposable
+    /// <summary>A palette: a tool window showing the panel added last; closing it only hides it.</summary>
+    public partial class PaletteSet
     {
         readonly Form form;
-        public PaletteSet(string name) { form = new Form { Text = name, Name = name, FormBorderStyle = FormBorderStyle.SizableToolWindow, ShowInTaskbar = false }; }
-        public PaletteSet(string name, Guid toolId) : this(name) { }
-        public string Name { get => form.Text; set => form.Text = value; }
-        public Size Size { get => form.Size; set => form.Size = value; }
-        public Size MinimumSize { get => form.MinimumSize; set => form.MinimumSize = value; }
+        public PaletteSet(string name)
+        {
+            form = new Form { Text = name, Name = name, FormBorderStyle = FormBorderStyle.SizableToolWindow, ShowInTaskbar = false };
+            form.FormClosing += (s, e) => { if (e.CloseReason == CloseReason.UserClosing) { e.Cancel = true; form.Hide(); } };
+        }
         public void Add(string name, Control control)
         {
             foreach (Control c in form.Controls) c.Visible = false;
             control.Dock = DockStyle.Fill; form.Controls.Add(control);
         }
         public bool Visible { get => form.Visible; set { if (value) form.Show(); else form.Hide(); } }
-        public void Dispose() => form.Dispose();
     }
 }
