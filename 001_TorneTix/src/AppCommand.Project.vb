@@ -4,7 +4,7 @@ Imports Autodesk.AutoCAD.Windows
 ''' <summary>
 ''' Commands of the coordinate-system screens.
 ''' </summary>
-Partial Module AppCommand
+Partial Public Module AppCommand
 
     ''' <summary>The cursor-track palette; PrjCursorTrack follows the cursor only while it is visible.</summary>
     Friend CurTrk As PaletteSet

@@ -1,7 +1,9 @@
-// Stand-in for the host's palettes (Autodesk.AutoCAD.Windows.PaletteSet: a modeless window holding the plug-in's
-// panels) and for the end-of-command event of a document (the host runner calls Document.EndCommand after each
-// command it runs, so that panels listening to CommandEnded see it).
+// Stand-ins for what the coordinate-system screens need of the host besides the coordinate library: palettes
+// (Autodesk.AutoCAD.Windows.PaletteSet, a modeless window holding a panel), the end-of-command event of a document
+// (the host runner calls Document.EndCommand after each command it runs, so that panels listening to
+// CommandEnded see it) and emptying a block definition.
 using System;
+using System.Linq;
 using System.Windows.Forms;
 
 namespace Autodesk.AutoCAD.ApplicationServices
@@ -36,5 +38,19 @@ namespace Autodesk.AutoCAD.Windows
             control.Dock = DockStyle.Fill; form.Controls.Add(control);
         }
         public bool Visible { get => form.Visible; set { if (value) form.Show(); else form.Hide(); } }
+    }
+}
+
+namespace Autodesk.AutoCAD.DatabaseServices
+{
+    public partial class BlockTableRecord
+    {
+        /// <summary>Erases every entity of the block (the definition stays).</summary>
+        public void EmptyContents(bool erase)
+        {
+            AssertWriteEnabled();
+            foreach (var i in Ids.ToList()) { var e = Db.Lookup(i.H); e.OpenAs(OpenMode.ForWrite); e.Erase(); }
+            Ids.Clear();
+        }
     }
 }
