@@ -145,7 +145,6 @@ namespace Autodesk.Civil.DatabaseServices
         }
     }
 
-    [DxfName("AECC_ALIGNMENT")]
     public partial class Alignment : Entity
     {
         public double StartingStation { get => Get(0.0); set => Set(value); }

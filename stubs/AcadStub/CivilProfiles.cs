@@ -16,7 +16,7 @@ using AcEntity = Autodesk.AutoCAD.DatabaseServices.Entity;
 namespace Autodesk.Civil.DatabaseServices
 {
     /// <summary>Base of the civil entities.</summary>
-    public partial class Entity : AcEntity { }
+    public partial class Entity { }
 
     [DxfName("AECC_ALIGNMENT")]
     public partial class Alignment : Entity
