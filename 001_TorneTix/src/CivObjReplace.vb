@@ -40,6 +40,7 @@ Public Class CivObjReplace
     ''' default on the next use.
     ''' </summary>
     Private Sub MainForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+        TrnAct?.Dispose()
         RegPutValue("C3DTools", ObjKey, "PrcAli", PrcAli.Checked)
         RegPutValue("C3DTools", ObjKey, "PrcAss", PrcAss.Checked)
         RegPutValue("C3DTools", ObjKey, "PrcCor", PrcCor.Checked)
@@ -94,7 +95,7 @@ Public Class CivObjReplace
                 Dim CivDoc As CivilDocument = CivilApplication.ActiveDocument
                 If PrcAli.Checked = True Then
                     For Each ObjId As ObjectId In CivDoc.GetAlignmentIds
-                        Dim Alm As Alignment = ObjId.GetObject(OpenMode.ForRead)
+                        Dim Alm As Alignment = ObjId.GetObject(OpenMode.ForWrite)
                         ' ObjectCheckAdd hands back the old value when its toggle is off or
                         ' nothing matches, so every object gets both properties assigned.
                         Alm.Name = ObjectCheckAdd(SplitLast(Alm.GetType.ToString, "."),
@@ -106,7 +107,7 @@ Public Class CivObjReplace
                 End If
                 If PrcAss.Checked = True Then
                     For Each ObjId As ObjectId In CivDoc.AssemblyCollection
-                        Dim Assy As Assembly = ObjId.GetObject(OpenMode.ForRead)
+                        Dim Assy As Assembly = ObjId.GetObject(OpenMode.ForWrite)
                         Assy.Name = ObjectCheckAdd(SplitLast(Assy.GetType.ToString, "."),
                                                    Assy.Name, IncNam)
                         Assy.Description =
@@ -116,7 +117,7 @@ Public Class CivObjReplace
                 End If
                 If PrcCor.Checked = True Then
                     For Each ObjId As ObjectId In CivDoc.CorridorCollection
-                        Dim Cord As Corridor = ObjId.GetObject(OpenMode.ForRead)
+                        Dim Cord As Corridor = ObjId.GetObject(OpenMode.ForWrite)
                         Cord.Name = ObjectCheckAdd(SplitLast(Cord.GetType.ToString, "."),
                                                    Cord.Name, IncNam)
                         Cord.Description =
@@ -126,7 +127,7 @@ Public Class CivObjReplace
                 End If
                 If PrcInt.Checked = True Then
                     For Each ObjId As ObjectId In CivDoc.GetIntersectionIds
-                        Dim Inter As Intersection = ObjId.GetObject(OpenMode.ForRead)
+                        Dim Inter As Intersection = ObjId.GetObject(OpenMode.ForWrite)
                         Inter.Name = ObjectCheckAdd(SplitLast(Inter.GetType.ToString, "."),
                                                     Inter.Name, IncNam)
                         Inter.Description =
@@ -136,7 +137,7 @@ Public Class CivObjReplace
                 End If
                 If PrcPip.Checked = True Then
                     For Each ObjId As ObjectId In CivDoc.GetPipeNetworkIds
-                        Dim Ntw As Network = ObjId.GetObject(OpenMode.ForRead)
+                        Dim Ntw As Network = ObjId.GetObject(OpenMode.ForWrite)
                         Ntw.Name = ObjectCheckAdd(SplitLast(Ntw.GetType.ToString, "."),
                                                   Ntw.Name, IncNam)
                         Ntw.Description =
@@ -146,7 +147,7 @@ Public Class CivObjReplace
                 End If
                 If PrcSit.Checked = True Then
                     For Each ObjId As ObjectId In CivDoc.GetSiteIds
-                        Dim Site As Site = ObjId.GetObject(OpenMode.ForRead)
+                        Dim Site As Site = ObjId.GetObject(OpenMode.ForWrite)
                         Site.Name = ObjectCheckAdd(SplitLast(Site.GetType.ToString, "."),
                                                    Site.Name, IncNam)
                         Site.Description =
@@ -156,7 +157,7 @@ Public Class CivObjReplace
                 End If
                 If PrcSub.Checked = True Then
                     For Each ObjId As ObjectId In CivDoc.SubassemblyCollection
-                        Dim SubAs As Subassembly = ObjId.GetObject(OpenMode.ForRead)
+                        Dim SubAs As Subassembly = ObjId.GetObject(OpenMode.ForWrite)
                         SubAs.Name = ObjectCheckAdd(SplitLast(SubAs.GetType.ToString, "."),
                                                     SubAs.Name, IncNam)
                         SubAs.Description =
@@ -167,7 +168,7 @@ Public Class CivObjReplace
                 If PrcSur.Checked = True Then
                     For Each Ids As ObjectId In CivDoc.GetSurfaceIds
                         Dim ObjId As ObjectId = Ids
-                        Dim Surf As Autodesk.Civil.DatabaseServices.Surface = ObjId.GetObject(OpenMode.ForRead)
+                        Dim Surf As Autodesk.Civil.DatabaseServices.Surface = ObjId.GetObject(OpenMode.ForWrite)
                         Surf.Name = ObjectCheckAdd(SplitLast(Surf.GetType.ToString, "."),
                                                    Surf.Name, IncNam)
                         Surf.Description =

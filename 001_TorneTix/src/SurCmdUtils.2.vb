@@ -552,7 +552,7 @@ Partial Public Module SurCmdUtils
                     '   Spot Elevation Statistics
                     '---------------------------------------------------------
                     Dim mValLst As New List(Of TypedValue)
-                    Dim mStaFrm As String = FormatStr(ActDbs.Lunits, False)
+                    Dim mStaFrm As String = FormatStr(ActDbs.Luprec, False)
 
                     ' The template uses the placeholders [Min], [Max] and [Avg]. \P is an MText
                     ' paragraph break, so the default places three lines.

@@ -82,7 +82,7 @@ Partial Public Module SurCmdUtils
 
                 Dim dStartTime As DateTime = Now
                 Using oTx As Transaction = ActDbs.TransactionManager.StartTransaction
-                    Dim oTinSur As TinSurface = pnteTin.ObjectId.GetObject(OpenMode.ForRead)
+                    Dim oTinSur As TinSurface = pnteTin.ObjectId.GetObject(OpenMode.ForWrite)
 
                     'Get Surface Points
                     EchoString(ActEdt(), "DS> Collecting Points ... ", False) : DoEvents()
@@ -209,7 +209,7 @@ Partial Public Module SurCmdUtils
                 Dim iSorDir As Integer = IIf(prsRet.StringResult = "Low", -1, 1)
 
                 Using oTx As Transaction = ActDbs.TransactionManager.StartTransaction
-                    Dim oTinSur As TinSurface = pnteTin.ObjectId.GetObject(OpenMode.ForRead)
+                    Dim oTinSur As TinSurface = pnteTin.ObjectId.GetObject(OpenMode.ForWrite)
 
                     'Get Surface Points
                     EchoString(ActEdt(), "DS> Collecting Points ... ", False) : DoEvents()

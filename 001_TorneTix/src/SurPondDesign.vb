@@ -117,7 +117,7 @@ Public Class SurPondDesign
                                 SecTin.CreateSnapshot()
                                 SecTin.RebuildSnapshot()
                                 Dim TmpNam As String = PndNam.Text & "-VOL"
-                                Dim TmpSur As ObjectId = TinVolumeSurface.Create(TmpNam, SecSur, MasSur, StyDic(PriSty.Text))
+                                Dim TmpSur As ObjectId = TinVolumeSurface.Create(TmpNam, SecSur, MasSur, StyDic(VolSty.Text))
                                 Dim TmpTin As TinVolumeSurface = TmpSur.GetObject(OpenMode.ForWrite)
                                 TmpTin.Rebuild()
                                 TmpTin.CreateSnapshot()
@@ -268,7 +268,7 @@ Public Class SurPondDesign
         MaxItr.Value = RegGetValue("C3DTools", ObjKey, "MaxItr", 15)
         PrxBrk.Checked = RegGetValue("C3DTools", ObjKey, "PrxBrk", PrxBrk.Checked)
         PlnWed.Checked = RegGetValue("C3DTools", ObjKey, "PlnWed", PlnWed.Checked)
-        RetSur.Checked = RegGetValue("C3DTools", ObjKey, "RetSur", PlnWed.Checked)
+        RetSur.Checked = RegGetValue("C3DTools", ObjKey, "RetSur", RetSur.Checked)
         ' CheckedChanged fires only on a change, so the enabled state is synced explicitly here.
         RetSur_CheckedChanged(Nothing, Nothing)
 
@@ -287,6 +287,7 @@ Public Class SurPondDesign
             PriSty.Text = SurfaceStyleBasic(TinDoc)
             SecSty.Text = SurfaceStyleBasic(TinDoc)
             VolSty.Text = SurfaceStyleBasic(TinDoc)
+            LocTrx.Commit()
         End Using
         FeaPik.Focus()
     End Sub

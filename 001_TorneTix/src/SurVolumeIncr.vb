@@ -62,7 +62,7 @@ Public Class SurVolumeIncr
                 End If
 
                 For R As Integer = 0 To ResGrd.RowCount - 1
-                    ResGrd.Item(ColElv.Index, R).Value += Math.Round(ElvAdj, 1)
+                    ResGrd.Item(ColCut.Index, R).Value += Math.Round(ElvAdj, 1)
                 Next
             End If
         End If
@@ -325,7 +325,7 @@ Public Class SurVolumeIncr
                         ProBar.Value = CInt((J / ElvLyr.Count) * 100)
                     Next
 
-                    ResGrd.Columns(1).Visible = ShoAre.Checked
+                    ResGrd.Columns(2).Visible = ShoAre.Checked
                     ProBar.Value = 100
                     VolSrf.Erase()
 
@@ -450,7 +450,7 @@ Public Class SurVolumeIncr
             End If
         Next
 
-        ElvLyr.Sort()
+        ElvLyr.Sort(Function(A, B) CDbl(A).CompareTo(CDbl(B)))
         ElvLst.Items.Clear()
         For Each ElvStr As String In ElvLyr
             ElvLst.Items.Add(ElvStr)

@@ -1,0 +1,12 @@
+''' <summary>Binds the names this form calls that stand in several helper modules (BC30562).</summary>
+Partial Public Class SurVolumeIncr
+
+    Private Shared Function IsValid(ChkStr As String) As Boolean
+        Return SupExtStrings.IsValid(ChkStr)
+    End Function
+
+    Private Shared Function ToDouble(ChkStr As String) As Double
+        Return SupExtStrings.ToDouble(ChkStr)
+    End Function
+
+End Class
