@@ -139,9 +139,9 @@ Public Module ObjDataCmds
                 For Each table As String In tables
                     Dim strs As Dictionary(Of String, String)
                     strs = EntityData.GetData(obj, table)
-                    EntityData.Remove(obj, tables(0))
-                    c += 1
+                    EntityData.Remove(obj, table)
                 Next
+                If tables.Count > 0 Then c += 1
             Next
             tr.Commit()
         End Using
@@ -295,9 +295,9 @@ Public Module ObjDataCmds
                             ' Like treats the field-name input as a wildcard pattern, for example
                             ' "ELEV*" matches "ELEVATION".
                             If fn Like psr.StringResult Then
-                                ' The stored value is upper-cased before the comparison, but the
-                                ' typed text is compared as entered.
-                                If fv.ToUpper.Contains(psr1.StringResult) Then
+                                ' Both the stored value and the typed text are upper-cased, so
+                                ' the comparison ignores case.
+                                If fv.ToUpper.Contains(psr1.StringResult.ToUpper) Then
                                     ' An object is added once for each field that matches, so it
                                     ' can appear in the list more than once.
                                     objs.Add(obj)
@@ -344,21 +344,15 @@ Public Module ObjDataCmds
         Using tr As Transaction = ActDbs.TransactionManager.StartTransaction
 
             For Each obj As ObjectId In sss.Value.GetObjectIds
-                ' Objects with no tables stay False and are therefore unhighlighted.
+                ' True once a table holds data; "Absent" inverts it below.
                 Dim sr As Boolean = False
                 Dim tables As List(Of String) = EntityData.GetTables(obj)
                 For Each table As String In tables
                     Dim strs As Dictionary(Of String, String)
                     strs = EntityData.GetData(obj, table)
-                    If strs.Count > 0 Then
-                        Select Case res.StringResult
-                            ' Only evaluated for tables that have at least one field, because of
-                            ' the enclosing Count check.
-                            Case "Absent" : sr = IIf(strs.Count = 0, True, False)
-                            Case "Present" : sr = IIf(strs.Count > 0, True, False)
-                        End Select
-                    End If
+                    If strs.Count > 0 Then sr = True
                 Next
+                If res.StringResult = "Absent" Then sr = Not sr
                 Dim ent As Entity = obj.GetObject(OpenMode.ForWrite)
                 If sr Then
                     ent.Highlight()

@@ -68,7 +68,7 @@ Public Class ObjDataCont
                       TmpRec.FldVal = ItmAtt.Value
                       Items.Add(TmpRec)
                     Next
-                  Case "AcDbMtext"
+                  Case "AcDbMText"
                     Dim TxtEnt As MText = ItmId.GetObject(OpenMode.ForRead)
                     Dim ObjLoc As Point3d = TxtEnt.Location
                     TmpRec.VerPos = ObjLoc.Y

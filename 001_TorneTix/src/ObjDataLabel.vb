@@ -224,7 +224,7 @@ Incr:
         FldLst.Sorted = LstSrt.Checked
     End Sub
 
-    Private Sub ShoHlp_Click(sender As Object, e As EventArgs)
+    Private Sub ShoHlp_Click(sender As Object, e As EventArgs) Handles ShoHlp.Click
         ShowHelp(ActEdt, ObjKey)
     End Sub
 

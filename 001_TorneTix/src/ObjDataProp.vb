@@ -1,6 +1,7 @@
 Imports Autodesk.AutoCAD.ApplicationServices.Core
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
+Imports Autodesk.AutoCAD.Geometry
 
 Public Class ObjDataProp
 
@@ -11,24 +12,35 @@ Public Class ObjDataProp
 
         If WrkGrd.RowCount > 0 Then
 
-            Dim AutoCommit As Boolean = False
-
             Using Tx As Transaction = Application.DocumentManager.MdiActiveDocument.Database.TransactionManager.StartTransaction
 
                 ' The progress total matches the number of selected objects, with one bump per
                 ' object.
                 ActEdt.ProgressInit("Processing:", OidLst.Count)
 
+                ' Each pairing row names a data field of the chosen table and an entity property;
+                ' the radio buttons give the direction of the copy.
                 For Each Oid As ObjectId In OidLst
+                    Dim DatDic As Dictionary(Of String, String) = EntityData.GetData(Oid, TblNam.Text)
                     Dim Ent As Entity = Oid.GetObject(OpenMode.ForWrite)
+                    For Each Row As DataGridViewRow In WrkGrd.Rows
+                        Dim Fld As String = Row.Cells("_EntData").Value
+                        Dim Prp As String = Row.Cells("_Property").Value
+                        If String.IsNullOrEmpty(Fld) OrElse String.IsNullOrEmpty(Prp) Then Continue For
+                        If PrpObj.Checked Then
+                            Dim Val As String = PrpGet(Ent, Prp)
+                            If Val IsNot Nothing Then DatDic(Fld) = Val
+                        ElseIf DatDic.ContainsKey(Fld) Then
+                            PrpSet(Ent, Prp, DatDic(Fld))
+                        End If
+                    Next
+                    If PrpObj.Checked Then EntityData.SetData(Oid, TblNam.Text, DatDic)
                     ActEdt.ProgressBump()
                 Next
 
                 ActEdt.ProgressStop()
 
-                ' Disposing the transaction without Commit rolls back everything opened for write
-                ' in the loop.
-                If AutoCommit Then Tx.Commit()
+                Tx.Commit()
 
             End Using
 
@@ -170,13 +182,62 @@ Public Class ObjDataProp
 
     End Sub
 
+    ''' <summary>
+    ''' The value of a listed property of the entity as text; Nothing when the entity has none.
+    ''' </summary>
+    Private Function PrpGet(Ent As Object, Prp As String) As String
+        Try
+            Select Case Prp
+                Case "Color" : Return Ent.ColorIndex.ToString
+                Case "Diameter" : Return (Ent.Radius * 2).ToString
+                Case "EndPointZ" : Return Ent.EndPoint.Z.ToString
+                Case "StartPointZ" : Return Ent.StartPoint.Z.ToString
+                Case "NodeZ" : Return Ent.Position.Z.ToString
+                Case "Length3D" : Return Ent.GetDistanceAtParameter(Ent.EndParam).ToString
+                Case "Length2D"
+                    ' Lines and 3D polylines are measured flat from their vertices; other curves lie flat.
+                    Dim Pts As New List(Of Point3d)
+                    If TypeOf Ent Is Line Then
+                        Pts.AddRange({Ent.StartPoint, Ent.EndPoint})
+                    ElseIf TypeOf Ent Is Polyline3d Then
+                        For Par As Integer = 0 To CInt(Ent.EndParam) : Pts.Add(Ent.GetPointAtParameter(Par)) : Next
+                    Else
+                        Return Ent.GetDistanceAtParameter(Ent.EndParam).ToString
+                    End If
+                    Return Enumerable.Range(1, Pts.Count - 1).Sum(Function(i) New Point2d(Pts(i).X, Pts(i).Y).GetDistanceTo(New Point2d(Pts(i - 1).X, Pts(i - 1).Y))).ToString
+                Case Else : Return CallByName(Ent, Prp, CallType.Get).ToString
+            End Select
+        Catch
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Sets a listed property of the entity from text; properties the entity lacks or cannot set are skipped.
+    ''' </summary>
+    Private Sub PrpSet(Ent As Object, Prp As String, Val As String)
+        Try
+            Dim Num As Double = SupExtStrings.ToDouble(Val)
+            Select Case Prp
+                Case "Color" : Ent.ColorIndex = CInt(Num)
+                Case "Diameter" : Ent.Radius = Num / 2
+                Case "EndPointZ" : Ent.EndPoint = New Point3d(Ent.EndPoint.X, Ent.EndPoint.Y, Num)
+                Case "StartPointZ" : Ent.StartPoint = New Point3d(Ent.StartPoint.X, Ent.StartPoint.Y, Num)
+                Case "NodeZ" : Ent.Position = New Point3d(Ent.Position.X, Ent.Position.Y, Num)
+                Case "Layer", "Linetype" : CallByName(Ent, Prp, CallType.Let, Val)
+                Case Else : CallByName(Ent, Prp, CallType.Let, Num)
+            End Select
+        Catch
+        End Try
+    End Sub
+
     Private Sub FillDataGrid()
 
         WrkGrd.Rows.Clear()
 
         Using Tx As Transaction = ActDbs.TransactionManager.StartTransaction
 
-            Dim TblNams As List(Of String) = EntityData.GetTables(ObjectId.Null)
+            Dim TblNams As List(Of String) = EntityData.GetFields(TblNam.Text)
 
             Using EntDats As DataGridViewComboBoxColumn = WrkGrd.Columns("_EntData")
 

@@ -12,14 +12,14 @@ Public Class ObjGridEdit
                 ' Rows and cells are read inside one transaction and committed once at the end.
                 For RowIdx = 0 To WrkGrd.RowCount - 1
                     ' Column 0 is the hidden object-id column; a "*" in its Tag marks a row where
-                    ' at least one cell was edited by hand, so unmarked rows are never written
-                    ' back.
+                    ' at least one cell was changed (by hand or by an action), so unmarked rows are
+                    ' never written back.
                     If WrkGrd(0, RowIdx).Tag = "*" Then
                         Dim EntId = CType(WrkGrd(0, RowIdx).Value, ObjectId)
                         Dim EntRec = EntityData.GetData(EntId, TblNam.Text)
                         For ColIdx = 1 To WrkGrd.ColumnCount - 1
                             ' The red foreground set in CellEndEdit is the only change marker, so
-                            ' only hand-edited cells are copied into the record; other fields keep
+                            ' only changed cells are copied into the record; other fields keep
                             ' their stored values.
                             If WrkGrd(ColIdx, RowIdx).Style.ForeColor = Color.Red Then
                                 ' Record fields are keyed by grid column name, which comes from
@@ -222,7 +222,7 @@ Public Class ObjGridEdit
         FillDataGrid()
     End Sub
 
-    Private Sub WrkGrd_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs) Handles WrkGrd.CellEndEdit
+    Private Sub WrkGrd_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs) Handles WrkGrd.CellEndEdit, WrkGrd.CellValueChanged
         WrkGrd(e.ColumnIndex, e.RowIndex).Style.ForeColor = Color.Red
         WrkGrd(0, e.RowIndex).Tag = "*"
     End Sub

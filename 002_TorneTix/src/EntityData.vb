@@ -83,7 +83,7 @@ Public Module EntityData
                     If ResBuff1 Is Nothing Then Continue For
 
                     'Get all data into an array
-                    Dim ArrOld As Array = Ent.GetXDataForApplication(DatNam).AsArray()
+                    Dim ArrOld As Array = Ent.GetXDataForApplication(XdaNam).AsArray()
 
                     'Fill if possible
                     If ArrOld.Length > 0 Then
