@@ -694,7 +694,7 @@ Public Module EntityData
                             ' A record is added only if the object has none. InitRecord fills it
                             ' with the table's default values.
                             If ODRecs.Count = 0 Then
-                                Using Rec As Record = Record.Create()
+                                Using Rec As Record = Autodesk.Gis.Map.ObjectData.Record.Create()
                                     ODTab.InitRecord(Rec)
                                     ODTab.AddRecord(Rec, EntOid)
                                 End Using
@@ -855,7 +855,7 @@ Public Module EntityData
                             End If
 
                             'Insert new record
-                            Using ODRec As Record = Record.Create()
+                            Using ODRec As Record = Autodesk.Gis.Map.ObjectData.Record.Create()
                                 ODTab.InitRecord(ODRec)
                                 Using ODFlds As Autodesk.Gis.Map.ObjectData.FieldDefinitions = ODTab.FieldDefinitions
                                     ' Record fields and field definitions are paired by index.
