@@ -4,6 +4,7 @@ Imports Autodesk.AutoCAD.ApplicationServices.Core
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
+Imports Autodesk.AutoCAD.GraphicsInterface
 
 Public Module SupExtEditor
     Private LinOpn As Boolean
@@ -159,4 +160,143 @@ Public Module SupExtEditor
     Public Function DwgFull(ByVal EdtObj As Editor) As String
         Return Path.Combine(DwgPath(EdtObj), DwgName(EdtObj))
     End Function
+
+    ''' <summary>The host product, as the code tells them apart.</summary>
+    Public Enum ProductEnum
+        AutoCAD = 0
+        IntelliCAD = 1
+    End Enum
+
+    ''' <summary>The current space of the active drawing, opened for write in the top transaction.</summary>
+    Public Function ActSpc() As BlockTableRecord
+        Dim DwgDbs As Database = SupExtDatabase.ActDbs
+        Return DwgDbs.TransactionManager.TopTransaction.GetObject(DwgDbs.CurrentSpaceId, OpenMode.ForWrite)
+    End Function
+
+    ''' <summary>The drawing's folder (DWGPREFIX).</summary>
+    <Extension()>
+    Public Function Prefix(ByVal EdtObj As Editor) As String
+        Return DwgPath(EdtObj)
+    End Function
+
+    ''' <summary>The host's product (IntelliCAD when its PRODUCT says so).</summary>
+    <Extension()>
+    Public Function ProductType(ByVal EdtObj As Editor) As ProductEnum
+        Return If(CStr(Application.GetSystemVariable("PRODUCT")).IndexOf("IntelliCAD", StringComparison.OrdinalIgnoreCase) >= 0, ProductEnum.IntelliCAD, ProductEnum.AutoCAD)
+    End Function
+
+    ''' <summary>The drawing format the host writes, as the number of its "ACnnnn" file header (from ACADVER).</summary>
+    <Extension()>
+    Public Function VersionNum(ByVal EdtObj As Editor) As Integer
+        Dim VerNum As Integer = CInt(Val(CStr(Application.GetSystemVariable("ACADVER"))))
+        Select Case VerNum
+            Case Is >= 22 : Return 1032
+            Case Is >= 19 : Return 1027
+            Case 18 : Return 1024
+            Case 17 : Return 1021
+            Case Else : Return 1018
+        End Select
+    End Function
+
+    ''' <summary>The format number of a drawing file ("AC1032" gives 1032; 0 for a file without that header).</summary>
+    Public Function DwgVersInt(ByVal DwgFil As String) As Integer
+        Dim HdrBuf(5) As Byte
+        Using FilStr As FileStream = File.OpenRead(DwgFil)
+            If FilStr.Read(HdrBuf, 0, 6) < 6 Then Return 0
+        End Using
+        Dim HdrStr As String = Text.Encoding.ASCII.GetString(HdrBuf)
+        Dim VerNum As Integer
+        If HdrStr.StartsWith("AC") AndAlso Integer.TryParse(HdrStr.Substring(2), VerNum) Then Return VerNum
+        Return 0
+    End Function
+
+    ''' <summary>The lower-left and upper-right corners of the current view.</summary>
+    <Extension()>
+    Public Function CurrWindow(ByVal EdtObj As Editor) As List(Of Point3d)
+        Using VieRec As ViewTableRecord = EdtObj.GetCurrentView()
+            Return New List(Of Point3d) From {
+                New Point3d(VieRec.CenterPoint.X - VieRec.Width / 2, VieRec.CenterPoint.Y - VieRec.Height / 2, 0),
+                New Point3d(VieRec.CenterPoint.X + VieRec.Width / 2, VieRec.CenterPoint.Y + VieRec.Height / 2, 0)}
+        End Using
+    End Function
+
+    ''' <summary>Centres the view on the point; a height above 0 also sets the view's height.</summary>
+    <Extension()>
+    Public Sub ZoomCenter(ByVal EdtObj As Editor, ByVal CenPnt As Point3d, ByVal VieHgt As Double)
+        Using VieRec As ViewTableRecord = EdtObj.GetCurrentView()
+            VieRec.CenterPoint = New Point2d(CenPnt.X, CenPnt.Y)
+            If VieHgt > 0 Then
+                VieRec.Width = VieRec.Width * VieHgt / VieRec.Height
+                VieRec.Height = VieHgt
+            End If
+            EdtObj.SetCurrentView(VieRec)
+        End Using
+    End Sub
+
+    ''' <summary>The size of one screen pixel in drawing units (current view over the main window).</summary>
+    Private Function PixelSize(ByVal EdtObj As Editor) As Double
+        Return EdtObj.GetCurrentView().Height / Autodesk.AutoCAD.ApplicationServices.Application.MainWindow.DeviceIndependentSize.Height
+    End Function
+
+    ''' <summary>Half the pick box in drawing units (PICKBOX pixels in the current view).</summary>
+    <Extension()>
+    Public Function PickSize(ByVal EdtObj As Editor) As Double
+        Return CInt(Application.GetSystemVariable("PICKBOX")) * PixelSize(EdtObj)
+    End Function
+
+    ''' <summary>Removes the temporary graphics drawn with the Draw helpers.</summary>
+    <Extension()>
+    Public Sub DrawClear(ByVal EdtObj As Editor)
+        TransientManager.CurrentTransientManager.EraseTransients(TransientDrawingMode.DirectTopmost, 128, New IntegerCollection)
+    End Sub
+
+    ''' <summary>Draws the entity as temporary graphics in the colour (ACI).</summary>
+    Private Sub DrawEntity(ByVal EntObj As Entity, ByVal ClrIdx As Integer)
+        EntObj.ColorIndex = ClrIdx
+        TransientManager.CurrentTransientManager.AddTransient(EntObj, TransientDrawingMode.DirectTopmost, 128, New IntegerCollection)
+    End Sub
+
+    ''' <summary>A polyline through the points, as temporary graphics.</summary>
+    Private Function PolylineOf(ByVal PntLst As IEnumerable(Of Point3d), ByVal IsClo As Boolean) As Polyline
+        Dim RetPly As New Polyline
+        For Each PntVal As Point3d In PntLst
+            RetPly.AddVertexAt(RetPly.NumberOfVertices, New Point2d(PntVal.X, PntVal.Y), 0, 0, 0)
+        Next
+        RetPly.Closed = IsClo
+        Return RetPly
+    End Function
+
+    ''' <summary>Temporary lines through the points.</summary>
+    <Extension()>
+    Public Sub DrawLines(ByVal EdtObj As Editor, ByVal PntLst As List(Of Point3d), ByVal ClrIdx As Integer)
+        DrawEntity(PolylineOf(PntLst, False), ClrIdx)
+    End Sub
+
+    ''' <summary>Temporary text at the point (height in drawing units, angle in degrees).</summary>
+    <Extension()>
+    Public Sub DrawText(ByVal EdtObj As Editor, ByVal InsPnt As Point3d, ByVal TxtStr As String, ByVal TxtHgt As Double, ByVal TxtAng As Double, ByVal ClrIdx As Integer)
+        DrawEntity(New DBText With {.Position = InsPnt, .TextString = TxtStr, .Height = TxtHgt, .Rotation = TxtAng * Math.PI / 180}, ClrIdx)
+    End Sub
+
+    ''' <summary>A temporary dot (a small circle of a fifth of the text size) at the point.</summary>
+    <Extension()>
+    Public Sub DrawDot(ByVal EdtObj As Editor, ByVal CenPnt As Point3d, ByVal ClrIdx As Integer)
+        DrawEntity(New Circle(CenPnt, Vector3d.ZAxis, TextSize(EdtObj) / 5), ClrIdx)
+    End Sub
+
+    ''' <summary>A temporary triangle of the text size around the point.</summary>
+    <Extension()>
+    Public Sub DrawTriangle(ByVal EdtObj As Editor, ByVal CenPnt As Point3d, ByVal ClrIdx As Integer)
+        Dim SizVal As Double = TextSize(EdtObj)
+        DrawEntity(PolylineOf({0, 120, 240}.Select(Function(A) New Point3d(CenPnt.X + SizVal * Math.Sin(A * Math.PI / 180), CenPnt.Y + SizVal * Math.Cos(A * Math.PI / 180), 0)), True), ClrIdx)
+    End Sub
+
+    ''' <summary>A temporary arrow from the point towards the azimuth (degrees), its length in screen pixels.</summary>
+    <Extension()>
+    Public Sub DrawPointer(ByVal EdtObj As Editor, ByVal BasPnt As Point3d, ByVal DirAzi As Double, ByVal PtrSiz As Integer)
+        Dim LenVal As Double = PtrSiz * PixelSize(EdtObj)
+        Dim AtAzi As Func(Of Double, Double, Point3d) = Function(A, L) New Point3d(BasPnt.X + L * Math.Sin(A * Math.PI / 180), BasPnt.Y + L * Math.Cos(A * Math.PI / 180), 0)
+        Dim TipPnt As Point3d = AtAzi(DirAzi, LenVal)
+        DrawEntity(PolylineOf({BasPnt, TipPnt, AtAzi(DirAzi - 10, LenVal * 0.7), TipPnt, AtAzi(DirAzi + 10, LenVal * 0.7)}, False), 1)
+    End Sub
 End Module
