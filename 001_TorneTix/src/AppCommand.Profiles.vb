@@ -23,7 +23,7 @@ Partial Public Module AppCommand
     <CommandMethod("C3DTools", "SelVueSel", CommandFlags.Modal)>
     Public Sub SelVueSel()
         If SecVuePal Is Nothing Then
-            SecVuePal = New Autodesk.AutoCAD.Windows.PaletteSet("Section Views", New Guid("5b0e9c52-7d7e-4a55-9d8f-3f3c1c2a6b21"))
+            SecVuePal = New Autodesk.AutoCAD.Windows.PaletteSet("Section Views")
             SecVuePal.Add("Section Views", New SecViewSelect)
         End If
         SecVuePal.Visible = True

@@ -19,11 +19,8 @@ namespace Autodesk.Civil
 
 namespace Autodesk.Civil.DatabaseServices
 {
-    [DxfName("AECC_FEATURE_LINE")]
-    public partial class FeatureLine : Curve
+    public partial class FeatureLine
     {
-        public string Name { get => Get<string>(""); set => Set(value); }
-        internal List<Point3d> Pts => List<Point3d>("Pts");
         internal List<Point3d> Elvs => List<Point3d>("Elvs");
         static double Along(List<Point3d> pis, Point3d p)
         {
@@ -45,7 +42,7 @@ namespace Autodesk.Civil.DatabaseServices
             keyed.AddRange(Elvs.Select(e => Tuple.Create(Along(pis, e), e)));
             return keyed.OrderBy(k => k.Item1).Select(k => k.Item2).ToList();
         }
-        internal override List<Seg> Segs() { var a = All(); var r = new List<Seg>(); for (int i = 1; i < a.Count; i++) r.Add(new Seg(a[i - 1], a[i], 0)); return r; }
+        internal override List<Seg> Segs() { var a = All(); var r = new List<Seg>(); for (int i = 1; i < a.Count; i++) r.Add(new Seg(a[i - 1], a[i], 0)); if (Closed && a.Count > 2) r.Add(new Seg(a[a.Count - 1], a[0], 0)); return r; }
         public ObjectId BaseCurve => ObjectId;
         public int ElevationPointsCount => Elvs.Count;
         public int PIPointsCount => Pts.Count;
@@ -160,23 +157,4 @@ namespace Autodesk.AutoCAD.GraphicsInterface
 namespace Autodesk.AutoCAD.Geometry
 {
     public partial class Curve3d : IDisposable { public void Dispose() { } }
-}
-
-namespace Autodesk.AutoCAD.GraphicsInterface
-{
-    public enum TransientDrawingMode { DirectShortTerm = 0, Highlight = 1, DirectTopmost = 2, Main = 3, Contrast = 4 }
-
-    /// <summary>Keeps the transient graphics added to the view (the runner's drawing has no screen).</summary>
-    public partial class TransientManager
-    {
-        public static TransientManager CurrentTransientManager { get; } = new TransientManager();
-        public readonly List<Drawable> Transients = new List<Drawable>();
-        public bool AddTransient(Drawable d, TransientDrawingMode mode, int subMode, Autodesk.AutoCAD.Geometry.IntegerCollection viewports) { Transients.Add(d); return true; }
-        public bool EraseTransient(Drawable d, Autodesk.AutoCAD.Geometry.IntegerCollection viewports) => Transients.Remove(d);
-    }
-}
-
-namespace Autodesk.AutoCAD.Geometry
-{
-    public partial class IntegerCollection : List<int> { }
 }

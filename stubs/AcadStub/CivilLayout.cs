@@ -1,5 +1,5 @@
 // Stand-in for the civil host's layout side: the civil document and its style collections, alignments built from
-// fixed lines and curves (kept as polyline vertices, "Alignment 20 Name=A1 Verts=[0,0;100,0,0.2;150,40]"), profiles
+// fixed lines and curves (points and the bulge of each segment, "Alignment 20 Name=A1 Pts=[0,0;100,0;150,40] Bulges=[0;0.2]"), profiles
 // by layout from fixed tangents, profile views created for an alignment, and the Polyline2d/Spline classes that
 // entity prompts name. Styles are plain named objects ("ProfileStyle 51 Name=Design"); a collection that has none
 // gets a "Standard" one, as a drawing made from the host's template has.
@@ -21,21 +21,18 @@ namespace Autodesk.AutoCAD.DatabaseServices
 
 namespace Autodesk.Civil.ApplicationServices
 {
-    public static partial class CivilApplication
+    public partial class StylesRoot
     {
-        public static CivilDocument ActiveDocument => new CivilDocument(HostApplicationServices.WorkingDatabase);
-    }
-    public partial class CivilDocument
-    {
-        internal readonly Database Db;
-        internal CivilDocument(Database db) { Db = db; }
-        public StylesRoot Styles => new StylesRoot(Db);
+        public AlignmentStyleCollection AlignmentStyles => new AlignmentStyleCollection(db);
+        public ProfileStyleCollection ProfileStyles => new ProfileStyleCollection(db);
+        public ProfileViewStyleCollection ProfileViewStyles => new ProfileViewStyleCollection(db);
+        public ProfileViewBandSetStyleCollection ProfileViewBandSetStyles => new ProfileViewBandSetStyleCollection(db);
+        public LabelSetStylesRoot LabelSetStyles => new LabelSetStylesRoot(db);
     }
 }
 
 namespace Autodesk.Civil.DatabaseServices.Styles
 {
-    public partial class StyleBase : DBObject { public string Name { get => Get<string>(""); set => Set(value); } }
     public partial class AlignmentStyle : StyleBase { }
     public partial class AlignmentLabelSetStyle : StyleBase { }
     public partial class ProfileStyle : StyleBase { }
@@ -51,7 +48,7 @@ namespace Autodesk.Civil.DatabaseServices.Styles
         List<T> Items()
         {
             var l = db.All<T>().ToList();
-            if (l.Count == 0) { var s = new T(); s.Name = "Standard"; db.Add(s, ObjectId.Null); l.Add(s); }
+            if (l.Count == 0) { var s = new T(); s.Name = "Standard"; db.Add(s, db.NamedObjectsDictionaryId); l.Add(s); }
             return l;
         }
         public ObjectId this[string name] => (Items().FirstOrDefault(s => s.Name == name) ?? throw new ArgumentException("no style " + name)).ObjectId;
@@ -72,17 +69,6 @@ namespace Autodesk.Civil.DatabaseServices.Styles
         public AlignmentLabelSetStyleCollection AlignmentLabelSetStyles => new AlignmentLabelSetStyleCollection(db);
         public ProfileLabelSetStyleCollection ProfileLabelSetStyles => new ProfileLabelSetStyleCollection(db);
     }
-
-    public partial class StylesRoot
-    {
-        readonly Database db;
-        internal StylesRoot(Database d) { db = d; }
-        public AlignmentStyleCollection AlignmentStyles => new AlignmentStyleCollection(db);
-        public ProfileStyleCollection ProfileStyles => new ProfileStyleCollection(db);
-        public ProfileViewStyleCollection ProfileViewStyles => new ProfileViewStyleCollection(db);
-        public ProfileViewBandSetStyleCollection ProfileViewBandSetStyles => new ProfileViewBandSetStyleCollection(db);
-        public LabelSetStylesRoot LabelSetStyles => new LabelSetStylesRoot(db);
-    }
 }
 
 namespace Autodesk.Civil.DatabaseServices
@@ -91,17 +77,21 @@ namespace Autodesk.Civil.DatabaseServices
 
     public partial class Alignment
     {
-        public string StyleName { get => Get<string>(""); set => Set(value); }
-        internal List<PolyVertex> Verts => List<PolyVertex>("Verts");
-        internal double Length { get { var v = Verts; double l = 0; for (int i = 1; i < v.Count; i++) l += new Seg(new Point3d(v[i - 1].Pt.X, v[i - 1].Pt.Y, 0), new Point3d(v[i].Pt.X, v[i].Pt.Y, 0), v[i - 1].Bulge).Length; return l; } }
+        /// <summary>Bulge of the segment starting at each point (0 = straight).</summary>
+        internal List<double> Bulges => List<double>("Bulges");
+        internal override List<Seg> Segs()
+        {
+            var r = new List<Seg>(); var p = Pts; var b = Bulges;
+            for (int i = 1; i < p.Count; i++) r.Add(new Seg(p[i - 1], p[i], i - 1 < b.Count ? b[i - 1] : 0));
+            return r;
+        }
         internal static ObjectId AddToSpace(Database db, Entity e, string layer)
         {
-            var ms = (BlockTableRecord)db.CurrentSpaceId.GetObject(OpenMode.ForWrite);
-            var id = ms.AppendEntity(e); if (!string.IsNullOrEmpty(layer)) e.Layer = layer; return id;
+            var id = Append(e, db); if (!string.IsNullOrEmpty(layer)) e.Layer = layer; return id;
         }
         public static ObjectId Create(CivilDocument doc, string name, string siteName, string layerName, string styleName, string labelSetName)
         {
-            var a = new Alignment(); a.Name = name; a.StyleName = styleName;
+            var a = new Alignment(); a.Name = name; a.StyleId = doc.Styles.AlignmentStyles[styleName];
             return AddToSpace(doc.Db, a, layerName);
         }
         public AlignmentEntityCollection Entities => new AlignmentEntityCollection(this);
@@ -112,13 +102,13 @@ namespace Autodesk.Civil.DatabaseServices
     {
         readonly Alignment ali;
         internal AlignmentEntityCollection(Alignment a) { ali = a; }
-        public int Count => Math.Max(0, ali.Verts.Count - 1);
+        public int Count => Math.Max(0, ali.Pts.Count - 1);
         void Add(Point3d a, Point3d b, double bulge)
         {
-            ali.AssertWriteEnabled(); var v = ali.Verts;
-            if (v.Count == 0) v.Add(new PolyVertex(new Point2d(a.X, a.Y), 0, 0, 0));
-            var last = v[v.Count - 1]; last.Bulge = bulge; v[v.Count - 1] = last;
-            v.Add(new PolyVertex(new Point2d(b.X, b.Y), 0, 0, 0));
+            ali.AssertWriteEnabled(); var p = ali.Pts; var bl = ali.Bulges;
+            if (p.Count == 0) p.Add(new Point3d(a.X, a.Y, 0));
+            while (bl.Count < p.Count - 1) bl.Add(0);
+            bl.Add(bulge); p.Add(new Point3d(b.X, b.Y, 0));
         }
         public void AddFixedLine(Point3d a, Point3d b) => Add(a, b, 0);
         /// <summary>The minor arc of the radius between the points, clockwise or not.</summary>
@@ -132,11 +122,10 @@ namespace Autodesk.Civil.DatabaseServices
 
     public partial class Profile
     {
-        public string StyleName { get => Get<string>(""); set => Set(value); }
         public static ObjectId CreateByLayout(string name, CivilDocument doc, string alignmentName, string layerName, string styleName, string labelSetName)
         {
             var ali = doc.Db.All<Alignment>().FirstOrDefault(a => a.Name == alignmentName) ?? throw new ArgumentException("no alignment " + alignmentName);
-            var p = new Profile(); p.Name = name; p.AlignmentId = ali.ObjectId; p.StyleName = styleName;
+            var p = new Profile(); p.Name = name; p.AlignmentId = ali.ObjectId; p.StyleId = doc.Styles.ProfileStyles[styleName];
             return Alignment.AddToSpace(doc.Db, p, layerName);
         }
         public ProfileEntityCollection Entities => new ProfileEntityCollection(this);
@@ -157,7 +146,6 @@ namespace Autodesk.Civil.DatabaseServices
 
     public partial class ProfileView
     {
-        public string Description { get => Get<string>(""); set => Set(value); }
         /// <summary>A view of the alignment's whole length, its height from the profiles' elevations.</summary>
         public static ObjectId Create(ObjectId alignmentId, Point3d location, string name, ObjectId bandSetId, ObjectId styleId, object depth = null)
         {

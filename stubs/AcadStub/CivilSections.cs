@@ -9,11 +9,6 @@ using System.Linq;
 using Autodesk.AutoCAD.DatabaseServices;
 using Autodesk.AutoCAD.Geometry;
 
-namespace Autodesk.AutoCAD.ApplicationServices
-{
-    public partial class CommandEventArgs : EventArgs { public string GlobalCommandName { get; set; } = ""; }
-}
-
 namespace Autodesk.AutoCAD.DatabaseServices
 {
     public partial class DBObject

@@ -69,10 +69,9 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal Dictionary<string, object> Bag = new Dictionary<string, object>();
         internal Database Db; internal long H; OpenMode mode = OpenMode.ForWrite;
 
-        /// <summary>Keeps Get&lt;string&gt;("default") from binding its default to the property name.</summary>
-        protected struct NoDefault { }
-        protected T Get<T>(NoDefault none = default(NoDefault), [CallerMemberName] string name = null) => Bag.TryGetValue(name, out var v) && v != null ? (T)v : default(T);
-        protected T Get<T>(T dflt, [CallerMemberName] string name = null) => Bag.TryGetValue(name, out var v) && v != null ? (T)v : dflt;
+        protected T Get<T>(T dflt = default(T), [CallerMemberName] string name = null) => Bag.TryGetValue(name, out var v) && v != null ? (T)v : dflt;
+        /// <summary>The value kept under another key; for a string the argument is the default (Get&lt;string&gt;("") binds here).</summary>
+        protected T Get<T>(string key, [CallerMemberName] string caller = null) => typeof(T) == typeof(string) ? Get((T)(object)key, caller) : Get(default(T), key);
         protected void Set(object value, [CallerMemberName] string name = null) { AssertWriteEnabled(); Bag[name] = value; }
         /// <summary>A list kept in the bag, created on first use (the caller writes to it only after AssertWriteEnabled).</summary>
         protected List<T> List<T>([CallerMemberName] string name = null)
@@ -92,7 +91,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public bool IsReadEnabled => true;
         internal void OpenAs(OpenMode m)
         {
-            mode = m;
+            // inside a transaction an object already open for write stays so when it is opened again for read
+            if (!(m == OpenMode.ForRead && mode == OpenMode.ForWrite && Db?.TransactionManager.TopTransaction != null)) mode = m;
             if (m == OpenMode.ForWrite) Db?.TransactionManager.Track(this);
         }
         public void AssertWriteEnabled() { if (mode != OpenMode.ForWrite) throw new Runtime.Exception(ErrorStatus.NotOpenForWrite); }
