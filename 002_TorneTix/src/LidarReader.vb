@@ -37,13 +37,8 @@ Public Class LidarReader
 			_PntCla = CInt(_LazObj.point.classification)
 			'
 			'
-			If _LazObj.point.intensity > 1024 Then
-				' Values above 1024 are divided by 1024, so 65535 becomes 64. Smaller values
-				' pass unchanged.
-				_PntInt = CShort(_LazObj.point.intensity / 1024)
-			Else
-				_PntInt = CShort(_LazObj.point.intensity)
-			End If
+			' The 16-bit intensity is kept bit for bit in the Short (above 32767 as negative); LidarWriter writes it back unsigned.
+			_PntInt = CShort(CInt(_LazObj.point.intensity) - If(_LazObj.point.intensity > 32767, 65536, 0))
 			'
 			'
 			If _LazObj.point.rgb(0) > 255 OrElse _LazObj.point.rgb(1) > 255 OrElse _LazObj.point.rgb(2) > 255 Then
@@ -83,8 +78,8 @@ Public Class LidarReader
 			_RetVar.X = _CrdArr(0)
 			_RetVar.Y = _CrdArr(1)
 			_RetVar.Z = _CrdArr(2)
-			_RetVar.C = CInt(_LazObj.point.classification)
-			_RetVar.I = CShort(_LazObj.point.intensity)
+			_RetVar.C = CShort(_LazObj.point.classification)
+			_RetVar.I = CShort(CInt(_LazObj.point.intensity) - If(_LazObj.point.intensity > 32767, 65536, 0))
 			'
 			'
 			If _LazObj.point.rgb(0) > 256 OrElse _LazObj.point.rgb(1) > 256 OrElse _LazObj.point.rgb(2) > 256 Then

@@ -39,13 +39,13 @@ Public Class LidarWriter
 		' intensity, then class, then R, G, B. Change HasIntensity or HasColor only before the
 		' first point.
 		If _HasInt = False AndAlso _HasCol = False Then
-			_TarStr.WriteLine($"{_PntEas},{_PntNor},{_PntElv},{_PntCla}")
+			_TarStr.WriteLine(FormattableString.Invariant($"{_PntEas},{_PntNor},{_PntElv},{_PntCla}"))
 		ElseIf _HasInt = False AndAlso _HasCol = True Then
-			_TarStr.WriteLine($"{_PntEas},{_PntNor},{_PntElv},{_PntCla},{_PntCol.R},{_PntCol.G},{_PntCol.B}")
+			_TarStr.WriteLine(FormattableString.Invariant($"{_PntEas},{_PntNor},{_PntElv},{_PntCla},{_PntCol.R},{_PntCol.G},{_PntCol.B}"))
 		ElseIf _HasInt = True AndAlso _HasCol = False Then
-			_TarStr.WriteLine($"{_PntEas},{_PntNor},{_PntElv},{_PntInt},{_PntCla}")
+			_TarStr.WriteLine(FormattableString.Invariant($"{_PntEas},{_PntNor},{_PntElv},{_PntInt And &HFFFF},{_PntCla}"))
 		ElseIf _HasInt = True AndAlso _HasCol = True Then
-			_TarStr.WriteLine($"{_PntEas},{_PntNor},{_PntElv},{_PntInt},{_PntCla},{_PntCol.R},{_PntCol.G},{_PntCol.B}")
+			_TarStr.WriteLine(FormattableString.Invariant($"{_PntEas},{_PntNor},{_PntElv},{_PntInt And &HFFFF},{_PntCla},{_PntCol.R},{_PntCol.G},{_PntCol.B}"))
 		End If
 		_PntCnt += CUInt(1)
 	End Sub

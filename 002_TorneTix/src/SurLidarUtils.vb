@@ -378,9 +378,9 @@ Public Module SurLidarUtils
                                 SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Comparing Lidar Elevations ... ", False)
                                 SupGenSystem.DoEvents()
 
-                                ' Only these header fields are copied to the output: version,
-                                ' point counts, bounds and offsets. Every other field keeps
-                                ' the value that clean() left.
+                                ' These header fields are copied to the output: version, point
+                                ' counts, bounds, offsets, scales and point format. Every other
+                                ' field keeps the value that clean() left.
                                 lasOut.header.version_major = lasLid.header.version_major
                                 lasOut.header.version_minor = lasLid.header.version_minor
                                 lasOut.header.number_of_point_records = lasLid.header.number_of_point_records
@@ -394,6 +394,10 @@ Public Module SurLidarUtils
                                 lasOut.header.x_offset = lasLid.header.x_offset
                                 lasOut.header.y_offset = lasLid.header.y_offset
                                 lasOut.header.z_offset = lasLid.header.z_offset
+                                lasOut.header.x_scale_factor = lasLid.header.x_scale_factor
+                                lasOut.header.y_scale_factor = lasLid.header.y_scale_factor
+                                lasOut.header.z_scale_factor = lasLid.header.z_scale_factor
+                                lasOut.header.point_data_format = lasLid.header.point_data_format
                                 ' True writes compressed output, matching the ".laz" name
                                 ' built for sNew.
                                 fErr = lasOut.open_writer(sNew, True)
@@ -540,6 +544,8 @@ Public Module SurLidarUtils
                             ' the loop is on disk and is not affected by the abort.
                             oTrn.Abort()
                         End Using
+                    Else
+                        lasLid.close_reader()
                     End If
                 Next
             End If
@@ -864,7 +870,7 @@ Public Module SurLidarUtils
                         ' A step above 1 adds the step to the file name, so outputs made with
                         ' different steps do not overwrite each other.
                         sTrgFil = IIf(iStp > 1, SupGenSystem.FileNameAppended(sTrgFil, " (" & iStp & " Steps)", ""), sTrgFil)
-                        oCldFil.AddList(oGrdFil.Item(iStp))
+                        oCldFil.AddList(oGrdFil.Points(iStp))
                         ' Grid and TIN points carry no class, so all are written as class 2.
                         oCldFil.SetClassValue(2)
                         oCldFil.Export(sTrgFil)
@@ -2004,12 +2010,12 @@ Public Module SurLidarUtils
 
                                 For i As Integer = 0 To pnts.Count - 1
                                     Dim oDBP As New DBPoint(pnts(i))
+                                    oDBP.SetDatabaseDefaults()
                                     If pnts2dClr.Count > 0 Then
                                         If pnts2dClr.ContainsKey(i) Then
                                             oDBP.Color = SupExtColorAcd.System2Color(pnts2dClr(i))
                                         End If
                                     End If
-                                    oDBP.SetDatabaseDefaults()
                                     oBTR.AppendEntity(oDBP)
                                     oTrn.AddNewlyCreatedDBObject(oDBP, True)
                                 Next
@@ -2198,7 +2204,7 @@ Public Module SurLidarUtils
                                             ' azimuth. The entered value must therefore be in
                                             ' the same unit that Azimuth returns.
                                             Dim dblAziNew As Double = dblAzi + oDbl1.Value
-                                            Dim oPntNew = SupGenMath.PntPolar(oPnt1.Value, dblAziNew, dblDis, Double.MinValue)
+                                            Dim oPntNew = SupGenMath.PntPolar(oPnt1.Value, dblAziNew, dblDis, oPnt.Z)
 
                                             oLidOut.SetPoint(oPntNew.X, oPntNew.Y, oPntNew.Z)
                                             oLidOut.SetClass(oLidIn.Classification)
@@ -2312,18 +2318,15 @@ Public Module SurLidarUtils
 
                                                 oLidIn.GetPoint()
 
-                                                If Not oDbl1.Value.Equals(1.0) Then
-                                                    Dim dY As Double = (oLidIn.Northing - oPnt1.Value.Y) * oDbl1.Value
-                                                    Dim dX As Double = (oLidIn.Easting - oPnt1.Value.X) * oDbl1.Value
-                                                    oLidOut.SetPoint(dX, dY, oLidIn.Elevation)
-                                                End If
+                                                Dim dXY As Double = If(sWhich = "Z", 1.0, oDbl1.Value)
+                                                Dim dY As Double = oPnt1.Value.Y + (oLidIn.Northing - oPnt1.Value.Y) * dXY
+                                                Dim dX As Double = oPnt1.Value.X + (oLidIn.Easting - oPnt1.Value.X) * dXY
+                                                oLidOut.SetPoint(dX, dY, oLidIn.Elevation)
 
-                                                ' Elevation is multiplied by the factor directly
-                                                ' rather than measured from the base point. For
-                                                ' example, Z 100 at a factor of 1.5 becomes 150.
+                                                ' Elevation is scaled from the base point's elevation.
                                                 If sWhich = "All" Or sWhich = "Z" Then
                                                     Dim dZ1 As Double = oLidIn.Elevation
-                                                    Dim dZ2 As Double = dZ1 * oDbl1.Value
+                                                    Dim dZ2 As Double = oPnt1.Value.Z + (dZ1 - oPnt1.Value.Z) * oDbl1.Value
                                                     oLidOut.SetElevation(dZ2)
                                                 End If
                                                 oLidOut.SetClass(oLidIn.Classification)

@@ -159,7 +159,7 @@ Public Class GridFile
             Return New List(Of Point3d)
         End Get
     End Property
-    Default Public ReadOnly Property Points(Optional StpVal As Integer = 1) As List(Of Point3d)
+    Default Public ReadOnly Property Points(StpVal As Integer) As List(Of Point3d)
         Get
             If _ValSur Then
                 Dim outLst As New List(Of Point3d)
