@@ -706,14 +706,14 @@ Public Class GridFile
                     SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Companion Header File (*.HDR) Missing !!!", True)
                 End If  '** If File.Exists(mHdr)
             Case ".GRD"
-                FileOpen(1, FilNam, OpenMode.Input)
+                FileOpen(1, FilNam, Microsoft.VisualBasic.OpenMode.Input)
                 Dim strVal As String = LineInput(1).Trim
                 FileClose(1)
                 Dim GrdTyp As String = IIf(Mid(strVal, 1, 2) = "DS", UCase(Mid(strVal, 1, 4)), "CSAG")
                 Select Case GrdTyp
                     '*** DSAA ASCII CHARACTER GRID
                     Case "DSAA"
-                        FileOpen(1, FilNam, OpenMode.Input)
+                        FileOpen(1, FilNam, Microsoft.VisualBasic.OpenMode.Input)
                         Dim matStr As String = ""
                         While Not EOF(1)
                             strVal = LineInput(1).Trim
@@ -970,7 +970,7 @@ Public Class GridFile
                 If FileLen(FilNam) > 200 Then
                     Dim iFile As Integer = FreeFile()
                     Dim mHdr As GridSupport.GridHeader = Nothing
-                    FileOpen(iFile, FilNam, OpenMode.Binary)
+                    FileOpen(iFile, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
                     FileGet(iFile, mHdr)
                     _CelHgt = mHdr.CelHgt : _CelWid = mHdr.CelWid
                     _CreNam = mHdr.CreNam : _DatTim = mHdr.DatTim
