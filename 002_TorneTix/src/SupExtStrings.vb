@@ -359,6 +359,7 @@ Public Module SupExtStrings
     ''' <summary>
     ''' Returns string in quotes
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function InQuotes(ByVal PrcStr As String, Optional ByVal UseStr As String = """") As String
         Return UseStr & PrcStr & UseStr
     End Function
@@ -1003,6 +1004,7 @@ Public Module SupExtStrings
     ''' <summary>
     ''' Convert string to single
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function ToSingle(ByVal PrcStr As String) As Single
         Return Convert.ToSingle(PrcStr)
     End Function

@@ -202,12 +202,12 @@ namespace Autodesk.Civil.DatabaseServices
                 if (x < Math.Min(t.A.X, Math.Min(t.B.X, t.C.X)) - 1e-9 || x > Math.Max(t.A.X, Math.Max(t.B.X, t.C.X)) + 1e-9) continue;
                 var z = t.ZAt(x, y); if (!double.IsNaN(z)) return z;
             }
-            throw new AutoCAD.Runtime.Exception(ErrorStatus.InvalidInput, "point not on the surface");
+            throw new PointNotOnEntityException();
         }
         public GeneralSurfaceProperties GetGeneralProperties()
         {
             var c = Corners().ToList();
-            return new GeneralSurfaceProperties { NumberOfPoints = c.Count, MinimumElevation = c.Count == 0 ? 0 : c.Min(p => p.Z), MaximumElevation = c.Count == 0 ? 0 : c.Max(p => p.Z) };
+            return new GeneralSurfaceProperties { NumberOfPoints = c.Count, MinimumElevation = c.Count == 0 ? 0 : c.Min(p => p.Z), MaximumElevation = c.Count == 0 ? 0 : c.Max(p => p.Z), Corners = c };
         }
     }
 
