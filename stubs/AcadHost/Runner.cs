@@ -115,6 +115,7 @@ namespace AcadHost
             }
             catch (TargetInvocationException e) { Error("command " + name + " failed: " + e.InnerException); }
             finally { timer.Stop(); timer.Dispose(); }
+            AcApp.DocumentManager.MdiActiveDocument?.EndCommand(name);
             while (AcApp.PendingCommandCount > 0) RunCommand(AcApp.NextPendingCommand());
         }
 
