@@ -50,6 +50,11 @@ Public Class FigLabelOpt
         CancelButton = CanBtn
     End Sub
 
+    'a click made before the dialog shows does not reach a hidden button: build the steps on load instead
+    Private Sub FigLabelOpt_Load(sender As Object, e As EventArgs) Handles Me.Load
+        If WrkGrd.RowCount <= 1 Then RngBld_Click(RngBld, e) Else GenSmp_Click(GenSmp, e)
+    End Sub
+
     'pick a swatch colour
     Private Sub RngClr_Click(sender As Object, e As EventArgs) Handles RngMin.Click, RngMax.Click
         Using CurDlg As New ColorDialog With {.Color = CType(sender, Button).BackColor}
