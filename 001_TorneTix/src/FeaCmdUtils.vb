@@ -508,9 +508,8 @@ Module FeaCmdUtils
                                                 'The actual point insertion command.  Trap errors
                                                 'to avoid creating points that are not so easy to delete.
                                                 Try
-                                                    ' The point goes in at the closest XY on the line,
-                                                    ' with the surface elevation.
-                                                    aFeatureline.InsertElevationPoint(New Point3d(aPt3.X, aPt3.Y, aElevDes))
+                                                    ' The point goes in with the surface elevation.
+                                                    aFeatureline.InsertElevationPoint(aPt2New)
                                                 Catch ex As Exception
                                                     Call SupExtEditor.EchoString(ActEdt, _
                                                         "DS> Unable to add point at (" & _

@@ -43,6 +43,17 @@ namespace Autodesk.Civil.DatabaseServices
             return keyed.OrderBy(k => k.Item1).Select(k => k.Item2).ToList();
         }
         internal override List<Seg> Segs() { var a = All(); var r = new List<Seg>(); for (int i = 1; i < a.Count; i++) r.Add(new Seg(a[i - 1], a[i], 0)); if (Closed && a.Count > 2) r.Add(new Seg(a[a.Count - 1], a[0], 0)); return r; }
+        /// <summary>The point of the line nearest in plan (a feature line is a plan path with elevations).</summary>
+        public new Point3d GetClosestPointTo(Point3d p, bool extend)
+        {
+            var flat = new Point3d(p.X, p.Y, 0); Point3d best = p; double bd = double.MaxValue;
+            foreach (var s in Segs())
+            {
+                var f = new Seg(new Point3d(s.A.X, s.A.Y, 0), new Point3d(s.B.X, s.B.Y, 0), 0).Closest(flat); var q = s.At(f);
+                var d = new Point3d(q.X, q.Y, 0).DistanceTo(flat); if (d < bd) { bd = d; best = q; }
+            }
+            return best;
+        }
         public ObjectId BaseCurve => ObjectId;
         public int ElevationPointsCount => Elvs.Count;
         public int PIPointsCount => Pts.Count;
@@ -56,8 +67,9 @@ namespace Autodesk.Civil.DatabaseServices
         public void InsertElevationPoint(Point3d p)
         {
             AssertWriteEnabled();
-            var on = GetClosestPointTo(new Point3d(p.X, p.Y, 0), false);
-            if (new Point2d(on.X, on.Y).GetDistanceTo(new Point2d(p.X, p.Y)) > 1e-6 || All().Any(q => new Point2d(q.X, q.Y).GetDistanceTo(new Point2d(p.X, p.Y)) < 1e-6))
+            var flat = new Point3d(p.X, p.Y, 0);
+            var off = Segs().Min(s => { var g = new Seg(new Point3d(s.A.X, s.A.Y, 0), new Point3d(s.B.X, s.B.Y, 0), 0); return g.At(g.Closest(flat)).DistanceTo(flat); });
+            if (off > 1e-6 || All().Any(q => new Point2d(q.X, q.Y).GetDistanceTo(new Point2d(p.X, p.Y)) < 1e-6))
                 throw new Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.InvalidInput, "no place for an elevation point");
             Elvs.Add(p);
         }
