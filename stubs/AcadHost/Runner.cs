@@ -120,12 +120,13 @@ namespace AcadHost
         }
 
         static Form TopForm() => Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible);
-        bool serving;
+        bool serving; Form shown;
         /// <summary>While a modal dialog is open, takes the script's dialog lines (set, click, >) and acts on it.</summary>
         void ServeDialog()
         {
             if (serving) return;
             var f = TopForm(); if (f == null || !f.Modal) return;
+            if (f != shown) { shown = f; if (MessageText(f) is string msg) output.WriteLine("[" + f.Text + "] " + msg); }
             serving = true;
             try
             {
@@ -152,7 +153,6 @@ namespace AcadHost
             var f = TopForm();
             if (f == null) { Error("no dialog open for: " + verb + " " + arg); return; }
             var name = verb == "set" ? arg.Split(' ')[0] : arg; var value = verb == "set" && arg.Length > name.Length ? arg.Substring(name.Length + 1) : "";
-            if (MessageText(f) is string msg) output.WriteLine("[" + f.Text + "] " + msg);
             int cell = name.IndexOf('[');
             var ctlName = cell < 0 ? name : name.Substring(0, cell);
             var c = Controls(f).FirstOrDefault(k => k.Name == ctlName) ?? Controls(f).FirstOrDefault(k => Plain(k.Text) == Plain(ctlName) && (k is ButtonBase || verb == "set"));
@@ -195,7 +195,8 @@ namespace AcadHost
         bool FileDialogLine(Form f, string verb, string name, string value)
         {
             if (verb != "set" || name != "FileName") return false;
-            var combo = Controls(f).OfType<ComboBox>().FirstOrDefault(k => k.GetType().Name.Contains("FileName") || k.Name.Contains("fileName")) ?? Controls(f).OfType<ComboBox>().FirstOrDefault();
+            // Mono's file dialog: the file name is the one editable combo box (the file type and folder lists are not)
+            var combo = Controls(f).OfType<ComboBox>().FirstOrDefault(k => k.GetType() == typeof(ComboBox) && k.DropDownStyle == ComboBoxStyle.DropDown);
             if (combo == null) return false;
             combo.Text = PathOf(value); return true;
         }
