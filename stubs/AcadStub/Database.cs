@@ -69,8 +69,9 @@ namespace Autodesk.AutoCAD.DatabaseServices
         internal Dictionary<string, object> Bag = new Dictionary<string, object>();
         internal Database Db; internal long H; OpenMode mode = OpenMode.ForWrite;
 
-        protected T Get<T>([CallerMemberName] string name = null) => Bag.TryGetValue(name, out var v) && v != null ? (T)v : default(T);
-        protected T Get<T>(T dflt, [CallerMemberName] string name = null) => Bag.TryGetValue(name, out var v) && v != null ? (T)v : dflt;
+        protected T Get<T>(T dflt = default(T), [CallerMemberName] string name = null) => Bag.TryGetValue(name, out var v) && v != null ? (T)v : dflt;
+        /// <summary>The value kept under another key; for a string the argument is the default (Get&lt;string&gt;("") binds here).</summary>
+        protected T Get<T>(string key, [CallerMemberName] string caller = null) => typeof(T) == typeof(string) ? Get((T)(object)key, caller) : Get(default(T), key);
         protected void Set(object value, [CallerMemberName] string name = null) { AssertWriteEnabled(); Bag[name] = value; }
         /// <summary>A list kept in the bag, created on first use (the caller writes to it only after AssertWriteEnabled).</summary>
         protected List<T> List<T>([CallerMemberName] string name = null)
@@ -90,7 +91,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public bool IsReadEnabled => true;
         internal void OpenAs(OpenMode m)
         {
-            mode = m;
+            // inside a transaction an object already open for write stays so when it is opened again for read
+            if (!(m == OpenMode.ForRead && mode == OpenMode.ForWrite && Db?.TransactionManager.TopTransaction != null)) mode = m;
             if (m == OpenMode.ForWrite) Db?.TransactionManager.Track(this);
         }
         public void AssertWriteEnabled() { if (mode != OpenMode.ForWrite) throw new Runtime.Exception(ErrorStatus.NotOpenForWrite); }
@@ -295,7 +297,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
     }
 
     public enum FileOpenMode { OpenForReadAndAllShare = 3, OpenForReadAndReadShare = 1, OpenForReadAndWriteNoShare = 2, OpenTryForReadShare = 4 }
-    public enum DwgVersion { Current = 0, AC1015 = 23, AC1021 = 27, AC1024 = 29, AC1027 = 31, AC1032 = 33, Newest = 33 }
+    public enum DwgVersion { Current = 0, AC1015 = 23, AC1018 = 25, AC1021 = 27, AC1024 = 29, AC1027 = 31, AC1032 = 33, Newest = 33 }
     public enum UnitsValue { Undefined = 0, Inches = 1, Feet = 2, Miles = 3, Millimeters = 4, Centimeters = 5, Meters = 6, Kilometers = 7, Yards = 10, USSurveyFeet = 21 }
 
     public partial class HostApplicationServices
