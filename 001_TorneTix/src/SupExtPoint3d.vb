@@ -187,23 +187,4 @@ Public Module SupExtPoint3d
         End If
         Return RetPnt
     End Function
-
-    ''' <summary>Orders points by X, then Y (Z left out).</summary>
-    Public Function Point3dByXY(ByVal PntOne As Point3d, ByVal PntTwo As Point3d) As Integer
-        Dim RetVal As Integer = PntOne.X.CompareTo(PntTwo.X)
-        Return If(RetVal <> 0, RetVal, PntOne.Y.CompareTo(PntTwo.Y))
-    End Function
-
-    ''' <summary>Orders points by Z.</summary>
-    Public Function Point3dByZ(ByVal PntOne As Point3d, ByVal PntTwo As Point3d) As Integer
-        Return PntOne.Z.CompareTo(PntTwo.Z)
-    End Function
-
-    ''' <summary>The order of Point3dByXY, for BinarySearch.</summary>
-    Public Class Compare3dByXY
-        Implements IComparer(Of Point3d)
-        Public Function Compare(ByVal PntOne As Point3d, ByVal PntTwo As Point3d) As Integer Implements IComparer(Of Point3d).Compare
-            Return Point3dByXY(PntOne, PntTwo)
-        End Function
-    End Class
 End Module
