@@ -72,9 +72,9 @@ Public Module SupExtDatabase
         Return SymTbl.Cast(Of ObjectId).Select(Function(I) CType(I.GetObject(OpenMode.ForRead), T)).Where(Function(R) IncXrf OrElse Not IsXrefName(R.Name)).ToList
     End Function
 
-    ''' <summary>The layer names, sorted (xref-dependent layers only when IncXrf).</summary>
-    Public Function LayerList(ByVal DwgDbs As Database, ByVal IncXrf As Boolean) As List(Of String)
-        Return Records(Of LayerTableRecord)(DwgDbs.LayerTableId, IncXrf).Select(Function(R) R.Name).OrderBy(Function(N) N).ToList
+    ''' <summary>The layer names, sorted (frozen and xref-dependent layers only when IncAll).</summary>
+    Public Function LayerList(ByVal DwgDbs As Database, ByVal IncAll As Boolean) As List(Of String)
+        Return Records(Of LayerTableRecord)(DwgDbs.LayerTableId, IncAll).Where(Function(R) IncAll OrElse Not R.IsFrozen).Select(Function(R) R.Name).OrderBy(Function(N) N).ToList
     End Function
 
     ''' <summary>The line type names, sorted (xref-dependent ones only when IncXrf).</summary>
