@@ -19,7 +19,7 @@ Public Module SupExtEntity
         If SegLen = 0 OrElse Not TypeOf EntObj Is Curve Then Return VtxPnt
         Dim CrvObj As Curve = EntObj
         Dim DisLst As List(Of Double) = VtxPnt.Select(Function(P) CrvObj.GetDistAtPoint(P)).ToList
-        DisLst.Add(CrvObj.GetDistanceAtParameter(CrvObj.EndParam))
+        If CrvObj.Closed Then DisLst.Add(CrvObj.GetDistanceAtParameter(CrvObj.EndParam))
         Dim RetLst As New List(Of Point3d)
         For SegIdx As Integer = 0 To DisLst.Count - 2
             Dim PcsCnt As Integer = Math.Max(1, CInt(Math.Ceiling((DisLst(SegIdx + 1) - DisLst(SegIdx)) / SegLen)))

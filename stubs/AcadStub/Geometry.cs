@@ -221,7 +221,7 @@ namespace Autodesk.AutoCAD.Geometry
         {
             // bulge from the three points: the sweep is twice the inscribed angle at m
             var th = 2 * (Math.PI - Math.Abs(Math.Atan2((a.X - m.X) * (b.Y - m.Y) - (a.Y - m.Y) * (b.X - m.X), (a.X - m.X) * (b.X - m.X) + (a.Y - m.Y) * (b.Y - m.Y))));
-            var ccw = (m.X - a.X) * (b.Y - a.Y) - (m.Y - a.Y) * (b.X - a.X) < 0;
+            var ccw = (m.X - a.X) * (b.Y - a.Y) - (m.Y - a.Y) * (b.X - a.X) > 0;
             S = new Seg(a, b, (ccw ? 1 : -1) * Math.Tan(th / 4));
         }
         public Point3d StartPoint => S.A;
