@@ -165,8 +165,3 @@ namespace Autodesk.AutoCAD.GraphicsInterface
         public SubEntityTraits SubEntityTraits { get; } = new SubEntityTraits();
     }
 }
-
-namespace Autodesk.AutoCAD.Geometry
-{
-    public partial class Curve3d : IDisposable { public void Dispose() { } }
-}
