@@ -5,4 +5,8 @@ Partial Public Class CivObjReplace
         Return SupExtStrings.IsValid(ChkStr)
     End Function
 
+    Private Shared Sub SetDark(Ctl As Control)
+        SupExtControls.SetDark(Ctl)
+    End Sub
+
 End Class

@@ -9,4 +9,8 @@ Partial Public Class SurVolumeIncr
         Return SupExtStrings.ToDouble(ChkStr)
     End Function
 
+    Private Shared Sub SetDark(Ctl As Control)
+        SupExtControls.SetDark(Ctl)
+    End Sub
+
 End Class
