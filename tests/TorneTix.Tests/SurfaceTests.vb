@@ -1,4 +1,4 @@
-''' <summary>SurDelPts thins a TIN's vertices; SurElvLab adds spot elevation labels and sums them up.</summary>
+''' <summary>SurDelPts thins a TIN's vertices; SurElvLab adds spot elevation labels and sums them up; SurIncVol tabulates stage/storage.</summary>
 Public Class SurfaceTests
 
     <Fact>
@@ -20,6 +20,16 @@ Public Class SurfaceTests
             Assert.Equal({"2,2", "8,2", "8,8"}, Labels.Select(Function(L) L.Substring(L.IndexOf("Location=") + 9)))
             Assert.All(Labels, Sub(L) Assert.Contains("FeatureId=30 ", L))
             Assert.Contains("Contents=""Min: 10.6000\\PMax: 12.4000\\PAvg: 11.4000""", Run.Drawing())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StageStorageTableListsTheVolumeAtEachElevation()
+        Using Run As New HostRun("TinSurface 30 Name=Pond Pts=[0,0,110;20,0,110;20,20,110;0,20,110;10,10,100]",
+                                 "command SurIncVol", "set BegElv 100", "set EndElv 110", "set IntVal 5", "click AddInt",
+                                 "click PrcLst", "> 50,50", "click TbrTbl", "click Cancel")
+            Assert.Empty(Run.Errors)
+            Assert.Contains("Elevation;Rise;Cut;Fill;100.00;0.00;2666.67;0.00;105.00;5.00;833.33;166.67;110.00;10.00;0.00;1333.33]", Run.Drawing())
         End Using
     End Sub
 
