@@ -1,4 +1,4 @@
-''' <summary>SurDelPts thins a TIN's vertices; SurElvLab adds spot elevation labels and sums them up; SurIncVol tabulates stage/storage.</summary>
+''' <summary>SurDelPts thins a TIN's vertices; SurElvLab adds spot elevation labels and sums them up; SurIncVol tabulates stage/storage; CivObjRep renames civil objects.</summary>
 Public Class SurfaceTests
 
     <Fact>
@@ -30,6 +30,16 @@ Public Class SurfaceTests
                                  "click PrcLst", "> 50,50", "click TbrTbl", "click Cancel")
             Assert.Empty(Run.Errors)
             Assert.Contains("Elevation;Rise;Cut;Fill;100.00;0.00;2666.67;0.00;105.00;5.00;833.33;166.67;110.00;10.00;0.00;1333.33]", Run.Drawing())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReplaceRenamesCivilObjectsAndKeepsDescriptionsByDefault()
+        Using Run As New HostRun("TinSurface 30 Name=Pile-EG Pts=[0,0,10;10,0,11;10,10,12]" & vbLf & "Alignment 31 Name=""Pile Road"" Description=""Pile access""",
+                                 "command CivObjRep", "set FndStr Pile", "set RepStr Stockpile", "click PrcChg", "click Accept")
+            Assert.Empty(Run.Errors)
+            Assert.Contains("Name=Stockpile-EG", Run.Drawing())
+            Assert.Contains("Description=""Pile access"" Name=""Stockpile Road""", Run.Drawing())
         End Using
     End Sub
 
