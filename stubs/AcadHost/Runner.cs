@@ -120,17 +120,20 @@ namespace AcadHost
         }
 
         static Form TopForm() => Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible);
-        bool serving; Form shown;
-        /// <summary>While a modal dialog is open, takes the script's dialog lines (set, click, >) and acts on it.</summary>
+        readonly HashSet<Form> serving = new HashSet<Form>(); Form shown;
+        /// <summary>A form is ready once its Shown event was raised (Mono keeps that flag), so a form that pumps
+        /// messages while it loads gets no script lines before its Load has run.</summary>
+        static bool Ready(Form f) => (f.GetType().GetField("shown_raised", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(f) as bool?) ?? true;
+        /// <summary>While a modal dialog is open, takes the script's dialog lines (set, click, >) and acts on it.
+        /// A dialog opened by a click (a message box, a file dialog) is served by the next tick, inside that click.</summary>
         void ServeDialog()
         {
-            if (serving) return;
-            var f = TopForm(); if (f == null || !f.Modal) return;
+            var f = TopForm(); if (f == null || !f.Modal || serving.Contains(f) || !Ready(f)) return;
             if (f != shown) { shown = f; if (MessageText(f) is string msg) output.WriteLine("[" + f.Text + "] " + msg); }
-            serving = true;
+            serving.Add(f);
             try
             {
-                while (lines.Count > 0)
+                while (lines.Count > 0 && !f.IsDisposed && f.Visible)
                 {
                     var l = lines.Peek().Trim();
                     if (l == "" || l.StartsWith("#")) { lines.Dequeue(); continue; }
@@ -138,10 +141,11 @@ namespace AcadHost
                     if (l.StartsWith("set ") || l.StartsWith("click ")) { lines.Dequeue(); Step(l); if (l.StartsWith("click ")) return; continue; }
                     break;
                 }
+                if (f.IsDisposed || !f.Visible) return;
                 Error("dialog '" + f.Text + "' left open by the script: cancelled");
                 f.DialogResult = DialogResult.Cancel; f.Close();
             }
-            finally { serving = false; }
+            finally { serving.Remove(f); }
         }
 
         static IEnumerable<Control> Controls(Control c) { foreach (Control k in c.Controls) { yield return k; foreach (var d in Controls(k)) yield return d; } }
