@@ -1,8 +1,7 @@
 Imports Autodesk.AutoCAD.Runtime
-Imports AcApp = Autodesk.AutoCAD.ApplicationServices.Application
 
 ''' <summary>
-''' Entity data commands: the ObjDataCmds jobs and the screens that read and write XD, OD and PS data.
+''' Entity data commands: the ObjDataCmds jobs on XD, OD and PS data.
 ''' </summary>
 Partial Public Module AppCommand
 
@@ -39,26 +38,6 @@ Partial Public Module AppCommand
     <CommandMethod("C3DTools", "ObjDatHil", CommandFlags.Modal)>
     Public Sub ObjDatHil()
         ObjDataCmds.Highlight()
-    End Sub
-
-    <CommandMethod("C3DTools", "ObjDatCon", CommandFlags.Modal)>
-    Public Sub ObjDatCon()
-        AcApp.ShowModalDialog(New ObjDataCont)
-    End Sub
-
-    <CommandMethod("C3DTools", "ObjDatLab", CommandFlags.Modal)>
-    Public Sub ObjDatLab()
-        AcApp.ShowModalDialog(New ObjDataLabel)
-    End Sub
-
-    <CommandMethod("C3DTools", "ObjDatPrp", CommandFlags.Modal)>
-    Public Sub ObjDatPrp()
-        AcApp.ShowModalDialog(New ObjDataProp)
-    End Sub
-
-    <CommandMethod("C3DTools", "ObjDatGrd", CommandFlags.Modal)>
-    Public Sub ObjDatGrd()
-        AcApp.ShowModalDialog(New ObjGridEdit)
     End Sub
 
 End Module

@@ -1,0 +1,85 @@
+Imports System.Text.RegularExpressions
+
+''' <summary>C11-C17 the ObjDataCmds commands on a polyline (XD, OD and PS data), a block insert (OD data) and a bare polyline.</summary>
+Public Class ObjDataTests
+    Private Const Drawing As String =
+        "RegApp 10 Name=DSMW_XDATA" & vbLf &
+        "ODTable 20 Name=Parcels Fields=[Owner=Character;Elev=Real]" & vbLf &
+        "PropertySetDefinition 21 Name=Soil Props=[Kind=Text]" & vbLf &
+        "Block 50 Name=Tree" & vbLf &
+        "Line 51 Owner=50 StartPoint=0,0,0 EndPoint=1,1,0" & vbLf &
+        "Polyline 1A Verts=[0,0;10,0;10,10] XData=[1001:DSMW_XDATA;1000:""Zone¦North"";1000:""Height¦3.5""]" & vbLf &
+        "ODRecord 30 Table=Parcels Entity=1A Values=[Owner=Smith;Elev=12.5]" & vbLf &
+        "PropertySet 40 Entity=1A SetName=Soil Values=[Kind=Gravel]" & vbLf &
+        "BlockReference 1B BlockTableRecord=50 Position=100,100,0" & vbLf &
+        "ODRecord 31 Table=Parcels Entity=1B Values=[Owner=Jones;Elev=7]" & vbLf &
+        "Polyline 1C Verts=[0,20;10,20]"
+
+    Private Shared Function Count(ByVal Text As String, ByVal Pattern As String) As Integer
+        Return Regex.Matches(Text, "^" & Pattern, RegexOptions.Multiline).Count
+    End Function
+
+    <Fact>
+    Public Sub BreakAndExplodeHandTheDataOnToThePieces()
+        Using Run As New HostRun(Drawing, "command ObjDatBrk", "> 1A", "> 5,0", "> 10,5")
+            Dim Dwg As String = Run.Drawing()
+            Assert.Contains("Polyline 1A Owner=58 IsErased=True", Dwg)
+            Assert.Equal(3, Count(Dwg, "Polyline3d .*XData=\[1001:DSMW_XDATA;1000:Zone¦North;1000:Height¦3.5\]"))
+            Assert.Equal(3, Count(Dwg, "ODRecord \w+ Owner=0 Entity=(?!1A)\w+ Table=Parcels Values=\[Owner=Smith;Elev=12.5\]"))
+            Assert.Equal(3, Count(Dwg, "PropertySet \w+ Owner=0 Entity=(?!1A)\w+ SetName=Soil Values=\[Kind=Gravel\]"))
+        End Using
+        Using Run As New HostRun(Drawing, "command ObjDatExp", "> 1B")
+            Dim Dwg As String = Run.Drawing()
+            Assert.Contains("BlockReference 1B Owner=58 BlockTableRecord=50 IsErased=True", Dwg)
+            Dim Piece As String = Regex.Match(Dwg, "^Line (\w+) Owner=58 EndPoint=101,101,0", RegexOptions.Multiline).Groups(1).Value
+            Assert.Contains("Entity=" & Piece & " Table=Parcels Values=[Owner=Jones;Elev=7]", Dwg)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CopyGivesTheTargetsAllDataOfTheSource()
+        Using Run As New HostRun(Drawing, "command ObjDatCpy", "> 1A", "> 1C")
+            Dim Dwg As String = Run.Drawing()
+            Assert.Contains("Polyline 1C Owner=58 Verts=[0,20;10,20] XData=[1001:DSMW_XDATA;1000:Zone¦North;1000:Height¦3.5]", Dwg)
+            Assert.Equal(1, Count(Dwg, "ODRecord \w+ Owner=0 Entity=1C Table=Parcels Values=\[Owner=Smith;Elev=12.5\]"))
+            Assert.Equal(1, Count(Dwg, "PropertySet \w+ Owner=0 Entity=1C SetName=Soil Values=\[Kind=Gravel\]"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeleteRemovesEveryKindOfData()
+        Using Run As New HostRun(Drawing, "command ObjDatDel", "> 1A 1B")
+            Dim Dwg As String = Run.Drawing()
+            Assert.Contains("Object data removed from 2 objects.", Run.Output)
+            Assert.Contains("Polyline 1A Owner=58 Verts=[0,0;10,0;10,10]" & vbLf, Dwg.Replace(vbCrLf, vbLf))
+            Assert.Equal(3, Count(Dwg, "(ODRecord|PropertySet) \w+ .*IsErased=True"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ElevateTakesTheChosenFieldOfTheFirstTable()
+        Using Run As New HostRun(Drawing, "command ObjDatElv", "> 1A 1B 1C", "> 1")
+            Assert.Contains("1. Height", Run.Output)
+            Assert.Contains("Polyline 1A Owner=58 Elevation=3.5 ", Run.Drawing())
+            Assert.Contains("Total of (1) Objects Elevated.", Run.Output)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FindValueMatchesFieldPatternAndValueInAnyCase()
+        Using Run As New HostRun(Drawing, "command ObjDatFnd", "> 1A 1B 1C", "> Own*", "> smi")
+            Assert.Empty(Run.Errors)
+            Assert.Contains("Total of (1) Figures Selected", Run.Output)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HighlightAbsentMarksOnlyObjectsWithoutData()
+        Using Run As New HostRun(Drawing, "command ObjDatHil", "> Absent", "> 1A 1B 1C")
+            Dim Dwg As String = Run.Drawing()
+            Assert.Contains("Polyline 1A Owner=58 Highlighted=False", Dwg)
+            Assert.Contains("BlockReference 1B Owner=58 BlockTableRecord=50 Highlighted=False", Dwg)
+            Assert.Contains("Polyline 1C Owner=58 Highlighted=True", Dwg)
+        End Using
+    End Sub
+End Class
