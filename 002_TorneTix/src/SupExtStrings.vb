@@ -932,6 +932,7 @@ Public Module SupExtStrings
     ''' <param name="UseCas">Case use</param>
     ''' <returns>String in its case</returns>
     ''' <remarks>Normal = 0, Upper = 1, Lower = 2, Sentence = 3, Title = 4</remarks>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function ToCase(ByRef OrgStr As String, ByVal UseCas As CaseMethod) As String
         Dim NewStr As String = ""
 

@@ -130,6 +130,7 @@ Partial Public Module SupGenDouble
     'PARAMETERS: VALUE AS DOUBLE
     'RETURNS: DOUBLE VALUE WITH THE SIGN INVERTED, ZERO IF ZERO
     '-------------------------------------------------------------------------------
+    <System.Runtime.CompilerServices.Extension()>
     Public Function Inverted(ByVal ChkVal As Double) As Double
 
         'INVERT THE SIGN OF THE DOUBLE VALUE
@@ -270,6 +271,7 @@ Partial Public Module SupGenDouble
     '
     'Rounds Double To Specified Decimal Place
     '-------------------------------------------------------------------------------
+    <System.Runtime.CompilerServices.Extension()>
     Public Function RoundTo(ByVal RndVal As Double, ByVal DecPlc As Integer) As Double
         ' Math.Round rounds midpoints to even by default, so RoundTo(2.5, 0) is 2 and RoundTo(3.5,
         ' 0) is 4. DecPlc must be 0 to 15, or it throws ArgumentOutOfRangeException.
