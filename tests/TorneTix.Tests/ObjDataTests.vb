@@ -82,4 +82,14 @@ Public Class ObjDataTests
             Assert.Contains("Polyline 1C Owner=58 Highlighted=True", Dwg)
         End Using
     End Sub
+    <Fact>
+    Public Sub LabelWritesTheTemplateWithEachObjectsDataAndReplacesOldLabels()
+        Using Run As New HostRun(Drawing & vbLf & "MText 1D Contents=Old XData=[1001:DSGM_OBJDATLAB;1005:1A]",
+                                 "command ObjDatLab", "set TblNam OD¦Parcels", "set DatTpl Owner: [Owner]", "click Accept", "> 1A 1B")
+            Dim Dwg As String = Run.Drawing()
+            Assert.Equal(1, Count(Dwg, "MText 1D .*IsErased=True"))
+            Assert.Equal(1, Count(Dwg, "MText \w+ .*Contents=""Owner: Smith"" .*XData=\[1001:DSGM_OBJDATLAB;1005:1A\]"))
+            Assert.Equal(1, Count(Dwg, "MText \w+ .*Contents=""Owner: Jones"" .*Location=100,100,0 XData=\[1001:DSGM_OBJDATLAB;1005:1B\]"))
+        End Using
+    End Sub
 End Class
