@@ -92,4 +92,14 @@ Public Class ObjDataTests
             Assert.Equal(1, Count(Dwg, "MText \w+ .*Contents=""Owner: Jones"" .*Location=100,100,0 XData=\[1001:DSGM_OBJDATLAB;1005:1B\]"))
         End Using
     End Sub
+    <Fact>
+    Public Sub PropertyExchangeCopiesBetweenFieldsAndPropertiesAsTheRadioSays()
+        Dim Pairing As String() = {"command ObjDatPrp", "set TblNam OD¦Parcels", "click SelObj", "> 1A"}
+        Using Run As New HostRun(Drawing, Pairing.Concat({"set ObjPrp True", "set WrkGrd[0,_EntData] Elev", "set WrkGrd[0,_Property] Elevation", "click Accept"}).ToArray)
+            Assert.Contains("Polyline 1A Owner=58 Elevation=12.5 ", Run.Drawing())
+        End Using
+        Using Run As New HostRun(Drawing, Pairing.Concat({"set PrpObj True", "set WrkGrd[0,_EntData] Elev", "set WrkGrd[0,_Property] Length2D", "click Accept"}).ToArray)
+            Assert.Contains("Entity=1A Table=Parcels Values=[Owner=Smith;Elev=20]", Run.Drawing())
+        End Using
+    End Sub
 End Class
