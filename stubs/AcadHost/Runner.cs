@@ -160,6 +160,7 @@ namespace AcadHost
             {
                 var item = Controls(f).OfType<ToolStrip>().SelectMany(t => Items(t.Items)).FirstOrDefault(i => i.Name == name || Plain(i.Text) == Plain(name));
                 if (item != null && verb == "click") { item.PerformClick(); return; }
+                if (item is ToolStripComboBox tc && verb == "set") { tc.SelectedIndex = tc.FindStringExact(value); if (tc.SelectedIndex < 0) Error("no item " + value + " in " + name); return; }
                 if (FileDialogLine(f, verb, name, value)) return;
                 Error("no control " + name + " in dialog '" + f.Text + "'"); return;
             }

@@ -102,4 +102,13 @@ Public Class ObjDataTests
             Assert.Contains("Entity=1A Table=Parcels Values=[Owner=Smith;Elev=20]", Run.Drawing())
         End Using
     End Sub
+    <Fact>
+    Public Sub GridEditSavesTypedAndBatchEditedCells()
+        Using Run As New HostRun(Drawing, "command ObjDatGrd", "set TblNam OD¦Parcels", "click SelObj", "> 1A 1B", "set WrkGrd[0,Owner] Brown",
+                                 "set WrkGrd[1,Owner] jones", "set ActLst Upper Case", "click CmdBeg", "click Accept")
+            Dim Dwg As String = Run.Drawing()
+            Assert.Contains("Entity=1A Table=Parcels Values=[Owner=Brown;Elev=12.5]", Dwg)
+            Assert.Contains("Entity=1B Table=Parcels Values=[Owner=JONES;Elev=7]", Dwg)
+        End Using
+    End Sub
 End Class
