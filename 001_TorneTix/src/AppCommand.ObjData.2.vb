@@ -2,9 +2,14 @@ Imports Autodesk.AutoCAD.Runtime
 Imports AcApp = Autodesk.AutoCAD.ApplicationServices.Application
 
 ''' <summary>
-''' Entity data screens: the commands that open ObjDataLabel, ObjDataProp and ObjGridEdit.
+''' Entity data screens: the commands that open ObjDataCont, ObjDataLabel, ObjDataProp and ObjGridEdit.
 ''' </summary>
 Partial Public Module AppCommand
+
+    <CommandMethod("C3DTools", "ObjDatCon", CommandFlags.Modal)>
+    Public Sub ObjDatCon()
+        AcApp.ShowModalDialog(New ObjDataCont)
+    End Sub
 
     <CommandMethod("C3DTools", "ObjDatLab", CommandFlags.Modal)>
     Public Sub ObjDatLab()
