@@ -111,4 +111,14 @@ Public Class ObjDataTests
             Assert.Contains("Entity=1B Table=Parcels Values=[Owner=JONES;Elev=7]", Dwg)
         End Using
     End Sub
+    <Fact>
+    Public Sub ContainedLayeredTextFillsTheBoundarysFieldOfThatLayer()
+        Dim Bounded As String = "ODTable 20 Name=Parcels Fields=[Owner=Character;Elev=Real]" & vbLf &
+            "Layer 5 Name=Owner" & vbLf & "Polyline 1E Closed=True Verts=[0,0;50,0;50,50;0,50]" & vbLf &
+            "ODRecord 30 Table=Parcels Entity=1E Values=[Owner=Smith;Elev=1]" & vbLf &
+            "Text 1F Layer=Owner Position=10,10,0 TextString=Green" & vbLf & "MText 21 Layer=Owner Location=90,10,0 Contents=Outside"
+        Using Run As New HostRun(Bounded, "command ObjDatCon", "set OptLay True", "click ObjSel", "> 1E", "click Accept")
+            Assert.Contains("Entity=1E Table=Parcels Values=[Owner=Green;Elev=1]", Run.Drawing())
+        End Using
+    End Sub
 End Class
