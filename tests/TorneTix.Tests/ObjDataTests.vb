@@ -121,4 +121,15 @@ Public Class ObjDataTests
             Assert.Contains("Entity=1E Table=Parcels Values=[Owner=Green;Elev=1]", Run.Drawing())
         End Using
     End Sub
+    <Fact>
+    Public Sub ContainedSlopeLabelsGiveTheirLengthWeightedAverage()
+        Dim Bounded As String = "ODTable 20 Name=Parcels Fields=[Owner=Character;Elev=Real]" & vbLf &
+            "Polyline 1E Closed=True Verts=[0,0;50,0;50,50;0,50]" & vbLf & "ODRecord 30 Table=Parcels Entity=1E Values=[Owner=Smith;Elev=1]" & vbLf &
+            "TinSurface 60 Name=EG Pts=[0,0,0;100,0,10;100,100,10;0,100,0]" & vbLf &
+            "SurfaceSlopeLabel 70 FeatureId=60 SlopeLabelType=TwoPoint Location=10,10 Location2=20,10" & vbLf &
+            "SurfaceSlopeLabel 71 FeatureId=60 SlopeLabelType=TwoPoint Location=10,10 Location2=10,40"
+        Using Run As New HostRun(Bounded, "command ObjDatCon", "set OptSlp True", "set FldLst Elev", "click ObjSel", "> 1E", "click Accept")
+            Assert.Contains("Entity=1E Table=Parcels Values=[Owner=Smith;Elev=2.5]", Run.Drawing())
+        End Using
+    End Sub
 End Class
