@@ -52,6 +52,7 @@ Public Class FigureTests
             Assert.Equal(3, Labels(0).ColorIndex)
         End Using
     End Sub
+
     <Fact>
     Public Sub AlignmentTwoProfilesAndAViewAreCreatedFromA3DPolyline()
         Using Run As New HostRun("TinSurface 31 Name=EG Pts=[-10,-10,100;70,-10,100;70,50,106;-10,50,106]" & vbLf & "Polyline3d 20 Pts=[0,0,100;30,40,102;60,40,101]",
