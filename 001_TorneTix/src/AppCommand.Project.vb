@@ -6,26 +6,9 @@ Imports Autodesk.AutoCAD.Windows
 ''' </summary>
 Partial Public Module AppCommand
 
-    ''' <summary>The cursor-track palette; PrjCursorTrack follows the cursor only while it is visible.</summary>
-    Friend CurTrk As PaletteSet
-
     <CommandMethod("C3DTools", "PrjDwgSys", CommandFlags.Modal)>
     Public Sub PrjDwgSys()
         Autodesk.AutoCAD.ApplicationServices.Application.ShowModalDialog(New PrjDwgSysSet)
-    End Sub
-
-    <CommandMethod("C3DTools", "PrjAltGrd", CommandFlags.Modal)>
-    Public Sub PrjAltGrd()
-        Autodesk.AutoCAD.ApplicationServices.Application.ShowModalDialog(New PrjAltGrid)
-    End Sub
-
-    <CommandMethod("C3DTools", "PrjCurTrk", CommandFlags.Modal)>
-    Public Sub PrjCurTrk()
-        If CurTrk Is Nothing Then
-            CurTrk = New PaletteSet("Cursor Track")
-            CurTrk.Add("Cursor Track", New PrjCursorTrack)
-        End If
-        CurTrk.Visible = True
     End Sub
 
 End Module

@@ -1,0 +1,12 @@
+''' <summary>Binds the names this form calls that stand in several helper modules (BC30562, BC36582).</summary>
+Partial Public Class PrjDwgSysSet
+
+    Private Shared Function IsValid(ChkStr As String) As Boolean
+        Return SupExtStrings.IsValid(ChkStr)
+    End Function
+
+    Private Shared Sub SetDark(Ctl As Control)
+        SupExtControls.SetDark(Ctl)
+    End Sub
+
+End Class
