@@ -4,12 +4,13 @@ Public Class ProjectTests
 
     <Fact>
     Public Sub DrawingSystemSetByCodeDrawsItsExtents()
-        Using Run As New HostRun(Drawing, "command PrjDwgSys", "set SysNam UTM84-18N", "set DrwExt True", "set SetUni True", "click Accept")
+        Using Run As New HostRun(Drawing, "command PrjDwgSys", "set SysNam UTM84-18N", "set DrwExt True", "set GeoMrk True", "set SetUni True", "click Accept")
             Assert.Empty(Run.Errors)
             Dim Text As String = Run.Drawing()
             Assert.Matches("GeoLocationData \w+ .*Code=UTM84-18N", Text)
             Assert.Matches("Polyline \w+ .*Closed=True", Text)
             Assert.Contains("INSUNITS=6", Text)
+            Assert.Contains("GEOMARKERVISIBILITY=1", Text)
         End Using
     End Sub
 
