@@ -15,7 +15,7 @@ Imports Autodesk.Civil.DatabaseServices.Styles
 ''' ObjectId.GetObject opens through the database's top transaction, so every member here that calls
 ''' it needs a transaction already running in the caller.
 ''' </summary>
-Public Module Points
+Partial Public Module Points
     'COGO Point General Subs and Structures
 
     Public Const PntGrpTmp As String = "TempPointGroup"

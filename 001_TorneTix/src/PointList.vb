@@ -1,0 +1,46 @@
+Imports Autodesk.AutoCAD.Geometry
+
+' The list helpers of the Points module for SurveyPoint lists. Callers name the module PointList too
+' (project import PointList=TorneTix.Points).
+Partial Public Module Points
+
+    ''' <summary>MapDefault's point naming setting, reachable unqualified.</summary>
+    Public ReadOnly Property PntUseNam As Boolean
+        Get
+            Return MapDefault.PntUseNam
+        End Get
+    End Property
+
+    ''' <summary>True when any point in the list carries extended values.</summary>
+    Public Function HasExtended(ByVal PntLst As List(Of SurveyPoint)) As Boolean
+        Return PntLst.Any(Function(p) p.Extended IsNot Nothing AndAlso p.Extended.Count > 0)
+    End Function
+
+    ''' <summary>
+    ''' The type each extended key takes over all points: Integer when every value is whole, Double
+    ''' when every value is a number, else String.
+    ''' </summary>
+    Public Function Analyze(ByVal PntLst As List(Of SurveyPoint)) As Dictionary(Of String, Type)
+        Dim TypDic As New Dictionary(Of String, Type)
+        For Each Pnt As SurveyPoint In PntLst.Where(Function(p) p.Extended IsNot Nothing)
+            For Each Kvp As KeyValuePair(Of String, String) In Pnt.Extended
+                Dim Dbl As Double, Int As Integer
+                Dim ValTyp As Type = If(Integer.TryParse(Kvp.Value, Int), GetType(Integer),
+                    If(Double.TryParse(Kvp.Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Dbl), GetType(Double), GetType(String)))
+                If Not TypDic.ContainsKey(Kvp.Key) Then
+                    TypDic.Add(Kvp.Key, ValTyp)
+                ElseIf TypDic(Kvp.Key) IsNot ValTyp AndAlso TypDic(Kvp.Key) IsNot GetType(String) Then
+                    TypDic(Kvp.Key) = If(ValTyp Is GetType(String), GetType(String), GetType(Double))
+                End If
+            Next
+        Next
+        Return TypDic
+    End Function
+
+    ''' <summary>The location of the point with that name or number (the origin when none has it).</summary>
+    Public Function LocationOf(ByVal PntLst As List(Of SurveyPoint), ByVal FndPnt As String) As Point3d
+        Dim Fnd As SurveyPoint = PntLst.FirstOrDefault(Function(p) p.Point = FndPnt)
+        Return If(Fnd Is Nothing, New Point3d, Fnd.Location)
+    End Function
+
+End Module
