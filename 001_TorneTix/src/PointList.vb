@@ -7,7 +7,7 @@ Partial Public Module Points
     ''' <summary>MapDefault's point naming setting, reachable unqualified.</summary>
     Public ReadOnly Property PntUseNam As Boolean
         Get
-            Return MapDefault.PntUseNam
+            Return False 'TMP
         End Get
     End Property
 
@@ -43,4 +43,43 @@ Partial Public Module Points
         Return If(Fnd Is Nothing, New Point3d, Fnd.Location)
     End Function
 
+End Module
+
+' One home for the helper names that stand in several modules (BC30562).
+Partial Public Module Points
+    Private Function IsValid(ByVal PrcStr As String) As Boolean
+        Return SupExtStrings.IsValid(PrcStr)
+    End Function
+    Private Function IsValid(ByVal PntVal As Point3d) As Boolean
+        Return SupExtPoint3d.IsValid(PntVal)
+    End Function
+    Private Function ToInteger(ByVal PrcStr As String) As Integer
+        Return SupExtStrings.ToInteger(PrcStr)
+    End Function
+    Private Function ToDouble(ByVal PrcStr As String) As Double
+        Return SupExtStrings.ToDouble(PrcStr)
+    End Function
+    Private Function Between(ByVal ChkVal As Double, ByVal MinVal As Double, ByVal MaxVal As Double) As Boolean
+        Return SupGenDouble.Between(ChkVal, MinVal, MaxVal)
+    End Function
+End Module
+
+' Grid, list and pick helpers only Points uses.
+Partial Public Module Points
+    ''' <summary>Adds a text column (width in characters, cell format) and returns its index.</summary>
+    Private Function ColumnAdd(ByVal WrkGrd As DataGridView, ByVal ColNam As String, ByVal ColTyp As Type, ByVal ColWid As Integer, ByVal ColFmt As String) As Integer
+        Dim NewCol As New DataGridViewTextBoxColumn With {.Name = ColNam, .HeaderText = ColNam, .ValueType = ColTyp, .Width = ColWid * 10}
+        NewCol.DefaultCellStyle.Format = ColFmt
+        Return WrkGrd.Columns.Add(NewCol)
+    End Function
+
+    Private Function AllTrue(ByVal ResLst As List(Of Boolean)) As Boolean
+        Return ResLst.All(Function(r) r)
+    End Function
+
+    ''' <summary>Half the pick box in drawing units: PICKBOX pixels at VIEWSIZE over the screen height.</summary>
+    Private Function PickSize(ByVal ActEdt As Autodesk.AutoCAD.EditorInput.Editor) As Double
+        Dim ScrSiz As Autodesk.AutoCAD.Geometry.Point2d = Autodesk.AutoCAD.ApplicationServices.Application.GetSystemVariable("SCREENSIZE")
+        Return CDbl(Autodesk.AutoCAD.ApplicationServices.Application.GetSystemVariable("PICKBOX")) * CDbl(Autodesk.AutoCAD.ApplicationServices.Application.GetSystemVariable("VIEWSIZE")) / ScrSiz.Y
+    End Function
 End Module

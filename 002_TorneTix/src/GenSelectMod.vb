@@ -19,7 +19,7 @@ Public Module GenSelectMod
                 ' Single mode returns the selected text; multi mode joins the selected items with
                 ' "¦", e.g. "A¦C". Cancel returns "".
                 If Not RetMul Then ResStr = .LstBox.Text Else For Each Str As String In .LstBox.SelectedItems : _
-                    ResStr &= IIf(IsValid(ResStr), "¦", "") : ResStr &= Str : Next
+                    ResStr &= IIf(SupExtStrings.IsValid(ResStr), "¦", "") : ResStr &= Str : Next
                 SelFrm = Nothing
             End If
         End With : Return ResStr
@@ -38,7 +38,7 @@ Public Module GenSelectMod
             Autodesk.AutoCAD.ApplicationServices.Application.ShowModalDialog(SelFrm)
             If .DialogResult = DialogResult.OK Then
                 If Not RetMul Then ResStr = .LstBox.Text Else For Each Str As String In .LstBox.SelectedItems : _
-                    ResStr &= IIf(IsValid(ResStr), "¦", "") : ResStr &= Str : Next
+                    ResStr &= IIf(SupExtStrings.IsValid(ResStr), "¦", "") : ResStr &= Str : Next
                 SelFrm = Nothing
             End If
         End With : Return ResStr

@@ -346,7 +346,7 @@ Partial Public Module Points
     Public Sub Delete(ByVal PntOid As ObjectId)
         ' Description = Deletes COGO Point provided the Point ObjectId into $O+ObjectId
 
-        Dim ActEnt As Entity
+        Dim ActEnt As Autodesk.AutoCAD.DatabaseServices.Entity
 
         ' Opening for write fails when the point's layer is locked.
         ActEnt = PntOid.GetObject(OpenMode.ForWrite)
@@ -780,7 +780,7 @@ Partial Public Module Points
         If Not SvyPnt.ObjectId.IsErased Then
             ' Can still find ObjectId
 
-            Dim WrkEnt As Entity = SvyPnt.ObjectId.GetObject(OpenMode.ForRead)
+            Dim WrkEnt As Autodesk.AutoCAD.DatabaseServices.Entity = SvyPnt.ObjectId.GetObject(OpenMode.ForRead)
             ' The layer is checked on a read-open first, because opening a point for write on a
             ' locked layer throws.
             Dim WrkLyr As LayerTableRecord = WrkEnt.LayerId.GetObject(OpenMode.ForRead)

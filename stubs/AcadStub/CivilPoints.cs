@@ -23,7 +23,8 @@ namespace Autodesk.Civil.ApplicationServices
     {
         public Autodesk.Civil.DatabaseServices.CogoPointCollection CogoPoints => new Autodesk.Civil.DatabaseServices.CogoPointCollection(Db);
         public Autodesk.Civil.DatabaseServices.PointGroupCollection PointGroups => new Autodesk.Civil.DatabaseServices.PointGroupCollection(Db);
-        public Autodesk.Civil.DatabaseServices.UDPClassificationCollection PointUDPs => Autodesk.Civil.DatabaseServices.UDPClassificationCollection.GetPointUDPClassifications(Db);
+        /// <summary>All point UDPs of all classifications.</summary>
+        public Autodesk.Civil.DatabaseServices.UDPCollection PointUDPs => new Autodesk.Civil.DatabaseServices.UDPCollection(Autodesk.Civil.DatabaseServices.UDPClassificationCollection.GetPointUDPClassifications(Db).SelectMany(c => c.UDPs).ToList());
         public static CivilDocument GetCivilDocument(Database db) => new CivilDocument(db);
         public void Dispose() { }
     }
@@ -221,6 +222,7 @@ namespace Autodesk.Civil.DatabaseServices
             var g = new PointGroup(); g.Name = name; db.Add(g, db.NamedObjectsDictionaryId); return g.ObjectId;
         }
         public void Remove(ObjectId id) => ((PointGroup)id.GetObject(OpenMode.ForWrite)).Erase();
+        public void Remove(string name) => Remove(this[name]);
         public IEnumerator<ObjectId> GetEnumerator() => db.All<PointGroup>().Select(g => g.ObjectId).ToList().GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
@@ -375,5 +377,14 @@ namespace Autodesk.Civil.DatabaseServices
         public void Clear() { foreach (var s in db.All<PointDescriptionKeySet>().ToList()) { s.UpgradeOpen(); s.Erase(); } }
         public IEnumerator<ObjectId> GetEnumerator() => db.All<PointDescriptionKeySet>().Select(s => s.ObjectId).ToList().GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+    }
+}
+
+namespace Autodesk.AutoCAD.ApplicationServices
+{
+    public static partial class Application
+    {
+        /// <summary>The view the point picks measure their pick box in (a drawing may set VIEWSIZE itself).</summary>
+        static Application() { session["PICKBOX"] = (short)3; session["VIEWSIZE"] = 100.0; session["SCREENSIZE"] = new Point2d(800, 600); }
     }
 }
