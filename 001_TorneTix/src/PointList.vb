@@ -7,7 +7,7 @@ Partial Public Module Points
     ''' <summary>MapDefault's point naming setting, reachable unqualified.</summary>
     Public ReadOnly Property PntUseNam As Boolean
         Get
-            Return False 'TMP
+            Return MapDefault.PntUseNam
         End Get
     End Property
 
