@@ -12,4 +12,7 @@ Partial Public Class PntFileImport
     Private Shared Function Encloses(ByVal ExtVal As Extents3d, ByVal PntVal As Point3d, ByVal PlnOnl As Boolean) As Boolean
         Return SupExtExtents3d.Encloses(ExtVal, PntVal, PlnOnl)
     End Function
+    Private Shared Sub SetDark(ByVal Ctl As Control)
+        SupExtControls.SetDark(Ctl)
+    End Sub
 End Class

@@ -18,7 +18,7 @@ Public Class PntFileImport
             Dim PntCnt As Integer = 0
 
             Dim ObjExt, ObjWin As Extents3d
-            ObjExt = New Extents3d : ObjWin = New Extents3d
+            ObjExt = New Extents3d : SupExtExtents3d.Initialize(ObjWin)
 
             'Matching criteria
             Dim MatNum As String = PntGrp.Text
@@ -75,7 +75,7 @@ Public Class PntFileImport
                                         ' Number matching ignores case, so a range entry "a10"
                                         ' matches point "A10".
                                         If MatLst(L).ToUpper = SrvPnt.Point.ToUpper Then MatFnd = True : Exit For
-                                    Next : AddPnt = MatFnd
+                                    Next : AddPnt = AddPnt AndAlso MatFnd
 
                                 End If
 
@@ -84,7 +84,7 @@ Public Class PntFileImport
                                     ' A point with an empty raw description keeps the result of
                                     ' the earlier tests.
                                     If SrvPnt.RawDescription.ToString.Length > 0 Then _
-                                    AddPnt = (SrvPnt.RawDescription Like DesLik.Text)
+                                    AddPnt = AddPnt AndAlso (SrvPnt.RawDescription Like DesLik.Text)
                                 End If
 
                             End If

@@ -131,8 +131,8 @@ Partial Public Module Points
 
                                     If EdfUdp.Name.ToUpper.Equals(EdfPro.ToUpper) Then
                                         'Found Property
-                                        If Not ExtLst.ContainsKey(EdfUdp.Name.ToUpper) Then
-                                            ExtLst.Add(EdfUdp.Name.ToUpper, EdfUdp)
+                                        If Not ExtLst.ContainsKey(EdfEty.Key.ToUpper) Then
+                                            ExtLst.Add(EdfEty.Key.ToUpper, EdfUdp)
                                         End If
                                         FndVar = True
                                         Exit For
@@ -212,9 +212,12 @@ Partial Public Module Points
             ' A point that already has an ObjectId is updated in place; only a null ObjectId
             ' creates a new COGO point.
             AddOid = WrkSvy.ObjectId
+            ' A point already in the drawing under that name or number is updated, or skipped with IgnExi.
+            If AddOid.IsNull AndAlso WrkSvy.Point <> "<Auto>" Then AddOid = GetPoint(WrkSvy.Point).ObjectId
+            If IgnExi AndAlso Not AddOid.IsNull Then Continue For
 
             ' The True argument asks Civil 3D to give the new point the next point number.
-            If WrkSvy.ObjectId.IsNull Then
+            If AddOid.IsNull Then
                 ' ObjectId is NULL (does not exist). Must ADD
 
                 AddOid = ActCps.Add(WrkSvy.Location, True)
@@ -1208,7 +1211,7 @@ Partial Public Module Points
                     ' read.
                     Dim ParLst As List(Of String) = New List(Of String)(RawLin.Split(New Char() {"¦"})) ' Parsed Fields list
 
-                    If Not AutDic.ContainsKey(ParLst(0)) Then
+                    If Not UseDic.ContainsKey(ParLst(0)) Then
                         Dim TblFmt As PointFormat   ' Table Point Format
 
                         ' Strings
@@ -1948,6 +1951,7 @@ Partial Public Module Points
                     End If
                 Else
                     ' Non ending
+                    If IncFnd Then StgStr = StgStr + "-" & PrvStr
                     StgStr = StgStr + "," + WrkPnt
 
                     IncFnd = False
@@ -2293,21 +2297,13 @@ Partial Public Module Points
         If IsNumeric(PntOne.Point) AndAlso IsNumeric(PntTwo.Point) Then
             ' Both are Numeric
 
-            If ToInteger(PntOne.Point) < ToInteger(PntTwo.Point) Then
-                ' Numeric names compare by value, so "9" sorts before "10"; otherwise text order
-                ' is used. Equal names return 1, never 0.
-                Return -1
-            Else
-                Return 1
-            End If
+            ' Numeric names compare by value, so "9" sorts before "10"; otherwise text order
+            ' is used. Equal names return 0.
+            Return ToInteger(PntOne.Point).CompareTo(ToInteger(PntTwo.Point))
         Else
             ' Not Numerical
 
-            If PntOne.Point < PntTwo.Point Then
-                Return -1
-            Else
-                Return 1
-            End If
+            Return String.CompareOrdinal(PntOne.Point, PntTwo.Point)
         End If
 
 

@@ -201,7 +201,7 @@ namespace Autodesk.Civil.DatabaseServices
         public string ExcludeNames { get => Get<string>(""); set => Set(value); }
         public StandardPointGroupQuery GetQuery() => new StandardPointGroupQuery { IncludeNumbers = IncludeNumbers, ExcludeNumbers = ExcludeNumbers, IncludeNames = IncludeNames, ExcludeNames = ExcludeNames };
         public void SetQuery(StandardPointGroupQuery q) { IncludeNumbers = q.IncludeNumbers; ExcludeNumbers = q.ExcludeNumbers; IncludeNames = q.IncludeNames; ExcludeNames = q.ExcludeNames; }
-        public uint[] GetPointNumbers() { var q = GetQuery(); return Database.All<CogoPoint>().Where(q.Takes).Select(p => p.PointNumber).OrderBy(n => n).ToArray(); }
+        public uint[] GetPointNumbers() { var q = GetQuery(); if (Name == PointGroupCollection.AllPoints) q.IncludeNumbers = "0-4294967295"; return Database.All<CogoPoint>().Where(q.Takes).Select(p => p.PointNumber).OrderBy(n => n).ToArray(); }
         public int PointsCount => GetPointNumbers().Length;
         public void Update() { }
     }
@@ -210,7 +210,9 @@ namespace Autodesk.Civil.DatabaseServices
     public partial class PointGroupCollection : IEnumerable<ObjectId>
     {
         readonly Database db;
-        internal PointGroupCollection(Database d) { db = d; }
+        /// <summary>Every drawing has the group "_All Points", which takes every point.</summary>
+        internal PointGroupCollection(Database d) { db = d; if (Find(AllPoints) == null) { var g = new PointGroup(); g.Name = AllPoints; db.Add(g, db.NamedObjectsDictionaryId); } }
+        internal const string AllPoints = "_All Points";
         PointGroup Find(string name) => db.All<PointGroup>().FirstOrDefault(g => string.Equals(g.Name, name, StringComparison.OrdinalIgnoreCase));
         public int Count => db.All<PointGroup>().Count();
         public bool Contains(string name) => Find(name) != null;
