@@ -9,4 +9,14 @@ Partial Public Module AppCommand
         Application.ShowModalDialog(New PntFileImport)
     End Sub
 
+    <CommandMethod("C3DTools", "PntDesKey", CommandFlags.Modal)>
+    Public Sub PntDesKey()
+        Application.ShowModalDialog(New PntDescKeys)
+    End Sub
+
+    <CommandMethod("C3DTools", "GeoBorImp", CommandFlags.Modal)>
+    Public Sub GeoBorImp()
+        Application.ShowModalDialog(New GeoBoreImport)
+    End Sub
+
 End Module

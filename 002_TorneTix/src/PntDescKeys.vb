@@ -684,7 +684,7 @@ Public Class PntDescKeys
                             End If
                             If DatTbl.Columns.Contains("Scale") Then
                                 If SupExtStrings.IsValid(WrkRow.Item("Scale").ToString) Then
-                                    If LayDat.ContainsKey(WrkRow.Item("Scale")) Then DesKey.ScaleParameter = WrkRow.Item("Scale")
+                                    DesKey.ScaleParameter = WrkRow.Item("Scale")
                                 End If
                             End If
                         End Using

@@ -324,7 +324,7 @@ namespace Autodesk.Civil.DatabaseServices
         public string Format { get => Get("$*"); set => Set(value); }
         public ObjectId LayerId { get => Get<ObjectId>(); set => Set(value); }
         public bool ApplyLayerId { get => Get<bool>(); set => Set(value); }
-        public string ScaleParameter { get => Get("Parameter 1"); set => Set(value); }
+        public int ScaleParameter { get => Get(1); set => Set(value); }
         public bool ApplyScaleParameter { get => Get<bool>(); set => Set(value); }
         public double FixedScaleFactor { get => Get(1.0); set => Set(value); }
         public bool ApplyFixedScaleFactor { get => Get<bool>(); set => Set(value); }
