@@ -64,7 +64,7 @@ Partial Public Module Points
     End Function
 End Module
 
-' Grid, list and pick helpers only Points uses.
+' Grid and list helpers only Points uses.
 Partial Public Module Points
     ''' <summary>Adds a text column (width in characters, cell format) and returns its index.</summary>
     Private Function ColumnAdd(ByVal WrkGrd As DataGridView, ByVal ColNam As String, ByVal ColTyp As Type, ByVal ColWid As Integer, ByVal ColFmt As String) As Integer
@@ -77,9 +77,4 @@ Partial Public Module Points
         Return ResLst.All(Function(r) r)
     End Function
 
-    ''' <summary>Half the pick box in drawing units: PICKBOX pixels at VIEWSIZE over the screen height.</summary>
-    Private Function PickSize(ByVal ActEdt As Autodesk.AutoCAD.EditorInput.Editor) As Double
-        Dim ScrSiz As Autodesk.AutoCAD.Geometry.Point2d = Autodesk.AutoCAD.ApplicationServices.Application.GetSystemVariable("SCREENSIZE")
-        Return CDbl(Autodesk.AutoCAD.ApplicationServices.Application.GetSystemVariable("PICKBOX")) * CDbl(Autodesk.AutoCAD.ApplicationServices.Application.GetSystemVariable("VIEWSIZE")) / ScrSiz.Y
-    End Function
 End Module

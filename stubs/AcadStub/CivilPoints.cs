@@ -381,12 +381,3 @@ namespace Autodesk.Civil.DatabaseServices
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 }
-
-namespace Autodesk.AutoCAD.ApplicationServices
-{
-    public static partial class Application
-    {
-        /// <summary>The view the point picks measure their pick box in (a drawing may set VIEWSIZE itself).</summary>
-        static Application() { session["PICKBOX"] = (short)3; session["VIEWSIZE"] = 100.0; session["SCREENSIZE"] = new Point2d(800, 600); }
-    }
-}
