@@ -14,6 +14,11 @@ Partial Public Module AppCommand
         Application.ShowModalDialog(New PntDescKeys)
     End Sub
 
+    <CommandMethod("C3DTools", "PntAddTrv", CommandFlags.Modal)>
+    Public Sub PntAddTrv()
+        Application.ShowModalDialog(New PntAddTraverse)
+    End Sub
+
     <CommandMethod("C3DTools", "GeoBorImp", CommandFlags.Modal)>
     Public Sub GeoBorImp()
         Application.ShowModalDialog(New GeoBoreImport)
