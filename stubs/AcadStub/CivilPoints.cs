@@ -3,7 +3,7 @@
 // of included/excluded numbers and names, UDP classifications, description key sets with their keys, and point /
 // label styles. Drawing file: "CogoPoint 30 PointNumber=1 Easting=10 Northing=20 Elevation=5 RawDescription=TREE
 // Udp=[Cls|Prop=1.5]", "PointGroup 31 Name=G1 IncludeNumbers=1-3", "PointDescriptionKeySet 32 Name=Keys",
-// "PointDescriptionKey 33 Owner... SetId=32 Code=TR* LayerId=..". The full description is the raw description
+// "PointDescriptionKey 33 Owner=32 SetId=32 Code=TR* Format=$* LayerId=11 ApplyLayerId=True". The full description is the raw description
 // unless a matching key of a description key set gives a format ($* = the raw text, $0..$9 = its words).
 using System;
 using System.Collections;
