@@ -3,8 +3,8 @@ Imports Autodesk.Civil.ApplicationServices
 Imports Autodesk.Civil.DatabaseServices.Styles
 
 ''' <summary>
-''' Name and id lists of a civil document's point and point label styles. Reads through the
-''' database's top transaction.
+''' Name and id lists of a civil document's point and point label styles (read through the database's
+''' top transaction), and surface elevations.
 ''' </summary>
 Public Module CivCommon
 
@@ -34,6 +34,15 @@ Public Module CivCommon
     ''' <summary>Point label style ids to names.</summary>
     Public Function PointLabelDictionary(ByVal CivDoc As CivilDocument) As Dictionary(Of ObjectId, String)
         Return StyleNames(CivDoc.Styles.LabelStyles.PointLabelStyles)
+    End Function
+
+    ''' <summary>The surface elevation at the point's XY; -99999 where the surface does not reach.</summary>
+    Public Function ElevationAt(ByVal SurObj As Autodesk.Civil.DatabaseServices.Surface, ByVal PntLoc As Autodesk.AutoCAD.Geometry.Point3d) As Double
+        Try
+            Return SurObj.FindElevationAtXY(PntLoc.X, PntLoc.Y)
+        Catch ex As Autodesk.Civil.PointNotOnEntityException
+            Return -99999.0
+        End Try
     End Function
 
 End Module
