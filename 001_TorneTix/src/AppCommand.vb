@@ -11,6 +11,8 @@ Public Class AppStart
     ''' Sets up what the commands read from AppSupport before the first command runs.
     ''' </summary>
     Public Sub Initialize() Implements IExtensionApplication.Initialize
+        RemoveHandler Application.DisplayingOptionDialog, AddressOf AppCommand.CivOptionsTab
+        AddHandler Application.DisplayingOptionDialog, AddressOf AppCommand.CivOptionsTab
     End Sub
 
     Public Sub Terminate() Implements IExtensionApplication.Terminate

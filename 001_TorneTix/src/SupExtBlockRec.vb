@@ -2,7 +2,7 @@ Imports System.Runtime.CompilerServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 
-Public Module SupExtBlockRec
+Partial Public Module SupExtBlockRec
     ''' <summary>Adds the entity to the block in the top transaction and gives its id.</summary>
     Private Function Append(ByVal BlkRec As BlockTableRecord, ByVal EntObj As Entity) As ObjectId
         Dim RetOid As ObjectId = BlkRec.AppendEntity(EntObj)

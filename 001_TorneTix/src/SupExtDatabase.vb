@@ -2,7 +2,7 @@ Imports System.Runtime.CompilerServices
 Imports Autodesk.AutoCAD.ApplicationServices.Core
 Imports Autodesk.AutoCAD.DatabaseServices
 
-Public Module SupExtDatabase
+Partial Public Module SupExtDatabase
     ''' <summary>The active drawing's database.</summary>
     Public Function ActDbs() As Database
         Return Application.DocumentManager.MdiActiveDocument.Database

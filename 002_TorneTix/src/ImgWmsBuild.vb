@@ -224,8 +224,10 @@ Public Class ImgWmsBuild
         Dim RtnStr As String
         Dim LayNod As Xml.XmlNodeList
         WmsUrl.Text = SrvRec.Item("GetCap")
+        UsrNam = ""
+        PasWrd = ""
         ' Every password row whose Server text appears in the capabilities URL is applied, so the
-        ' last match wins.
+        ' last match wins; a server without one sends none.
         For Each DatRow As DataRow In DatSet.Tables("Passwords").Rows
             If WmsUrl.Text.Contains(DatRow.Item("Server")) Then
                 UsrNam = DatRow.Item("Username")

@@ -8,7 +8,8 @@
 //   > ANSWER            queue the answer to the next prompt (keyword, text, number, point x,y[,z], entities by
 //                       handle, empty = Enter, ESC = cancel)
 //   set CONTROL VALUE   set a control of the dialog open at that moment (found by Name, or by Text)
-//   click CONTROL       click a button (by Name or Text) of the open dialog; also answers message boxes
+//   click CONTROL       click a button (by Name or Text) of the open dialog; also answers message boxes;
+//                       click GRID[row,col] clicks a cell of a grid
 //   cursor x,y[,z]      move the cursor there (raises Editor.PointMonitor)
 //   save FILE           write the drawing in the text format
 //   list                print the drawing
@@ -59,7 +60,7 @@ namespace AcadHost
                 app.Initialize(); output.WriteLine("Initialized " + t.FullName);
             }
             const BindingFlags all = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Static | BindingFlags.Instance | BindingFlags.DeclaredOnly;
-            foreach (var t in types)
+            foreach (var t in types.Concat(typeof(AcApp).Assembly.GetTypes())) // the host's own commands too (OPTIONS)
                 foreach (var m in t.GetMethods(all))
                     foreach (CommandMethodAttribute a in m.GetCustomAttributes(typeof(CommandMethodAttribute), false))
                         commands[a.GlobalName] = m;
@@ -170,7 +171,13 @@ namespace AcadHost
             }
             if (verb == "click")
             {
-                if (c is Button b) b.PerformClick(); else InvokeOn(c, "OnClick");
+                if (c is Button b) b.PerformClick();
+                else if (c is DataGridView dg && cell > 0)
+                {   // click GRID[row,col]: a click on that cell
+                    var at = name.Substring(cell + 1).TrimEnd(']').Split(','); int row = int.Parse(at[0]), col = int.TryParse(at[1], out var n) ? n : dg.Columns[at[1]].Index;
+                    typeof(DataGridView).GetMethod("OnCellClick", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(dg, new object[] { new DataGridViewCellEventArgs(col, row) });
+                }
+                else InvokeOn(c, "OnClick");
                 return;
             }
             switch (c)
