@@ -122,9 +122,16 @@ namespace AcadHost
 
         static Form TopForm() => Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible);
         readonly HashSet<Form> serving = new HashSet<Form>(); Form shown;
-        /// <summary>A form is ready once its Shown event was raised (Mono keeps that flag), so a form that pumps
-        /// messages while it loads gets no script lines before its Load has run.</summary>
-        static bool Ready(Form f) => (f.GetType().GetField("shown_raised", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(f) as bool?) ?? true;
+        /// <summary>A form is ready once its Shown event was raised (Mono keeps that flag) and its Shown handlers are done,
+        /// so a form that pumps messages while it loads or is shown gets no script lines before those have run.</summary>
+        static bool Ready(Form f) => ((f.GetType().GetField("shown_raised", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(f) as bool?) ?? true) && !InShown();
+        /// <summary>True while a form's Shown handlers run (and pump messages) with no dialog opened inside them.</summary>
+        static bool InShown()
+        {
+            var frames = new System.Diagnostics.StackTrace().GetFrames() ?? new System.Diagnostics.StackFrame[0];
+            int i = Array.FindIndex(frames, x => x.GetMethod()?.Name == "OnShown" && typeof(Form).IsAssignableFrom(x.GetMethod().DeclaringType));
+            return i >= 0 && !frames.Take(i).Any(x => x.GetMethod()?.Name == "RunLoop");
+        }
         /// <summary>While a modal dialog is open, takes the script's dialog lines (set, click, >) and acts on it.
         /// A dialog opened by a click (a message box, a file dialog) is served by the next tick, inside that click.</summary>
         void ServeDialog()
@@ -165,6 +172,7 @@ namespace AcadHost
             {
                 var item = Controls(f).OfType<ToolStrip>().SelectMany(t => Items(t.Items)).FirstOrDefault(i => i.Name == name || Plain(i.Text) == Plain(name));
                 if (item != null && verb == "click") { item.PerformClick(); return; }
+                if (item is ToolStripTextBox tt && verb == "set") { tt.Text = value; return; }
                 if (item is ToolStripComboBox tc && verb == "set") { tc.SelectedIndex = tc.FindStringExact(value); if (tc.SelectedIndex < 0) Error("no item " + value + " in " + name); return; }
                 if (FileDialogLine(f, verb, name, value)) return;
                 Error("no control " + name + " in dialog '" + f.Text + "'"); return;

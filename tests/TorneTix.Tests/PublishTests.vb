@@ -46,4 +46,32 @@ Public Class PublishTests
         Assert.Equal("0+000.0", TorneTix.MapDefault.AliStaFmt)
     End Sub
 
+    <Fact>
+    Public Sub WmsImageOfTheCheckedLayerIsInsertedAtTheWindowCorners()
+        Dim DatFol As String = TorneTix.MapDefault.GenDatFol
+        Using Wms As New AcadHost.WmsServer, Run0 As New HostRun("")
+            Dim Dat As New DataSet
+            Dat.ReadXmlSchema(Path.Combine(Path.GetDirectoryName(GetType(TorneTix.AppStart).Assembly.Location), "Data", "WebImgDat.xsd"))
+            Dat.Tables("WmsServers").Rows.Add("Local", True, "Stand-in", Wms.Url & "?SERVICE=WMS&REQUEST=GetCapabilities",
+                Wms.Url & "?SERVICE=WMS&REQUEST=GetMap&CRS=CRS:84&BBOX=[x1],[y1],[x2],[y2]&LAYERS=[LayStr]&WIDTH=[ImgWid]&HEIGHT=[ImgHgt]&FORMAT=image/png", False)
+            Dat.WriteXml(Run0.FilePath("WebImgDat.xml"))
+            File.Copy(Path.Combine(Path.GetDirectoryName(GetType(TorneTix.AppStart).Assembly.Location), "Data", "WebImgDat.xsd"), Run0.FilePath("WebImgDat.xsd"))
+            TorneTix.MapDefault.GenDatFol = Run0.Dir
+            Using Run As New HostRun("GeoLocationData 10 Code=UTM84-18N",
+                                     "command ImgWmsGet", "set WmsSrv Local", "click WmsCap", "click WinPik", "> 579000,5040000", "> 581000,5041000",
+                                     "set WmsGrd[1,LayTog] True", "set WmsMax 200", "click WmsImg", "click ImgIns")
+                TorneTix.MapDefault.GenDatFol = DatFol
+                Assert.Empty(Run.Errors)
+                Assert.Contains(Wms.Requests, Function(Q) Q.Contains("REQUEST=GetMap") AndAlso Q.Contains("LAYERS=roads&WIDTH=200&HEIGHT="))
+                Dim Text As String = Run.Drawing()
+                Dim Ori = Text.Split(vbLf).Single(Function(L) L.StartsWith("RasterImage ")).Split(""""c)(1).Split(","c).Select(Function(V) Math.Round(Double.Parse(V, Globalization.CultureInfo.InvariantCulture), 3))
+                Assert.Equal({579000.0, 5040000, 0, 2000, 0, 0, 0, 1000, 0}, Ori)
+                Dim ImgFil As String = Text.Split(vbLf).Single(Function(L) L.StartsWith("RasterImageDef")).Split({"SourceFileName="}, StringSplitOptions.None)(1).Trim
+                Using Img As Image = Image.FromFile(ImgFil)
+                    Assert.Equal(200, Img.Width)
+                End Using
+            End Using
+        End Using
+    End Sub
+
 End Class
