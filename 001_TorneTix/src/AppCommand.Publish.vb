@@ -30,4 +30,12 @@ Partial Public Module AppCommand
         End Using
     End Sub
 
+    ''' <summary>Publishes layers or a selection as a web map (KML / KMZ, Leaflet or Google Maps page).</summary>
+    <CommandMethod("C3DTools", "MapPub", CommandFlags.Modal)>
+    Public Sub MapPub()
+        Using CurFrm As New MapPublish
+            Application.ShowModalDialog(CurFrm)
+        End Using
+    End Sub
+
 End Module

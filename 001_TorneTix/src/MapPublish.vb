@@ -85,7 +85,7 @@ Partial Public Class MapPublish
         Dim res As String = SelectItem("Select Block", lst, False)
         ' An empty result means no block was chosen.
         If res.Length > 0 Then
-            If KmlGrd.CurrentCell Is Nothing Then KmlGrd.Rows.Add(1)
+            If KmlGrd.CurrentCell Is Nothing Then KmlGrd.CurrentCell = KmlGrd.Rows(KmlGrd.Rows.Add(1)).Cells(0)
             ' The chosen name replaces the block name of the current row; no new entry is added
             ' for it.
             KmlGrd.Item("BlkNam", KmlGrd.CurrentCell.RowIndex).Value = res

@@ -74,4 +74,25 @@ Public Class PublishTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub WebMapOfTwoLayersIsWrittenAsKmlAndAsLeafletPage()
+        Const Drawing As String = "GeoLocationData 10 Code=UTM84-18N" & vbLf & "Layer 30 Name=Roads Color=1" & vbLf & "Layer 31 Name=Lots Color=3" & vbLf &
+            "Polyline 40 Layer=Roads Verts=[579000,5040000;581000,5041000]" & vbLf & "Polyline 41 Layer=Lots Closed=True Verts=[579100,5040100;579200,5040100;579200,5040200]"
+        Using Run As New HostRun(Drawing, "command MapPub", "set OutKml True", "set KmlAsc True", "set KmlPrp True", "set ShoNow False",
+                                 "click PrgFor", "click PrgFor", "click PrgFor", "click PrgFor")
+            Assert.Empty(Run.Errors)
+            Dim Kml As String = File.ReadAllText(Run.FilePath("test.kml"))
+            Assert.Matches("<Folder><name>Roads</name>\s*<Placemark>.*<LineString><coordinates>-73\.98866\d*,45\.50905\d*,0 -73\.96289\d*,45\.51782\d*,0</coordinates>", Kml)
+            Assert.Matches("<Folder><name>Lots</name>\s*<Placemark>.*<td>Length</td><td>341\.421</td>.*<Polygon>", Kml)
+        End Using
+        Using Run As New HostRun(Drawing, "command MapPub", "set OutLea True", "set LeaBak OpenStreetMap", "set ShoNow False",
+                                 "click PrgFor", "click PrgFor", "click PrgFor", "click PrgFor", "click PrgFor")
+            Assert.Empty(Run.Errors)
+            Dim Htm As String = File.ReadAllText(Run.FilePath("test.htm"))
+            Assert.Contains("L.tileLayer('https://tile.openstreetmap.org/{z}/{x}/{y}.png'", Htm)
+            Assert.Matches("""type"":""LineString"",""coordinates"":\[\[-73\.98866\d*,45\.50905\d*\],\[-73\.96289\d*,45\.51782\d*\]\]\},""properties"":\{""color"":""#FF0000"",""Handle"":""40"",""Layer"":""Roads""", Htm)
+            Assert.Matches("""type"":""Polygon"".*""Layer"":""Lots""", Htm)
+        End Using
+    End Sub
+
 End Class
