@@ -1,3 +1,5 @@
+Imports System.Runtime.CompilerServices
+
 Public Module SupExtBoolean
     ''' <summary>Two flags (e.g. import and export allowed).</summary>
     Public Structure BooleanPair
@@ -9,4 +11,10 @@ Public Module SupExtBoolean
             Item2 = ValTwo
         End Sub
     End Structure
+
+    ''' <summary>1 for True, 0 for False (flags stored as integers).</summary>
+    <Extension()>
+    Public Function ToInteger(ByVal BolVal As Boolean) As Integer
+        Return If(BolVal, 1, 0)
+    End Function
 End Module

@@ -88,7 +88,9 @@ namespace AcadHost
                     var db = new Database(false, true); db.ReadDwgFile(PathOf(arg), FileShare.Read, true, ""); AcApp.DocumentManager.Add(db);
                     output.WriteLine("Opened " + arg); break;
                 case "command": RunCommand(arg); break;
-                case "set": case "click": DialogLine(verb.ToLowerInvariant(), arg); break;
+                case "set": case "click": // a timer of its own: the outer tick is not raised again while it runs
+                    using (var timer = new Timer { Interval = 30 }) { timer.Tick += (s, e) => ServeDialog(); timer.Start(); DialogLine(verb.ToLowerInvariant(), arg); }
+                    break;
                 case "cursor":
                     var tip = AcApp.DocumentManager.MdiActiveDocument.Editor.MoveCursor((Autodesk.AutoCAD.Geometry.Point3d)DrawingFile.Parse(arg, typeof(Autodesk.AutoCAD.Geometry.Point3d), null));
                     if (tip != "") output.WriteLine("Tooltip: " + tip); break;
