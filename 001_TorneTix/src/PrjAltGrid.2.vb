@@ -9,10 +9,6 @@ Partial Public Class PrjAltGrid
         Return SupExtStrings.ToDouble(ChkStr)
     End Function
 
-    Private Shared Sub CheckAdd(ByRef WrkLst As List(Of Double), ChkVal As Double)
-        SupGenDouble.CheckAdd(WrkLst, ChkVal)
-    End Sub
-
     Private Shared Sub SetDark(Ctl As Control)
         SupExtControls.SetDark(Ctl)
     End Sub

@@ -629,21 +629,21 @@ Public Class PrjAltGrid
 
         'Get Northing List
         Dim YAxLst As New List(Of Double)
-        ' Stepping a Double can stop short of the north edge. The edge is handed to CheckAdd so
-        ' the outer line can sit on the boundary even when the range is not a whole number of
-        ' intervals. For example, 1000 to 1230 at 100 steps gives 1000, 1100 and 1200, and then
-        ' 1230 is offered.
+        ' Stepping a Double can stop short of the north edge. The edge is added so the outer line
+        ' can sit on the boundary even when the range is not a whole number of intervals. For
+        ' example, 1000 to 1230 at 100 steps gives 1000, 1100 and 1200, and then 1230 is added.
+        ' A last step within a rounding error of the edge is the edge (no second line).
         For SthNrg As Double = SthVal To NthVal Step GrdInt
             YAxLst.Add(SthNrg)
         Next
-        CheckAdd(YAxLst, NthVal)
+        If NthVal - YAxLst.Last > GrdInt / 1000 Then YAxLst.Add(NthVal)
 
         'Get Easting List
         Dim XAxLst As New List(Of Double)
         For WstEas As Double = WstVal To EstVal Step GrdInt
             XAxLst.Add(WstEas)
         Next
-        CheckAdd(XAxLst, EstVal)
+        If EstVal - XAxLst.Last > GrdInt / 1000 Then XAxLst.Add(EstVal)
 
         ' Grid nodes are built in the selected system and converted back to drawing coordinates,
         ' the reverse of the ProjectX direction used when picking. Swapping the two codes would

@@ -39,6 +39,8 @@ Public Class ProjectTests
         ' Labels are in the other system (30" steps), the lines in drawing (UTM) coordinates; 75°W is UTM 18's meridian.
         Assert.Contains("Contents=""40°39'30\"" N""", Saved)
         Assert.Contains("Contents=""74°59'30\"" W""", Saved)
+        ' The north edge is a whole number of steps: one line there, labelled left and right.
+        Assert.Equal(2, Regex.Matches(Saved, "Contents=""40°40'00").Count)
         Assert.Matches("Polyline \w+ .*Verts=\[500000,449990\d\.\d+;500000,450082\d", Saved)
         Assert.Matches("BlockReference \w+ .*Layer=ALTPROJGRIDS .*XData=\[1001:DSCS_ALTGRID;1000:1.0;1000:LL84;1000:40.65000000;1000:-75.00000000", Saved)
         Dim Ref As String = Regex.Match(Saved, "BlockReference (\w+)").Groups(1).Value
@@ -47,7 +49,8 @@ Public Class ProjectTests
             ' The dialog has no close button (Esc closes it): the runner cancels it.
             Assert.Equal({"dialog 'Alternate Grid Parameters' left open by the script: cancelled"}, Run.Errors)
             Dim Text As String = Run.Drawing()
-            ' Opened from the XData, the grid is drawn again into the same block with the same window and interval.
+            ' Opened from the XData, the grid is drawn again into the same block with the same window and interval
+            ' (the old entities stay in the text as erased ones).
             Assert.Single(Regex.Matches(Text, "BlockReference "))
             Assert.Equal(Regex.Matches(Saved, "Owner=" & Block & " ").Count * 2, Regex.Matches(Text, "Owner=" & Block & " ").Count)
             Assert.Equal(Regex.Matches(Saved, "Contents=""40°39'30").Count * 2, Regex.Matches(Text, "Contents=""40°39'30").Count)
