@@ -84,8 +84,8 @@ Public Class SurPondDesign
                     CurTin.Rebuild()
                     Dim ItsCnt As Integer = 0
                     Dim OldVol As Double = 0.0
-                    ' Both values start at the top of the picked line. MinEle stays fixed as the
-                    ' anchor for interpolation.
+                    ' Both values start at the top of the picked line. MinEle moves with the
+                    ' recorded sample OldVol and is the anchor for interpolation.
                     Dim MinEle As Double = MasFeal.GeometricExtents.MaxPoint.Z
                     Dim CurEle As Double = MasFeal.GeometricExtents.MaxPoint.Z
                     Dim LopEnd As Boolean = False
@@ -162,6 +162,7 @@ Public Class SurPondDesign
                                     End If
                                 Else
                                     OldVol = NewVol
+                                    MinEle = CurEle
                                     CurEle += 1.0
                                     EntAll.Add(SidFea)
                                     DelSur = True

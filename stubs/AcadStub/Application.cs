@@ -94,7 +94,7 @@ namespace Autodesk.AutoCAD.ApplicationServices
         public static string NextPendingCommand() => PendingCommands.Dequeue();
         /// <summary>Session variables that a drawing does not hold.</summary>
         static readonly Dictionary<string, object> session = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase)
-        { ["COLORTHEME"] = (short)0, ["ACADVER"] = "24.3s", ["PRODUCT"] = "Host", ["PROGRAM"] = "host", ["LOCALE"] = "ENU" };
+        { ["COLORTHEME"] = (short)0, ["ACADVER"] = "24.3s", ["PRODUCT"] = "Host", ["PROGRAM"] = "host", ["LOCALE"] = "ENU", ["DELOBJ"] = (short)3 };
         static Dictionary<string, object> Vars(string name)
         {
             var db = DocumentManager.MdiActiveDocument?.Database;

@@ -43,4 +43,57 @@ Public Class SurfaceTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PondContourHoldsTheTargetVolumeWithinTheTolerance()
+        Using Run As New HostRun("FeatureLine 30 Name=Pond Closed=True Pts=[100,100,100;120,100,100;120,120,100;100,120,100]",
+                                 "command SurPndDes", "click FeaPik", "> 30", "set TarVol 2000", "click Accept")
+            Assert.Empty(Run.Errors)
+            ' The kept contour is a square ring at elevation E around the 20 x 20 bottom, on a 1:1 side slope.
+            Dim Ring = Run.Drawing().Split(vbLf).Single(Function(L) L.StartsWith("Polyline") AndAlso Not L.Contains("IsErased=True"))
+            Dim E = Double.Parse(Ring.Split(" "c).First(Function(W) W.StartsWith("Elevation=")).Substring(10), Globalization.CultureInfo.InvariantCulture)
+            Dim H = E - 100, Top = (20 + 2 * H) ^ 2
+            Assert.InRange(H / 3 * (400 + Top + Math.Sqrt(400 * Top)), 1980, 2020)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ElevationLabelsComeFromPointsAndTheHighestVertex()
+        Using Run As New HostRun("TinSurface 30 Name=EG Pts=[0,0,10;10,0,11;10,10,13;0,10,12]" & vbLf & "DBPoint 40 Position=4,6,0" & vbLf & "DBText 41 Position=0,0,0 TextString=x",
+                                 "command SurElvLab", "> 30", "> Convert", "> 40,41",
+                                 "command SurElvLab", "> 30", "> High")
+            Assert.Empty(Run.Errors)
+            Dim Labels = Run.Drawing().Split(vbLf).Where(Function(L) L.StartsWith("SurfaceElevationLabel")).ToList
+            Assert.Equal({"4,6", "10,10"}, Labels.Select(Function(L) L.Substring(L.IndexOf("Location=") + 9)))
+            Assert.Matches("DBPoint 40 .*IsErased=True", Run.Drawing())
+            Assert.DoesNotMatch("DBText 41 .*IsErased", Run.Drawing())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ElevationLabelsExportWithTheSurfaceElevationAndImportBack()
+        Using Run As New HostRun("TinSurface 30 Name=EG Pts=[0,0,10;10,0,11;10,10,13]" & vbLf & "SurfaceElevationLabel 40 FeatureId=30 Location=8,2",
+                                 "command SurElvLab", "> 30", "> Export", "> 40", "set FileName spots.csv", "click Save",
+                                 "command SurElvLab", "> 30", "> Import", "set FileName spots.csv", "click Open")
+            Assert.Empty(Run.Errors)
+            Dim Fields = File.ReadAllText(Run.FilePath("spots.csv")).Trim.Split(","c)
+            Assert.Equal({"8", "2"}, Fields.Take(2))
+            Assert.Equal(11.2, Double.Parse(Fields(2), Globalization.CultureInfo.InvariantCulture), 6)
+            Assert.Equal(2, Run.Drawing().Split(vbLf).Count(Function(L) L.StartsWith("SurfaceElevationLabel") AndAlso L.EndsWith("Location=8,2")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RotatedLabelsFollowTheirFigureAndDuplicatesKeepTheTurnOnTheOtherSurface()
+        Using Run As New HostRun("TinSurface 30 Name=EG Pts=[0,0,10;10,0,11;10,10,13]" & vbLf & "TinSurface 31 Name=FG Pts=[0,0,20;10,0,21;10,10,23]" & vbLf &
+                                 "Layer 50 Name=Old" & vbLf & "Line 45 StartPoint=0,0,0 EndPoint=10,10,0" & vbLf & "SurfaceElevationLabel 40 FeatureId=30 Layer=Old Location=5,5",
+                                 "command SurElvLab", "> 30", "> Rotate", "> 40", "> 45", "> Figures", "> 45",
+                                 "command SurElvLab", "> 31", "> Duplicate", "> 40", "> Yes")
+            Assert.Empty(Run.Errors)
+            ' The line runs at 45 degrees; the relative 45 degrees turns the label to 90.
+            Assert.Matches("SurfaceElevationLabel 40 .*RotationAngle=1.5707963267948966", Run.Drawing())
+            Assert.Matches("FeatureId=31 .*Location=5,5 .*RotationAngle=1.5707963267948966", Run.Drawing())
+            Assert.Matches("IsFrozen=True .*Name=Old", Run.Drawing())
+        End Using
+    End Sub
+
 End Class
