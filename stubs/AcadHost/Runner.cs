@@ -140,9 +140,7 @@ namespace AcadHost
                     var l = lines.Peek().Trim();
                     if (l == "" || l.StartsWith("#")) { lines.Dequeue(); continue; }
                     if (l.StartsWith(">")) { Step(lines.Dequeue()); continue; }
-                    if (l.StartsWith("set ")) { lines.Dequeue(); Step(l); continue; }
-                    // Mono fires no tick of a timer whose handler is still running: a click gets a timer of its own
-                    if (l.StartsWith("click ")) { lines.Dequeue(); var t = new Timer { Interval = 30 }; t.Tick += (s, e) => ServeDialog(); t.Start(); try { Step(l); } finally { t.Stop(); t.Dispose(); } return; }
+                    if (l.StartsWith("set ") || l.StartsWith("click ")) { lines.Dequeue(); Step(l); if (l.StartsWith("click ")) return; continue; }
                     break;
                 }
                 if (f.IsDisposed || !f.Visible) return;
