@@ -27,8 +27,12 @@ Partial Class MapPublish
         Public Props As New Dictionary(Of String, String)
     End Class
 
-    Private Shared Sub SetDark(Ctl As Control)
+    ''' <summary>The dark theme for the form; the colour swatches keep their colours (they are values, not theme).</summary>
+    Private Sub SetDark(Ctl As Control)
+        Dim SwtLst As Panel() = {FtrBak, FtrFor, HdrBak, HdrFor, IndBak, IndFor}
+        Dim SwtClr As Color() = SwtLst.Select(Function(Swt) Swt.BackColor).ToArray
         SupExtControls.SetDark(Ctl)
+        For Pos As Integer = 0 To SwtLst.Length - 1 : SwtLst(Pos).BackColor = SwtClr(Pos) : Next
     End Sub
 
     Private Shared Function Num(ByVal Val As Double) As String

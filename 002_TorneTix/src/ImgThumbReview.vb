@@ -196,7 +196,7 @@ Public Class ImgThumbReview
     Private Sub FillGrid()
 
         'Establish column width
-        Dim ImgLen As Single = StaStr.Width - 25
+        Dim ImgLen As Single = Math.Max(1, StaStr.Width - 25)
 
         'Load image folder files into list and sort alphabetically by file name
         Dim FolArr() As String = Directory.GetFiles(LstFol, "*.jpg")

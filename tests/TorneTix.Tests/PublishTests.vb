@@ -23,6 +23,20 @@ Public Class PublishTests
         File.WriteAllBytes(FilNam, Jpg.ToArray)
     End Sub
 
+    ''' <summary>The values of the settings key (C3DTools) as they are, to put back after a test that stores settings.</summary>
+    Private Shared Function RegSnap(ByVal KeyNam As String) As Dictionary(Of String, Object)
+        Using RegKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\C3DTools\" & KeyNam)
+            Return RegKey.GetValueNames.ToDictionary(Function(Nam) Nam, Function(Nam) RegKey.GetValue(Nam))
+        End Using
+    End Function
+
+    Private Shared Sub RegBack(ByVal KeyNam As String, ByVal Snap As Dictionary(Of String, Object))
+        Using RegKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\C3DTools\" & KeyNam)
+            For Each Nam As String In RegKey.GetValueNames.Where(Function(N) Not Snap.ContainsKey(N)) : RegKey.DeleteValue(Nam) : Next
+            For Each Kvp In Snap : RegKey.SetValue(Kvp.Key, Kvp.Value) : Next
+        End Using
+    End Sub
+
     <Fact>
     Public Sub PhotoGpsTagsShowItsPlaceAndZoomThereInTheDrawingSystem()
         Dim Fol As String = Path.Combine(Path.GetTempPath(), "TorneTix-img-" & Guid.NewGuid.ToString("N"))
@@ -37,18 +51,23 @@ Public Class PublishTests
 
     <Fact>
     Public Sub OptionsPageLoadsTheSettingsAndStoresThemOnOk()
+        Dim Kept = {RegSnap("AppGenSet"), RegSnap("AppPntSet")}
         TorneTix.MapDefault.AliStaFmt = "0+000.0" : TorneTix.MapDefault.GenUseAzi = False : TorneTix.MapDefault.GenMidOrd = 0.05
-        Using Run As New HostRun("", "command OPTIONS", "set UseAzi True", "set MidOrd 0.5", "click OK")
-            Assert.Empty(Run.Errors)
-        End Using
-        Assert.True(TorneTix.MapDefault.GenUseAzi)
-        Assert.Equal(0.5, TorneTix.MapDefault.GenMidOrd)
-        Assert.Equal("0+000.0", TorneTix.MapDefault.AliStaFmt)
+        Try
+            Using Run As New HostRun("", "command OPTIONS", "set UseAzi True", "set MidOrd 0.5", "click OK")
+                Assert.Empty(Run.Errors)
+            End Using
+            Assert.True(TorneTix.MapDefault.GenUseAzi)
+            Assert.Equal(0.5, TorneTix.MapDefault.GenMidOrd)
+            Assert.Equal("0+000.0", TorneTix.MapDefault.AliStaFmt)
+        Finally
+            RegBack("AppGenSet", Kept(0)) : RegBack("AppPntSet", Kept(1))
+        End Try
     End Sub
 
     <Fact>
     Public Sub WmsImageOfTheCheckedLayerIsInsertedAtTheWindowCorners()
-        Dim DatFol As String = TorneTix.MapDefault.GenDatFol
+        Dim Kept = RegSnap("AppGenSet")
         Using Wms As New AcadHost.WmsServer, Run0 As New HostRun("")
             Dim Dat As New DataSet
             Dat.ReadXmlSchema(Path.Combine(Path.GetDirectoryName(GetType(TorneTix.AppStart).Assembly.Location), "Data", "WebImgDat.xsd"))
@@ -60,7 +79,7 @@ Public Class PublishTests
             Using Run As New HostRun("GeoLocationData 10 Code=UTM84-18N",
                                      "command ImgWmsGet", "set WmsSrv Local", "click WmsCap", "click WinPik", "> 579000,5040000", "> 581000,5041000",
                                      "set WmsGrd[1,LayTog] True", "set WmsMax 200", "click WmsImg", "click ImgIns")
-                TorneTix.MapDefault.GenDatFol = DatFol
+                RegBack("AppGenSet", Kept)
                 Assert.Empty(Run.Errors)
                 Assert.Contains(Wms.Requests, Function(Q) Q.Contains("REQUEST=GetMap") AndAlso Q.Contains("LAYERS=roads&WIDTH=200&HEIGHT="))
                 Dim Text As String = Run.Drawing()
