@@ -6,6 +6,7 @@ Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
 
 Imports System.IO
+Imports GridSurface = TorneTix.Mass.GridSurface
 Imports System.Windows.Forms
 
 #End Region
@@ -73,7 +74,7 @@ Public Partial Module SurPostProc
         SupExtEditor.SetCommandHelp(SupExtEditor.ActEdt, "")
 
         Dim RegSct As String = "SurQueDbs"
-        Dim FilUnt As Integer = SupExtDatabase.ActDbs.Lunits
+        Dim FilUnt As Integer = SupExtDatabase.ActDbs.Insunits
 
 #End Region
 
