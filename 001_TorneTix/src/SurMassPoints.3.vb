@@ -7,24 +7,6 @@ Partial Public Class SurMassPoints
 
     '= GENERAL DEFINITIONS
 
-    Private LstPer As Int16     'Last Percentage Value
-    ''' <summary>
-    ''' BndExt and BndPts must describe the boundary before FilterBoundary runs.
-    ''' </summary>
-    Private BndExt As Extents3d     'Boundary Extents
-    Private BndPts As List(Of Point3d)  'Boundary Points
-
-    Private ObjKey As String    'Registry Path
-
-    Friend WithEvents PrcGrd As DataGridView
-    Friend WithEvents CurPro As ProgressBar
-    Friend WithEvents ElvMin As NumericUpDown
-    Friend WithEvents ElvMax As NumericUpDown
-    Public WithEvents FacOpt As ComboBox
-    Friend WithEvents FacVal As NumericUpDown
-    Friend WithEvents IntVal As NumericUpDown
-    Friend WithEvents IntTol As NumericUpDown
-    Friend WithEvents ClaGrd As DataGridView
 
     '= CLASSIFICATION
 

@@ -8,29 +8,6 @@ Imports Autodesk.AutoCAD.Geometry
 Partial Public Class SurMassPoints
     Inherits System.Windows.Forms.Form
 
-    Friend WithEvents ColCol As System.Windows.Forms.DataGridViewTextBoxColumn
-    Friend WithEvents DisApp As System.Windows.Forms.CheckBox
-    Friend WithEvents DisTol As System.Windows.Forms.NumericUpDown
-    Public WithEvents DisLb1 As Label
-    Public WithEvents DisLb2 As Label
-    Public WithEvents DisRel As ComboBox
-    Friend WithEvents TooTip As System.Windows.Forms.ToolTip
-    Public WithEvents OutGrd As System.Windows.Forms.RadioButton
-    Friend WithEvents GrdNam As System.Windows.Forms.TextBox
-    Public WithEvents OutPst As System.Windows.Forms.RadioButton
-    Public WithEvents PstFil As System.Windows.Forms.TextBox
-    Public WithEvents PstSel As System.Windows.Forms.Button
-    Friend WithEvents GrdSiz As System.Windows.Forms.NumericUpDown
-    Friend WithEvents StaStr As System.Windows.Forms.StatusStrip
-    Friend WithEvents StaLab As System.Windows.Forms.ToolStripStatusLabel
-    Public WithEvents DisMod As System.Windows.Forms.ComboBox
-    Public WithEvents TinBrk As Button
-    Friend WithEvents RgtLyo As TableLayoutPanel
-    Friend WithEvents TopTwo As ToolStripSeparator
-    Friend WithEvents TbrBro As ToolStripButton
-    Friend WithEvents TbrExl As ToolStripButton
-    Friend WithEvents TbrWrd As ToolStripButton
-    Friend WithEvents TbrCpy As ToolStripButton
 
 #Region " Control Handlers "
 
