@@ -5,6 +5,11 @@ Imports Autodesk.AutoCAD.Runtime
 ''' </summary>
 Partial Public Module AppCommand
 
+    <CommandMethod("C3DTools", "SurMasPts", CommandFlags.Modal)>
+    Public Sub SurMasPts()
+        Autodesk.AutoCAD.ApplicationServices.Application.ShowModalDialog(New SurMassPoints)
+    End Sub
+
     <CommandMethod("C3DTools", "SurQueDbs", CommandFlags.Modal)>
     Public Sub SurQueDbs()
         SurPostProc.QueryData()

@@ -8,6 +8,11 @@ Imports TorneTix.CloudSupport
 ''' written uncompressed) through LASzip, and the text formats (x y z [class or intensity], comma or blank
 ''' separated; .xyzc holds the class and .xyzi the intensity in the fourth column).
 ''' </summary>
+''' <summary>The fields a cloud's points are taken with (E_xyz: every point, x y z; passed as the step of Points).</summary>
+Public Enum CloudFieldEnum
+    E_xyz = 1
+End Enum
+
 Public Class CloudFile
     Implements IDisposable
 

@@ -5,6 +5,8 @@ Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.AutoCAD.EditorInput
 Imports System.IO
 Imports LASzip.Net
+Imports TinSurface = TorneTix.Mass.TinSurface
+Imports GridSurface = TorneTix.Mass.GridSurface
 Imports System.Text
 Imports System.Diagnostics
 Imports System.Threading
@@ -73,7 +75,7 @@ Partial Public Class SurMassPoints
         Dim dElevn As Double
 
         'Initialize LAS variable
-        Dim LasReg As laszip
+        Dim LasReg As LASzip.Net.laszip
 
         'Initialize file integers
         Dim NumReg As UInt32 = 0
@@ -123,7 +125,7 @@ Partial Public Class SurMassPoints
                 If Ext = ".LAS" OrElse Ext = ".LAZ" Then
                     'Set up the class
                     ByCls = 0
-                    LasReg = New laszip
+                    LasReg = New LASzip.Net.laszip
 
                     'Open the registration reader
                     LasReg.open_reader(strFul, True)

@@ -8,4 +8,12 @@ Partial Public Class SurMassPoints
         Return SupExtEntity.Points(EntObj, SegLen)
     End Function
 
+    Private Shared Function ToDouble(TxtVal As String) As Double
+        Return SupExtStrings.ToDouble(TxtVal)
+    End Function
+
+    Private Shared Sub SetDark(Ctl As Control)
+        SupExtControls.SetDark(Ctl)
+    End Sub
+
 End Class

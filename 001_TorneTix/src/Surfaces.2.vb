@@ -2,6 +2,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.Civil.ApplicationServices
 Imports Autodesk.Civil.DatabaseServices
+Imports Autodesk.Civil.Settings
 
 ''' <summary>Civil surfaces made from files (TIN from LandXML, grid from a DEM file) and their statistics.</summary>
 Partial Public Module Surfaces
@@ -38,6 +39,13 @@ Partial Public Module Surfaces
             LocTrx.Commit()
         End Using
         Return StaDic
+    End Function
+
+    ''' <summary>The drawing's add-breaklines settings: MidOrd, MaxDis (supplementing distance), WedDis, WedAng.</summary>
+    Public Function BreaklineParms() As Dictionary(Of String, Double)
+        Dim BrkSet As SettingsCmdAddSurfaceBreaklines = CivilApplication.ActiveDocument.Settings.GetSettings(Of SettingsCmdAddSurfaceBreaklines)()
+        Return New Dictionary(Of String, Double) From {{"MidOrd", BrkSet.DataOptions.MidOrdinateDistance.Value}, {"MaxDis", BrkSet.DataOptions.SupplementingDistance.Value},
+                                                      {"WedDis", BrkSet.DataOptions.WeedingDistance.Value}, {"WedAng", BrkSet.DataOptions.WeedingAngle.Value}}
     End Function
 
     ''' <summary>The id of the plain surface style (Null when the drawing has none).</summary>
