@@ -11,7 +11,7 @@ Partial Public Class SurMassPoints
 
 #Region " Control Handlers "
 
-    Private Sub BndApp_CheckedChanged(sender As System.Object, e As System.EventArgs)
+    Private Sub BndApp_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles BndApp.CheckedChanged
         BndLbl.Enabled = BndApp.Checked
         BndSel.Enabled = BndApp.Checked
         IntLb1.Enabled = BndApp.Checked
@@ -22,7 +22,7 @@ Partial Public Class SurMassPoints
     ''' The form is hidden so the user can pick in the drawing, and it is always shown again. On a
     ''' cancelled or failed pick, BndPts and BndExt keep their earlier values.
     ''' </summary>
-    Private Sub BndSel_Click(sender As System.Object, e As System.EventArgs)
+    Private Sub BndSel_Click(sender As System.Object, e As System.EventArgs) Handles BndSel.Click
         FormHide(ActEdt, Me, False)
 
         EchoString(ActEdt, "DS> Select a closed Circle, Mline, Polyline or Spline object ...", True)
@@ -58,7 +58,7 @@ Partial Public Class SurMassPoints
         FormShow(ActEdt, Me, False)
     End Sub
 
-    Private Sub ClaAll_Click(sender As System.Object, e As System.EventArgs)
+    Private Sub ClaAll_Click(sender As System.Object, e As System.EventArgs) Handles ClaAll.Click
         For I As Integer = 0 To ClaGrd.RowCount - 1
             ClaGrd.Item(0, I).Value = True
         Next
@@ -68,7 +68,7 @@ Partial Public Class SurMassPoints
     ''' A checkbox cell keeps its new value pending until the cell loses focus, so committing on the
     ''' dirty state makes a toggle take effect at once.
     ''' </summary>
-    Private Sub ClaGrd_CurrentCellDirtyStateChanged(sender As Object, e As System.EventArgs)
+    Private Sub ClaGrd_CurrentCellDirtyStateChanged(sender As Object, e As System.EventArgs) Handles ClaGrd.CurrentCellDirtyStateChanged
         If ClaGrd.IsCurrentCellDirty Then
             If ClaGrd.Columns(ClaGrd.CurrentCell.ColumnIndex).CellType.Equals(GetType(System.Windows.Forms.DataGridViewCheckBoxCell)) Then
                 ClaGrd.CommitEdit(DataGridViewDataErrorContexts.Commit)
@@ -76,19 +76,19 @@ Partial Public Class SurMassPoints
         End If
     End Sub
 
-    Private Sub ClaInv_Click(sender As System.Object, e As System.EventArgs)
+    Private Sub ClaInv_Click(sender As System.Object, e As System.EventArgs) Handles ClaInv.Click
         For I As Integer = 0 To ClaGrd.RowCount - 1
             ClaGrd.Item(0, I).Value = Not ClaGrd.Item(0, I).Value
         Next
     End Sub
 
-    Private Sub ClaNon_Click(sender As System.Object, e As System.EventArgs)
+    Private Sub ClaNon_Click(sender As System.Object, e As System.EventArgs) Handles ClaNon.Click
         For I As Integer = 0 To ClaGrd.RowCount - 1
             ClaGrd.Item(0, I).Value = False
         Next
     End Sub
 
-    Private Sub ClaRes_Click(sender As System.Object, e As System.EventArgs)
+    Private Sub ClaRes_Click(sender As System.Object, e As System.EventArgs) Handles ClaRes.Click
         ' This rebuilds all 256 class rows, 0 to 255. Only row 2 starts checked, and the current
         ' cell is cleared afterwards.
         ClaGrd.Rows.Clear()
@@ -110,14 +110,14 @@ Partial Public Class SurMassPoints
         DisMod.Enabled = DisApp.Checked
     End Sub
 
-    Private Sub ElvApp_CheckedChanged(sender As System.Object, e As System.EventArgs)
+    Private Sub ElvApp_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles ElvApp.CheckedChanged
         MinLbl.Enabled = ElvApp.Checked
         ElvMin.Enabled = ElvApp.Checked
         MaxLbl.Enabled = ElvApp.Checked
         ElvMax.Enabled = ElvApp.Checked
     End Sub
 
-    Private Sub ExtSel_Click(sender As System.Object, e As System.EventArgs)
+    Private Sub ExtSel_Click(sender As System.Object, e As System.EventArgs) Handles ExtSel.Click
         Dim AllFilters As New List(Of String)
 
         AllFilters.AddRange(CloudSupport.CldExportFilters.ToArray)
@@ -146,7 +146,7 @@ Partial Public Class SurMassPoints
 
                 If Not Dup Then
                     ExtFil.Text = Dia.FileName
-                    FilOpt = GridSupport.GrdOutputOption(Dia.FileName)
+                    FilOpt = GridSupport.GrdOutputOption(If(Dia.FilterIndex > 1, AllFilters(Dia.FilterIndex - 2), Dia.FileName))
                     OutFmt = ComSupport.ExportType(ExtFil.Text)
                     ' This runs after FilOpt and OutFmt are set, and it overrides the GrdSiz state
                     ' that OutMth_CheckedChanged set, so the grid size is editable only when the
@@ -160,14 +160,14 @@ Partial Public Class SurMassPoints
         End Using
     End Sub
 
-    Private Sub FacApp_CheckedChanged(sender As System.Object, e As System.EventArgs)
+    Private Sub FacApp_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles FacApp.CheckedChanged
         AppLbl.Enabled = FacApp.Checked
         FacOpt.Enabled = FacApp.Checked
         ValLbl.Enabled = FacApp.Checked
         FacVal.Enabled = FacApp.Checked
     End Sub
 
-    Private Sub IntApp_CheckedChanged(sender As System.Object, e As System.EventArgs)
+    Private Sub IntApp_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles IntApp.CheckedChanged
         IntLb2.Enabled = IntApp.Checked
         IntVal.Enabled = IntApp.Checked
         TolLbl.Enabled = IntApp.Checked
@@ -178,7 +178,7 @@ Partial Public Class SurMassPoints
     ''' Every key written here must match a key read in MainForm_Load. A new setting needs both a
     ''' save line and a load line with a default.
     ''' </summary>
-    Private Sub MainForm_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs)
+    Private Sub MainForm_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
         '  Registry saving
         Call RegPutValue("C3DTools", ObjKey, "BndApp", BndApp.Checked)
@@ -208,13 +208,13 @@ Partial Public Class SurMassPoints
 
     End Sub
 
-    Private Sub MainForm_KeyDown(sender As Object, e As System.Windows.Forms.KeyEventArgs)
+    Private Sub MainForm_KeyDown(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         If e.KeyCode = Keys.Escape Then
             Close()
         End If
     End Sub
 
-    Private Sub MainForm_Load(sender As System.Object, e As System.EventArgs)
+    Private Sub MainForm_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
 
         If DarkTheme(ActEdt) Then
             SetDark(Me)
@@ -292,7 +292,7 @@ Partial Public Class SurMassPoints
         IsInit = False
     End Sub
 
-    Private Sub OutMth_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OutGrd.CheckedChanged
+    Private Sub OutMth_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OutGrd.CheckedChanged, OutTin.CheckedChanged, OutPts.CheckedChanged, OutFil.CheckedChanged, OutPst.CheckedChanged
         TinNam.Enabled = OutTin.Checked
         GrdNam.Enabled = OutGrd.Checked
         GrdSiz.Enabled = OutGrd.Checked
@@ -307,7 +307,7 @@ Partial Public Class SurMassPoints
     ''' One button both starts and stops. Stopping only resets PrcAct and the caption and pumps
     ''' pending messages.
     ''' </summary>
-    Private Sub PrcTog_Click(sender As System.Object, e As System.EventArgs)
+    Private Sub PrcTog_Click(sender As System.Object, e As System.EventArgs) Handles PrcTog.Click
         If Not PrcAct Then
             '   Verifications
             Dim ErrVld As Boolean = True

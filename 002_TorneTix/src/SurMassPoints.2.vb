@@ -10,7 +10,7 @@ Partial Public Class SurMassPoints
 
     'Surface Definition
 
-    Private Sub TinBrk_Click(sender As Object, e As EventArgs)
+    Private Sub TinBrk_Click(sender As Object, e As EventArgs) Handles TinBrk.Click
         Dim TVs As New List(Of TypedValue)
         ' The DXF name "POLYLINE" matches 2D and 3D polylines, not lightweight ones.
         TVs.Add(New TypedValue(DxfCode.Start, "POLYLINE"))

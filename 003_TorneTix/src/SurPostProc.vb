@@ -192,7 +192,7 @@ Public Partial Module SurPostProc
 
                                                 ElseIf (NewTyp = "GRD") Then
 
-                                                    Dim GrdOut As Integer = GridSupport.GrdOutputOption(SavFilDlg.FileName)
+                                                    Dim GrdOut As Integer = GridSupport.GrdOutputOption(If(SavFilDlg.FilterIndex > 1, FilFilLst(SavFilDlg.FilterIndex - 2), SavFilDlg.FileName))
 
                                                     Dim VirSur As New GridSurface(SupExtDateTime.DateTimeKey(Nothing), BoxExt, CelSiz)
 
