@@ -170,7 +170,6 @@ Partial Public Class SurMassPoints
         'Logic
         Dim WrkDis As Double = CDbl(Me.DisTol.Value)
         Dim WrkDsq As Double = WrkDis * WrkDis
-        Dim WrkDcb As Double = WrkDis * WrkDis * WrkDis
 
         'Process
         Dim TmpFil As String = Path.GetTempFileName
@@ -261,7 +260,7 @@ Partial Public Class SurMassPoints
                                                 End If
                                             Else
                                                 DisCmz = DisCurPnt.Item3 - WrkFltZ
-                                                If DisCmy * DisCmy + DisCmx * DisCmx + DisCmz * DisCmz < WrkDcb Then
+                                                If DisCmy * DisCmy + DisCmx * DisCmx + DisCmz * DisCmz < WrkDsq Then
                                                     DisUse3d = False
                                                     Exit For
                                                 End If
@@ -303,7 +302,8 @@ Partial Public Class SurMassPoints
             End Using
             DisLstDic.Clear()
         ElseIf Me.DisRel.SelectedIndex = 1 Then
-            Dim DisOft As Double
+            ' The last kept point (none yet: every distance from it is infinite).
+            Dim DisOft As Double = Double.MaxValue, DisOfx As Double = Double.MaxValue
             Dim DisBse As Double
             Dim DisDim As Double
             Dim DisHip As Double
@@ -316,10 +316,11 @@ Partial Public Class SurMassPoints
                         WrkFltX = RdrBin.ReadDouble
                         WrkFltZ = RdrBin.ReadDouble
                         DisBse = WrkFltY - DisOft
-                        DisDim = WrkFltX - DisOft
+                        DisDim = WrkFltX - DisOfx
                         DisHip = Math.Sqrt(DisDim * DisDim + DisBse * DisBse)
                         DisVal = CBool(IIf(DisHip >= WrkDis, True, False))
                         If DisVal Then
+                            DisOft = WrkFltY : DisOfx = WrkFltX
                             SupExtBinary.WriteByte(WtrBin, WrkCls, 1)
                             SupExtBinary.WriteDouble(WtrBin, WrkFltY, 1)
                             SupExtBinary.WriteDouble(WtrBin, WrkFltX, 1)
