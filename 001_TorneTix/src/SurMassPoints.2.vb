@@ -568,7 +568,7 @@ Partial Public Class SurMassPoints
                     End Using
 
                     'Build the config file
-                    Dim appCfg As String = My.Application.Info.DirectoryPath + "\TinPostProc.exe.config"
+                    Dim appCfg As String = AppDir() + "\TinPostProc.exe.config"
                     ' The config file is rewritten next to the executable before launch, so the
                     ' post processor's runtime reads it at startup. gcAllowVeryLargeObjects
                     ' permits arrays over 2 GB in 64-bit processes.
@@ -587,7 +587,7 @@ Partial Public Class SurMassPoints
                     SupGenSystem.DoEvents()
 
                     'Start the post process application
-                    Dim appPth As String = My.Application.Info.DirectoryPath + "\TinPostProc.exe"
+                    Dim appPth As String = AppDir() + "\TinPostProc.exe"
                     ' The process is started and not waited for. Disposing the Process object does
                     ' not end the external application.
                     Using adPrc As New Process
@@ -596,10 +596,10 @@ Partial Public Class SurMassPoints
                             .StartInfo.UseShellExecute = False
                             .StartInfo.RedirectStandardOutput = True
                             .StartInfo.CreateNoWindow = True
-                            ' The post processor gets the post file path in quotes. The data it
+                            ' The post processor gets the post file path in quotes (the runtime quotes the program's path itself). The data it
                             ' works on sits in the temporary folder named after that file.
                             .StartInfo.Arguments = SupExtStrings.InQuotes(PstFil.Text, """")
-                            .StartInfo.FileName = SupExtStrings.InQuotes(appPth, """")
+                            .StartInfo.FileName = appPth
 
                             ' Start the process.
                             .Start()

@@ -33,6 +33,14 @@ Partial Public Class SurMassPoints
         Next
     End Sub
 
+    ''' <summary>
+    ''' The plug-in's folder, where TinPostProc.exe sits: what My.Application.Info.DirectoryPath gives inside the CAD
+    ''' host, which has no managed entry assembly (under a managed host it would give the host's folder).
+    ''' </summary>
+    Private Shared Function AppDir() As String
+        Return Path.GetDirectoryName(GetType(SurMassPoints).Assembly.Location)
+    End Function
+
     Private Sub TbrHlp_Click(sender As Object, e As EventArgs) Handles TbrHlp.Click
         SupExtEditor.ShowHelp(SupExtEditor.ActEdt, ObjKey)
     End Sub

@@ -9,6 +9,7 @@
 //                       handle, empty = Enter, ESC = cancel)
 //   set CONTROL VALUE   set a control of the dialog open at that moment (found by Name, or by Text)
 //   click CONTROL       click a button (by Name or Text) of the open dialog; also answers message boxes
+//   close               close the open dialog (its title bar's close button)
 //   cursor x,y[,z]      move the cursor there (raises Editor.PointMonitor)
 //   save FILE           write the drawing in the text format
 //   list                print the drawing
@@ -89,6 +90,7 @@ namespace AcadHost
                     output.WriteLine("Opened " + arg); break;
                 case "command": RunCommand(arg); break;
                 case "set": case "click": DialogLine(verb.ToLowerInvariant(), arg); break;
+                case "close": var open = TopForm(); if (open == null) Error("no dialog open for: close"); else open.Close(); break;
                 case "cursor":
                     var tip = AcApp.DocumentManager.MdiActiveDocument.Editor.MoveCursor((Autodesk.AutoCAD.Geometry.Point3d)DrawingFile.Parse(arg, typeof(Autodesk.AutoCAD.Geometry.Point3d), null));
                     if (tip != "") output.WriteLine("Tooltip: " + tip); break;
@@ -104,19 +106,24 @@ namespace AcadHost
         {
             if (!commands.TryGetValue(name, out var m)) { Error("unknown command " + name); return; }
             output.WriteLine("Command: " + name);
-            var timer = new Timer { Interval = 30 };
-            timer.Tick += (s, e) => ServeDialog();
-            timer.Start();
             try
             {
                 object target = null;
                 if (!m.IsStatic && !instances.TryGetValue(m.DeclaringType, out target)) instances[m.DeclaringType] = target = Activator.CreateInstance(m.DeclaringType, true);
-                m.Invoke(target, null);
+                Served(() => m.Invoke(target, null));
             }
             catch (TargetInvocationException e) { Error("command " + name + " failed: " + e.InnerException); }
-            finally { timer.Stop(); timer.Dispose(); }
             AcApp.DocumentManager.MdiActiveDocument?.EndCommand(name);
             while (AcApp.PendingCommandCount > 0) RunCommand(AcApp.NextPendingCommand());
+        }
+
+        /// <summary>Runs the action while a timer serves the dialogs it opens.</summary>
+        void Served(Action action)
+        {
+            var timer = new Timer { Interval = 30 };
+            timer.Tick += (s, e) => ServeDialog();
+            timer.Start();
+            try { action(); } finally { timer.Stop(); timer.Dispose(); }
         }
 
         static Form TopForm() => Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible);
@@ -135,7 +142,11 @@ namespace AcadHost
                     var l = lines.Peek().Trim();
                     if (l == "" || l.StartsWith("#")) { lines.Dequeue(); continue; }
                     if (l.StartsWith(">")) { Step(lines.Dequeue()); continue; }
-                    if (l.StartsWith("set ") || l.StartsWith("click ")) { lines.Dequeue(); Step(l); if (l.StartsWith("click ")) return; continue; }
+                    if (l.StartsWith("set ")) { lines.Dequeue(); Step(l); continue; }
+                    // a click may open dialogs of its own (file dialogs, message boxes): a timer of its own serves them
+                    // (a busy timer does not fire again under Mono)
+                    if (l.StartsWith("click ")) { lines.Dequeue(); serving = false; Served(() => Step(l)); return; }
+                    if (l == "close") { lines.Dequeue(); f.Close(); return; }
                     break;
                 }
                 Error("dialog '" + f.Text + "' left open by the script: cancelled");
