@@ -568,26 +568,22 @@ Partial Public Class SurMassPoints
                     End Using
 
                     'Build the config file
-                    Dim appCfg As String = AppDir() + "\TinPostProc.exe.config"
-                    ' The config file is rewritten next to the executable before launch, so the
-                    ' post processor's runtime reads it at startup. gcAllowVeryLargeObjects
-                    ' permits arrays over 2 GB in 64-bit processes.
-                    Using adSW = New StreamWriter(appCfg, False, System.Text.Encoding.Default)
-                        adSW.WriteLine("<?xml version='1.0' encoding='utf-8'?>")
-                        adSW.WriteLine("<configuration>")
-                        adSW.WriteLine("  <runtime>")
-                        adSW.WriteLine("    <gcAllowVeryLargeObjects enabled='true' />")
-                        adSW.WriteLine("  </runtime>")
-                        adSW.WriteLine("</configuration>")
-                        adSW.Close()
-                    End Using
+                    Dim appCfg As String = Path.Combine(AppDir(), "TinPostProc.exe.config")
+                    ' The config file next to the executable gets gcAllowVeryLargeObjects before launch, so the
+                    ' post processor's runtime reads it at startup (arrays over 2 GB in 64-bit processes). The
+                    ' exe's own settings in it (assembly binding redirects) are kept.
+                    Dim cfgDoc As XDocument = If(File.Exists(appCfg), XDocument.Load(appCfg), New XDocument(New XElement("configuration")))
+                    If cfgDoc.Root.Element("runtime") Is Nothing Then cfgDoc.Root.Add(New XElement("runtime"))
+                    cfgDoc.Root.Element("runtime").SetElementValue("gcAllowVeryLargeObjects", Nothing)
+                    cfgDoc.Root.Element("runtime").Add(New XElement("gcAllowVeryLargeObjects", New XAttribute("enabled", "true")))
+                    cfgDoc.Save(appCfg)
 
                     'Display Progress
                     SupExtEditor.EchoString(SupExtEditor.ActEdt(), "DS> Post Processor Application Starting ...", False)
                     SupGenSystem.DoEvents()
 
                     'Start the post process application
-                    Dim appPth As String = AppDir() + "\TinPostProc.exe"
+                    Dim appPth As String = Path.Combine(AppDir(), "TinPostProc.exe")
                     ' The process is started and not waited for. Disposing the Process object does
                     ' not end the external application.
                     Using adPrc As New Process

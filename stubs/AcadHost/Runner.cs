@@ -209,6 +209,8 @@ namespace AcadHost
             // Mono's file dialog: the file name is the one editable combo box (the file type and folder lists are not)
             var combo = Controls(f).OfType<ComboBox>().FirstOrDefault(k => k.GetType() == typeof(ComboBox) && k.DropDownStyle == ComboBoxStyle.DropDown);
             if (combo == null) return false;
+            // it starts in the Desktop folder and refuses every name while that folder is missing
+            Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory));
             combo.Text = PathOf(value); return true;
         }
 

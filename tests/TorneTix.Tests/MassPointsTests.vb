@@ -2,8 +2,11 @@
 Public Class MassPointsTests
     Private Const Drawing As String = "Var INSUNITS=6" & vbLf & "Polyline 30 Closed=True Verts=[5,5;35,5;35,35;5,35]"
 
-    ''' <summary>A 5 x 5 cloud (x, y 0..40 step 10, z = 100 + x/10 + y/20) and a far point below the elevation filter.</summary>
-    Private Shared Sub WriteCloud(ByVal FilPth As String)
+    ''' <summary>Source and output files of the form sit in a new current folder.</summary>
+    Private ReadOnly Src As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "TorneTix-src-" & Guid.NewGuid.ToString("N"))).FullName
+
+    ''' <summary>A 5 x 5 cloud (x, y 0..40 step 10, z = 100 + x/10 + y/20) and a point below the elevation filter.</summary>
+    Private Function FormRun(ByVal ParamArray Output As String()) As HostRun
         Dim Lines As New List(Of String)
         For X As Integer = 0 To 40 Step 10
             For Y As Integer = 0 To 40 Step 10
@@ -11,23 +14,17 @@ Public Class MassPointsTests
             Next
         Next
         Lines.Add("20 20.5 5")
-        File.WriteAllLines(FilPth, Lines)
-    End Sub
-
-    Private Shared Function FormRun(ByVal ParamArray Output As String()) As HostRun
-        Dim Dir As String = Path.Combine(Path.GetTempPath(), "TorneTix-src-" & Guid.NewGuid.ToString("N"))
-        Directory.CreateDirectory(Dir)
-        WriteCloud(Path.Combine(Dir, "pts.xyz"))
-        Return New HostRun(Drawing, {"command SurMasPts", "click TbrOpn", "set FileName " & Path.Combine(Dir, "pts.xyz"), "click Open",
+        File.WriteAllLines(Path.Combine(Src, "pts.xyz"), Lines)
+        Directory.SetCurrentDirectory(Src)
+        Return New HostRun(Drawing, {"command SurMasPts", "click TbrOpn", "set FileName " & Path.Combine(Src, "pts.xyz"), "click Open",
                                      "set ElvApp True", "set ElvMin 50", "set ElvMax 200"}.Concat(Output).Concat({"click PrcTog", "close"}).ToArray)
     End Function
 
     <Fact>
     Public Sub MpzDatabaseOfTheFormIsReadBackIntoATinOfThePickedWindow()
-        Dim MpzFil As String
-        Using Run As HostRun = FormRun("set OutPst True", "click PstSel", "set FileName site.mpz", "click Save")
-            Assert.Empty(Run.Errors)
-            MpzFil = Run.FilePath("site.mpz")
+        Dim MpzFil As String = Path.Combine(Src, "site.mpz")
+        Using Run As HostRun = FormRun("set OutPst True", "click PstSel", "set FileName " & MpzFil, "click Save")
+            Assert.True(Run.Errors.Count = 0, Run.Output)
             Dim Waited As Integer = 0
             While Not File.Exists(MpzFil) AndAlso Waited < 60000
                 Threading.Thread.Sleep(200) : Waited += 200
@@ -35,7 +32,7 @@ Public Class MassPointsTests
             Threading.Thread.Sleep(1000)
             Assert.True(File.Exists(MpzFil), "TinPostProc.exe wrote no .mpz: " & Run.Output)
             Using Qry As New HostRun(Drawing, "command SurQueDbs", "> Tin", "set FileName " & MpzFil, "click Open", "> -1,-1", "> 41,41")
-                Assert.Empty(Qry.Errors)
+                Assert.True(Qry.Errors.Count = 0, Qry.Output)
                 Dim Text As String = Qry.Drawing()
                 Assert.Matches("TinSurface \w+ .*Name=site .*Description=" & System.Text.RegularExpressions.Regex.Escape(MpzFil), Text)
                 Assert.Contains("40,40,104", Text)
