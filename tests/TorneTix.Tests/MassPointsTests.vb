@@ -1,5 +1,6 @@
 ''' <summary>S9 SurMasPts (the mass-points form) and C6 SurQueDbs (its .mpz database read back into a TIN).</summary>
 Public Class MassPointsTests
+    Implements IDisposable
     Private Const Drawing As String = "Var INSUNITS=6" & vbLf & "Polyline 30 Closed=True Verts=[5,5;35,5;35,35;5,35]"
 
     ''' <summary>Source and output files of the form sit in a new current folder.</summary>
@@ -20,10 +21,15 @@ Public Class MassPointsTests
                                      "set ElvApp True", "set ElvMin 50", "set ElvMax 200"}.Concat(Output).Concat({"click PrcTog", "close"}).ToArray)
     End Function
 
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.SetCurrentDirectory(Path.GetTempPath())
+        Directory.Delete(Src, True)
+    End Sub
+
     <Fact>
     Public Sub MpzDatabaseOfTheFormIsReadBackIntoATinOfThePickedWindow()
         Dim MpzFil As String = Path.Combine(Src, "site.mpz")
-        Using Run As HostRun = FormRun("set OutPst True", "click PstSel", "set FileName " & MpzFil, "click Save")
+        Using Run As HostRun = FormRun("set BndApp False", "set OutPst True", "click PstSel", "set FileName " & MpzFil, "click Save")
             Assert.True(Run.Errors.Count = 0, Run.Output)
             Dim Waited As Integer = 0
             While Not File.Exists(MpzFil) AndAlso Waited < 60000
@@ -34,10 +40,21 @@ Public Class MassPointsTests
             Using Qry As New HostRun(Drawing, "command SurQueDbs", "> Tin", "set FileName " & MpzFil, "click Open", "> -1,-1", "> 41,41")
                 Assert.True(Qry.Errors.Count = 0, Qry.Output)
                 Dim Text As String = Qry.Drawing()
-                Assert.Matches("TinSurface \w+ .*Name=site .*Description=" & System.Text.RegularExpressions.Regex.Escape(MpzFil), Text)
-                Assert.Contains("40,40,104", Text)
-                Assert.DoesNotContain(",5]", Text)
+                Assert.Matches("TinSurface \w+ .*Description=" & System.Text.RegularExpressions.Regex.Escape(MpzFil) & " .*Name=site .*40,40,106", Text)
+                Assert.DoesNotContain("20,20.5", Text)
             End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TinFileOutputKeepsThePointsInsideThePickedBoundary()
+        Dim OutFil As String = Path.Combine(Src, "out.xml")
+        Using Run As HostRun = FormRun("set BndApp True", "> 30", "click BndSel", "set OutFil True", "click ExtSel", "set FileName " & OutFil, "click Save")
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+            Dim Pnts As String() = XDocument.Load(OutFil).Descendants().Where(Function(E) E.Name.LocalName = "P").Select(Function(E) E.Value).ToArray
+            Assert.Equal(9, Pnts.Length)
+            Assert.Contains("10 10 101.5", Pnts)
+            Assert.Contains("30 30 104.5", Pnts)
         End Using
     End Sub
 End Class
