@@ -89,7 +89,9 @@ namespace AcadHost
                     var db = new Database(false, true); db.ReadDwgFile(PathOf(arg), FileShare.Read, true, ""); AcApp.DocumentManager.Add(db);
                     output.WriteLine("Opened " + arg); break;
                 case "command": RunCommand(arg); break;
-                case "set": case "click": DialogLine(verb.ToLowerInvariant(), arg); break;
+                case "set": case "click": // a timer of its own: the outer tick is not raised again while it runs
+                    using (var timer = new Timer { Interval = 30 }) { timer.Tick += (s, e) => ServeDialog(); timer.Start(); DialogLine(verb.ToLowerInvariant(), arg); }
+                    break;
                 case "close": var open = TopForm(); if (open == null) Error("no dialog open for: close"); else open.Close(); break;
                 case "cursor":
                     var tip = AcApp.DocumentManager.MdiActiveDocument.Editor.MoveCursor((Autodesk.AutoCAD.Geometry.Point3d)DrawingFile.Parse(arg, typeof(Autodesk.AutoCAD.Geometry.Point3d), null));
@@ -106,53 +108,49 @@ namespace AcadHost
         {
             if (!commands.TryGetValue(name, out var m)) { Error("unknown command " + name); return; }
             output.WriteLine("Command: " + name);
+            var timer = new Timer { Interval = 30 };
+            timer.Tick += (s, e) => ServeDialog();
+            timer.Start();
             try
             {
                 object target = null;
                 if (!m.IsStatic && !instances.TryGetValue(m.DeclaringType, out target)) instances[m.DeclaringType] = target = Activator.CreateInstance(m.DeclaringType, true);
-                Served(() => m.Invoke(target, null));
+                m.Invoke(target, null);
             }
             catch (TargetInvocationException e) { Error("command " + name + " failed: " + e.InnerException); }
+            finally { timer.Stop(); timer.Dispose(); }
             AcApp.DocumentManager.MdiActiveDocument?.EndCommand(name);
             while (AcApp.PendingCommandCount > 0) RunCommand(AcApp.NextPendingCommand());
         }
 
-        /// <summary>Runs the action while a timer serves the dialogs it opens.</summary>
-        void Served(Action action)
-        {
-            var timer = new Timer { Interval = 30 };
-            timer.Tick += (s, e) => ServeDialog();
-            timer.Start();
-            try { action(); } finally { timer.Stop(); timer.Dispose(); }
-        }
-
         static Form TopForm() => Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible);
-        bool serving; Form shown;
-        /// <summary>While a modal dialog is open, takes the script's dialog lines (set, click, >) and acts on it.</summary>
+        readonly HashSet<Form> serving = new HashSet<Form>(); Form shown;
+        /// <summary>A form is ready once its Shown event was raised (Mono keeps that flag), so a form that pumps
+        /// messages while it loads gets no script lines before its Load has run.</summary>
+        static bool Ready(Form f) => (f.GetType().GetField("shown_raised", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(f) as bool?) ?? true;
+        /// <summary>While a modal dialog is open, takes the script's dialog lines (set, click, >) and acts on it.
+        /// A dialog opened by a click (a message box, a file dialog) is served by the next tick, inside that click.</summary>
         void ServeDialog()
         {
-            if (serving) return;
-            var f = TopForm(); if (f == null || !f.Modal) return;
+            var f = TopForm(); if (f == null || !f.Modal || serving.Contains(f) || !Ready(f)) return;
             if (f != shown) { shown = f; if (MessageText(f) is string msg) output.WriteLine("[" + f.Text + "] " + msg); }
-            serving = true;
+            serving.Add(f);
             try
             {
-                while (lines.Count > 0)
+                while (lines.Count > 0 && !f.IsDisposed && f.Visible)
                 {
                     var l = lines.Peek().Trim();
                     if (l == "" || l.StartsWith("#")) { lines.Dequeue(); continue; }
                     if (l.StartsWith(">")) { Step(lines.Dequeue()); continue; }
-                    if (l.StartsWith("set ")) { lines.Dequeue(); Step(l); continue; }
-                    // a click may open dialogs of its own (file dialogs, message boxes): a timer of its own serves them
-                    // (a busy timer does not fire again under Mono)
-                    if (l.StartsWith("click ")) { lines.Dequeue(); serving = false; Served(() => Step(l)); return; }
                     if (l == "close") { lines.Dequeue(); f.Close(); return; }
+                    if (l.StartsWith("set ") || l.StartsWith("click ")) { lines.Dequeue(); Step(l); if (l.StartsWith("click ")) return; continue; }
                     break;
                 }
+                if (f.IsDisposed || !f.Visible) return;
                 Error("dialog '" + f.Text + "' left open by the script: cancelled");
                 f.DialogResult = DialogResult.Cancel; f.Close();
             }
-            finally { serving = false; }
+            finally { serving.Remove(f); }
         }
 
         static IEnumerable<Control> Controls(Control c) { foreach (Control k in c.Controls) { yield return k; foreach (var d in Controls(k)) yield return d; } }
@@ -171,6 +169,7 @@ namespace AcadHost
             {
                 var item = Controls(f).OfType<ToolStrip>().SelectMany(t => Items(t.Items)).FirstOrDefault(i => i.Name == name || Plain(i.Text) == Plain(name));
                 if (item != null && verb == "click") { item.PerformClick(); return; }
+                if (item is ToolStripComboBox tc && verb == "set") { tc.SelectedIndex = tc.FindStringExact(value); if (tc.SelectedIndex < 0) Error("no item " + value + " in " + name); return; }
                 if (FileDialogLine(f, verb, name, value)) return;
                 Error("no control " + name + " in dialog '" + f.Text + "'"); return;
             }

@@ -3,7 +3,7 @@ using System;
 
 namespace Autodesk.AutoCAD.Runtime
 {
-    [Flags] public enum CommandFlags { Modal = 0, Transparent = 1, UsePickSet = 2, Redraw = 4, NoPaperSpace = 8, Session = 0x200000 }
+    [Flags] public enum CommandFlags { Modal = 0, Transparent = 1, UsePickSet = 2, Redraw = 4, NoPaperSpace = 8, NoTileMode = 0x20, Session = 0x200000 }
 
     [AttributeUsage(AttributeTargets.Method, AllowMultiple = true)]
     public partial class CommandMethodAttribute : Attribute
@@ -45,7 +45,7 @@ namespace Autodesk.AutoCAD.Runtime
         public Type Type { get; private set; }
         public string Name { get; private set; }
         public string DxfName { get; private set; }
-        public static RXClass Of(Type t) => new RXClass { Type = t, Name = "AcDb" + t.Name, DxfName = DxfNameOf(t) };
+        public static RXClass Of(Type t) => new RXClass { Type = t, Name = (t.Namespace == "Autodesk.Civil.DatabaseServices" ? "AeccDb" : "AcDb") + (t.Name.StartsWith("DB") ? t.Name.Substring(2) : t.Name), DxfName = DxfNameOf(t) };
         public static RXClass GetClass(Type t) => Of(t);
         public bool IsDerivedFrom(RXClass other) => other.Type.IsAssignableFrom(Type);
         static string DxfNameOf(Type t)
