@@ -9,6 +9,7 @@
 //                       handle, empty = Enter, ESC = cancel)
 //   set CONTROL VALUE   set a control of the dialog open at that moment (found by Name, or by Text)
 //   click CONTROL       click a button (by Name or Text) of the open dialog; also answers message boxes
+//   close               close the open dialog (its title bar's close button)
 //   cursor x,y[,z]      move the cursor there (raises Editor.PointMonitor)
 //   save FILE           write the drawing in the text format
 //   list                print the drawing
@@ -91,6 +92,7 @@ namespace AcadHost
                 case "set": case "click": // a timer of its own: the outer tick is not raised again while it runs
                     using (var timer = new Timer { Interval = 30 }) { timer.Tick += (s, e) => ServeDialog(); timer.Start(); DialogLine(verb.ToLowerInvariant(), arg); }
                     break;
+                case "close": var open = TopForm(); if (open == null) Error("no dialog open for: close"); else open.Close(); break;
                 case "cursor":
                     var tip = AcApp.DocumentManager.MdiActiveDocument.Editor.MoveCursor((Autodesk.AutoCAD.Geometry.Point3d)DrawingFile.Parse(arg, typeof(Autodesk.AutoCAD.Geometry.Point3d), null));
                     if (tip != "") output.WriteLine("Tooltip: " + tip); break;
@@ -140,6 +142,7 @@ namespace AcadHost
                     var l = lines.Peek().Trim();
                     if (l == "" || l.StartsWith("#")) { lines.Dequeue(); continue; }
                     if (l.StartsWith(">")) { Step(lines.Dequeue()); continue; }
+                    if (l == "close") { lines.Dequeue(); f.Close(); return; }
                     if (l.StartsWith("set ") || l.StartsWith("click ")) { lines.Dequeue(); Step(l); if (l.StartsWith("click ")) return; continue; }
                     break;
                 }
@@ -205,6 +208,8 @@ namespace AcadHost
             // Mono's file dialog: the file name is the one editable combo box (the file type and folder lists are not)
             var combo = Controls(f).OfType<ComboBox>().FirstOrDefault(k => k.GetType() == typeof(ComboBox) && k.DropDownStyle == ComboBoxStyle.DropDown);
             if (combo == null) return false;
+            // it starts in the Desktop folder and refuses every name while that folder is missing
+            Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory));
             combo.Text = PathOf(value); return true;
         }
 
