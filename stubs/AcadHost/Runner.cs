@@ -14,6 +14,8 @@
 //   cursor x,y[,z]      move the cursor there (raises Editor.PointMonitor)
 //   save FILE           write the drawing in the text format
 //   list                print the drawing
+//   wms [PORT]          start the web map server stand-in (WmsServer.cs) on 127.0.0.1 (a free port when none is
+//                       given), for a WebImgDat.xml that names http://127.0.0.1:PORT/wms
 // Paths are taken relative to the script's folder.
 using System;
 using System.Collections.Generic;
@@ -35,6 +37,7 @@ namespace AcadHost
         readonly Dictionary<Type, object> instances = new Dictionary<Type, object>();
         readonly Queue<string> lines = new Queue<string>();
         string folder = ".";
+        WmsServer wms;
         /// <summary>Errors met while running (a failed command, a control not found ...).</summary>
         public readonly List<string> Errors = new List<string>();
 
@@ -74,7 +77,7 @@ namespace AcadHost
             if (baseFolder != null) folder = baseFolder;
             foreach (var l in script) lines.Enqueue(l);
             while (lines.Count > 0) Step(lines.Dequeue());
-            CloseForms();
+            CloseForms(); wms?.Dispose(); wms = null;
         }
         string PathOf(string p) => Path.IsPathRooted(p) ? p : Path.Combine(folder, p);
 
@@ -99,6 +102,7 @@ namespace AcadHost
                     if (tip != "") output.WriteLine("Tooltip: " + tip); break;
                 case "save": DrawingFile.Save(AcApp.DocumentManager.MdiActiveDocument.Database, PathOf(arg)); output.WriteLine("Saved " + arg); break;
                 case "list": output.Write(DrawingFile.Text(AcApp.DocumentManager.MdiActiveDocument.Database)); break;
+                case "wms": wms?.Dispose(); wms = new WmsServer(arg == "" ? 0 : int.Parse(arg)); output.WriteLine("WMS stand-in at " + wms.Url); break;
                 default: Error("unknown script line: " + line); break;
             }
         }

@@ -1,7 +1,8 @@
 // Stand-in for a web map server (WMS) on 127.0.0.1, for the plug-in's WMS image import: GetCapabilities lists
 // three layers with their geographic bounds; GetMap draws the requested box as an image of the requested size
-// and format (a colour band per requested layer, the box written on it). It listens on a free port; Url is the
-// address to name in WebImgDat.xml. Requests keeps each query it was sent.
+// and format (a colour band per requested layer, the box written on it). It listens on the port given (or a free
+// one); Url is the address to name in WebImgDat.xml. Requests keeps each query it was sent. The runner's script
+// line "wms [PORT]" starts it for a run.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -19,10 +20,9 @@ namespace AcadHost
         public readonly List<string> Requests = new List<string>();
         static readonly string[] Layers = { "roads", "parcels", "water" };
 
-        public WmsServer()
+        public WmsServer(int port = 0)
         {
-            var probe = new TcpListener(IPAddress.Loopback, 0); probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port; probe.Stop();
+            if (port == 0) { var probe = new TcpListener(IPAddress.Loopback, 0); probe.Start(); port = ((IPEndPoint)probe.LocalEndpoint).Port; probe.Stop(); }
             listener.Prefixes.Add($"http://127.0.0.1:{port}/"); listener.Start();
             Url = $"http://127.0.0.1:{port}/wms";
             listener.BeginGetContext(Serve, null);
