@@ -104,9 +104,7 @@ namespace AcadHost
         {
             if (!commands.TryGetValue(name, out var m)) { Error("unknown command " + name); return; }
             output.WriteLine("Command: " + name);
-            var timer = new Timer { Interval = 30 };
-            timer.Tick += (s, e) => ServeDialog();
-            timer.Start();
+            var timer = Serving();
             try
             {
                 object target = null;
@@ -119,11 +117,13 @@ namespace AcadHost
             while (AcApp.PendingCommandCount > 0) RunCommand(AcApp.NextPendingCommand());
         }
 
+        /// <summary>A timer that serves dialogs; a click gets its own, as a timer does not tick again inside its own tick.</summary>
+        Timer Serving() { var t = new Timer { Interval = 30 }; t.Tick += (s, e) => ServeDialog(); t.Start(); return t; }
         static Form TopForm() => Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible);
         readonly HashSet<Form> serving = new HashSet<Form>(); Form shown;
         /// <summary>A form is ready once its Shown event was raised (Mono keeps that flag), so a form that pumps
         /// messages while it loads gets no script lines before its Load has run.</summary>
-        static bool Ready(Form f) => (f.GetType().GetField("shown_raised", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(f) as bool?) ?? true;
+        static bool Ready(Form f) => (typeof(Form).GetField("shown_raised", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(f) as bool?) ?? true;
         /// <summary>While a modal dialog is open, takes the script's dialog lines (set, click, >) and acts on it.
         /// A dialog opened by a click (a message box, a file dialog) is served by the next tick, inside that click.</summary>
         void ServeDialog()
@@ -138,7 +138,8 @@ namespace AcadHost
                     var l = lines.Peek().Trim();
                     if (l == "" || l.StartsWith("#")) { lines.Dequeue(); continue; }
                     if (l.StartsWith(">")) { Step(lines.Dequeue()); continue; }
-                    if (l.StartsWith("set ") || l.StartsWith("click ")) { lines.Dequeue(); Step(l); if (l.StartsWith("click ")) return; continue; }
+                    if (l.StartsWith("click ")) { lines.Dequeue(); using (Serving()) Step(l); return; }
+                    if (l.StartsWith("set ")) { lines.Dequeue(); Step(l); continue; }
                     break;
                 }
                 if (f.IsDisposed || !f.Visible) return;
@@ -179,7 +180,10 @@ namespace AcadHost
                     var rc = name.Substring(cell + 1).TrimEnd(']').Split(','); int r = int.Parse(rc[0]); var col = rc[1];
                     while (g.Rows.Count <= r + (g.AllowUserToAddRows ? 1 : 0)) g.Rows.Add();
                     var gc = int.TryParse(col, out var ci) ? g.Rows[r].Cells[ci] : g.Rows[r].Cells[col];
-                    g.CurrentCell = gc; gc.Value = value; g.EndEdit(); break;
+                    g.CurrentCell = gc;
+                    // a text cell is typed into, so the grid raises its edit events
+                    if (gc is DataGridViewTextBoxCell && g.BeginEdit(false) && g.EditingControl is TextBox tb) tb.Text = value; else gc.Value = value;
+                    g.EndEdit(); break;
                 case CheckBox k: k.Checked = bool.Parse(value); break;
                 case RadioButton rb: rb.Checked = bool.Parse(value); break;
                 case NumericUpDown n: n.Value = decimal.Parse(value, System.Globalization.CultureInfo.InvariantCulture); break;
@@ -203,6 +207,9 @@ namespace AcadHost
             // Mono's file dialog: the file name is the one editable combo box (the file type and folder lists are not)
             var combo = Controls(f).OfType<ComboBox>().FirstOrDefault(k => k.GetType() == typeof(ComboBox) && k.DropDownStyle == ComboBoxStyle.DropDown);
             if (combo == null) return false;
+            // the dialog's file view goes to the file's folder first (a save dialog checks its folder exists)
+            var view = Controls(f).FirstOrDefault(k => k.GetType().Name == "MWFFileView");
+            view?.GetType().GetMethod("ChangeDirectory", new[] { typeof(object), typeof(string) })?.Invoke(view, new object[] { null, Path.GetDirectoryName(PathOf(value)) });
             combo.Text = PathOf(value); return true;
         }
 

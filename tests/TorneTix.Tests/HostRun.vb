@@ -14,7 +14,13 @@ Public Class HostRun
 
     ''' <summary>Drawing: lines of the stand-in's drawing text format; Script: the runner's script lines after "open".</summary>
     Public Sub New(ByVal Drawing As String, ByVal ParamArray Script As String())
+        Me.New(New Dictionary(Of String, String), Drawing, Script)
+    End Sub
+
+    ''' <summary>Files: name and text of files written into the folder before the run.</summary>
+    Public Sub New(ByVal Files As Dictionary(Of String, String), ByVal Drawing As String, ByVal ParamArray Script As String())
         Directory.CreateDirectory(Dir)
+        For Each Fil In Files : File.WriteAllText(Path.Combine(Dir, Fil.Key), Fil.Value) : Next
         File.WriteAllText(Path.Combine(Dir, "test.dwg"), Drawing)
         Dim Writer As New StringWriter
         Dim Runner As New AcadHost.Runner(Writer)
