@@ -9,6 +9,8 @@
 //                       handle, empty = Enter, ESC = cancel)
 //   set CONTROL VALUE   set a control of the dialog open at that moment (found by Name, or by Text)
 //   click CONTROL       click a button (by Name or Text) of the open dialog; also answers message boxes
+//   show CONTROL        print the text of a control of the open dialog ("CONTROL: TEXT")
+//   key KEY             press a key (System.Windows.Forms.Keys name) on the open dialog
 //   cursor x,y[,z]      move the cursor there (raises Editor.PointMonitor)
 //   save FILE           write the drawing in the text format
 //   list                print the drawing
@@ -88,7 +90,7 @@ namespace AcadHost
                     var db = new Database(false, true); db.ReadDwgFile(PathOf(arg), FileShare.Read, true, ""); AcApp.DocumentManager.Add(db);
                     output.WriteLine("Opened " + arg); break;
                 case "command": RunCommand(arg); break;
-                case "set": case "click": DialogLine(verb.ToLowerInvariant(), arg); break;
+                case "set": case "click": case "show": case "key": DialogLine(verb.ToLowerInvariant(), arg); break;
                 case "cursor":
                     var tip = AcApp.DocumentManager.MdiActiveDocument.Editor.MoveCursor((Autodesk.AutoCAD.Geometry.Point3d)DrawingFile.Parse(arg, typeof(Autodesk.AutoCAD.Geometry.Point3d), null));
                     if (tip != "") output.WriteLine("Tooltip: " + tip); break;
@@ -138,8 +140,8 @@ namespace AcadHost
                     var l = lines.Peek().Trim();
                     if (l == "" || l.StartsWith("#")) { lines.Dequeue(); continue; }
                     if (l.StartsWith(">")) { Step(lines.Dequeue()); continue; }
-                    if (l.StartsWith("click ")) { lines.Dequeue(); using (Serving()) Step(l); return; }
-                    if (l.StartsWith("set ")) { lines.Dequeue(); Step(l); continue; }
+                    if (l.StartsWith("click ") || l.StartsWith("key ")) { lines.Dequeue(); using (Serving()) Step(l); return; }
+                    if (l.StartsWith("set ") || l.StartsWith("show ")) { lines.Dequeue(); Step(l); continue; }
                     break;
                 }
                 if (f.IsDisposed || !f.Visible) return;
@@ -157,6 +159,7 @@ namespace AcadHost
         {
             var f = TopForm();
             if (f == null) { Error("no dialog open for: " + verb + " " + arg); return; }
+            if (verb == "key") { typeof(Control).GetMethod("OnKeyDown", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(f, new object[] { new KeyEventArgs((Keys)Enum.Parse(typeof(Keys), arg)) }); return; }
             var name = verb == "set" ? arg.Split(' ')[0] : arg; var value = verb == "set" && arg.Length > name.Length ? arg.Substring(name.Length + 1) : "";
             int cell = name.IndexOf('[');
             var ctlName = cell < 0 ? name : name.Substring(0, cell);
@@ -169,9 +172,10 @@ namespace AcadHost
                 if (FileDialogLine(f, verb, name, value)) return;
                 Error("no control " + name + " in dialog '" + f.Text + "'"); return;
             }
+            if (verb == "show") { output.WriteLine(name + ": " + c.Text); return; }
             if (verb == "click")
             {
-                if (c is Button b) b.PerformClick(); else InvokeOn(c, "OnClick");
+                if (c is Button b && b.CanSelect) b.PerformClick(); else InvokeOn(c, "OnClick"); // a button on a hidden tab page too
                 return;
             }
             switch (c)

@@ -31,4 +31,34 @@ Public Class PointTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TraverseComputesCoordinatesAndClosureAndSaves()
+        ' Two known points, then three legs turning 90 degrees right; the last leg overshoots by 0.02.
+        Dim Raw As String = String.Join(vbLf, "AlreMex RawData 1.0", "5", "True¦¦¦¦¦¦¦¦1¦1000¦1000¦100¦¦¦¦START", "True¦¦¦¦¦¦¦¦2¦1000¦1100¦100¦¦¦¦",
+                                        "True¦¦¦90¦¦100¦¦¦3¦¦¦¦¦¦¦", "True¦¦¦90¦¦100¦¦¦4¦¦¦¦¦¦¦", "True¦¦¦90¦¦100.02¦¦¦5¦¦¦¦¦¦¦")
+        Using Run As New HostRun(New Dictionary(Of String, String) From {{"t.drd", Raw}}, "", "command PntAddTrv",
+                                 "click TbrOpn", "set FileName t.drd", "click Open", "set CloGrd[0,0] 1", "set CloGrd[1,0] 2", "set CloGrd[2,0] 3",
+                                 "set CloGrd[3,0] 4", "set CloGrd[4,0] 5", "set BegNum 1", "set EndNum 5", "set CmpNum 1", "click CloCal",
+                                 "show CloErr", "show CloRat", "click TbrSav", "set FileName out.drd", "click Save", "key Escape")
+            Assert.Empty(Run.Errors)
+            Assert.Contains("CloErr: 0.020000" & vbLf & "CloRat: 1/20,001", Run.Output.Replace(vbCrLf, vbLf))
+            Dim Saved As String() = File.ReadAllLines(Run.FilePath("out.drd"))
+            Assert.Equal("True¦¦¦90¦¦100¦¦¦4¦1100.0000¦1000.0000¦100.0000¦¦¦¦", Saved(5))
+            Assert.Equal("True¦¦¦90¦¦100.02¦¦¦5¦999.9800¦1000.0000¦100.0000¦¦¦¦", Saved(6))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BoreholeIsInsertedFromACoreProFileWithItsLayers()
+        Dim Hole As String = String.Join(vbLf, "NAME=BH1", "NORTH=500", "EAST=300", "COLLAR=50", "SP,Sand,1.5,loose", "CL,Clay,2")
+        Using Run As New HostRun(New Dictionary(Of String, String) From {{"bh1.hol", Hole}}, "", "command GeoBorImp",
+                                 "click HolAdd", "set FileName bh1.hol", "click Open", "click Accept")
+            Assert.Empty(Run.Errors)
+            Dim Dwg As String = Run.Drawing()
+            Assert.Contains("Layer=Boreholes Position=300,500,50 ", Dwg)
+            Assert.Contains("XData=[1001:C3DTOOLS_BOREHOLE;1000:NAME¦BH1;1000:COLLAR¦50]", Dwg)
+            Assert.Contains("1000:SP¦Sand¦1.5¦1.5¦48.5¦¦¦loose;1000:CL¦Clay¦2¦3.5¦46.5¦¦¦]", Dwg)
+        End Using
+    End Sub
+
 End Class
