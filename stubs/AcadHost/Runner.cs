@@ -114,7 +114,7 @@ namespace AcadHost
                 m.Invoke(target, null);
             }
             catch (TargetInvocationException e) { Error("command " + name + " failed: " + e.InnerException); }
-            finally { timer.Stop(); timer.Dispose(); }
+            finally { timer.Stop(); timer.Dispose(); foreach (var f in served) f.Dispose(); served.Clear(); }
             AcApp.DocumentManager.MdiActiveDocument?.EndCommand(name);
             while (AcApp.PendingCommandCount > 0) RunCommand(AcApp.NextPendingCommand());
         }
@@ -123,6 +123,9 @@ namespace AcadHost
         Timer Serving() { var t = new Timer { Interval = 30 }; t.Tick += (s, e) => ServeDialog(); t.Start(); return t; }
         static Form TopForm() => Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible);
         readonly HashSet<Form> serving = new HashSet<Form>(); Form shown;
+        /// <summary>The dialogs served during a command, disposed when it ends (left to the finalizer, Mono lays out a
+        /// dialog whose images are already gone).</summary>
+        readonly HashSet<Form> served = new HashSet<Form>();
         /// <summary>A form is ready once its Shown event was raised (Mono keeps that flag), so a form that pumps
         /// messages while it loads gets no script lines before its Load has run.</summary>
         static bool Ready(Form f) => (typeof(Form).GetField("shown_raised", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(f) as bool?) ?? true;
@@ -132,7 +135,7 @@ namespace AcadHost
         {
             var f = TopForm(); if (f == null || !f.Modal || serving.Contains(f) || !Ready(f)) return;
             if (f != shown) { shown = f; if (MessageText(f) is string msg) output.WriteLine("[" + f.Text + "] " + msg); }
-            serving.Add(f);
+            serving.Add(f); served.Add(f);
             try
             {
                 while (lines.Count > 0 && !f.IsDisposed && f.Visible)

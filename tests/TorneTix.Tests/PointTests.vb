@@ -26,7 +26,9 @@ Public Class PointTests
             Assert.Empty(Run.Errors)
             Dim Dwg As String = Run.Drawing()
             Assert.Contains("PointDescriptionKey 33 Owner=32 ApplyLayerId=True Code=TR* Format=""TREE $1"" IsErased=True", Dwg)
-            Assert.Contains("<Layer>TREES</Layer>", New StreamReader(IO.Compression.ZipFile.OpenRead(Run.FilePath("keys.dkz")).GetEntry("datafile.xml").Open).ReadToEnd)
+            Using Zip = IO.Compression.ZipFile.OpenRead(Run.FilePath("keys.dkz"))
+                Assert.Contains("<Layer>TREES</Layer>", New StreamReader(Zip.GetEntry("datafile.xml").Open).ReadToEnd)
+            End Using
             Assert.Matches("PointDescriptionKey \w+ Owner=\w+ Code=TR\* Format=\$\* LayerId=11", Dwg)
         End Using
     End Sub
@@ -58,6 +60,24 @@ Public Class PointTests
             Assert.Contains("Layer=Boreholes Position=300,500,50 ", Dwg)
             Assert.Contains("XData=[1001:C3DTOOLS_BOREHOLE;1000:NAME¦BH1;1000:COLLAR¦50]", Dwg)
             Assert.Contains("1000:SP¦Sand¦1.5¦1.5¦48.5¦¦¦loose;1000:CL¦Clay¦2¦3.5¦46.5¦¦¦]", Dwg)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RangeStringClosesARunBeforeANamedPoint()
+        Assert.Equal("1-3,A", TorneTix.Points.RangeString(New List(Of String) From {"A", "3", "1", "2"}))
+    End Sub
+
+    <Fact>
+    Public Sub PointsFillAnExistingClassifiedProperty()
+        Using Run As New HostRun("UDPClassification 40 Name=Soil Props=[Depth:Double]")
+            Dim Pnt As New TorneTix.SurveyPoint With {.Point = "5", .Northing = 1, .Easting = 2, .Elevation = 3, .IsValid = True,
+                .Extended = New Dictionary(Of String, String) From {{"Soil|Depth", "1.5"}}}
+            Using Trn = TorneTix.SupExtDatabase.ActDbs.TransactionManager.StartTransaction
+                TorneTix.Points.Add(New List(Of TorneTix.SurveyPoint) From {Pnt}, False)
+                Trn.Commit()
+            End Using
+            Assert.Contains("PointNumber=5 RawDescription="""" Udp=[""Soil|Depth=1.5""]", Run.Drawing())
         End Using
     End Sub
 
