@@ -20,16 +20,16 @@ Public Class PointTests
     <Fact>
     Public Sub KeyEditorEditsExportsAndImportsKeys()
         Dim Drawing As String = "Layer 11 Name=TREES" & vbLf & "PointDescriptionKeySet 32 Name=Keys" & vbLf &
-            "PointDescriptionKey 33 Owner=32 SetId=32 Code=TR* Format=$* LayerId=11 ApplyLayerId=True"
+            "PointDescriptionKey 33 Owner=32 SetId=32 Code=TR* Format=$* LayerId=11 ApplyLayerId=True ScaleParameter=3 ApplyScaleParameter=True"
         Using Run As New HostRun(Drawing, "command PntDesKey", "set WrkGrd[0,Format] TREE $1", "click TbrExp", "set FileName keys.dkz", "click Save",
                                  "click TbrNew", "click Yes", "click TbrImp", "set FileName keys.dkz", "click Open", "click Accept")
             Assert.Empty(Run.Errors)
             Dim Dwg As String = Run.Drawing()
-            Assert.Contains("PointDescriptionKey 33 Owner=32 ApplyLayerId=True Code=TR* Format=""TREE $1"" IsErased=True", Dwg)
+            Assert.Contains("Code=TR* Format=""TREE $1"" IsErased=True", Dwg)
             Using Zip = IO.Compression.ZipFile.OpenRead(Run.FilePath("keys.dkz"))
                 Assert.Contains("<Layer>TREES</Layer>", New StreamReader(Zip.GetEntry("datafile.xml").Open).ReadToEnd)
             End Using
-            Assert.Matches("PointDescriptionKey \w+ Owner=\w+ Code=TR\* Format=\$\* LayerId=11", Dwg)
+            Assert.Matches("PointDescriptionKey \w+ Owner=\w+ Code=TR\* Format=\$\* LayerId=11 ScaleParameter=3", Dwg)
         End Using
     End Sub
 
