@@ -10,7 +10,7 @@
 //   set CONTROL VALUE   set a control of the dialog open at that moment (found by Name, or by Text)
 //   click CONTROL       click a button (by Name or Text) of the open dialog; also answers message boxes
 //   show CONTROL        print the text of a control of the open dialog ("CONTROL: TEXT")
-//   key KEY             press a key (System.Windows.Forms.Keys name) on the open dialog
+//   close               close the open dialog (its title bar's close button)
 //   cursor x,y[,z]      move the cursor there (raises Editor.PointMonitor)
 //   save FILE           write the drawing in the text format
 //   list                print the drawing
@@ -90,7 +90,11 @@ namespace AcadHost
                     var db = new Database(false, true); db.ReadDwgFile(PathOf(arg), FileShare.Read, true, ""); AcApp.DocumentManager.Add(db);
                     output.WriteLine("Opened " + arg); break;
                 case "command": RunCommand(arg); break;
-                case "set": case "click": case "show": case "key": DialogLine(verb.ToLowerInvariant(), arg); break;
+                case "show": DialogLine("show", arg); break;
+                case "set": case "click": // a timer of its own: the outer tick is not raised again while it runs
+                    using (var timer = new Timer { Interval = 30 }) { timer.Tick += (s, e) => ServeDialog(); timer.Start(); DialogLine(verb.ToLowerInvariant(), arg); }
+                    break;
+                case "close": var open = TopForm(); if (open == null) Error("no dialog open for: close"); else open.Close(); break;
                 case "cursor":
                     var tip = AcApp.DocumentManager.MdiActiveDocument.Editor.MoveCursor((Autodesk.AutoCAD.Geometry.Point3d)DrawingFile.Parse(arg, typeof(Autodesk.AutoCAD.Geometry.Point3d), null));
                     if (tip != "") output.WriteLine("Tooltip: " + tip); break;
@@ -106,7 +110,9 @@ namespace AcadHost
         {
             if (!commands.TryGetValue(name, out var m)) { Error("unknown command " + name); return; }
             output.WriteLine("Command: " + name);
-            var timer = Serving();
+            var timer = new Timer { Interval = 30 };
+            timer.Tick += (s, e) => ServeDialog();
+            timer.Start();
             try
             {
                 object target = null;
@@ -119,8 +125,6 @@ namespace AcadHost
             while (AcApp.PendingCommandCount > 0) RunCommand(AcApp.NextPendingCommand());
         }
 
-        /// <summary>A timer that serves dialogs; a click gets its own, as a timer does not tick again inside its own tick.</summary>
-        Timer Serving() { var t = new Timer { Interval = 30 }; t.Tick += (s, e) => ServeDialog(); t.Start(); return t; }
         static Form TopForm() => Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible);
         readonly HashSet<Form> serving = new HashSet<Form>(); Form shown;
         /// <summary>The dialogs served during a command, disposed when it ends (left to the finalizer, Mono lays out a
@@ -143,8 +147,8 @@ namespace AcadHost
                     var l = lines.Peek().Trim();
                     if (l == "" || l.StartsWith("#")) { lines.Dequeue(); continue; }
                     if (l.StartsWith(">")) { Step(lines.Dequeue()); continue; }
-                    if (l.StartsWith("click ") || l.StartsWith("key ")) { lines.Dequeue(); using (Serving()) Step(l); return; }
-                    if (l.StartsWith("set ") || l.StartsWith("show ")) { lines.Dequeue(); Step(l); continue; }
+                    if (l == "close") { lines.Dequeue(); f.Close(); return; }
+                    if (l.StartsWith("set ") || l.StartsWith("show ") || l.StartsWith("click ")) { lines.Dequeue(); Step(l); if (l.StartsWith("click ")) return; continue; }
                     break;
                 }
                 if (f.IsDisposed || !f.Visible) return;
@@ -162,7 +166,6 @@ namespace AcadHost
         {
             var f = TopForm();
             if (f == null) { Error("no dialog open for: " + verb + " " + arg); return; }
-            if (verb == "key") { typeof(Control).GetMethod("OnKeyDown", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(f, new object[] { new KeyEventArgs((Keys)Enum.Parse(typeof(Keys), arg)) }); return; }
             var name = verb == "set" ? arg.Split(' ')[0] : arg; var value = verb == "set" && arg.Length > name.Length ? arg.Substring(name.Length + 1) : "";
             int cell = name.IndexOf('[');
             var ctlName = cell < 0 ? name : name.Substring(0, cell);
@@ -214,9 +217,8 @@ namespace AcadHost
             // Mono's file dialog: the file name is the one editable combo box (the file type and folder lists are not)
             var combo = Controls(f).OfType<ComboBox>().FirstOrDefault(k => k.GetType() == typeof(ComboBox) && k.DropDownStyle == ComboBoxStyle.DropDown);
             if (combo == null) return false;
-            // the dialog's file view goes to the file's folder first (a save dialog checks its folder exists)
-            var view = Controls(f).FirstOrDefault(k => k.GetType().Name == "MWFFileView");
-            view?.GetType().GetMethod("ChangeDirectory", new[] { typeof(object), typeof(string) })?.Invoke(view, new object[] { null, Path.GetDirectoryName(PathOf(value)) });
+            // it starts in the Desktop folder and refuses every name while that folder is missing
+            Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory));
             combo.Text = PathOf(value); return true;
         }
 

@@ -41,7 +41,7 @@ Public Class PointTests
         Using Run As New HostRun(New Dictionary(Of String, String) From {{"t.drd", Raw}}, "", "command PntAddTrv",
                                  "click TbrOpn", "set FileName t.drd", "click Open", "set CloGrd[0,0] 1", "set CloGrd[1,0] 2", "set CloGrd[2,0] 3",
                                  "set CloGrd[3,0] 4", "set CloGrd[4,0] 5", "set BegNum 1", "set EndNum 5", "set CmpNum 1", "click CloCal",
-                                 "show CloErr", "show CloRat", "click TbrSav", "set FileName out.drd", "click Save", "key Escape")
+                                 "show CloErr", "show CloRat", "click TbrSav", "set FileName out.drd", "click Save", "close")
             Assert.Empty(Run.Errors)
             Assert.Contains("CloErr: 0.020000" & vbLf & "CloRat: 1/20,001", Run.Output.Replace(vbCrLf, vbLf))
             Dim Saved As String() = File.ReadAllLines(Run.FilePath("out.drd"))
