@@ -10,6 +10,7 @@
 //   set CONTROL VALUE   set a control of the dialog open at that moment (found by Name, or by Text)
 //   click CONTROL       click a button (by Name or Text) of the open dialog; also answers message boxes;
 //                       click GRID[row,col] clicks a cell of a grid
+//   show CONTROL        print the text of a control of the open dialog ("CONTROL: TEXT")
 //   close               close the open dialog (its title bar's close button)
 //   cursor x,y[,z]      move the cursor there (raises Editor.PointMonitor)
 //   save FILE           write the drawing in the text format
@@ -93,6 +94,7 @@ namespace AcadHost
                     var db = new Database(false, true); db.ReadDwgFile(PathOf(arg), FileShare.Read, true, ""); AcApp.DocumentManager.Add(db);
                     output.WriteLine("Opened " + arg); break;
                 case "command": RunCommand(arg); break;
+                case "show": DialogLine("show", arg); break;
                 case "set": case "click": // a timer of its own: the outer tick is not raised again while it runs
                     using (var timer = new Timer { Interval = 30 }) { timer.Tick += (s, e) => ServeDialog(); timer.Start(); DialogLine(verb.ToLowerInvariant(), arg); }
                     break;
@@ -123,16 +125,19 @@ namespace AcadHost
                 m.Invoke(target, null);
             }
             catch (TargetInvocationException e) { Error("command " + name + " failed: " + e.InnerException); }
-            finally { timer.Stop(); timer.Dispose(); }
+            finally { timer.Stop(); timer.Dispose(); foreach (var f in served) f.Dispose(); served.Clear(); }
             AcApp.DocumentManager.MdiActiveDocument?.EndCommand(name);
             while (AcApp.PendingCommandCount > 0) RunCommand(AcApp.NextPendingCommand());
         }
 
         static Form TopForm() => Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible);
         readonly HashSet<Form> serving = new HashSet<Form>(); Form shown;
+        /// <summary>The dialogs served during a command, disposed when it ends (left to the finalizer, Mono lays out a
+        /// dialog whose images are already gone).</summary>
+        readonly HashSet<Form> served = new HashSet<Form>();
         /// <summary>A form is ready once its Shown event was raised (Mono keeps that flag) and its Shown handlers are done,
         /// so a form that pumps messages while it loads or is shown gets no script lines before those have run.</summary>
-        static bool Ready(Form f) => ((f.GetType().GetField("shown_raised", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(f) as bool?) ?? true) && !InShown();
+        static bool Ready(Form f) => ((typeof(Form).GetField("shown_raised", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(f) as bool?) ?? true) && !InShown();
         /// <summary>True while a form's Shown handlers run (and pump messages) with no dialog opened inside them.</summary>
         static bool InShown()
         {
@@ -146,7 +151,7 @@ namespace AcadHost
         {
             var f = TopForm(); if (f == null || !f.Modal || serving.Contains(f) || !Ready(f)) return;
             if (f != shown) { shown = f; if (MessageText(f) is string msg) output.WriteLine("[" + f.Text + "] " + msg); }
-            serving.Add(f);
+            serving.Add(f); served.Add(f);
             try
             {
                 while (lines.Count > 0 && !f.IsDisposed && f.Visible)
@@ -155,7 +160,7 @@ namespace AcadHost
                     if (l == "" || l.StartsWith("#")) { lines.Dequeue(); continue; }
                     if (l.StartsWith(">")) { Step(lines.Dequeue()); continue; }
                     if (l == "close") { lines.Dequeue(); f.Close(); return; }
-                    if (l.StartsWith("set ") || l.StartsWith("click ")) { lines.Dequeue(); Step(l); if (l.StartsWith("click ")) return; continue; }
+                    if (l.StartsWith("set ") || l.StartsWith("show ") || l.StartsWith("click ")) { lines.Dequeue(); Step(l); if (l.StartsWith("click ")) return; continue; }
                     break;
                 }
                 if (f.IsDisposed || !f.Visible) return;
@@ -186,15 +191,16 @@ namespace AcadHost
                 if (FileDialogLine(f, verb, name, value)) return;
                 Error("no control " + name + " in dialog '" + f.Text + "'"); return;
             }
+            if (verb == "show") { output.WriteLine(name + ": " + c.Text); return; }
             if (verb == "click")
             {
-                if (c is Button b) b.PerformClick();
+                if (c is Button b && b.CanSelect) b.PerformClick();
                 else if (c is DataGridView dg && cell > 0)
                 {   // click GRID[row,col]: a click on that cell
                     var at = name.Substring(cell + 1).TrimEnd(']').Split(','); int row = int.Parse(at[0]), col = int.TryParse(at[1], out var n) ? n : dg.Columns[at[1]].Index;
                     typeof(DataGridView).GetMethod("OnCellClick", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(dg, new object[] { new DataGridViewCellEventArgs(col, row) });
                 }
-                else InvokeOn(c, "OnClick");
+                else InvokeOn(c, "OnClick"); // a button on a hidden tab page too
                 return;
             }
             switch (c)
@@ -203,7 +209,10 @@ namespace AcadHost
                     var rc = name.Substring(cell + 1).TrimEnd(']').Split(','); int r = int.Parse(rc[0]); var col = rc[1];
                     while (g.Rows.Count <= r + (g.AllowUserToAddRows ? 1 : 0)) g.Rows.Add();
                     var gc = int.TryParse(col, out var ci) ? g.Rows[r].Cells[ci] : g.Rows[r].Cells[col];
-                    g.CurrentCell = gc; gc.Value = value; g.EndEdit(); break;
+                    g.CurrentCell = gc;
+                    // a text cell is typed into, so the grid raises its edit events
+                    if (gc is DataGridViewTextBoxCell && g.BeginEdit(false) && g.EditingControl is TextBox tb) tb.Text = value; else gc.Value = value;
+                    g.EndEdit(); break;
                 case CheckBox k: k.Checked = bool.Parse(value); break;
                 case RadioButton rb: rb.Checked = bool.Parse(value); break;
                 case NumericUpDown n: n.Value = decimal.Parse(value, System.Globalization.CultureInfo.InvariantCulture); break;
