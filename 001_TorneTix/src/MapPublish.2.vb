@@ -10,6 +10,11 @@ Imports Autodesk.AutoCAD.Geometry
 ''' </summary>
 Partial Class MapPublish
 
+    ''' <summary>The grid form of SendToBrowser (the name stands in two modules).</summary>
+    Private Shared Sub SendToBrowser(ByVal Grd As DataGridView)
+        SupExtDataGrid.SendToBrowser(Grd)
+    End Sub
+
     ''' <summary>Tile layers offered: name, tile address, highest zoom.</summary>
     Private Shared ReadOnly BakMap As New Dictionary(Of String, Tuple(Of String, Integer)) From {
         {"OpenStreetMap", Tuple.Create("https://tile.openstreetmap.org/{z}/{x}/{y}.png", 19)},

@@ -10,6 +10,10 @@ Partial Class ProStaElevData
         Return SupExtStrings.IsValid(StrVal)
     End Function
 
+    Private Shared Sub SendToBrowser(ByVal Grd As DataGridView)
+        SupExtDataGrid.SendToBrowser(Grd)
+    End Sub
+
     Private Shared Function ToDouble(ByVal StrVal As String) As Double
         Return SupExtStrings.ToDouble(StrVal)
     End Function
