@@ -30,7 +30,7 @@ Partial Public Class ParLegWriter
 
     '(***FORM CONTROL***)
     ''*STARTUP*
-    Private Sub MainForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub MainForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If DarkTheme(ActEdt) Then SetDark(Me)
         If Not System.Diagnostics.Debugger.IsAttached Then
             Text = "C3DTools " & Text 'Add Branding
@@ -121,7 +121,7 @@ Partial Public Class ParLegWriter
         IsInit = False
     End Sub
     ''*SELECTION*
-    Private Sub ParLst_SelectedIndexChanged(sender As Object, e As EventArgs)
+    Private Sub ParLst_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ParLst.SelectedIndexChanged
         ' Selection changes made in code set IsInit so they do not start a description for each
         ' item touched.
         If IsInit Then Exit Sub                                 'Do not process during form initializations
@@ -139,7 +139,7 @@ Partial Public Class ParLegWriter
             ProcessPair()
         End Using
     End Sub
-    Private Sub ParPrc_Click(sender As Object, e As EventArgs)
+    Private Sub ParPrc_Click(sender As Object, e As EventArgs) Handles ParPrc.Click
         'Jagged transaction Across events - Defect
         '+++++++++++++++++++++++++++++++++++++++++
         ParNam = "" 'This should prevent a set closure name on reset
@@ -194,7 +194,7 @@ skipitem:
         TbrRev.Enabled = False
         DoEvents()
     End Sub
-    Private Sub ParMul_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub ParMul_CheckedChanged(sender As Object, e As EventArgs) Handles ParMul.CheckedChanged
         ' Suppresses ParLst_SelectedIndexChanged while the selection is rebuilt below.
         IsInit = True
         ParLst.TopIndex = 0
@@ -219,7 +219,7 @@ skipitem:
     Private Sub RtfBox_KeyDown(sender As System.Object, e As System.Windows.Forms.KeyEventArgs) Handles RtfBox.KeyDown
         If e.Control And e.KeyCode = Keys.A Then RtfBox.SelectAll()
     End Sub
-    Private Sub SelGeo_Click(sender As Object, e As EventArgs)
+    Private Sub SelGeo_Click(sender As Object, e As EventArgs) Handles SelGeo.Click
         'Jagged transaction Across events - Defect
         '+++++++++++++++++++++++++++++++++++++++++
         ParNam = "" 'This should prevent a set closure name on reset
@@ -291,7 +291,7 @@ skipitem:
             End If
         FormShow(ActEdt, Me, False)
     End Sub
-    Private Sub SelPln_Click(sender As Object, e As EventArgs)
+    Private Sub SelPln_Click(sender As Object, e As EventArgs) Handles SelPln.Click
         'Jagged transaction Across events - Defect
         '+++++++++++++++++++++++++++++++++++++++++
         ParNam = "" 'This should prevent a set closure name on reset
@@ -331,7 +331,7 @@ skipitem:
             FormShow(ActEdt, Me, False)
         End If
     End Sub
-    Private Sub ShoHlp_Click(sender As Object, e As EventArgs)
+    Private Sub ShoHlp_Click(sender As Object, e As EventArgs) Handles ShoHlp.Click
         ShowHelp(ActEdt, ObjKey)
     End Sub
 End Class

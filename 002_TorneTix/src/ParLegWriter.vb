@@ -79,25 +79,25 @@ Partial Public Class ParLegWriter
         RtfBox.Clear()
     End Sub
 
-    Private Sub EdtPst_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub EdtPst_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles EdtPst.Click
         ' Menu items forward with Nothing arguments, so the toolbar handlers must not read sender
         ' or e.
         TbrPst_Click(Nothing, Nothing)
     End Sub
 
-    Private Sub EdtSel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub EdtSel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles EdtSel.Click
         TbrSel_Click(Nothing, Nothing)
     End Sub
 
-    Private Sub EdtCpy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub EdtCpy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles EdtCpy.Click
         TbrCpy_Click(Nothing, Nothing)
     End Sub
 
-    Private Sub EdtCut_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub EdtCut_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles EdtCut.Click
         TbrCut_Click(Nothing, Nothing)
     End Sub
 
-    Private Sub MainForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs)
+    Private Sub MainForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
         ' save the layout for the next run of the program
         SupExtRegistry.RegPutValue("C3DTools", ObjKey, "SplCon", Me.SplCon.Panel1.Width)
         SupExtRegistry.RegPutValue("C3DTools", ObjKey, "TolVal", Me.TolVal.Value)
@@ -113,7 +113,7 @@ Partial Public Class ParLegWriter
         End If
     End Sub
 
-    Private Sub MainForm_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+    Private Sub MainForm_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
         ' Need this MANUAL entry as DIALOG does not autoescape..
         If e.KeyCode = Keys.Escape Then Me.Close()
     End Sub
