@@ -94,31 +94,34 @@ Partial Public Class ParLegWriter
 
     ''' <summary>Shows the description (simple HTML: b, i, u, br, p) in the description editor.</summary>
     Private Sub SetEditorContent(ByVal HtmStr As String)
-        HtmlToRich(SetRtb:=RtfBox, HtmStr:=HtmStr)
-        RtfBox.Text = RtfBox.Text.TrimEnd
+        HtmlToRich(RtfBox, HtmStr)
     End Sub
 
     Private Shared Sub HtmlToRich(ByVal SetRtb As RichTextBox, ByVal HtmStr As String)
-        SetRtb.Clear()
-        Dim FntSty As FontStyle = FontStyle.Regular
+        Dim RtfStr As New System.Text.StringBuilder("{\rtf1\ansi{\fonttbl{\f0 " & SetRtb.Font.Name & ";}}\f0\fs" & CInt(SetRtb.Font.Size * 2) & " ")
         For Each PrtStr As String In Regex.Split(HtmStr.Replace(vbCrLf, vbLf), "(<[^>]*>)")
-            Dim AddStr As String = ""
             Select Case PrtStr.ToLower
-                Case "<b>" : FntSty = FntSty Or FontStyle.Bold
-                Case "</b>" : FntSty = FntSty And Not FontStyle.Bold
-                Case "<i>" : FntSty = FntSty Or FontStyle.Italic
-                Case "</i>" : FntSty = FntSty And Not FontStyle.Italic
-                Case "<u>" : FntSty = FntSty Or FontStyle.Underline
-                Case "</u>" : FntSty = FntSty And Not FontStyle.Underline
-                Case "<br>", "<br/>", "<br />" : AddStr = vbLf
-                Case "</p>" : AddStr = vbLf & vbLf
-                Case Else : If Not PrtStr.StartsWith("<") Then AddStr = Net.WebUtility.HtmlDecode(PrtStr)
+                Case "<b>" : RtfStr.Append("\b ")
+                Case "</b>" : RtfStr.Append("\b0 ")
+                Case "<i>" : RtfStr.Append("\i ")
+                Case "</i>" : RtfStr.Append("\i0 ")
+                Case "<u>" : RtfStr.Append("\ul ")
+                Case "</u>" : RtfStr.Append("\ulnone ")
+                Case "<br>", "<br/>", "<br />" : RtfStr.Append("\par ")
+                Case "</p>" : RtfStr.Append("\par\par ")
+                Case Else
+                    If PrtStr.StartsWith("<") Then Continue For
+                    For Each ChrVal As Char In Net.WebUtility.HtmlDecode(PrtStr)
+                        Select Case ChrVal
+                            Case "\"c, "{"c, "}"c : RtfStr.Append("\" & ChrVal)
+                            Case vbLf : RtfStr.Append("\par ")
+                            Case Is > ChrW(127) : RtfStr.Append("\u" & AscW(ChrVal) & "?")
+                            Case Else : RtfStr.Append(ChrVal)
+                        End Select
+                    Next
             End Select
-            If AddStr = "" Then Continue For
-            SetRtb.SelectionStart = SetRtb.TextLength
-            SetRtb.SelectionFont = New Font(SetRtb.Font, FntSty)
-            SetRtb.SelectedText = AddStr
         Next
+        SetRtb.Rtf = RtfStr.Append("}").ToString
     End Sub
 
     ''' <summary>The template in the settings editor as simple HTML (b, i, u).</summary>
@@ -286,8 +289,8 @@ Partial Public Class ParLegWriter
         Select Case AziVal
             Case Is <= 90.0 : Return VarDic("BrgNor") & SpecDmsAng(AziVal, PrcVal) & VarDic("BrgEas")
             Case Is <= 180.0 : Return VarDic("BrgSou") & SpecDmsAng(180.0 - AziVal, PrcVal) & VarDic("BrgEas")
-            Case Is <= 270.0 : Return VarDic("BrgSou") & SpecDmsAng(AziVal - 180.0, PrcVal) & VarDic("BrgWes")
-            Case Else : Return VarDic("BrgNor") & SpecDmsAng(360.0 - AziVal, PrcVal) & VarDic("BrgWes")
+            Case Is >= 270.0 : Return VarDic("BrgNor") & SpecDmsAng(360.0 - AziVal, PrcVal) & VarDic("BrgWes")
+            Case Else : Return VarDic("BrgSou") & SpecDmsAng(AziVal - 180.0, PrcVal) & VarDic("BrgWes")
         End Select
     End Function
 
@@ -307,7 +310,7 @@ Partial Public Class ParLegWriter
             If Not VarDic.ContainsKey(KeyNam) Then Continue For
             ' Choice lists are kept in VarDic as the index of the choice.
             Dim ChoLst As IList = Nothing
-            If PrpDsc.PropertyType Is GetType(String) AndAlso TypeOf VarDic(KeyNam) Is Integer Then ChoLst = PrpDsc.Converter.GetStandardValues()
+            If PrpDsc.PropertyType Is GetType(String) AndAlso TypeOf VarDic(KeyNam) Is Integer Then ChoLst = New ArrayList(PrpDsc.Converter.GetStandardValues())
             If ToDic Then
                 Dim PrpVal As Object = PrpDsc.GetValue(LegSet)
                 VarDic(KeyNam) = If(ChoLst Is Nothing, Convert.ChangeType(PrpVal, VarDic(KeyNam).GetType), Math.Max(0, ChoLst.IndexOf(PrpVal)))
@@ -332,7 +335,6 @@ Partial Public Class ParLegWriter
 
     Private Sub TplTyp_SelectedIndexChanged(sender As Object, e As EventArgs) Handles TplTyp.SelectedIndexChanged
         HtmlToRich(SetRtb, VarDic(TplTyp.Text))
-        SetRtb.Text = SetRtb.Text.TrimEnd
         KeyWds.Items.Clear()
         Select Case TplTyp.Text
             Case "Header", "Footer" : TemplateEndCom()
@@ -354,13 +356,13 @@ Partial Public Class ParLegWriter
 
     Private Sub SetExp_Click(sender As Object, e As EventArgs) Handles SetExp.Click
         Using SavDlg As New SaveFileDialog With {.Filter = "Settings (*.txt)|*.txt|All files (*.*)|*.*", .FileName = "LegWrtCfg.txt"}
-            If SavDlg.ShowDialog(Me) = DialogResult.OK Then VariablesExport(SavDlg.FileName)
+            If SavDlg.ShowDialog() = DialogResult.OK Then VariablesExport(SavDlg.FileName)
         End Using
     End Sub
 
     Private Sub SetImp_Click(sender As Object, e As EventArgs) Handles SetImp.Click
         Using OpnDlg As New OpenFileDialog With {.Filter = "Settings (*.txt)|*.txt|All files (*.*)|*.*"}
-            If OpnDlg.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
+            If OpnDlg.ShowDialog() <> DialogResult.OK Then Exit Sub
             VariablesImport(OpnDlg.FileName)
         End Using
         PrpFieldsSet()
@@ -436,7 +438,7 @@ Partial Public Class ParLegWriter
     ''' <summary>Saves the description as a rich text or plain text file.</summary>
     Private Sub RtfFil_Click(sender As Object, e As EventArgs) Handles RtfFil.Click
         Using SavDlg As New SaveFileDialog With {.Filter = "Rich Text (*.rtf)|*.rtf|Text (*.txt)|*.txt", .FileName = Path.ChangeExtension(DwgName(ActEdt), ".rtf")}
-            If SavDlg.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
+            If SavDlg.ShowDialog() <> DialogResult.OK Then Exit Sub
             If SavDlg.FileName.ToLower.EndsWith(".txt") Then
                 File.WriteAllText(SavDlg.FileName, RtfBox.Text.Replace(vbLf, vbCrLf))
             Else

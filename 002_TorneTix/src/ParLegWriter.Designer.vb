@@ -29,7 +29,7 @@ Partial Public Class ParLegWriter
         Me.TooTip = New System.Windows.Forms.ToolTip(Me.components)
         Me.SplCon = New System.Windows.Forms.SplitContainer With {.Name = "SplCon", .Dock = DockStyle.Fill, .SplitterDistance = 260}
         Me.LftLyo = New System.Windows.Forms.TableLayoutPanel With {.Name = "LftLyo", .Dock = DockStyle.Fill, .ColumnCount = 2}
-        Me.TopLyo = New System.Windows.Forms.TableLayoutPanel With {.Name = "TopLyo", .Dock = DockStyle.Fill, .ColumnCount = 3, .AutoSize = True}
+        Me.TopLyo = New System.Windows.Forms.TableLayoutPanel With {.Name = "TopLyo", .Dock = DockStyle.Top, .ColumnCount = 3, .AutoSize = True}
         Me.ActMod = New System.Windows.Forms.Button With {.Name = "ActMod", .Text = "Settings"}
         Me.ShoHlp = New System.Windows.Forms.Button With {.Name = "ShoHlp", .Text = "Help"}
         Me.CloBtn = New System.Windows.Forms.Button With {.Name = "CloBtn", .Text = "Close", .DialogResult = DialogResult.Cancel}
@@ -102,10 +102,9 @@ Partial Public Class ParLegWriter
         Me.SetUnd = New System.Windows.Forms.Button With {.Name = "SetUnd", .Text = "Undo"}
         Me.SuspendLayout()
         '
-        'Left side: mode, parcels, picks, alignment and closure
+        'Top: mode, help and close; left side: parcels, picks, alignment and closure
         '
         Me.TopLyo.Controls.AddRange({Me.ActMod, Me.ShoHlp, Me.CloBtn})
-        Me.LftLyo.Controls.Add(Me.TopLyo) : Me.LftLyo.SetColumnSpan(Me.TopLyo, 2)
         Me.LftLyo.Controls.AddRange({Me.ParLbl, Me.ParMul, Me.ParLst})
         Me.LftLyo.SetColumnSpan(Me.ParLst, 2)
         Me.LftLyo.Controls.Add(Me.ParPrc) : Me.LftLyo.SetColumnSpan(Me.ParPrc, 2)
@@ -148,6 +147,7 @@ Partial Public Class ParLegWriter
         Me.CancelButton = Me.CloBtn
         Me.ClientSize = New System.Drawing.Size(900, 600)
         Me.Controls.Add(Me.SplCon)
+        Me.Controls.Add(Me.TopLyo)
         Me.Name = "ParLegWriter"
         Me.Text = "Legal Description Writer"
         Me.ResumeLayout(False)

@@ -1,0 +1,53 @@
+''' <summary>S16 ParLegWriter (command ParLegWrt): a parcel's legal description, closure and RW5 traverse; settings files.</summary>
+Public Class LegalTests
+    ' Lot1: lines east 100 and north 50, a quarter arc (radius 50, turning left) to the north-west, lines west 50 and south 100.
+    Private Const Drawing As String =
+        "Site 30 Name=Lots" & vbLf &
+        "Parcel 31 Name=Lot1 SiteId=30 Verts=[1000,1000;1100,1000;1100,1050,0.414213562373095;1050,1100;1000,1100]"
+
+    <Fact>
+    Public Sub ParcelDescriptionHasBearingsCurveDataClosureAndTraverse()
+        Using Run As New HostRun(Drawing)
+            File.WriteAllText(Run.FilePath("legal.txt"), "*RawOpt*" & vbCrLf & "2" & vbCrLf & "*Footer*" & vbCrLf & "Misclosure [CloDis], precision [CloRat]." & vbCrLf)
+            Dim Runner As New AcadHost.Runner(New StringWriter)
+            Runner.Load(GetType(TorneTix.AppStart).Assembly)
+            Runner.Run({"command ParLegWrt", "click ActMod", "click SetImp", "set FileName legal.txt", "click Open", "click ActMod",
+                        "set ParLst Lot1", "click RtfFil", "set FileName desc.txt", "click Save", "click CloBtn"}, Run.Dir)
+            Assert.Empty(Runner.Errors)
+            Dim Text As String = File.ReadAllText(Run.FilePath("desc.txt"))
+            Assert.Contains("Beginning at a point having coordinates of N:1000.00, E:1000.00; " &
+                "thence with a bearing of N 90°00'00"" E a distance of 100.00 feet to a point; " &
+                "thence with a bearing of N 00°00'00"" E a distance of 50.00 feet to a point; " &
+                "thence in a northwesterly direction with a tangent curve turning to the left with a radius of 50.00 feet, having a chord bearing of N 45°00'00"" W " &
+                "and a chord distance of 70.71, having a central angle of 90°00'00"" and an arc length of 78.54 to a point; " &
+                "thence with a bearing of N 90°00'00"" W a distance of 50.00 feet to a point; " &
+                "thence with a bearing of S 00°00'00"" E a distance of 100.00 feet to the point of beginning.; " &
+                "containing 9463.50 square feet or 0.217 acres.", Text)
+            ' The chord call rounded to 70.71 leaves 0.000678 of the 370.71 run open.
+            Assert.Contains("Misclosure 0.000678, precision 1/546", Text)
+            Assert.Equal({"SP,PN1,N 1000.0000,E 1000.0000,EL0,--POB", "TR,OP1,FP2,BRN90.0000E,VA0,HD100.00,--Line Call",
+                          "TR,OP2,FP3,BRN0.0000E,VA0,HD50.00,--Line Call", "TR,OP3,FP4,BRN45.0000W,VA0,HD70.71,--Chord Call",
+                          "TR,OP4,FP5,BRN90.0000W,VA0,HD50.00,--Line Call", "TR,OP5,FP6,BRS0.0000E,VA0,HD100.00,--Line Call"},
+                         File.ReadAllLines(Run.FilePath("test.RW5")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SettingsExportedAndImportedComeBackTheSame()
+        Using Run As New HostRun(Drawing)
+            File.WriteAllText(Run.FilePath("mine.txt"), "*LinSeg*" & vbCrLf & "thence [Bearing], [Distance];" & vbCrLf & "*PrcDis*" & vbCrLf & "3" & vbCrLf)
+            Dim Runner As New AcadHost.Runner(New StringWriter)
+            Runner.Load(GetType(TorneTix.AppStart).Assembly)
+            Runner.Run({"command ParLegWrt", "click ActMod", "click SetExp", "set FileName first.txt", "click Save",
+                        "click SetImp", "set FileName mine.txt", "click Open", "click SetExp", "set FileName second.txt", "click Save",
+                        "click SetImp", "set FileName first.txt", "click Open", "click SetExp", "set FileName third.txt", "click Save", "click CloBtn"}, Run.Dir)
+            Assert.Empty(Runner.Errors)
+            Dim First As String() = File.ReadAllLines(Run.FilePath("first.txt"))
+            Dim Second As String() = File.ReadAllLines(Run.FilePath("second.txt"))
+            Assert.Equal(First, File.ReadAllLines(Run.FilePath("third.txt")))
+            Assert.Equal("thence [Bearing], [Distance];", Second(Array.IndexOf(Second, "*LinSeg*") + 1))
+            Assert.Equal("3", Second(Array.IndexOf(Second, "*PrcDis*") + 1))
+            Assert.Equal(First.Length, Second.Length)
+        End Using
+    End Sub
+End Class
