@@ -152,7 +152,7 @@ Partial Public Class ParLegWriter
             For Each EntOid As ObjectId In MdlSpc
                 Dim PntObj As CogoPoint = TryCast(LocTrx.GetObject(EntOid, OpenMode.ForRead), CogoPoint)
                 If PntObj Is Nothing Then Continue For
-                DesCol.Add(New PntDesRec With {.LocNor = PntObj.Northing, .LocEas = PntObj.Easting, .DesStr = PntObj.Description})
+                DesCol.Add(New PntDesRec With {.LocNor = PntObj.Northing, .LocEas = PntObj.Easting, .DesStr = If(VarDic("DesSrc") = 1, PntObj.FullDescription, PntObj.RawDescription)})
             Next
         End Using
     End Sub

@@ -6,6 +6,7 @@ Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
 
 Imports System.IO
+Imports GridSurface = TorneTix.Mass.GridSurface
 Imports System.Windows.Forms
 
 #End Region
@@ -73,7 +74,7 @@ Public Partial Module SurPostProc
         SupExtEditor.SetCommandHelp(SupExtEditor.ActEdt, "")
 
         Dim RegSct As String = "SurQueDbs"
-        Dim FilUnt As Integer = SupExtDatabase.ActDbs.Lunits
+        Dim FilUnt As Integer = SupExtDatabase.ActDbs.Insunits
 
 #End Region
 
@@ -191,7 +192,7 @@ Public Partial Module SurPostProc
 
                                                 ElseIf (NewTyp = "GRD") Then
 
-                                                    Dim GrdOut As Integer = GridSupport.GrdOutputOption(SavFilDlg.FileName)
+                                                    Dim GrdOut As Integer = GridSupport.GrdOutputOption(If(SavFilDlg.FilterIndex > 1, FilFilLst(SavFilDlg.FilterIndex - 2), SavFilDlg.FileName))
 
                                                     Dim VirSur As New GridSurface(SupExtDateTime.DateTimeKey(Nothing), BoxExt, CelSiz)
 

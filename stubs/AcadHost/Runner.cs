@@ -9,6 +9,8 @@
 //                       handle, empty = Enter, ESC = cancel)
 //   set CONTROL VALUE   set a control of the dialog open at that moment (found by Name, or by Text)
 //   click CONTROL       click a button (by Name or Text) of the open dialog; also answers message boxes
+//   show CONTROL        print the text of a control of the open dialog ("CONTROL: TEXT")
+//   close               close the open dialog (its title bar's close button)
 //   cursor x,y[,z]      move the cursor there (raises Editor.PointMonitor)
 //   save FILE           write the drawing in the text format
 //   list                print the drawing
@@ -88,7 +90,11 @@ namespace AcadHost
                     var db = new Database(false, true); db.ReadDwgFile(PathOf(arg), FileShare.Read, true, ""); AcApp.DocumentManager.Add(db);
                     output.WriteLine("Opened " + arg); break;
                 case "command": RunCommand(arg); break;
-                case "set": case "click": DialogLine(verb.ToLowerInvariant(), arg); break;
+                case "show": DialogLine("show", arg); break;
+                case "set": case "click": // a timer of its own: the outer tick is not raised again while it runs
+                    using (var timer = new Timer { Interval = 30 }) { timer.Tick += (s, e) => ServeDialog(); timer.Start(); DialogLine(verb.ToLowerInvariant(), arg); }
+                    break;
+                case "close": var open = TopForm(); if (open == null) Error("no dialog open for: close"); else open.Close(); break;
                 case "cursor":
                     var tip = AcApp.DocumentManager.MdiActiveDocument.Editor.MoveCursor((Autodesk.AutoCAD.Geometry.Point3d)DrawingFile.Parse(arg, typeof(Autodesk.AutoCAD.Geometry.Point3d), null));
                     if (tip != "") output.WriteLine("Tooltip: " + tip); break;
@@ -114,34 +120,42 @@ namespace AcadHost
                 m.Invoke(target, null);
             }
             catch (TargetInvocationException e) { Error("command " + name + " failed: " + e.InnerException); }
-            finally { timer.Stop(); timer.Dispose(); }
+            finally { timer.Stop(); timer.Dispose(); foreach (var f in served) f.Dispose(); served.Clear(); }
             AcApp.DocumentManager.MdiActiveDocument?.EndCommand(name);
             while (AcApp.PendingCommandCount > 0) RunCommand(AcApp.NextPendingCommand());
         }
 
         static Form TopForm() => Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible);
-        bool serving; Form shown;
-        /// <summary>While a modal dialog is open, takes the script's dialog lines (set, click, >) and acts on it.</summary>
+        readonly HashSet<Form> serving = new HashSet<Form>(); Form shown;
+        /// <summary>The dialogs served during a command, disposed when it ends (left to the finalizer, Mono lays out a
+        /// dialog whose images are already gone).</summary>
+        readonly HashSet<Form> served = new HashSet<Form>();
+        /// <summary>A form is ready once its Shown event was raised (Mono keeps that flag), so a form that pumps
+        /// messages while it loads gets no script lines before its Load has run.</summary>
+        static bool Ready(Form f) => (typeof(Form).GetField("shown_raised", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(f) as bool?) ?? true;
+        /// <summary>While a modal dialog is open, takes the script's dialog lines (set, click, >) and acts on it.
+        /// A dialog opened by a click (a message box, a file dialog) is served by the next tick, inside that click.</summary>
         void ServeDialog()
         {
-            if (serving) return;
-            var f = TopForm(); if (f == null || !f.Modal) return;
+            var f = TopForm(); if (f == null || !f.Modal || serving.Contains(f) || !Ready(f)) return;
             if (f != shown) { shown = f; if (MessageText(f) is string msg) output.WriteLine("[" + f.Text + "] " + msg); }
-            serving = true;
+            serving.Add(f); served.Add(f);
             try
             {
-                while (lines.Count > 0)
+                while (lines.Count > 0 && !f.IsDisposed && f.Visible)
                 {
                     var l = lines.Peek().Trim();
                     if (l == "" || l.StartsWith("#")) { lines.Dequeue(); continue; }
                     if (l.StartsWith(">")) { Step(lines.Dequeue()); continue; }
-                    if (l.StartsWith("set ") || l.StartsWith("click ")) { lines.Dequeue(); Step(l); if (l.StartsWith("click ")) return; continue; }
+                    if (l == "close") { lines.Dequeue(); f.Close(); return; }
+                    if (l.StartsWith("set ") || l.StartsWith("show ") || l.StartsWith("click ")) { lines.Dequeue(); Step(l); if (l.StartsWith("click ")) return; continue; }
                     break;
                 }
+                if (f.IsDisposed || !f.Visible) return;
                 Error("dialog '" + f.Text + "' left open by the script: cancelled");
                 f.DialogResult = DialogResult.Cancel; f.Close();
             }
-            finally { serving = false; }
+            finally { serving.Remove(f); }
         }
 
         static IEnumerable<Control> Controls(Control c) { foreach (Control k in c.Controls) { yield return k; foreach (var d in Controls(k)) yield return d; } }
@@ -160,12 +174,14 @@ namespace AcadHost
             {
                 var item = Controls(f).OfType<ToolStrip>().SelectMany(t => Items(t.Items)).FirstOrDefault(i => i.Name == name || Plain(i.Text) == Plain(name));
                 if (item != null && verb == "click") { item.PerformClick(); return; }
+                if (item is ToolStripComboBox tc && verb == "set") { tc.SelectedIndex = tc.FindStringExact(value); if (tc.SelectedIndex < 0) Error("no item " + value + " in " + name); return; }
                 if (FileDialogLine(f, verb, name, value)) return;
                 Error("no control " + name + " in dialog '" + f.Text + "'"); return;
             }
+            if (verb == "show") { output.WriteLine(name + ": " + c.Text); return; }
             if (verb == "click")
             {
-                if (c is Button b) b.PerformClick(); else InvokeOn(c, "OnClick");
+                if (c is Button b && b.CanSelect) b.PerformClick(); else InvokeOn(c, "OnClick"); // a button on a hidden tab page too
                 return;
             }
             switch (c)
@@ -174,7 +190,10 @@ namespace AcadHost
                     var rc = name.Substring(cell + 1).TrimEnd(']').Split(','); int r = int.Parse(rc[0]); var col = rc[1];
                     while (g.Rows.Count <= r + (g.AllowUserToAddRows ? 1 : 0)) g.Rows.Add();
                     var gc = int.TryParse(col, out var ci) ? g.Rows[r].Cells[ci] : g.Rows[r].Cells[col];
-                    g.CurrentCell = gc; gc.Value = value; g.EndEdit(); break;
+                    g.CurrentCell = gc;
+                    // a text cell is typed into, so the grid raises its edit events
+                    if (gc is DataGridViewTextBoxCell && g.BeginEdit(false) && g.EditingControl is TextBox tb) tb.Text = value; else gc.Value = value;
+                    g.EndEdit(); break;
                 case CheckBox k: k.Checked = bool.Parse(value); break;
                 case RadioButton rb: rb.Checked = bool.Parse(value); break;
                 case NumericUpDown n: n.Value = decimal.Parse(value, System.Globalization.CultureInfo.InvariantCulture); break;
@@ -198,6 +217,8 @@ namespace AcadHost
             // Mono's file dialog: the file name is the one editable combo box (the file type and folder lists are not)
             var combo = Controls(f).OfType<ComboBox>().FirstOrDefault(k => k.GetType() == typeof(ComboBox) && k.DropDownStyle == ComboBoxStyle.DropDown);
             if (combo == null) return false;
+            // it starts in the Desktop folder and refuses every name while that folder is missing
+            Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory));
             combo.Text = PathOf(value); return true;
         }
 
