@@ -240,7 +240,7 @@ Public Function Dd2DmsData(ByVal DecVal As Double, Optional ByVal NumDec As Inte
 
     SecInt = Fix(SecVal)
 
-    If SecVal - SecInt >= 0.5 Then SecInt = SecInt + 1
+    If NumDec = 0 AndAlso SecVal - SecInt >= 0.5 Then SecInt = SecInt + 1
 
     If NumDec = 0 Then
 
@@ -262,7 +262,7 @@ Public Function Dd2DmsData(ByVal DecVal As Double, Optional ByVal NumDec As Inte
 
     Else
 
-        If SecInt = 60 And MinInt < 60 Then
+        If Math.Round(SecVal, NumDec) >= 60 And MinInt < 60 Then
 
             MinInt = MinInt + 1
 
@@ -404,7 +404,7 @@ Public Function Dms2DD(ByVal DegMinSec As String) As Double
 
         ' A point within the first four characters separates the degrees. Otherwise a fixed
         ' DDMM layout is assumed.
-        If DegPos <= 3 Then
+        If DegPos <= 3 OrElse (TmpStr.StartsWith("-") AndAlso DegPos = 4) Then
 
             DegVal = TmpStr.Substring(0, DegPos)
 

@@ -370,7 +370,7 @@ Public Class GenCurve : Implements IDisposable
 
         If PtsSol Then
 
-            Dim AliStp = Radius * 2 * ArcCosine((Radius - DesMio) / Radius)
+            Dim AliStp = Rad2Deg(2 * ArcCosine((Radius - DesMio) / Radius))
 
             ' EndAzi is unwrapped so the loop runs in the arc's direction. The field keeps the
             ' changed value, which can lie outside 0 to 360 after the call.

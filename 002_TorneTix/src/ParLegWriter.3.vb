@@ -49,14 +49,15 @@ Partial Public Class ParLegWriter
 			EndPnt = PrcPln.GetPoint3dAt(ClsNum - 1)
 			PrvBlg = PrcPln.GetBulgeAt(ClsNum - 1)
 			If PrvBlg <> 0 Then
-				CurEnd = PrcPln.GetPoint3dAt(ClsNum - 2)
-				NxtEnd = PrcPln.GetPoint3dAt(ClsNum - 1)
+				CurEnd = PrcPln.GetPoint3dAt(ClsNum - 1)
+				NxtEnd = PrcPln.GetPoint3dAt(0)
 				' Bulge-to-center factor (1/b - b)/2. For b = 1 (semicircle) it is 0, so the
 				' center falls on the chord midpoint.
 				BlgFac = (1 / PrvBlg - PrvBlg) * 0.5
 				CirCntX = (CurEnd.X + NxtEnd.X - (NxtEnd.Y - CurEnd.Y) * BlgFac) / 2
 				CirCntY = (CurEnd.Y + NxtEnd.Y + (NxtEnd.X - CurEnd.X) * BlgFac) / 2
 				PrvCen = New Point3d(CirCntX, CirCntY, 0)
+				TanBeg = PrvBlg
 				TanFnd = True
 			End If
 			' A closed outline gets one extra call, from the last vertex back to vertex 0. For
@@ -85,7 +86,7 @@ Partial Public Class ParLegWriter
 			If StationOffset(AliObj, BegPnt.Y, BegPnt.X, StaNum, OffNum) Then
 				' A tolerance of 0 turns the offset check off. Otherwise an offset above the
 				' tolerance drops the alignment text.
-				Dim GooOut As Boolean = CType(IIf(Convert.ToDouble(TolVal.Value) > 0.0 AndAlso OffNum > Convert.ToDouble(TolVal.Value), False, True), Boolean)
+				Dim GooOut As Boolean = CType(IIf(Convert.ToDouble(TolVal.Value) > 0.0 AndAlso Math.Abs(OffNum) > Convert.ToDouble(TolVal.Value), False, True), Boolean)
 				If GooOut Then
 					' For list entries containing "|", only the text after "| " (two characters
 					' past the bar) is used as the name.
@@ -217,11 +218,10 @@ Partial Public Class ParLegWriter
 						MidTan = False
 
 						If TanFnd Then
-							' When the previous call was an arc, any angle at the shared point
-							' near a multiple of 90 degrees between the two centers counts as
-							' tangent.
+							' When the previous call was an arc, the two centers and the shared
+							' point in line (0 or 180 degrees) count as tangent.
 							TanCen = Math.Abs(AngleInt(CurEnd, PrvCen, PrcCrv.CenPnt))
-							For MidAng As Double = 0.0 To 360.0 Step 90.0
+							For MidAng As Double = 0.0 To 360.0 Step 180.0
 								If FuzzEqual(TanCen, MidAng, Msk) Then MidTan = True
 							Next
 						Else
@@ -328,6 +328,7 @@ Partial Public Class ParLegWriter
 					If InStr(AllStr, "[PntDesc]") > 0 Then
 						AllStr = AllStr.Replace("[PntDesc]", CStr(VarDic("EndStr")))
 						AllStr = AllStr.Replace("to a", "to")
+						If CStr(VarDic("EndStr")).EndsWith(".") AndAlso AllStr.EndsWith(";") Then AllStr = AllStr.TrimEnd(";"c)
 					Else
 						If AllStr.EndsWith(";") Then
 							' A trailing ";" is dropped before EndStr is appended. "to" is added
@@ -362,7 +363,7 @@ Partial Public Class ParLegWriter
 					Dim PntOff As Double
 					Dim AliObj As ObjectId = GetObjectId(AliLst.Text)
 					If StationOffset(AliObj, PntPos.Y, PntPos.X, PntSta, PntOff) Then
-						Dim GooOut As Boolean = CType(IIf(Convert.ToDouble(TolVal.Value) > 0.0 AndAlso PntOff > Convert.ToDouble(TolVal.Value), False, True), Boolean)
+						Dim GooOut As Boolean = CType(IIf(Convert.ToDouble(TolVal.Value) > 0.0 AndAlso Math.Abs(PntOff) > Convert.ToDouble(TolVal.Value), False, True), Boolean)
 						If GooOut Then
 							AllStr = AllStr.Replace("[AliName]", CType(IIf(AliLst.Text.Contains("|"), AliLst.Text.Substring(AliLst.Text.IndexOf("|") + 2), AliLst.Text), String))
 							AllStr = AllStr.Replace("[AliSide]", CType(IIf(PntOff < 0, "left", "right"), String))

@@ -21,13 +21,13 @@ Public Class LegalTests
                 "thence in a northwesterly direction with a tangent curve turning to the left with a radius of 50.00 feet, having a chord bearing of N 45°00'00"" W " &
                 "and a chord distance of 70.71, having a central angle of 90°00'00"" and an arc length of 78.54 to a point; " &
                 "thence with a bearing of N 90°00'00"" W a distance of 50.00 feet to a point; " &
-                "thence with a bearing of S 00°00'00"" E a distance of 100.00 feet to the point of beginning.; " &
+                "thence with a bearing of S 00°00'00"" E a distance of 100.00 feet to the point of beginning. " &
                 "containing 9463.50 square feet or 0.217 acres.", Text)
             ' The chord call rounded to 70.71 leaves 0.000678 of the 370.71 run open.
             Assert.Contains("Misclosure 0.000678, precision 1/546", Text)
             Assert.Equal({"SP,PN1,N 1000.0000,E 1000.0000,EL0,--POB", "TR,OP1,FP2,BRN90.0000E,VA0,HD100.00,--Line Call",
-                          "TR,OP2,FP3,BRN0.0000E,VA0,HD50.00,--Line Call", "TR,OP3,FP4,BRN45.0000W,VA0,HD70.71,--Chord Call",
-                          "TR,OP4,FP5,BRN90.0000W,VA0,HD50.00,--Line Call", "TR,OP5,FP6,BRS0.0000E,VA0,HD100.00,--Line Call"},
+                          "TR,OP2,FP3,BRN00.0000E,VA0,HD50.00,--Line Call", "TR,OP3,FP4,BRN45.0000W,VA0,HD70.71,--Chord Call",
+                          "TR,OP4,FP5,BRN90.0000W,VA0,HD50.00,--Line Call", "TR,OP5,FP6,BRS00.0000E,VA0,HD100.00,--Line Call"},
                          File.ReadAllLines(Run.FilePath("test.RW5")))
         End Using
     End Sub
