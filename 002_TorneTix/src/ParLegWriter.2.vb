@@ -148,6 +148,9 @@ Partial Public Class ParLegWriter
         Dim aryPgs As String = ""
         ClosureFill(Nothing)
         PrcClo = False
+        ' The parcels' traverses are added one after another to a fresh RW5 file or clipboard.
+        If VarDic("RawOpt") = 1 Then My.Computer.Clipboard.Clear()
+        If VarDic("RawOpt") = 2 Then IO.File.Delete(IO.Path.ChangeExtension(DwgFull(ActEdt), ".RW5"))
         Using TX = ActDbs.TransactionManager.StartTransaction
             'Parse all pages
             ProgressInit(ActEdt, "Processing:", ParLst.Items.Count)

@@ -394,11 +394,12 @@ Partial Public Class ParLegWriter
 			Select Case VarDic("RawOpt")
 				Case 1
 					TotClo &= vbNewLine
-					My.Computer.Clipboard.SetText(TotClo)
+					' A batch (PrcClo off) keeps every parcel's traverse, one after another.
+					My.Computer.Clipboard.SetText(If(PrcClo, "", My.Computer.Clipboard.GetText) & TotClo)
 				Case 2
 					' The RW5 file is written beside the drawing, under the drawing's name.
 					Dim RawFil As String = Path.ChangeExtension(DwgFull(ActEdt), ".RW5")
-					Using RawWri As New StreamWriter(RawFil, False, System.Text.Encoding.Default)
+					Using RawWri As New StreamWriter(RawFil, Not PrcClo, System.Text.Encoding.Default)
 						RawWri.WriteLine(TotClo)
 						RawWri.Close()
 					End Using
