@@ -8,12 +8,15 @@
 //   > ANSWER            queue the answer to the next prompt (keyword, text, number, point x,y[,z], entities by
 //                       handle, empty = Enter, ESC = cancel)
 //   set CONTROL VALUE   set a control of the dialog open at that moment (found by Name, or by Text)
-//   click CONTROL       click a button (by Name or Text) of the open dialog; also answers message boxes
+//   click CONTROL       click a button (by Name or Text) of the open dialog; also answers message boxes;
+//                       click GRID[row,col] clicks a cell of a grid
 //   show CONTROL        print the text of a control of the open dialog ("CONTROL: TEXT")
 //   close               close the open dialog (its title bar's close button)
 //   cursor x,y[,z]      move the cursor there (raises Editor.PointMonitor)
 //   save FILE           write the drawing in the text format
 //   list                print the drawing
+//   wms [PORT]          start the web map server stand-in (WmsServer.cs) on 127.0.0.1 (a free port when none is
+//                       given), for a WebImgDat.xml that names http://127.0.0.1:PORT/wms
 // Paths are taken relative to the script's folder.
 using System;
 using System.Collections.Generic;
@@ -35,6 +38,7 @@ namespace AcadHost
         readonly Dictionary<Type, object> instances = new Dictionary<Type, object>();
         readonly Queue<string> lines = new Queue<string>();
         string folder = ".";
+        WmsServer wms;
         /// <summary>Errors met while running (a failed command, a control not found ...).</summary>
         public readonly List<string> Errors = new List<string>();
 
@@ -61,7 +65,7 @@ namespace AcadHost
                 app.Initialize(); output.WriteLine("Initialized " + t.FullName);
             }
             const BindingFlags all = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Static | BindingFlags.Instance | BindingFlags.DeclaredOnly;
-            foreach (var t in types)
+            foreach (var t in types.Concat(typeof(AcApp).Assembly.GetTypes())) // the host's own commands too (OPTIONS)
                 foreach (var m in t.GetMethods(all))
                     foreach (CommandMethodAttribute a in m.GetCustomAttributes(typeof(CommandMethodAttribute), false))
                         commands[a.GlobalName] = m;
@@ -74,7 +78,7 @@ namespace AcadHost
             if (baseFolder != null) folder = baseFolder;
             foreach (var l in script) lines.Enqueue(l);
             while (lines.Count > 0) Step(lines.Dequeue());
-            CloseForms();
+            CloseForms(); wms?.Dispose(); wms = null;
         }
         string PathOf(string p) => Path.IsPathRooted(p) ? p : Path.Combine(folder, p);
 
@@ -100,6 +104,7 @@ namespace AcadHost
                     if (tip != "") output.WriteLine("Tooltip: " + tip); break;
                 case "save": DrawingFile.Save(AcApp.DocumentManager.MdiActiveDocument.Database, PathOf(arg)); output.WriteLine("Saved " + arg); break;
                 case "list": output.Write(DrawingFile.Text(AcApp.DocumentManager.MdiActiveDocument.Database)); break;
+                case "wms": wms?.Dispose(); wms = new WmsServer(arg == "" ? 0 : int.Parse(arg)); output.WriteLine("WMS stand-in at " + wms.Url); break;
                 default: Error("unknown script line: " + line); break;
             }
         }
@@ -130,9 +135,16 @@ namespace AcadHost
         /// <summary>The dialogs served during a command, disposed when it ends (left to the finalizer, Mono lays out a
         /// dialog whose images are already gone).</summary>
         readonly HashSet<Form> served = new HashSet<Form>();
-        /// <summary>A form is ready once its Shown event was raised (Mono keeps that flag), so a form that pumps
-        /// messages while it loads gets no script lines before its Load has run.</summary>
-        static bool Ready(Form f) => (typeof(Form).GetField("shown_raised", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(f) as bool?) ?? true;
+        /// <summary>A form is ready once its Shown event was raised (Mono keeps that flag) and its Shown handlers are done,
+        /// so a form that pumps messages while it loads or is shown gets no script lines before those have run.</summary>
+        static bool Ready(Form f) => ((typeof(Form).GetField("shown_raised", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(f) as bool?) ?? true) && !InShown();
+        /// <summary>True while a form's Shown handlers run (and pump messages) with no dialog opened inside them.</summary>
+        static bool InShown()
+        {
+            var frames = new System.Diagnostics.StackTrace().GetFrames() ?? new System.Diagnostics.StackFrame[0];
+            int i = Array.FindIndex(frames, x => x.GetMethod()?.Name == "OnShown" && typeof(Form).IsAssignableFrom(x.GetMethod().DeclaringType));
+            return i >= 0 && !frames.Take(i).Any(x => x.GetMethod()?.Name == "RunLoop");
+        }
         /// <summary>While a modal dialog is open, takes the script's dialog lines (set, click, >) and acts on it.
         /// A dialog opened by a click (a message box, a file dialog) is served by the next tick, inside that click.</summary>
         void ServeDialog()
@@ -174,6 +186,7 @@ namespace AcadHost
             {
                 var item = Controls(f).OfType<ToolStrip>().SelectMany(t => Items(t.Items)).FirstOrDefault(i => i.Name == name || Plain(i.Text) == Plain(name));
                 if (item != null && verb == "click") { item.PerformClick(); return; }
+                if (item is ToolStripTextBox tt && verb == "set") { tt.Text = value; return; }
                 if (item is ToolStripComboBox tc && verb == "set") { tc.SelectedIndex = tc.FindStringExact(value); if (tc.SelectedIndex < 0) Error("no item " + value + " in " + name); return; }
                 if (FileDialogLine(f, verb, name, value)) return;
                 Error("no control " + name + " in dialog '" + f.Text + "'"); return;
@@ -181,7 +194,13 @@ namespace AcadHost
             if (verb == "show") { output.WriteLine(name + ": " + c.Text); return; }
             if (verb == "click")
             {
-                if (c is Button b && b.CanSelect) b.PerformClick(); else InvokeOn(c, "OnClick"); // a button on a hidden tab page too
+                if (c is Button b && b.CanSelect) b.PerformClick();
+                else if (c is DataGridView dg && cell > 0)
+                {   // click GRID[row,col]: a click on that cell
+                    var at = name.Substring(cell + 1).TrimEnd(']').Split(','); int row = int.Parse(at[0]), col = int.TryParse(at[1], out var n) ? n : dg.Columns[at[1]].Index;
+                    typeof(DataGridView).GetMethod("OnCellClick", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(dg, new object[] { new DataGridViewCellEventArgs(col, row) });
+                }
+                else InvokeOn(c, "OnClick"); // a button on a hidden tab page too
                 return;
             }
             switch (c)
