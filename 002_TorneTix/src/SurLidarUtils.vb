@@ -6,6 +6,7 @@ Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.Civil.ApplicationServices
 Imports Autodesk.Civil.DatabaseServices
+Imports TinSurface = TorneTix.Mass.TinSurface
 
 Public Module SurLidarUtils
     ''' <summary>
@@ -1359,7 +1360,7 @@ Public Module SurLidarUtils
                                                                        lasLid.header.version_minor & " Format"
                         ' The date line is printed only when the header carries a year.
                         If lasLid.header.file_creation_year > 0 Then
-                            sTxt = sTxt & vbNewLine & "DATE: " & New Date(lasLid.header.file_creation_year, 1, 1).AddDays(lasLid.header.file_creation_day)
+                            sTxt = sTxt & vbNewLine & "DATE: " & New Date(lasLid.header.file_creation_year, 1, 1).AddDays(lasLid.header.file_creation_day - 1)
                         End If
                         If SupExtStrings.IsValid(sPrjCge) Then sTxt = sTxt & vbNewLine & "PROJ: " & sPrjCge
                         Dim sW As String = Format(pnt3dMax.X - pnt3dMin.X, "0.00")
