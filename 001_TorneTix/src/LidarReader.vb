@@ -78,7 +78,14 @@ Public Class LidarReader
       '
       ' Get the intensity value
       '
-      _PntInt = CShort(Math.Min(CInt(_LazObj.point.intensity), Short.MaxValue))
+      If _LazObj.point.intensity > 1024 Then
+        ' Intensities above 1024 are divided by 1024 and rounded by CShort, so the largest
+        ' 16-bit value, 65535, becomes 64 and the result always fits Int16. Values up to 1024
+        ' pass through unchanged.
+        _PntInt = CShort(_LazObj.point.intensity / 1024)
+      Else
+        _PntInt = CShort(_LazObj.point.intensity)
+      End If
       '
       ' Get the RGB color value and test the value for being scaled to greater
       ' than one byte values (0-255).
@@ -140,7 +147,7 @@ Public Class LidarReader
       '
       ' Get the intensity value
       '
-      PntInf.I = CShort(Math.Min(CInt(_LazObj.point.intensity), Short.MaxValue))
+      PntInf.I = CShort(_LazObj.point.intensity)
       '
       ' Get the RGB color value and test the value for being scaled to greater
       ' than one byte values (0-255).
@@ -309,9 +316,9 @@ Public Class LidarReader
     '
     If _LazObj.header.file_creation_year > 0 Then
       ' A creation year of zero means the header carries no date, and Flight then keeps the
-      ' DateTime default. Otherwise it is that day of the year (1 = January 1).
+      ' DateTime default. Otherwise the day count is added to January 1 of that year.
       _FltDat = New DateTime(_LazObj.header.file_creation_year, 1, 1)
-      _FltDat = _FltDat.AddDays(_LazObj.header.file_creation_day - 1)
+      _FltDat = _FltDat.AddDays(_LazObj.header.file_creation_day)
     End If
     '
     ' Set the number of point records available within the file.  This is required
@@ -470,13 +477,13 @@ Public Class LidarWriter
       ' is x,y,z,c; with intensity it is x,y,z,i,c, so intensity comes before classification.
       ' Colour adds R,G,B at the end. Any value not set since the previous AddPoint is written
       ' again unchanged.
-      _TarStr.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1},{2},{3}",
+      _TarStr.WriteLine(String.Format("{0},{1},{2},{3}",
                                       _PntEas,
                                       _PntNor,
                                       _PntElv,
                                       _PntCla))
     ElseIf Not _HasInt AndAlso _HasCol Then
-      _TarStr.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1},{2},{3},{4},{5},{6}",
+      _TarStr.WriteLine(String.Format("{0},{1},{2},{3},{4},{5},{6}",
                                       _PntEas,
                                       _PntNor,
                                       _PntElv,
@@ -485,14 +492,14 @@ Public Class LidarWriter
                                       _PntCol.G,
                                       _PntCol.B))
     ElseIf _HasInt AndAlso Not _HasCol Then
-      _TarStr.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1},{2},{3},{4}",
+      _TarStr.WriteLine(String.Format("{0},{1},{2},{3},{4}",
                                       _PntEas,
                                       _PntNor,
                                       _PntElv,
                                       _PntInt,
                                       _PntCla))
     ElseIf _HasInt AndAlso _HasCol Then
-      _TarStr.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1},{2},{3},{4},{5},{6},{7}",
+      _TarStr.WriteLine(String.Format("{0},{1},{2},{3},{4},{5},{6},{7}",
                                       _PntEas,
                                       _PntNor,
                                       _PntElv,

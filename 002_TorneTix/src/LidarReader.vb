@@ -170,7 +170,7 @@ Public Class LidarReader
 		_FilVer = New System.Version(CInt(_LazObj.header.version_major), CInt(_LazObj.header.version_minor))
 		'
 		'
-		If _LazObj.header.file_creation_year > 0 Then _FltDat = (New Date(CInt(_LazObj.header.file_creation_year), 1, 1)).AddDays(_LazObj.header.file_creation_day)
+		If _LazObj.header.file_creation_year > 0 Then _FltDat = (New Date(CInt(_LazObj.header.file_creation_year), 1, 1)).AddDays(_LazObj.header.file_creation_day - 1)
 		_PntCnt = _LazObj.header.number_of_point_records
 		'
 		'

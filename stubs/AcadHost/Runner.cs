@@ -210,7 +210,7 @@ namespace AcadHost
             if (combo == null) return false;
             // it starts in the Desktop folder and refuses every name while that folder is missing
             Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory));
-            combo.Text = PathOf(value); return true;
+            combo.Text = value.StartsWith("\"") ? value : PathOf(value); return true; // "A" "B": several files
         }
 
         void CloseForms()

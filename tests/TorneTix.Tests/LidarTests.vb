@@ -1,0 +1,234 @@
+
+''' <summary>LAS files for the lidar tests, written and read through the LASzip stand-in.</summary>
+Public Class LasCloud
+    Implements IDisposable
+
+    Public Structure LasPoint
+        Public X, Y, Z As Double
+        Public C As Byte
+        Public I, R, G, B As UShort
+    End Structure
+
+    ''' <summary>The folder of the files; the runner works in its own.</summary>
+    Public ReadOnly Dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "TorneTix-las-" & Guid.NewGuid.ToString("N"))).FullName
+
+    ''' <summary>
+    ''' 6 x 6 points 10 apart from (X0, Y0), z = 100 + column; columns 0-2 class 2 (ground, 16-bit RGB 200,100,50),
+    ''' columns 3-5 class 6 (8-bit RGB 10,20,30); intensity 2048.
+    ''' </summary>
+    Public Shared Function Grid(ByVal X0 As Double, ByVal Y0 As Double) As List(Of LasPoint)
+        Dim Pnts As New List(Of LasPoint)
+        For Col As Integer = 0 To 5
+            For Row As Integer = 0 To 5
+                Dim Gnd As Boolean = Col < 3
+                Pnts.Add(New LasPoint With {.X = X0 + Col * 10, .Y = Y0 + Row * 10, .Z = 100 + Col, .C = If(Gnd, 2, 6), .I = 2048,
+                                            .R = If(Gnd, 51200, 10), .G = If(Gnd, 25600, 20), .B = If(Gnd, 12800, 30)})
+            Next
+        Next
+        Return Pnts
+    End Function
+
+    Public Function FilePath(ByVal Name As String) As String
+        Return Path.Combine(Dir, Name)
+    End Function
+
+    ''' <summary>Writes a LAS 1.2 file, point format 3 (GPS time and RGB).</summary>
+    Public Function Write(ByVal Name As String, ByVal Pnts As List(Of LasPoint)) As String
+        Dim Las As New Global.LASzip.Net.laszip
+        Las.header.point_data_format = 3
+        Las.header.x_offset = Math.Floor(Pnts(0).X) : Las.header.y_offset = Math.Floor(Pnts(0).Y)
+        Assert.Equal(0, Las.open_writer(FilePath(Name), False))
+        For Each Pnt As LasPoint In Pnts
+            Las.set_coordinates({Pnt.X, Pnt.Y, Pnt.Z})
+            Las.point.classification = Pnt.C : Las.point.intensity = Pnt.I
+            Las.point.rgb = {Pnt.R, Pnt.G, Pnt.B, 0}
+            Las.write_point()
+        Next
+        Las.close_writer()
+        Return FilePath(Name)
+    End Function
+
+    Public Shared Function Read(ByVal FilNam As String) As List(Of LasPoint)
+        Dim Las As New Global.LASzip.Net.laszip, IsCmp As Boolean
+        Assert.Equal(0, Las.open_reader(FilNam, IsCmp))
+        Dim Pnts As New List(Of LasPoint), Crd(2) As Double
+        For Ind As Integer = 1 To CInt(Las.header.number_of_point_records)
+            Las.read_point() : Las.get_coordinates(Crd)
+            Pnts.Add(New LasPoint With {.X = Crd(0), .Y = Crd(1), .Z = Crd(2), .C = Las.point.classification, .I = Las.point.intensity,
+                                        .R = Las.point.rgb(0), .G = Las.point.rgb(1), .B = Las.point.rgb(2)})
+        Next
+        Las.close_reader()
+        Return Pnts
+    End Function
+
+    ''' <summary>The point of the list nearest to (X, Y) within 0.01, else Nothing.</summary>
+    Public Shared Function At(ByVal Pnts As List(Of LasPoint), ByVal X As Double, ByVal Y As Double) As LasPoint?
+        For Each Pnt As LasPoint In Pnts
+            If Math.Abs(Pnt.X - X) < 0.01 AndAlso Math.Abs(Pnt.Y - Y) < 0.01 Then Return Pnt
+        Next
+        Return Nothing
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Dir, True)
+    End Sub
+End Class
+
+''' <summary>C29 SurLidRot, C30 SurLidScl, C28 SurLidPrj: copies of one LAS file moved point by point.</summary>
+Public Class LidarTransformTests
+    Implements IDisposable
+    Private ReadOnly Las As New LasCloud
+    Private ReadOnly Src As String = Las.Write("site.las", LasCloud.Grid(500000, 4500000))
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Las.Dispose()
+    End Sub
+
+    Private Function Out(ByVal Name As String, ParamArray Script As String()) As List(Of LasCloud.LasPoint)
+        Using Run As New HostRun("Var INSUNITS=6", Script)
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+            Assert.True(File.Exists(Las.FilePath(Name)), Run.Output)
+            Return LasCloud.Read(Las.FilePath(Name))
+        End Using
+    End Function
+
+    ''' <summary>Class, 8-bit colour and intensity of every output point match the input point at the same index.</summary>
+    Private Sub AssertKept(ByVal Pnts As List(Of LasCloud.LasPoint))
+        Dim Inp = LasCloud.Grid(0, 0)
+        Assert.Equal(36, Pnts.Count)
+        For Ind As Integer = 0 To 35
+            Assert.Equal(Inp(Ind).C, Pnts(Ind).C)
+            Assert.Equal(2048, CInt(Pnts(Ind).I))
+            Assert.Equal(If(Inp(Ind).C = 2, {200, 100, 50}, {10, 20, 30}), {CInt(Pnts(Ind).R), CInt(Pnts(Ind).G), CInt(Pnts(Ind).B)})
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub RotateTurnsClockwiseAboutTheBasePointKeepingElevations()
+        Dim Pnts = Out("site (Rotated).laz", "command SurLidRot", "set FileName " & Src, "click Open", "> 500000,4500000,0", "> 90")
+        AssertKept(Pnts)
+        ' column 3 row 1 (x +30, y +10, z 103) turns a quarter clockwise to (x +10, y -30)
+        Assert.Equal(103, Pnts(19).Z, 3)
+        Assert.Equal(500010, Pnts(19).X, 2)
+        Assert.Equal(4499970, Pnts(19).Y, 2)
+    End Sub
+
+    <Fact>
+    Public Sub ScaleKeepsTheBasePointAndScalesOnlyTheDimensionAsked()
+        Dim AllPnts = Out("site (Scaled).laz", "command SurLidScl", "set FileName " & Src, "click Open", "> 500010,4500010,100", "> 2", "> All")
+        AssertKept(AllPnts)
+        Assert.Equal(500050, AllPnts(19).X, 2)
+        Assert.Equal(4500010, AllPnts(19).Y, 2)
+        Assert.Equal(106, AllPnts(19).Z, 3)
+        Dim ZPnts = Out("site (Scaled).laz", "command SurLidScl", "set FileName " & Src, "click Open", "> 500010,4500010,100", "> 2", "> Z")
+        Assert.Equal(500030, ZPnts(19).X, 2)
+        Assert.Equal(4500010, ZPnts(19).Y, 2)
+        Assert.Equal(106, ZPnts(19).Z, 3)
+    End Sub
+
+    <Fact>
+    Public Sub ProjectToWritesTheTargetSystemCopy()
+        Dim Pnts = Out("site (LL84).laz", "command SurLidPrj", "set FileName " & Src, "click Open", "> UTM84-18N", "> LL84")
+        AssertKept(Pnts)
+        ' x 500000 lies on the zone's central meridian, 75 W
+        Assert.Equal(-75, Pnts(0).X, 2)
+        Assert.InRange(Pnts(0).Y, 40.6, 40.7)
+    End Sub
+End Class
+
+''' <summary>C21 SurLidCom, C23 SurLidCrp, C31 SurLidSpl, C22 SurLidCnv: files made from the points of others.</summary>
+Public Class LidarFileTests
+    Implements IDisposable
+    Private ReadOnly Las As New LasCloud
+    Private ReadOnly Src As String = Las.Write("site.las", LasCloud.Grid(0, 0))
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Las.Dispose()
+    End Sub
+
+    Private Shared Sub Ran(ByVal Drawing As String, ParamArray Script As String())
+        Using Run As New HostRun(Drawing, Script)
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CombineJoinsThePointsOfEveryFile()
+        Dim Two As String = Las.Write("east.las", LasCloud.Grid(100, 0))
+        Ran("Var INSUNITS=6", "command SurLidCom", "set FileName """ & Src & """ """ & Two & """", "click Open", "set FileName " & Las.FilePath("all.laz"), "click Save")
+        Dim Pnts = LasCloud.Read(Las.FilePath("all.laz"))
+        Assert.Equal(72, Pnts.Count)
+        Assert.Equal(CByte(6), LasCloud.At(Pnts, 150, 50).Value.C)
+        Assert.Equal(CUShort(200), LasCloud.At(Pnts, 0, 0).Value.R)
+        Assert.Equal(CUShort(2048), LasCloud.At(Pnts, 120, 10).Value.I)
+    End Sub
+
+    <Fact>
+    Public Sub CropKeepsThePointsInsideThePickedOutline()
+        Ran("Var INSUNITS=6" & vbLf & "Polyline 30 Closed=True Verts=[5,5;25,5;25,45;5,45]", "command SurLidCrp", "set FileName " & Src, "click Open", "> 30")
+        Dim Pnts = LasCloud.Read(Las.FilePath("site (Cropped).laz"))
+        Assert.Equal(8, Pnts.Count)
+        Assert.True(Pnts.All(Function(P) P.X > 5 AndAlso P.X < 25 AndAlso P.Y > 5 AndAlso P.Y < 45))
+        Assert.Equal(102, LasCloud.At(Pnts, 20, 40).Value.Z, 3)
+    End Sub
+
+    <Fact>
+    Public Sub SplitWritesOneFilePerTileWithItsPoints()
+        Ran("Var INSUNITS=6", "command SurLidSpl", "set FileName " & Src, "click Open", "> 30", "> 30")
+        Dim Tiles = Directory.GetFiles(Las.Dir, "site R*.laz").Select(Function(F) LasCloud.Read(F)).ToList
+        Assert.Equal(4, Tiles.Count)
+        Assert.Equal(36, Tiles.Sum(Function(T) T.Count))
+        ' rows count from the top; the points on the far edges (x or y 50) fall in the last tiles
+        Dim TopRight = LasCloud.Read(Las.FilePath("site R001 C002.laz"))
+        Assert.Equal(9, TopRight.Count)
+        Assert.True(TopRight.All(Function(P) P.X >= 30 AndAlso P.Y >= 30))
+        Assert.Equal(CByte(6), LasCloud.At(TopRight, 50, 50).Value.C)
+    End Sub
+
+    <Fact>
+    Public Sub ConvertWritesLasAndGridFilesAsLidar()
+        File.WriteAllLines(Las.FilePath("dem.asc"), {"ncols 3", "nrows 2", "xllcorner 0", "yllcorner 0", "cellsize 10", "NODATA_value -9999", "1 2 3", "4 5 6"})
+        Ran("Var INSUNITS=6", "command SurLidCnv", "set FileName """ & Src & """ """ & Las.FilePath("dem.asc") & """", "click Open", "> 1")
+        Dim Pnts = LasCloud.Read(Las.FilePath("site.laz"))
+        Assert.Equal(36, Pnts.Count)
+        Assert.Equal(CUShort(51200), LasCloud.At(Pnts, 0, 0).Value.R)
+        Dim Grd = LasCloud.Read(Las.FilePath("dem.laz"))
+        Assert.Equal(6, Grd.Count)
+        Assert.True(Grd.All(Function(P) P.C = 2))
+        Assert.Equal(6, Grd.Max(Function(P) P.Z), 3)
+    End Sub
+End Class
+
+''' <summary>C27 SurLidPlt, C25 SurLidTil, C26 SurLidLst, C18 SurLidPad, C24 SurLidDwg: lidar files and drawing objects.</summary>
+Public Class LidarDrawingTests
+    Implements IDisposable
+    Private ReadOnly Las As New LasCloud
+    Private ReadOnly Src As String = Las.Write("site.las", LasCloud.Grid(0, 0))
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Las.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub PlotDrawsTheClassPointsOfTheWindowInTheirColour()
+        Using Run As New HostRun("Var INSUNITS=6", "command SurLidPlt", "click Yes", "set FileName " & Src, "click Open", "> 2", "> 5,5", "> 45,45")
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+            Dim Pts = Run.Drawing().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Where(Function(L) L.StartsWith("DBPoint ")).ToList
+            Assert.Equal(8, Pts.Count)
+            Assert.True(Pts.All(Function(L) L.Contains("Color=RGB:200,100,50")), Pts.First)
+            Assert.Contains(Pts, Function(L) L.Contains("Position=20,40,102"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TilesOutlineEachFileWithItsLabel()
+        Using Run As New HostRun("Var INSUNITS=6", "command SurLidTil", "set FileName " & Src, "click Open", "> Yes")
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+            Dim Text As String = Run.Drawing()
+            Assert.Matches("Polyline \w+ .*Verts=\[0,0;50,0;50,50;0,50\]", Text)
+            Assert.Matches("Thickness=-5", Text)
+            Assert.Contains("18 Ground (2)", Text)
+            Assert.Contains("(36) Colored Points", Text)
+        End Using
+    End Sub
+End Class
