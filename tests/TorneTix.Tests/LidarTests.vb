@@ -231,4 +231,70 @@ Public Class LidarDrawingTests
             Assert.Contains("(36) Colored Points", Text)
         End Using
     End Sub
+    <Fact>
+    Public Sub PadsOutlineTheGapsInTheGroundPoints()
+        ' ground every 5 over 0..30 with a gap from 5 to 25 in x and y, where roof points (class 6) lie
+        Dim Pnts As New List(Of LasCloud.LasPoint)
+        For X As Integer = 0 To 30 Step 5
+            For Y As Integer = 0 To 30 Step 5
+                Dim Gap As Boolean = X > 5 AndAlso X < 25 AndAlso Y > 5 AndAlso Y < 25
+                Pnts.Add(New LasCloud.LasPoint With {.X = X, .Y = Y, .Z = If(Gap, 110, 100), .C = If(Gap, 6, 2)})
+            Next
+        Next
+        Dim Pad As String = Las.Write("pad.las", Pnts)
+        Using Run As New HostRun("Var INSUNITS=6", "command SurLidPad", "set FileName " & Pad, "click Open", "> 8", "> 100")
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+            Dim Plines = Run.Drawing().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Where(Function(L) L.StartsWith("Polyline ")).ToList
+            Assert.Equal(1, Plines.Count)
+            Dim Verts = Text.RegularExpressions.Regex.Match(Plines(0), "Verts=\[([^\]]*)\]").Groups(1).Value.Split(";"c).Select(Function(V) V.Split(","c).Select(Function(N) Double.Parse(N, Globalization.CultureInfo.InvariantCulture)).ToArray).ToList
+            Assert.Equal({5.0, 25.0, 5.0, 25.0}, {Verts.Min(Function(V) V(0)), Verts.Max(Function(V) V(0)), Verts.Min(Function(V) V(1)), Verts.Max(Function(V) V(1))})
+            Assert.InRange(Math.Abs(Enumerable.Range(0, Verts.Count).Sum(Function(I) Verts(I)(0) * Verts((I + 1) Mod Verts.Count)(1) - Verts((I + 1) Mod Verts.Count)(0) * Verts(I)(1))) / 2, 300, 400)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReportListsEveryFileWithItsCounts()
+        Dim Two As String = Las.Write("east.las", LasCloud.Grid(100, 0).Where(Function(P) P.C = 6).ToList)
+        Using Run As New HostRun("Var INSUNITS=6", "command SurLidLst", "set FileName """ & Src & """ """ & Two & """", "click Open", "> Yes")
+            Dim Htm As String = File.ReadAllText(Las.FilePath("LidarReport.htm"))
+            Assert.Contains("site", Htm)
+            Assert.Contains("east", Htm)
+            ' the totals row: points, class counts of both files
+            Assert.Contains("&nbsp;54&nbsp;", Htm)
+            Assert.Contains("18&nbsp;Ground&nbsp;(2)<br>36&nbsp;Buildings&nbsp;(6)", Htm)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DrawingMakeWritesTheObjectPointsAsGround()
+        Dim Drawing As String = "Var INSUNITS=6" & vbLf & "Point 20 Position=10,20,30" & vbLf & "Point 21 Position=10,20,30" & vbLf &
+                                "Point 22 Position=15,25,35" & vbLf & "Point 23 Position=40,40,0"
+        Using Run As New HostRun(Drawing, "command SurLidDwg", "set FileName " & Las.FilePath("dwg.laz"), "click Save", "> Objects", "> 20,21,22,23")
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+        End Using
+        Dim Pnts = LasCloud.Read(Las.FilePath("dwg.laz"))
+        Assert.Equal(2, Pnts.Count)
+        Assert.True(Pnts.All(Function(P) P.C = 2))
+        Assert.Equal(35, LasCloud.At(Pnts, 15, 25).Value.Z, 3)
+    End Sub
+    <Fact>
+    Public Sub ColorByImageTakesThePixelUnderEachPoint()
+        ' a 2 x 1 pixel image over x 0..20, y 0..10: red on the left, blue on the right
+        Using Bmp As New Drawing.Bitmap(2, 1)
+            Bmp.SetPixel(0, 0, Drawing.Color.FromArgb(255, 0, 0)) : Bmp.SetPixel(1, 0, Drawing.Color.FromArgb(0, 0, 255))
+            Bmp.Save(Las.FilePath("img.png"), Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Dim Dwg As String = "Var INSUNITS=6" & vbLf & "RasterImageDef 20 SourceFileName=""" & Las.FilePath("img.png") & """" & vbLf &
+                                "RasterImage 21 ImageDefId=20 Orientation=0,-5,0,20,0,0,0,10,0"
+        Using Run As New HostRun(Dwg, "command SurLidClr", "set FileName " & Src, "click Open", "> 21")
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+        End Using
+        Dim Pnts = LasCloud.Read(Las.FilePath("site (Colored).laz"))
+        Assert.Equal(36, Pnts.Count)
+        Assert.Equal({255, 0, 0}, {CInt(LasCloud.At(Pnts, 0, 0).Value.R), CInt(LasCloud.At(Pnts, 0, 0).Value.G), CInt(LasCloud.At(Pnts, 0, 0).Value.B)})
+        Assert.Equal({0, 0, 255}, {CInt(LasCloud.At(Pnts, 10, 0).Value.R), CInt(LasCloud.At(Pnts, 10, 0).Value.G), CInt(LasCloud.At(Pnts, 10, 0).Value.B)})
+        ' outside the image the point keeps its colour
+        Assert.Equal(CUShort(10), LasCloud.At(Pnts, 30, 0).Value.R)
+        Assert.Equal(CByte(6), LasCloud.At(Pnts, 30, 0).Value.C)
+    End Sub
 End Class
