@@ -1107,11 +1107,10 @@ Public Module SurLidarUtils
                                         ' of 10 gives 11 columns.
                                         Dim iCntX As Int32 = CInt((dblMaxX - dblMinX) / oRes3.Value + 1)
                                         Dim iCntY As Int32 = CInt((dblMaxY - dblMinY) / oRes3.Value + 1)
-                                        ' The step is recomputed from the count, so with the
-                                        ' example above it is 100 / 11, about 9.09, rather
-                                        ' than exactly the interval.
-                                        Dim dblStpY As Double = (dblMaxY - dblMinY) / iCntY
-                                        Dim dblStpX As Double = (dblMaxX - dblMinX) / iCntX
+                                        ' The step is recomputed from the count so that the
+                                        ' last column and row lie on the far edges.
+                                        Dim dblStpY As Double = (dblMaxY - dblMinY) / (iCntY - 1)
+                                        Dim dblStpX As Double = (dblMaxX - dblMinX) / (iCntX - 1)
                                         Dim dblY As Double = dblMinY
                                         For iY As Integer = 0 To iCntY - 1
                                             Dim dblX As Double = dblMinX

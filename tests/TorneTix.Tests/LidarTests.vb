@@ -199,7 +199,7 @@ Public Class LidarFileTests
     End Sub
 End Class
 
-''' <summary>C27 SurLidPlt, C25 SurLidTil, C26 SurLidLst, C18 SurLidPad, C24 SurLidDwg: lidar files and drawing objects.</summary>
+''' <summary>C27 SurLidPlt, C25 SurLidTil, C26 SurLidLst, C18 SurLidPad, C24 SurLidDwg, C20 SurLidClr: lidar files and drawing objects.</summary>
 Public Class LidarDrawingTests
     Implements IDisposable
     Private ReadOnly Las As New LasCloud
@@ -277,6 +277,18 @@ Public Class LidarDrawingTests
         Assert.True(Pnts.All(Function(P) P.C = 2))
         Assert.Equal(35, LasCloud.At(Pnts, 15, 25).Value.Z, 3)
     End Sub
+    <Fact>
+    Public Sub DrawingMakeSamplesTheSurfaceAtTheIntervalToItsFarEdges()
+        Dim Dwg As String = "Var INSUNITS=6" & vbLf & "TinSurface 31 Name=EG Pts=[0,0,100;20,0,102;20,10,102;0,10,100]"
+        Using Run As New HostRun(Dwg, "command SurLidDwg", "set FileName " & Las.FilePath("eg.laz"), "click Save", "> Tinsurface", "> 31", "> 10")
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+        End Using
+        Dim Pnts = LasCloud.Read(Las.FilePath("eg.laz"))
+        Assert.Equal(6, Pnts.Count)
+        Assert.Equal(101, LasCloud.At(Pnts, 10, 0).Value.Z, 3)
+        Assert.Equal(102, LasCloud.At(Pnts, 20, 10).Value.Z, 3)
+    End Sub
+
     <Fact>
     Public Sub ColorByImageTakesThePixelUnderEachPoint()
         ' a 2 x 1 pixel image over x 0..20, y 0..10: red on the left, blue on the right
