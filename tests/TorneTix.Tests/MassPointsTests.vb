@@ -7,7 +7,7 @@ Public Class MassPointsTests
     Private ReadOnly Src As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "TorneTix-src-" & Guid.NewGuid.ToString("N"))).FullName
 
     ''' <summary>A 5 x 5 cloud (x, y 0..40 step 10, z = 100 + x/10 + y/20) and a point below the elevation filter.</summary>
-    Private Function FormRun(ByVal ParamArray Output As String()) As HostRun
+    Private Function Xyz() As String
         Dim Lines As New List(Of String)
         For X As Integer = 0 To 40 Step 10
             For Y As Integer = 0 To 40 Step 10
@@ -16,9 +16,29 @@ Public Class MassPointsTests
         Next
         Lines.Add("20 20.5 5")
         File.WriteAllLines(Path.Combine(Src, "pts.xyz"), Lines)
+        Return Path.Combine(Src, "pts.xyz")
+    End Function
+
+    ''' <summary>The form reads the source file, keeps elevations 50..200 and makes the output.</summary>
+    Private Function FormRun(ByVal Source As String, ByVal ParamArray Output As String()) As HostRun
         Directory.SetCurrentDirectory(Src)
-        Return New HostRun(Drawing, {"command SurMasPts", "click TbrOpn", "set FileName " & Path.Combine(Src, "pts.xyz"), "click Open",
-                                     "set ElvApp True", "set ElvMin 50", "set ElvMax 200"}.Concat(Output).Concat({"click PrcTog", "close"}).ToArray)
+        Return New HostRun(Drawing, {"command SurMasPts", "click TbrNew", "click TbrOpn", "set FileName " & Source, "click Open",
+                                     "set ElvApp True", "set ElvMin 50", "set ElvMax 200", "set BndApp False"}.Concat(Output).Concat({"click PrcTog", "close"}).ToArray)
+    End Function
+
+    ''' <summary>The .mpz of the cloud that the form's MPZ output makes through TinPostProc.exe.</summary>
+    Private Function Mpz() As String
+        Dim MpzFil As String = Path.Combine(Src, "site.mpz")
+        Using Run As HostRun = FormRun(Xyz(), "set OutPst True", "click PstSel", "set FileName " & MpzFil, "click Save")
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+            Dim Waited As Integer = 0
+            While Not File.Exists(MpzFil) AndAlso Waited < 60000
+                Threading.Thread.Sleep(200) : Waited += 200
+            End While
+            Threading.Thread.Sleep(1000)
+            Assert.True(File.Exists(MpzFil), "TinPostProc.exe wrote no .mpz: " & Run.Output)
+        End Using
+        Return MpzFil
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -28,33 +48,83 @@ Public Class MassPointsTests
 
     <Fact>
     Public Sub MpzDatabaseOfTheFormIsReadBackIntoATinOfThePickedWindow()
-        Dim MpzFil As String = Path.Combine(Src, "site.mpz")
-        Using Run As HostRun = FormRun("set BndApp False", "set OutPst True", "click PstSel", "set FileName " & MpzFil, "click Save")
+        Dim MpzFil As String = Mpz()
+        Using Qry As New HostRun(Drawing, "command SurQueDbs", "> Tin", "set FileName " & MpzFil, "click Open", "> -1,-1", "> 41,41")
+            Assert.True(Qry.Errors.Count = 0, Qry.Output)
+            Dim Text As String = Qry.Drawing()
+            Assert.Matches("TinSurface \w+ .*Description=" & System.Text.RegularExpressions.Regex.Escape(MpzFil) & " .*Name=site .*40,40,106", Text)
+            Assert.DoesNotContain("20,20.5", Text)
+        End Using
+    End Sub
+
+    ''' <summary>Export writes the type its file name gives (cloud, ASCII grid, LandXML TIN) from the picked window; Bounds draws the database's tile.</summary>
+    <Fact>
+    Public Sub MpzDatabaseIsExportedByFileTypeAndItsBoundsDrawn()
+        Dim MpzFil As String = Mpz()
+        Dim Export = Function(Fil As String, More As String()) New HostRun(Drawing, {"command SurQueDbs", "> Export", "set FileName " & MpzFil, "click Open",
+                                                                                             "set FileName " & Path.Combine(Src, Fil), "click Save", "> -1,-1", "> 21,21"}.Concat(More).ToArray)
+        For Each Run As HostRun In {Export("win.xyz", {}), Export("win.asc", {"> 10"}), Export("win.xml", {})}
             Assert.True(Run.Errors.Count = 0, Run.Output)
-            Dim Waited As Integer = 0
-            While Not File.Exists(MpzFil) AndAlso Waited < 60000
-                Threading.Thread.Sleep(200) : Waited += 200
-            End While
-            Threading.Thread.Sleep(1000)
-            Assert.True(File.Exists(MpzFil), "TinPostProc.exe wrote no .mpz: " & Run.Output)
-            Using Qry As New HostRun(Drawing, "command SurQueDbs", "> Tin", "set FileName " & MpzFil, "click Open", "> -1,-1", "> 41,41")
-                Assert.True(Qry.Errors.Count = 0, Qry.Output)
-                Dim Text As String = Qry.Drawing()
-                Assert.Matches("TinSurface \w+ .*Description=" & System.Text.RegularExpressions.Regex.Escape(MpzFil) & " .*Name=site .*40,40,106", Text)
-                Assert.DoesNotContain("20,20.5", Text)
-            End Using
+            Run.Dispose()
+        Next
+        Dim Cld As String() = File.ReadAllLines(Path.Combine(Src, "win.xyz"))
+        Assert.Equal(9, Cld.Length)
+        Assert.Contains(Cld, Function(L) L.StartsWith("20 20 103"))
+        Assert.Contains("-9999 101.35 102.35", File.ReadAllText(Path.Combine(Src, "win.asc")))
+        Assert.Contains("20 20 103", File.ReadAllText(Path.Combine(Src, "win.xml")))
+        Using Bnd As New HostRun(Drawing, "command SurQueDbs", "> Bounds", "set FileName " & MpzFil, "click Open")
+            Assert.True(Bnd.Errors.Count = 0, Bnd.Output)
+            Assert.Matches("Polyline .*0,0;40,0;40,40;0,40", Bnd.Drawing())
+            Assert.Contains("NumPts: 25", Bnd.Drawing())
         End Using
     End Sub
 
     <Fact>
     Public Sub TinFileOutputKeepsThePointsInsideThePickedBoundary()
         Dim OutFil As String = Path.Combine(Src, "out.xml")
-        Using Run As HostRun = FormRun("set BndApp True", "> 30", "click BndSel", "set OutFil True", "click ExtSel", "set FileName " & OutFil, "click Save")
+        Using Run As HostRun = FormRun(Xyz(), "set BndApp True", "> 30", "click BndSel", "set OutFil True", "click ExtSel", "set FileName " & OutFil, "click Save")
             Assert.True(Run.Errors.Count = 0, Run.Output)
             Dim Pnts As String() = XDocument.Load(OutFil).Descendants().Where(Function(E) E.Name.LocalName = "P").Select(Function(E) E.Value).ToArray
             Assert.Equal(9, Pnts.Length)
             Assert.Contains("10 10 101.5", Pnts)
             Assert.Contains("30 30 104.5", Pnts)
+        End Using
+    End Sub
+
+    ''' <summary>LAS points of the ticked classes go onto their class layers; an unticked class and a point below the elevation filter are left out.</summary>
+    <Fact>
+    Public Sub LasSourceGivesPointsOnTheLayersOfTheirClasses()
+        Dim Las As New LASzip.Net.laszip
+        Las.open_writer(Path.Combine(Src, "pts.las"), False)
+        For Each P As Double() In {({10.0, 10, 101, 2}), ({20.0, 10, 102, 2}), ({10.0, 20, 103, 6}), ({20.0, 20, 5, 2}), ({30.0, 30, 104, 7})}
+            Las.point.classification = CByte(P(3))
+            Las.set_coordinates(P)
+            Las.write_point()
+        Next
+        Las.close_writer()
+        Using Run As HostRun = FormRun(Path.Combine(Src, "pts.las"), "click ClaNon", "set ClaGrd[2,0] True", "set ClaGrd[6,0] True", "set OutPts True", "set PntLay MASS")
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+            Dim Text As String = Run.Drawing()
+            Assert.Matches("DBPoint .*Layer=""LAS Ground"" .*Position=10,10,101", Text)
+            Assert.Matches("DBPoint .*Layer=""LAS Ground"" .*Position=20,10,102", Text)
+            Assert.Matches("DBPoint .*Layer=""LAS Buildings"" .*Position=10,20,103", Text)
+            Assert.Equal(3, Text.Split({vbLf}, StringSplitOptions.None).Count(Function(L) L.StartsWith("DBPoint")))
+        End Using
+    End Sub
+
+    ''' <summary>An ESRI ASCII grid (rows from the top) gives its cell centres as the points of a Civil TIN (no breaklines picked) and of a Civil grid.</summary>
+    <Fact>
+    Public Sub AsciiGridSourceGivesACivilTinAndACivilGrid()
+        Dim Asc As String = Path.Combine(Src, "dem.asc")
+        File.WriteAllLines(Asc, {"ncols 3", "nrows 3", "xllcorner 0", "yllcorner 0", "cellsize 10", "NODATA_value -9999", "110 111 112", "107 108 109", "104 105 106"})
+        Using Run As HostRun = FormRun(Asc, "set OutTin True", "set TinNam dem")
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+            Dim Text As String = Run.Drawing()
+            Assert.Matches("TinSurface \w+ .*Name=dem .*5,5,104.*25,25,112", Text)
+        End Using
+        Using Run As HostRun = FormRun(Asc, "set OutGrd True", "set GrdNam demgrid", "set GrdSiz 5")
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+            Assert.Matches("GridSurface \w+ .*Columns=5 .*Elevations=\[104;104.5;105;.*;111.5;112\] .*Name=demgrid Origin=5,5,0 Rows=5", Run.Drawing())
         End Using
     End Sub
 End Class
