@@ -91,6 +91,20 @@ Public Class MassPointsTests
         End Using
     End Sub
 
+    ''' <summary>The file output's type follows the picked name: a cloud keeps the filtered points, a grid samples their TIN.</summary>
+    <Fact>
+    Public Sub CloudAndGridFileOutputsFollowTheFileType()
+        For Each Fil As String In {"out.csv", "out.asc"}
+            Using Run As HostRun = FormRun(Xyz(), "set OutFil True", "click ExtSel", "set FileName " & Path.Combine(Src, Fil), "click Save", "set GrdSiz 20")
+                Assert.True(Run.Errors.Count = 0, Run.Output)
+            End Using
+        Next
+        Dim Cld As String() = File.ReadAllLines(Path.Combine(Src, "out.csv"))
+        Assert.Equal(25, Cld.Length)
+        Assert.Contains("20,20,103", Cld)
+        Assert.Contains("102 104 106" & vbLf & "101 103 105" & vbLf & "100 102 104", String.Join(vbLf, File.ReadAllLines(Path.Combine(Src, "out.asc"))))
+    End Sub
+
     ''' <summary>LAS points of the ticked classes go onto their class layers; an unticked class and a point below the elevation filter are left out.</summary>
     <Fact>
     Public Sub LasSourceGivesPointsOnTheLayersOfTheirClasses()
