@@ -42,8 +42,8 @@ Module EpaSwmmCmdUtils
         Dim AllItems As New List(Of ObjectId)(res.Value.GetObjectIds())
         Dim TheItems As New List(Of String)
 
-        ' These maps compare keys without case under the current culture. TheItems.Contains
-        ' compares with case, so the two checks can disagree on names that differ only in case.
+        ' These maps compare keys without case under the current culture, so names that differ only
+        ' in case are one item.
         Dim Areas As New Dictionary(Of String, Double)(StringComparer.CurrentCultureIgnoreCase)
         Dim Verts As New Dictionary(Of String, List(Of Point3d))(StringComparer.CurrentCultureIgnoreCase)
         Dim Attri As New Dictionary(Of String, Dictionary(Of String, String))(StringComparer.CurrentCultureIgnoreCase)
@@ -74,7 +74,7 @@ Module EpaSwmmCmdUtils
 
                         ' When two selected objects resolve to the same key, only the first one's
                         ' area and outline are kept. Later ones with that key are skipped.
-                        If Not TheItems.Contains(sHand) Then
+                        If Not Areas.ContainsKey(sHand) Then
                             TheItems.Add(sHand)
                             Areas.Add(sHand, CurVect.Area)
                             Verts.Add(sHand, Points(CurVect, 0))
@@ -86,7 +86,7 @@ Module EpaSwmmCmdUtils
                         ' A feature line without a usable name keeps its handle as the key.
                         If IsValid(CurVect.Name) Then sHand = CurVect.Name
 
-                        If Not TheItems.Contains(sHand) Then
+                        If Not Areas.ContainsKey(sHand) Then
                             TheItems.Add(sHand)
                             Areas.Add(sHand, CurVect.Area)
                             Verts.Add(sHand, Points(CurVect, 0))
@@ -97,7 +97,7 @@ Module EpaSwmmCmdUtils
                         Dim CurVect As Catchment = item.GetObject(OpenMode.ForRead)
                         If IsValid(CurVect.Name) Then sHand = CurVect.Name
 
-                        If Not TheItems.Contains(sHand) Then
+                        If Not Areas.ContainsKey(sHand) Then
                             TheItems.Add(sHand)
                             ' Catchments use their plan area, not a sloped surface area.
                             Areas.Add(sHand, CurVect.Area2d)
