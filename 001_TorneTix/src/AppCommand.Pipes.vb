@@ -9,14 +9,4 @@ Partial Public Module AppCommand
         StrCmdUtils.Rename()
     End Sub
 
-    <CommandMethod("C3DTools", "EpaSwmInp", CommandFlags.Modal)>
-    Public Sub EpaSwmInp()
-        EpaSwmmCmdUtils.MakeInput()
-    End Sub
-
-    <CommandMethod("C3DTools", "EpaSwmSur", CommandFlags.Modal)>
-    Public Sub EpaSwmSur()
-        Application.ShowModalDialog(New EpaSwmmSurface)
-    End Sub
-
 End Module

@@ -141,31 +141,3 @@ namespace Autodesk.Civil.DatabaseServices
         }
     }
 }
-
-namespace Autodesk.AutoCAD.DatabaseServices
-{
-    public partial class BlockTableRecord
-    {
-        /// <summary>The block's draw order: the order of its entity list (made on first use).</summary>
-        public ObjectId DrawOrderTableId
-        {
-            get
-            {
-                var t = Db.All<DrawOrderTable>().FirstOrDefault(d => d.BlockId == ObjectId);
-                if (t == null) { t = new DrawOrderTable(); t.Bag["BlockId"] = ObjectId; Db.Add(t, Db.NamedObjectsDictionaryId); }
-                return t.ObjectId;
-            }
-        }
-    }
-
-    public partial class DrawOrderTable : DBObject
-    {
-        public ObjectId BlockId => Get<ObjectId>();
-        /// <summary>Draws the entities last (on top), in the given order.</summary>
-        public void MoveToTop(ObjectIdCollection ids)
-        {
-            AssertWriteEnabled(); var b = (BlockTableRecord)BlockId.GetObject(OpenMode.ForWrite);
-            foreach (var id in ids) if (b.Ids.Remove(id)) b.Ids.Add(id);
-        }
-    }
-}
