@@ -78,7 +78,7 @@ Public Class EpaSwmmSurface
                 If GenPts.Checked Then
                     SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Posting Points to Drawing ... ", False)
                     SupGenSystem.DoEvents()
-                    Points.Add(Descs, False, StripSpecial(Path.GetFileNameWithoutExtension(RepFil.Text), ""))
+                    Points.Add(Descs, False, PntGrp.Text)
                     SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Posting Points to Drawing ... Done.", True)
                     SupGenSystem.DoEvents()
                 End If
@@ -105,11 +105,11 @@ Public Class EpaSwmmSurface
         ' Blank lines within the first ten lines after the start are skipped as table spacing. The
         ' first blank line after that ends the section.
         For Lin As Integer = RowCnt To StrLst.Count - 1 Step 1
-            Dim StrSec As String = StrLst(Lin)
+            Dim StrSec As String = StrLst(Lin).PadRight(ElvBeg + ElvLen)
             If IsValid(StrSec.Trim) Then
                 If Not StrSec.Trim.StartsWith("*****") AndAlso
                     Not StrSec.Trim.StartsWith("-----") AndAlso
-                    IsValid(StrSec.Substring(0, 10).Trim) Then
+                    IsValid(StrSec.PadRight(10).Substring(0, 10).Trim) Then
                     Dim ValTmp As String = StrSec.Trim
                     Dim OffLft As Integer = ValTmp.IndexOf(" ")
                     ' The node key is the first word of the trimmed line. Report rows whose key is
@@ -346,7 +346,7 @@ Public Class EpaSwmmSurface
         LinDic.Clear()
         SecLst.Items.Clear()
 
-        StrLst = New List(Of String)(StrBld.ToString.Split(Environment.NewLine))
+        StrLst = New List(Of String)(StrBld.ToString.Split({Environment.NewLine}, StringSplitOptions.None))
 
         For I As Integer = 1 To StrLst.Count - 2 Step 1
             ' A section title is a nonblank line with asterisk rules directly above and below it.
