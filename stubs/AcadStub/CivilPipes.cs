@@ -64,6 +64,7 @@ namespace Autodesk.Civil.DatabaseServices
     [DxfName("AECC_CATCHMENT"), RxName("AeccDbCatchmentArea")]
     public partial class Catchment : Entity
     {
+        public override bool Closed { get => true; set { } }
         internal override bool Ring => true;
         public double Area2d => Area;
     }

@@ -37,4 +37,22 @@ Public Class PipeTests
             Assert.Equal("MH-7 MH-3 CB12", Names(Run))
         End Using
     End Sub
+    <Fact>
+    Public Sub SwmmInputListsCatchmentsAndNamedPolylinesWithTheirData()
+        Dim Drawing As String =
+            "RegApp 5 Name=DSMW_XDATA" & vbLf &
+            "Catchment 40 Name=C1 Pts=[0,0;100,0;100,100;0,100]" & vbLf &
+            "Polyline 41 Closed=True Verts=[200,0;400,0;400,100;200,100] XData=[1001:DSMW_XDATA;1000:Name¦p2]" & vbLf &
+            "Catchment 42 Name=p2 Pts=[0,0;10,0;10,10]" & vbLf &
+            "ODTable 20 Name=Sub Fields=[%Imperv=Character;Outlet=Character;Width=Real;%Slope=Real]" & vbLf &
+            "ODRecord 30 Table=Sub Entity=40 Values=[%Imperv=25;Outlet=J1;Width=50;%Slope=0.5]"
+        Using Run As New HostRun(Drawing, "command EpaSwmInp", "> 40 41 42", "set FileName out.inp", "click Save")
+            Assert.Empty(Run.Errors)
+            Dim Rows = File.ReadAllLines(Run.FilePath("out.inp")).Select(Function(L) String.Join(" ", L.Split({" "c, vbTab}, StringSplitOptions.RemoveEmptyEntries))).ToList
+            Dim Section = Function(Nam As String) Rows.Skip(Rows.IndexOf(Nam) + 3).TakeWhile(Function(L) L <> "").ToList
+            Assert.Equal({"C1 * J1 0.230 25 50 0.5 0", "P2 * * 0.459 0 0 0 0"}, Section("[SUBCATCHMENTS]"))
+            Assert.Equal({"C1 0.000 0.000", "C1 100.000 0.000", "C1 100.000 100.000", "C1 0.000 100.000",
+                          "P2 200.000 0.000", "P2 400.000 0.000", "P2 400.000 100.000", "P2 200.000 100.000"}, Section("[Polygons]"))
+        End Using
+    End Sub
 End Class
