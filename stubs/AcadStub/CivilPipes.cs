@@ -14,7 +14,7 @@ using Autodesk.Civil.DatabaseServices.Styles;
 
 namespace Autodesk.AutoCAD.Runtime
 {
-    /// <summary>The host's class name of a stand-in class where it differs from "AcDb" + the class name.</summary>
+    /// <summary>The host's class name of a stand-in class where it differs from "AcDb" (civil: "AeccDb") + the class name.</summary>
     [AttributeUsage(AttributeTargets.Class)]
     public partial class RxNameAttribute : Attribute { public RxNameAttribute(string n) { Name = n; } public string Name { get; } }
 }
@@ -57,9 +57,6 @@ namespace Autodesk.Civil.DatabaseServices
         public string Name { get => Get<string>(""); set => Set(value); }
         public DomainType Domain { get => Get(DomainType.Pipe); set => Set(value); }
     }
-
-    [RxName("AeccDbFeatureLine")]
-    public partial class FeatureLine { }
 
     [DxfName("AECC_CATCHMENT"), RxName("AeccDbCatchmentArea")]
     public partial class Catchment : Entity

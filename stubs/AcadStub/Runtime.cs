@@ -45,7 +45,7 @@ namespace Autodesk.AutoCAD.Runtime
         public Type Type { get; private set; }
         public string Name { get; private set; }
         public string DxfName { get; private set; }
-        public static RXClass Of(Type t) => new RXClass { Type = t, Name = ((RxNameAttribute)Attribute.GetCustomAttribute(t, typeof(RxNameAttribute)))?.Name ?? "AcDb" + t.Name, DxfName = DxfNameOf(t) };
+        public static RXClass Of(Type t) => new RXClass { Type = t, Name = ((RxNameAttribute)Attribute.GetCustomAttribute(t, typeof(RxNameAttribute)))?.Name ?? (t.Namespace == "Autodesk.Civil.DatabaseServices" ? "AeccDb" : "AcDb") + t.Name, DxfName = DxfNameOf(t) };
         public static RXClass GetClass(Type t) => Of(t);
         public bool IsDerivedFrom(RXClass other) => other.Type.IsAssignableFrom(Type);
         static string DxfNameOf(Type t)
