@@ -120,28 +120,34 @@ namespace AcadHost
         }
 
         static Form TopForm() => Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible);
-        bool serving; Form shown;
-        /// <summary>While a modal dialog is open, takes the script's dialog lines (set, click, >) and acts on it.</summary>
+        readonly HashSet<Form> serving = new HashSet<Form>(); Form shown; bool clicking;
+        /// <summary>A form is ready once its Shown event was raised (Mono keeps that flag), so a form that pumps
+        /// messages while it loads gets no script lines before its Load has run.</summary>
+        static bool Ready(Form f) => (f.GetType().GetField("shown_raised", BindingFlags.Instance | BindingFlags.NonPublic)?.GetValue(f) as bool?) ?? true;
+        /// <summary>While a modal dialog is open, takes the script's dialog lines (set, click, >) and acts on it.
+        /// A click runs from the message loop (Mono's timer does not tick inside its own Tick handler), so that a dialog
+        /// it opens (a message box, a file dialog) is served by the next tick, inside that click.</summary>
         void ServeDialog()
         {
-            if (serving) return;
-            var f = TopForm(); if (f == null || !f.Modal) return;
+            var f = TopForm(); if (clicking || f == null || !f.Modal || serving.Contains(f) || !Ready(f)) return;
             if (f != shown) { shown = f; if (MessageText(f) is string msg) output.WriteLine("[" + f.Text + "] " + msg); }
-            serving = true;
+            serving.Add(f);
             try
             {
-                while (lines.Count > 0)
+                while (lines.Count > 0 && !f.IsDisposed && f.Visible)
                 {
                     var l = lines.Peek().Trim();
                     if (l == "" || l.StartsWith("#")) { lines.Dequeue(); continue; }
                     if (l.StartsWith(">")) { Step(lines.Dequeue()); continue; }
-                    if (l.StartsWith("set ") || l.StartsWith("click ")) { lines.Dequeue(); Step(l); if (l.StartsWith("click ")) return; continue; }
+                    if (l.StartsWith("set ")) { lines.Dequeue(); Step(l); continue; }
+                    if (l.StartsWith("click ")) { lines.Dequeue(); clicking = true; f.BeginInvoke(new Action(() => { clicking = false; Step(l); })); return; }
                     break;
                 }
+                if (f.IsDisposed || !f.Visible) return;
                 Error("dialog '" + f.Text + "' left open by the script: cancelled");
                 f.DialogResult = DialogResult.Cancel; f.Close();
             }
-            finally { serving = false; }
+            finally { serving.Remove(f); }
         }
 
         static IEnumerable<Control> Controls(Control c) { foreach (Control k in c.Controls) { yield return k; foreach (var d in Controls(k)) yield return d; } }
@@ -160,6 +166,7 @@ namespace AcadHost
             {
                 var item = Controls(f).OfType<ToolStrip>().SelectMany(t => Items(t.Items)).FirstOrDefault(i => i.Name == name || Plain(i.Text) == Plain(name));
                 if (item != null && verb == "click") { item.PerformClick(); return; }
+                if (item is ToolStripComboBox tc && verb == "set") { tc.SelectedIndex = tc.FindStringExact(value); if (tc.SelectedIndex < 0) Error("no item " + value + " in " + name); return; }
                 if (FileDialogLine(f, verb, name, value)) return;
                 Error("no control " + name + " in dialog '" + f.Text + "'"); return;
             }
