@@ -146,11 +146,11 @@ namespace AcadHost
             return i >= 0 && !frames.Take(i).Any(x => x.GetMethod()?.Name == "RunLoop");
         }
         /// <summary>While a modal dialog is open, takes the script's dialog lines (set, click, >) and acts on it.
-        /// A click runs from the message loop (Mono's timer does not tick inside its own Tick handler), so that a dialog
-        /// it opens (a message box, a file dialog) is served by the next tick, inside that click.</summary>
+        /// A dialog line runs with a timer of its own (Mono's timer does not tick inside its own Tick handler), so that
+        /// a dialog it opens (a message box, a file dialog) is served inside that click.</summary>
         void ServeDialog()
         {
-            var f = TopForm(); if (clicking || f == null || !f.Modal || serving.Contains(f) || !Ready(f)) return;
+            var f = TopForm(); if (f == null || !f.Modal || serving.Contains(f) || !Ready(f)) return;
             if (f != shown) { shown = f; if (MessageText(f) is string msg) output.WriteLine("[" + f.Text + "] " + msg); }
             serving.Add(f); served.Add(f);
             try
