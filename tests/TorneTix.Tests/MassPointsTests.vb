@@ -1,7 +1,7 @@
-''' <summary>S9 SurMasPts (the mass-points form) and C6 SurQueDbs (its .mpz database read back into a TIN).</summary>
+''' <summary>S9 SurMasPts (the mass-points form) and C6 SurQueDbs (its .mpz database read back into a TIN or grid).</summary>
 Public Class MassPointsTests
     Implements IDisposable
-    Private Const Drawing As String = "Var INSUNITS=6" & vbLf & "Polyline 30 Closed=True Verts=[5,5;35,5;35,35;5,35]"
+    Private Const Drawing As String = "Var INSUNITS=6" & vbLf & "Polyline 30 Closed=True Verts=[5,5;35,5;35,35;5,35]" & vbLf & "Polyline3d 31 Pts=[5,15,120;25,15,121]"
 
     ''' <summary>Source and output files of the form sit in a new current folder.</summary>
     Private ReadOnly Src As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "TorneTix-src-" & Guid.NewGuid.ToString("N"))).FullName
@@ -46,14 +46,25 @@ Public Class MassPointsTests
         Directory.Delete(Src, True)
     End Sub
 
+    ''' <summary>Tin and Grid make a Civil surface of the picked window; Update remakes a picked surface of the database over a new window.</summary>
     <Fact>
-    Public Sub MpzDatabaseOfTheFormIsReadBackIntoATinOfThePickedWindow()
+    Public Sub MpzDatabaseOfTheFormIsReadBackIntoASurfaceOfThePickedWindow()
         Dim MpzFil As String = Mpz()
         Using Qry As New HostRun(Drawing, "command SurQueDbs", "> Tin", "set FileName " & MpzFil, "click Open", "> -1,-1", "> 41,41")
             Assert.True(Qry.Errors.Count = 0, Qry.Output)
             Dim Text As String = Qry.Drawing()
             Assert.Matches("TinSurface \w+ .*Description=" & System.Text.RegularExpressions.Regex.Escape(MpzFil) & " .*Name=site .*40,40,106", Text)
             Assert.DoesNotContain("20,20.5", Text)
+        End Using
+        Using Qry As New HostRun(Drawing, "command SurQueDbs", "> Grid", "set FileName " & MpzFil, "click Open", "> -1,-1", "> 21,21", "> 10")
+            Assert.True(Qry.Errors.Count = 0, Qry.Output)
+            Assert.Matches("GridSurface \w+ .*Columns=3 .*Elevations=\[NaN;NaN;NaN;NaN;101.35;102.35;NaN;101.85\d*;102.85\d*\] .*Name=site Origin=-1,-1,0 Rows=3", Qry.Drawing())
+        End Using
+        Using Upd As New HostRun(Drawing & vbLf & "TinSurface 40 Name=old Description=" & MpzFil & " Pts=[0,0,1;9,0,1;9,9,1]", "command SurQueDbs", "> Update", "> 40", "> 9,9", "> 31,31")
+            Assert.True(Upd.Errors.Count = 0, Upd.Output)
+            Dim Text As String = Upd.Drawing()
+            Assert.Contains("IsErased=True Name=old", Text)
+            Assert.Matches("TinSurface \w+ .*Name=site Pts=\[([\d.]+,[\d.]+,[\d.]+;){8}10,10,101.5\]", Text)
         End Using
     End Sub
 
@@ -80,12 +91,15 @@ Public Class MassPointsTests
     End Sub
 
     <Fact>
-    Public Sub TinFileOutputKeepsThePointsInsideThePickedBoundary()
+    Public Sub TinFileOutputKeepsThePointsOfTwoFilesInsideThePickedBoundaryAndElevations()
         Dim OutFil As String = Path.Combine(Src, "out.xml")
-        Using Run As HostRun = FormRun(Xyz(), "set BndApp True", "> 30", "click BndSel", "set OutFil True", "click ExtSel", "set FileName " & OutFil, "click Save")
+        Dim Two As String = Path.Combine(Src, "two.xyz")
+        File.WriteAllLines(Two, {"15 15 150", "25 25 300", "45 45 150"})
+        Using Run As HostRun = FormRun("""" & Xyz() & """ """ & Two & """", "set BndApp True", "> 30", "click BndSel", "set OutFil True", "click ExtSel", "set FileName " & OutFil, "click Save")
             Assert.True(Run.Errors.Count = 0, Run.Output)
             Dim Pnts As String() = XDocument.Load(OutFil).Descendants().Where(Function(E) E.Name.LocalName = "P").Select(Function(E) E.Value).ToArray
-            Assert.Equal(9, Pnts.Length)
+            Assert.Equal(10, Pnts.Length)
+            Assert.Contains("15 15 150", Pnts)
             Assert.Contains("10 10 101.5", Pnts)
             Assert.Contains("30 30 104.5", Pnts)
         End Using
@@ -126,15 +140,16 @@ Public Class MassPointsTests
         End Using
     End Sub
 
-    ''' <summary>An ESRI ASCII grid (rows from the top) gives its cell centres as the points of a Civil TIN (no breaklines picked) and of a Civil grid.</summary>
+    ''' <summary>An ESRI ASCII grid (rows from the top) gives its cell centres as the points of a Civil TIN (with the picked breakline) and of a Civil grid.</summary>
     <Fact>
     Public Sub AsciiGridSourceGivesACivilTinAndACivilGrid()
         Dim Asc As String = Path.Combine(Src, "dem.asc")
         File.WriteAllLines(Asc, {"ncols 3", "nrows 3", "xllcorner 0", "yllcorner 0", "cellsize 10", "NODATA_value -9999", "110 111 112", "107 108 109", "104 105 106"})
-        Using Run As HostRun = FormRun(Asc, "set OutTin True", "set TinNam dem")
+        Using Run As HostRun = FormRun(Asc, "set OutTin True", "set TinNam dem", "> 31 30", "click TinBrk")
             Assert.True(Run.Errors.Count = 0, Run.Output)
             Dim Text As String = Run.Drawing()
-            Assert.Matches("TinSurface \w+ .*Name=dem .*5,5,104.*25,25,112", Text)
+            Assert.Matches("TinSurface \w+ .*Breaks=\[[^;\]]+\] .*Name=dem .*5,5,104.*25,25,112.*5,15,120.*25,15,121", Text)
+            Assert.DoesNotContain("5,5,0", Text)
         End Using
         Using Run As HostRun = FormRun(Asc, "set OutGrd True", "set GrdNam demgrid", "set GrdSiz 5")
             Assert.True(Run.Errors.Count = 0, Run.Output)
