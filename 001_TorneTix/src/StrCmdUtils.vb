@@ -45,7 +45,6 @@ Public Module StrCmdUtils
                     Next
                     scope.Commit()
                 End Using
-                ActEdt().WriteMessage(vbLf & "DS> Renamed [" & strCount.ToString & "] structures by " & mthResult.StringResult & ".")
             End If
         Else
             EchoString(ActEdt(), "DS> Insufficient number of structures selected !!!", True)

@@ -150,7 +150,7 @@ Public Class ImgThumbReview
                 StaLab.Text = LstFol
                 FillGrid()
             Else
-                StaLab.Text = "Image Folder Doesn't Exist!"
+                StaLab.Text = "Symbol Folder Doesn't Exist!"
             End If
         End If
 
@@ -209,17 +209,16 @@ Public Class ImgThumbReview
         FilGrd.Rows.Clear()
         If FolLst.Count > 0 Then
             For Each ImgFil As String In FolLst
-                Using RawImg As Image = Image.FromFile(ImgFil)
-                    ' Keeps the photo's aspect ratio, e.g. width 205 on a 4000x3000 photo gives
-                    ' 205*3000/4000 = 153.75, which rounds to 154.
-                    Dim ImgHit As Integer = CType(ImgLen * RawImg.Height / RawImg.Width, Integer)
-                    Dim ImgThm As Bitmap = CType(RawImg.GetThumbnailImage(ImgLen, ImgHit, Nothing, Nothing), Bitmap)
-                    Dim ImgInd As Integer = FilGrd.Rows.Add(ImgThm)
-                    FilGrd.Rows.Item(ImgInd).Tag = ImgFil
-                    ' Rows are 5% taller than the thumbnail, e.g. 154 * 1.05 = 161.7, which rounds to
-                    ' 162.
-                    FilGrd.Rows(FilGrd.RowCount - 1).Height = CType(ImgThm.Height * 1.05, Integer)
-                End Using
+                Dim RawImg As Image = Image.FromFile(ImgFil)
+                ' Keeps the photo's aspect ratio, e.g. width 205 on a 4000x3000 photo gives
+                ' 205*3000/4000 = 153.75, which rounds to 154.
+                Dim ImgHit As Integer = CType(ImgLen * RawImg.Height / RawImg.Width, Integer)
+                Dim ImgThm As Bitmap = CType(RawImg.GetThumbnailImage(ImgLen, ImgHit, Nothing, Nothing), Bitmap)
+                Dim ImgInd As Integer = FilGrd.Rows.Add(ImgThm)
+                FilGrd.Rows.Item(ImgInd).Tag = ImgFil
+                ' Rows are 5% taller than the thumbnail, e.g. 154 * 1.05 = 161.7, which rounds to
+                ' 162.
+                FilGrd.Rows(FilGrd.RowCount - 1).Height = CType(ImgThm.Height * 1.05, Integer)
             Next
         End If
         ' Leaves no row selected, so the info labels change only when a row is clicked.

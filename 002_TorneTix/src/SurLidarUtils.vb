@@ -545,8 +545,6 @@ Public Module SurLidarUtils
                             ' the loop is on disk and is not affected by the abort.
                             oTrn.Abort()
                         End Using
-                    Else
-                        lasLid.close_reader()
                     End If
                 Next
             End If

@@ -429,12 +429,12 @@ Public Class TinPostProc
             End Using
         End If
 
-        Dim SzrTxt As String = File.ReadAllText(HdrFil, Encoding.Default)
+        Dim SzrTxt As String = File.ReadAllText(HdrFil)
         If SzrTxt.Contains("NUMTRI=???") Then
             ' Fills the placeholder with the count, including 0. If the placeholder is absent the
             ' header is left unchanged.
             SzrTxt = SzrTxt.Replace("NUMTRI=???", "NUMTRI=" & CStr(TriCou))
-            File.WriteAllText(HdrFil, SzrTxt, Encoding.Default)
+            File.WriteAllText(HdrFil, SzrTxt)
         End If
 
         If File.Exists(PntFil) AndAlso File.Exists(HdrFil) AndAlso File.Exists(TriFil) Then
