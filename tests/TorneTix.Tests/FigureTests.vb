@@ -8,7 +8,7 @@ Public Class FigureTests
     Public Sub LabelsDrawForTheChosenTypesAndTheSecondRunTurnsThemOff()
         Using Run As New HostRun("Polyline3d 20 Pts=[0,0,100;10,0,101;20,0,100]" & vbLf & "Line 21 StartPoint=0,5,0 EndPoint=10,5,0",
                                  "command _-TORRERO_FIGLABINF", "set LabPl3 True", "set LabLin False", "set LabFea False", "set LabArc False",
-                                 "set LabFac False", "set LabPln False", "set DrwSeg True", "set SegGrd True", "set SegDis True", "set DrwVtx True",
+                                 "set LabFac False", "set LabPln False", "set DrwSeg True", "set SegArr False", "set SegGrd True", "set SegDis True", "set DrwVtx True",
                                  "set VtxElv True", "set MinLen 0", "click AccBtn", "save on.dwg", "command _-TORRERO_FIGLABINF")
             Assert.Empty(Run.Errors)
             Dim OnTxt As String = File.ReadAllText(Run.FilePath("on.dwg"))

@@ -31,12 +31,19 @@ Public Class MassPointsTests
         Dim MpzFil As String = Path.Combine(Src, "site.mpz")
         Using Run As HostRun = FormRun(Xyz(), "set OutPst True", "click PstSel", "set FileName " & MpzFil, "click Save")
             Assert.True(Run.Errors.Count = 0, Run.Output)
+            ' TinPostProc.exe runs on its own: the archive is whole once its central directory can be read
+            Dim Zipped = Function() As Boolean
+                             Try
+                                 IO.Compression.ZipFile.OpenRead(MpzFil).Dispose() : Return True
+                             Catch
+                                 Return False
+                             End Try
+                         End Function
             Dim Waited As Integer = 0
-            While Not File.Exists(MpzFil) AndAlso Waited < 60000
+            While Not Zipped() AndAlso Waited < 60000
                 Threading.Thread.Sleep(200) : Waited += 200
             End While
-            Threading.Thread.Sleep(1000)
-            Assert.True(File.Exists(MpzFil), "TinPostProc.exe wrote no .mpz: " & Run.Output)
+            Assert.True(Zipped(), "TinPostProc.exe wrote no .mpz: " & Run.Output)
         End Using
         Return MpzFil
     End Function
@@ -44,6 +51,8 @@ Public Class MassPointsTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.SetCurrentDirectory(Path.GetTempPath())
         Directory.Delete(Src, True)
+        ' the form's MPZ output and SurQueDbs work in %TEMP%\MPZ-site
+        If Directory.Exists(Path.Combine(Path.GetTempPath(), "MPZ-site")) Then Directory.Delete(Path.Combine(Path.GetTempPath(), "MPZ-site"), True)
     End Sub
 
     ''' <summary>Tin and Grid make a Civil surface of the picked window; Update remakes a picked surface of the database over a new window.</summary>

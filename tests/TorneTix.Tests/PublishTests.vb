@@ -53,6 +53,7 @@ Public Class PublishTests
     Public Sub OptionsPageLoadsTheSettingsAndStoresThemOnOk()
         Dim Kept = {RegSnap("AppGenSet"), RegSnap("AppPntSet")}
         TorneTix.MapDefault.AliStaFmt = "0+000.0" : TorneTix.MapDefault.GenUseAzi = False : TorneTix.MapDefault.GenMidOrd = 0.05
+        TorneTix.MapDefault.GenWebFol = Path.GetTempPath()   ' an existing folder: the page makes no cache folder
         Try
             Using Run As New HostRun("", "command OPTIONS", "set UseAzi True", "set MidOrd 0.5", "click OK")
                 Assert.Empty(Run.Errors)
@@ -75,7 +76,7 @@ Public Class PublishTests
                 Wms.Url & "?SERVICE=WMS&REQUEST=GetMap&CRS=CRS:84&BBOX=[x1],[y1],[x2],[y2]&LAYERS=[LayStr]&WIDTH=[ImgWid]&HEIGHT=[ImgHgt]&FORMAT=image/png", False)
             Dat.WriteXml(Run0.FilePath("WebImgDat.xml"))
             File.Copy(Path.Combine(Path.GetDirectoryName(GetType(TorneTix.AppStart).Assembly.Location), "Data", "WebImgDat.xsd"), Run0.FilePath("WebImgDat.xsd"))
-            TorneTix.MapDefault.GenDatFol = Run0.Dir
+            TorneTix.MapDefault.GenDatFol = Run0.Dir : TorneTix.MapDefault.GenWebFol = Run0.Dir
             Using Run As New HostRun("GeoLocationData 10 Code=UTM84-18N",
                                      "command ImgWmsGet", "set WmsSrv Local", "click WmsCap", "click WinPik", "> 579000,5040000", "> 581000,5041000",
                                      "set WmsGrd[1,LayTog] True", "set WmsMax 200", "click WmsImg", "click ImgIns")

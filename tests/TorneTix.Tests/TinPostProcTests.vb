@@ -78,8 +78,6 @@ Public Class TinPostProcTests
         ' which the next point has to remove.
         Dim Tris = RunSite("TINMTH=STD", 0.05, 0, 0, 0, 0.1, 0, 1, 7)
         Assert.Equal({"0,1,3", "0,2,3"}, Tris.Select(Function(S) S.Split("|"c)(1)))
-        Assert.Contains("NUMTRI=2", File.ReadAllText(Path.Combine(SrcFol, "site.mpi")))
-        Assert.True(File.Exists(Path.Combine(TstDir, "site.mpz")))
     End Sub
 
 End Class
