@@ -7,13 +7,10 @@ Public Class LegalTests
 
     <Fact>
     Public Sub ParcelDescriptionHasBearingsCurveDataClosureAndTraverse()
-        Using Run As New HostRun(Drawing)
-            File.WriteAllText(Run.FilePath("legal.txt"), "*RawOpt*" & vbCrLf & "2" & vbCrLf & "*Footer*" & vbCrLf & "Misclosure [CloDis], precision [CloRat]." & vbCrLf)
-            Dim Runner As New AcadHost.Runner(New StringWriter)
-            Runner.Load(GetType(TorneTix.AppStart).Assembly)
-            Runner.Run({"command ParLegWrt", "click ActMod", "click SetImp", "set FileName legal.txt", "click Open", "click ActMod",
-                        "set ParLst Lot1", "click RtfFil", "set FileName desc.txt", "click Save", "click CloBtn"}, Run.Dir)
-            Assert.Empty(Runner.Errors)
+        Dim Settings As New Dictionary(Of String, String) From {{"legal.txt", "*RawOpt*" & vbCrLf & "2" & vbCrLf & "*Footer*" & vbCrLf & "Misclosure [CloDis], precision [CloRat]." & vbCrLf}}
+        Using Run As New HostRun(Settings, Drawing, "command ParLegWrt", "click ActMod", "click SetImp", "set FileName legal.txt", "click Open", "click ActMod",
+                                 "set ParLst Lot1", "click RtfFil", "set FileName desc.txt", "click Save", "click CloBtn")
+            Assert.Empty(Run.Errors)
             Dim Text As String = File.ReadAllText(Run.FilePath("desc.txt"))
             Assert.Contains("Beginning at a point having coordinates of N:1000.00, E:1000.00; " &
                 "thence with a bearing of N 90°00'00"" E a distance of 100.00 feet to a point; " &
@@ -34,14 +31,11 @@ Public Class LegalTests
 
     <Fact>
     Public Sub SettingsExportedAndImportedComeBackTheSame()
-        Using Run As New HostRun(Drawing)
-            File.WriteAllText(Run.FilePath("mine.txt"), "*LinSeg*" & vbCrLf & "thence [Bearing], [Distance];" & vbCrLf & "*PrcDis*" & vbCrLf & "3" & vbCrLf)
-            Dim Runner As New AcadHost.Runner(New StringWriter)
-            Runner.Load(GetType(TorneTix.AppStart).Assembly)
-            Runner.Run({"command ParLegWrt", "click ActMod", "click SetExp", "set FileName first.txt", "click Save",
-                        "click SetImp", "set FileName mine.txt", "click Open", "click SetExp", "set FileName second.txt", "click Save",
-                        "click SetImp", "set FileName first.txt", "click Open", "click SetExp", "set FileName third.txt", "click Save", "click CloBtn"}, Run.Dir)
-            Assert.Empty(Runner.Errors)
+        Dim Mine As New Dictionary(Of String, String) From {{"mine.txt", "*LinSeg*" & vbCrLf & "thence [Bearing], [Distance];" & vbCrLf & "*PrcDis*" & vbCrLf & "3" & vbCrLf}}
+        Using Run As New HostRun(Mine, Drawing, "command ParLegWrt", "click ActMod", "click SetExp", "set FileName first.txt", "click Save",
+                                 "click SetImp", "set FileName mine.txt", "click Open", "click SetExp", "set FileName second.txt", "click Save",
+                                 "click SetImp", "set FileName first.txt", "click Open", "click SetExp", "set FileName third.txt", "click Save", "click CloBtn")
+            Assert.Empty(Run.Errors)
             Dim First As String() = File.ReadAllLines(Run.FilePath("first.txt"))
             Dim Second As String() = File.ReadAllLines(Run.FilePath("second.txt"))
             Assert.Equal(First, File.ReadAllLines(Run.FilePath("third.txt")))

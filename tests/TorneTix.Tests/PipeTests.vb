@@ -57,18 +57,16 @@ Public Class PipeTests
     End Sub
     <Fact>
     Public Sub SwmmSurfaceTakesNodeCoordinatesAndReportElevations()
-        Using Run As New HostRun("Var INSUNITS=2")
-            File.WriteAllLines(Run.FilePath("net.inp"), {"[TITLE]", "", "[COORDINATES]", ";;Node  X-Coord  Y-Coord", ";;----  -------  -------",
-                                                         "J1  100.000  200.000", "J2" & vbTab & "150.000  200.000", "J3  150.000  260.000", "", "[VERTICES]"})
-            Dim Row = Function(Nam As String, Hgl As Double) ("  " & Nam & "  JUNCTION  0.45  1.20").PadRight(52) & Hgl.ToString("0.00").PadLeft(7) & "  0  01:00  1.20"
-            File.WriteAllLines(Run.FilePath("net.rpt"), {"  EPA STORM WATER MANAGEMENT MODEL", "", "  ******************", "  Node Depth Summary", "  ******************", "",
-                                                         "  " & New String("-"c, 70), "                                 Average  Maximum  Maximum",
-                                                         "  Node   Type  Feet", "  " & New String("-"c, 70), Row("J1", 101.2), Row("J3", 99.75), Row("J2", 100.5)})
-            Dim Runner As New AcadHost.Runner(New StringWriter)
-            Runner.Load(GetType(TorneTix.AppStart).Assembly)
-            Runner.Run({"command EpaSwmSur", "click InpSel", "set FileName net.inp", "click Open", "click RepSel", "set FileName net.rpt", "click Open",
-                        "set SecLst Node Depth Summary", "click CalElv", "click Accept"}, Run.Dir)
-            Assert.Empty(Runner.Errors)
+        Dim Row = Function(Nam As String, Hgl As Double) ("  " & Nam & "  JUNCTION  0.45  1.20").PadRight(52) & Hgl.ToString("0.00").PadLeft(7) & "  0  01:00  1.20"
+        Dim Files As New Dictionary(Of String, String) From {
+            {"net.inp", String.Join(vbLf, "[TITLE]", "", "[COORDINATES]", ";;Node  X-Coord  Y-Coord", ";;----  -------  -------",
+                                    "J1  100.000  200.000", "J2" & vbTab & "150.000  200.000", "J3  150.000  260.000", "", "[VERTICES]")},
+            {"net.rpt", String.Join(vbLf, "  EPA STORM WATER MANAGEMENT MODEL", "", "  ******************", "  Node Depth Summary", "  ******************", "",
+                                    "  " & New String("-"c, 70), "                                 Average  Maximum  Maximum",
+                                    "  Node   Type  Feet", "  " & New String("-"c, 70), Row("J1", 101.2), Row("J3", 99.75), Row("J2", 100.5))}}
+        Using Run As New HostRun(Files, "Var INSUNITS=2", "command EpaSwmSur", "click InpSel", "set FileName net.inp", "click Open", "click RepSel", "set FileName net.rpt", "click Open",
+                                 "set SecLst Node Depth Summary", "click CalElv", "click Accept")
+            Assert.Empty(Run.Errors)
             Dim Dwg As String = Run.Drawing()
             Assert.Matches("(?m)^TinSurface .*Name=net .*Pts=\[100,200,101.2;150,200,100.5;150,260,99.75\]", Dwg)
             Assert.Equal(3, Regex.Matches(Dwg, "(?m)^CogoPoint .*Elevation=(101.2|100.5|99.75)").Count)
