@@ -197,6 +197,20 @@ Public Class LidarFileTests
         Assert.True(Grd.All(Function(P) P.C = 2))
         Assert.Equal(6, Grd.Max(Function(P) P.Z), 3)
     End Sub
+
+    ''' <summary>An ENVI .bil (with its .hdr) goes through the DemZip tool of SupportExec.bin: cell centres from the map info, rows from the top, the ignore value left out.</summary>
+    <Fact>
+    Public Sub ConvertReadsEnviBilThroughDemZip()
+        File.WriteAllLines(Las.FilePath("dem.hdr"), {"ENVI", "samples = 3", "lines = 2", "bands = 1", "data type = 2", "interleave = bil", "byte order = 1",
+                                                      "data ignore value = -9999", "map info = {UTM, 1.0, 1.0, 100.0,", " 220.0, 10.0, 10.0, 13, North, WGS-84}"})
+        File.WriteAllBytes(Las.FilePath("dem.bil"), {255, 253, 0, 2, 216, 241, 0, 4, 0, 5, 0, 6}) ' big-endian int16: -3 2 -9999 / 4 5 6
+        Ran("Var INSUNITS=6", "command SurLidCnv", "set FileName " & Las.FilePath("dem.bil"), "click Open", "> 1")
+        Dim Grd = LasCloud.Read(Las.FilePath("dem.laz"))
+        Assert.Equal(5, Grd.Count)
+        Assert.Equal(-3, LasCloud.At(Grd, 105, 215).Value.Z, 3)
+        Assert.Equal(6, LasCloud.At(Grd, 125, 205).Value.Z, 3)
+        Assert.False(LasCloud.At(Grd, 125, 215).HasValue)
+    End Sub
 End Class
 
 ''' <summary>C27 SurLidPlt, C25 SurLidTil, C26 SurLidLst, C18 SurLidPad, C24 SurLidDwg, C20 SurLidClr: lidar files and drawing objects.</summary>
