@@ -2,8 +2,9 @@
 // formats it has no reader of its own for):
 //   DemZip -i in.bil -o out.asc     ENVI raster (.bil with its .hdr: one band, data type 1/2/3/4/5/12) to an ESRI ASCII grid
 //   DemZip -i in.dt2 -o out.asc     DTED (UHL/DSI/ACC headers, then one record per longitude line) to an ESRI ASCII grid
-// Written from the formats' public descriptions. Beyond it: Erdas Imagine .img and USGS .dem (exit code 2).
-// DTED keeps geographic degrees; its cells are taken square at the latitude spacing.
+//   DemZip -i in.dem -o out.asc     USGS DEM (fixed 1024-byte records A and B, line breaks between them dropped) likewise
+// Written from the formats' public descriptions. Beyond it: Erdas Imagine .img (exit code 2).
+// Geographic grids come out in degrees; cells are taken square at the x spacing (DTED: the latitude spacing).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -30,6 +31,7 @@ static class Program
             {
                 case ".bil": Envi(src, tgt); return 0;
                 case ".dt0": case ".dt1": case ".dt2": Dted(src, tgt); return 0;
+                case ".dem": UsgsDem(src, tgt); return 0;
                 default: Console.Error.WriteLine("format not supported: " + src); return 2;
             }
         }
@@ -114,6 +116,46 @@ static class Program
             }
         }
         WriteAsc(tgt, grid, lon - step / 2, lat - step / 2, step, "-32767");
+    }
+
+    // USGS DEM: record A (1024 bytes) gives the planimetric units (I6 at 541: 3 = arc seconds), the x, y, z
+    // resolution (3E12.6 at 829) and the number of profiles (I6 at 871). Each B record (a profile, south to
+    // north) holds row, column, m, n (4I6), its first x, y, datum elevation, min, max (5D24.15), then m elevations
+    // (I6; elevation = datum + value * z resolution), 146 in its first 1024-byte block, 170 in each further one.
+    static void UsgsDem(string src, string tgt)
+    {
+        string all = File.ReadAllText(src, Encoding.ASCII).Replace("\r", "").Replace("\n", "");
+        string Fld(int at, int len) => all.Substring(at, len).Trim();
+        double Num(int at, int len) => double.Parse(Fld(at, len).Replace('D', 'E').Replace('d', 'E'), Inv);
+        double deg = Fld(540, 6) == "3" ? 3600 : 1;
+        double dx = Num(828, 12) / deg, dy = Num(840, 12) / deg, dz = Num(852, 12);
+        int cols = (int)Num(870, 6);
+        var profiles = new List<(double x, double y, double[] z)>();
+        for (int c = 0, at = 1024; c < cols; c++)
+        {
+            int m = (int)Num(at + 12, 6);
+            double datum = Num(at + 72, 24);
+            var z = new double[m];
+            for (int k = 0; k < m; k++)
+            {
+                int pos = k < 146 ? at + 144 + 6 * k : at + 1024 * (1 + (k - 146) / 170) + 6 * ((k - 146) % 170);
+                double v = Num(pos, 6);
+                z[k] = v == -32767 ? double.NaN : datum + v * dz;
+            }
+            profiles.Add((Num(at + 24, 24) / deg, Num(at + 48, 24) / deg, z));
+            at += 1024 * (m <= 146 ? 1 : 1 + (m - 146 + 169) / 170);
+        }
+        double ymin = profiles.Min(p => p.y);
+        int rows = profiles.Max(p => (int)Math.Round((p.y - ymin) / dy) + p.z.Length);
+        var grid = new double[rows, cols];
+        for (int r = 0; r < rows; r++) for (int c = 0; c < cols; c++) grid[r, c] = -32767;
+        for (int c = 0; c < cols; c++)
+        {
+            int r0 = (int)Math.Round((profiles[c].y - ymin) / dy);
+            for (int k = 0; k < profiles[c].z.Length; k++)
+                if (!double.IsNaN(profiles[c].z[k])) grid[rows - 1 - (r0 + k), c] = profiles[c].z[k];
+        }
+        WriteAsc(tgt, grid, profiles[0].x - dx / 2, ymin - dx / 2, dx, "-32767");
     }
 
     // DDMMSS.SH / DDDMMSS.SH (H is N, S, E or W)
