@@ -58,13 +58,18 @@ Public Module StrCmdUtils
         Return If(numTxt = "", -1, CInt(numTxt))
     End Function
 
-    ''' <summary>The station of the structure along its network's reference alignment (0 without one).</summary>
+    ''' <summary>The station of the structure along its network's reference alignment (0 without one; the nearer end's off its ends).</summary>
     Private Function StationOf(ByVal StrObj As AeccDb.Structure) As Double
         Dim netObj As AeccDb.Network = StrObj.NetworkId.GetObject(AcDb.OpenMode.ForRead)
         If netObj.ReferenceAlignmentId.IsNull Then Return 0
         Dim aliObj As AeccDb.Alignment = netObj.ReferenceAlignmentId.GetObject(AcDb.OpenMode.ForRead)
         Dim staVal As Double = 0, offVal As Double = 0
-        aliObj.StationOffset(StrObj.Location.X, StrObj.Location.Y, staVal, offVal)
+        Try
+            aliObj.StationOffset(StrObj.Location.X, StrObj.Location.Y, staVal, offVal)
+        Catch ex As Adsk.AutoCAD.Runtime.Exception
+            ' Off either end of the alignment: the station of the nearer end.
+            staVal = If(StrObj.Location.DistanceTo(aliObj.StartPoint) <= StrObj.Location.DistanceTo(aliObj.EndPoint), aliObj.StartingStation, aliObj.EndingStation)
+        End Try
         Return staVal
     End Function
 

@@ -129,6 +129,7 @@ Partial Public Class ParLegWriter
         Dim OutStr As New System.Text.StringBuilder
         Dim CurSty As FontStyle = FontStyle.Regular
         Dim TxtStr As String = SetRtb.Text.Replace(vbLf, " ")
+        Dim SelBeg As Integer = SetRtb.SelectionStart, SelLen As Integer = SetRtb.SelectionLength
         For Ind As Integer = 0 To TxtStr.Length - 1
             SetRtb.Select(Ind, 1)
             Dim NewSty As FontStyle = If(SetRtb.SelectionFont Is Nothing, CurSty, SetRtb.SelectionFont.Style)
@@ -141,6 +142,7 @@ Partial Public Class ParLegWriter
         If (CurSty And FontStyle.Underline) <> 0 Then OutStr.Append("</u>")
         If (CurSty And FontStyle.Italic) <> 0 Then OutStr.Append("</i>")
         If (CurSty And FontStyle.Bold) <> 0 Then OutStr.Append("</b>")
+        SetRtb.Select(SelBeg, SelLen)
         Return OutStr.ToString.Replace("&#39;", "'").Replace("&quot;", """")
     End Function
 

@@ -56,12 +56,12 @@ Public Module SupGenFormat
         Dim PreStr As String = "00"
         If UsePre > 0 Then PreStr &= "." & StrDup(UsePre, "0")
 
-        ' With UsePre 0, seconds such as 59.6 show as "60"; this block carries that into minutes
+        ' Seconds that show as 60 at the asked precision (59.6 with UsePre 0) carry into minutes
         ' and then degrees. For example, 359°59'59.7" becomes 000°00'00".
         sSec = dSec.ToString(PreStr)
-        If sSec = "60" Then
+        If sSec = Format(60, PreStr) Then
             sMin = Format(sMin.ToInteger + 1, "00")
-            sSec = "00"
+            sSec = Format(0, PreStr)
             If sMin = "60" Then
                 ' Degrees below 359 are incremented; 359 wraps to "000" instead of showing 360.
                 If sDeg.ToInteger < 359 Then

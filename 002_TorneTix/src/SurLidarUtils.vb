@@ -2432,6 +2432,10 @@ Public Module SurLidarUtils
                         Dim X1 As Double = SupGenDouble.RoundBy(bxFil.MinPoint.X, SupGenDouble.Negative(oWid.Value))
                         Dim Y2 As Double = SupGenDouble.RoundBy(bxFil.MaxPoint.Y, oHgt.Value)
                         Dim X2 As Double = SupGenDouble.RoundBy(bxFil.MaxPoint.X, oWid.Value)
+                        ' A maximum on a tile line is left as it is, and the half-open tile test
+                        ' needs one more tile beyond it for the points on that edge.
+                        If Y2 <= bxFil.MaxPoint.Y Then Y2 += oHgt.Value
+                        If X2 <= bxFil.MaxPoint.X Then X2 += oWid.Value
 
                         ' -----------------------------------------------------------------------------------
                         ' Calculate # cells.

@@ -8,7 +8,8 @@
 //   > ANSWER            queue the answer to the next prompt (keyword, text, number, point x,y[,z], entities by
 //                       handle, empty = Enter, ESC = cancel)
 //   set CONTROL VALUE   set a control of the dialog open at that moment (found by Name, or by Text)
-//   click CONTROL       click a button (by Name or Text) of the open dialog; also answers message boxes;
+//   click CONTROL       click a button (by Name or Text) of the open dialog; also answers message boxes; a disabled
+//                       one is an error;
 //                       click GRID[row,col] clicks a cell of a grid
 //   show CONTROL        print the text of a control of the open dialog ("CONTROL: TEXT")
 //   close               close the open dialog (its title bar's close button)
@@ -186,7 +187,7 @@ namespace AcadHost
             if (c == null)
             {
                 var item = Controls(f).OfType<ToolStrip>().SelectMany(t => Items(t.Items)).FirstOrDefault(i => i.Name == name || Plain(i.Text) == Plain(name));
-                if (item != null && verb == "click") { item.PerformClick(); return; }
+                if (item != null && verb == "click") { if (item.Enabled) item.PerformClick(); else Error(name + " is disabled"); return; }
                 if (item is ToolStripTextBox tt && verb == "set") { tt.Text = value; return; }
                 if (item is ToolStripComboBox tc && verb == "set") { tc.SelectedIndex = tc.FindStringExact(value); if (tc.SelectedIndex < 0) Error("no item " + value + " in " + name); return; }
                 if (FileDialogLine(f, verb, name, value)) return;
@@ -195,7 +196,8 @@ namespace AcadHost
             if (verb == "show") { output.WriteLine(name + ": " + c.Text); return; }
             if (verb == "click")
             {
-                if (c is Button b && b.CanSelect) b.PerformClick();
+                if (!c.Enabled) Error(name + " is disabled");
+                else if (c is Button b && b.CanSelect) b.PerformClick();
                 else if (c is DataGridView dg && cell > 0)
                 {   // click GRID[row,col]: a click on that cell
                     var at = name.Substring(cell + 1).TrimEnd(']').Split(','); int row = int.Parse(at[0]), col = int.TryParse(at[1], out var n) ? n : dg.Columns[at[1]].Index;
@@ -257,6 +259,8 @@ namespace AcadHost
             var r = new Runner(Console.Out);
             r.Load(Path.GetFullPath(args[0]));
             if (args.Length > 1) r.RunFile(args[1]);
+            // the host's end: the forms and palettes still open (a closed palette only hides) are disposed
+            foreach (var f in Application.OpenForms.Cast<Form>().ToList()) f.Dispose();
             return r.Errors.Count == 0 ? 0 : 1;
         }
     }

@@ -44,4 +44,14 @@ Public Class LegalTests
             Assert.Equal(First.Length, Second.Length)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub KeywordIsInsertedAtTheCaretOfTheTemplate()
+        Using Run As New HostRun(Drawing, "command ParLegWrt", "click ActMod", "set TplTyp LinSeg", "set SetRtb thence [Bearing] for [Distance] feet;",
+                                 "set KeyWds [CallNum]      Sequential Call Number", "click KeyIns", "click SetExp", "set FileName out.txt", "click Save", "click CloBtn")
+            Assert.Empty(Run.Errors)
+            Dim Saved As String() = File.ReadAllLines(Run.FilePath("out.txt"))
+            Assert.Equal("[CallNum]thence [Bearing] for [Distance] feet;", Saved(Array.IndexOf(Saved, "*LinSeg*") + 1))
+        End Using
+    End Sub
 End Class

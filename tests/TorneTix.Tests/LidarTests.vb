@@ -183,6 +183,11 @@ Public Class LidarFileTests
         Assert.Equal(9, TopRight.Count)
         Assert.True(TopRight.All(Function(P) P.X >= 30 AndAlso P.Y >= 30))
         Assert.Equal(CByte(6), LasCloud.At(TopRight, 50, 50).Value.C)
+        ' the maximum x and y (50) on a tile line: the far-edge points get tiles of their own
+        For Each Fil In Directory.GetFiles(Las.Dir, "site R*.laz") : File.Delete(Fil) : Next
+        Ran("Var INSUNITS=6", "command SurLidSpl", "set FileName " & Src, "click Open", "> 25", "> 25")
+        Assert.Equal(36, Directory.GetFiles(Las.Dir, "site R*.laz").Sum(Function(F) LasCloud.Read(F).Count))
+        Assert.Equal(1, LasCloud.Read(Las.FilePath("site R001 C003.laz")).Count)
     End Sub
 
     <Fact>

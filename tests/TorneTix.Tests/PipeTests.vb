@@ -28,6 +28,12 @@ Public Class PipeTests
         Using Run As New HostRun(Network, "command PipStrRen", "> 33 31 32", "> Station")
             Assert.Equal("MH-5 MH-3 CB4", Names(Run))
         End Using
+        ' structures before the start and past the end take the station of the nearer end
+        Using Run As New HostRun(Network & vbLf & "Structure 34 Name=MH-1 NetworkId=10 Location=130,4,0" & vbLf & "Structure 35 Name=OUT NetworkId=10 Location=-20,3,0",
+                                 "command PipStrRen", "> 33 31 32 34 35", "> Station")
+            Assert.Empty(Run.Errors)
+            Assert.Equal("MH-4 MH-2 CB3 MH-5 OUT1", Names(Run))
+        End Using
     End Sub
 
     <Fact>

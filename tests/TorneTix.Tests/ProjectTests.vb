@@ -73,6 +73,12 @@ Public Class ProjectTests
         End Using
     End Sub
 
+    ''' <summary>S22 display: seconds that show as 60 at the asked decimals carry into minutes and degrees.</summary>
+    <Fact>
+    Public Sub DmsSecondsShownAsSixtyCarry()
+        Assert.Equal("34°00'00.000000""", TorneTix.SupGenFormat.FmtDmsAng(33.9999999999, 6))
+    End Sub
+
     ''' <summary>S7 error path: an unknown system is refused with a message and the dialog stays open for another entry.</summary>
     <Fact>
     Public Sub UnknownSystemIsRefusedAndTheDialogStaysOpen()

@@ -41,6 +41,11 @@ Public Class SurfaceTests
             Assert.Contains("Name=Stockpile-EG", Run.Drawing())
             Assert.Contains("Description=""Pile access"" Name=""Stockpile Road""", Run.Drawing())
         End Using
+        ' Accept is off until Process has found something to change
+        Using Run As New HostRun("TinSurface 30 Name=Pile-EG Pts=[0,0,10;10,0,11;10,10,12]", "command CivObjRep", "set FndStr Pile", "set RepStr Stockpile", "click Accept")
+            Assert.Contains("Accept is disabled", Run.Errors)
+            Assert.Contains("Name=Pile-EG", Run.Drawing())
+        End Using
     End Sub
 
     <Fact>
