@@ -18,6 +18,9 @@
 //   list                print the drawing
 //   wms [PORT]          start the web map server stand-in (WmsServer.cs) on 127.0.0.1 (a free port when none is
 //                       given), for a WebImgDat.xml that names http://127.0.0.1:PORT/wms
+//   elev GRID [PORT]    start the web elevation service stand-in (ElevServer.cs) on 127.0.0.1, answering from the
+//                       ESRI ASCII grid GRID (longitude/latitude), for a WebImgDat.xml that names
+//                       http://127.0.0.1:PORT/api/v1/lookup (the shipped one names port 8090)
 // Paths are taken relative to the script's folder.
 using System;
 using System.Collections.Generic;
@@ -40,6 +43,7 @@ namespace AcadHost
         readonly Queue<string> lines = new Queue<string>();
         string folder = ".";
         WmsServer wms;
+        ElevServer elev;
         /// <summary>Errors met while running (a failed command, a control not found ...).</summary>
         public readonly List<string> Errors = new List<string>();
 
@@ -79,7 +83,7 @@ namespace AcadHost
             if (baseFolder != null) folder = baseFolder;
             foreach (var l in script) lines.Enqueue(l);
             while (lines.Count > 0) Step(lines.Dequeue());
-            CloseForms(); wms?.Dispose(); wms = null;
+            CloseForms(); wms?.Dispose(); wms = null; elev?.Dispose(); elev = null;
         }
         string PathOf(string p) => Path.IsPathRooted(p) ? p : Path.Combine(folder, p);
 
@@ -106,6 +110,9 @@ namespace AcadHost
                 case "save": DrawingFile.Save(AcApp.DocumentManager.MdiActiveDocument.Database, PathOf(arg)); output.WriteLine("Saved " + arg); break;
                 case "list": output.Write(DrawingFile.Text(AcApp.DocumentManager.MdiActiveDocument.Database)); break;
                 case "wms": wms?.Dispose(); wms = new WmsServer(arg == "" ? 0 : int.Parse(arg)); output.WriteLine("WMS stand-in at " + wms.Url); break;
+                case "elev":
+                    var ea = arg.Split(' '); elev?.Dispose(); elev = new ElevServer(PathOf(ea[0]), ea.Length > 1 ? int.Parse(ea[1]) : 0);
+                    output.WriteLine("Elevation stand-in at " + elev.Url); break;
                 default: Error("unknown script line: " + line); break;
             }
         }

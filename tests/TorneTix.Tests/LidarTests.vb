@@ -74,7 +74,7 @@ Public Class LasCloud
     End Sub
 End Class
 
-''' <summary>C29 SurLidRot, C30 SurLidScl, C28 SurLidPrj: copies of one LAS file moved point by point.</summary>
+''' <summary>C29 SurLidRot, C30 SurLidScl, C28 SurLidPrj: copies of one LAS file moved point by point; C19 SurLidGnd classes it.</summary>
 Public Class LidarTransformTests
     Implements IDisposable
     Private ReadOnly Las As New LasCloud
@@ -133,6 +133,21 @@ Public Class LidarTransformTests
         ' x 500000 lies on the zone's central meridian, 75 W
         Assert.Equal(-75, Pnts(0).X, 2)
         Assert.InRange(Pnts(0).Y, 40.6, 40.7)
+    End Sub
+
+    ''' <summary>The web elevations (the runner's stand-in on the shipped WebImgDat.xml's port) lie at 103.5 over the file.</summary>
+    <Fact>
+    Public Sub ClassGroundFollowsTheWebElevationsOutsideTheKeepOut()
+        File.WriteAllLines(Las.FilePath("dem.asc"), {"ncols 5", "nrows 20", "xllcorner -75.01", "yllcorner 40.6", "cellsize 0.005"}.Concat(Enumerable.Repeat("103.5 103.5 103.5 103.5 103.5", 20)))
+        Using Run As New HostRun("Var INSUNITS=6" & vbLf & "GeoLocationData 10 Code=UTM84-18N" & vbLf & "Polyline 30 Closed=True Verts=[499995,4499995;500005,4499995;500005,4500005;499995,4500005]",
+                                 "elev " & Las.FilePath("dem.asc") & " 8090", "command SurLidGnd", "set FileName " & Src, "click Open", "> 30", "> 1")
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+            Assert.True(Run.Output.Contains("Total of (225) Reference Surface Points Obtained."), Run.Output)
+        End Using
+        ' below 104.5 ground (columns 0-4, z 100-104), above it not (column 5); the point inside the keep-out not either
+        Dim Pnts = LasCloud.Read(Las.FilePath("site (Grounded).laz"))
+        Assert.Equal({0, 2, 2, 2, 0}, {LasCloud.At(Pnts, 500000, 4500000), LasCloud.At(Pnts, 500000, 4500010), LasCloud.At(Pnts, 500020, 4500000),
+                                       LasCloud.At(Pnts, 500040, 4500050), LasCloud.At(Pnts, 500050, 4500020)}.Select(Function(P) CInt(P.Value.C)))
     End Sub
 End Class
 
