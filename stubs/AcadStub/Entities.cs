@@ -96,9 +96,19 @@ namespace Autodesk.AutoCAD.DatabaseServices
                 var dx = B.X - A.X; var dy = B.Y - A.Y; var dz = B.Z - A.Z; var l2 = dx * dx + dy * dy + dz * dz;
                 return l2 == 0 ? 0 : Math.Max(0, Math.Min(1, ((p.X - A.X) * dx + (p.Y - A.Y) * dy + (p.Z - A.Z) * dz) / l2));
             }
-            double best = 0, bd = double.MaxValue;
-            for (int i = 0; i <= 512; i++) { var d = At(i / 512.0).DistanceTo(p); if (d < bd) { bd = d; best = i / 512.0; } }
-            return best;
+            // an arc: the angle of p about the centre within the sweep, else the nearer end
+            var c = Center; var th = Math.Abs(4 * Math.Atan(Bulge)); var tp = 2 * Math.PI;
+            var a = (Math.Sign(Bulge) * (Math.Atan2(p.Y - c.Y, p.X - c.X) - Math.Atan2(A.Y - c.Y, A.X - c.X)) % tp + tp) % tp;
+            return a <= th ? a / th : a - th < tp - a ? 1 : 0;
+        }
+        /// <summary>The piece from fraction f0 to f1 (a piece of an arc keeps its circle).</summary>
+        public Seg Part(double f0, double f1) => new Seg(f0 == 0 ? A : At(f0), f1 == 1 ? B : At(f1), Math.Tan(Math.Atan(Bulge) * (f1 - f0)));
+        /// <summary>A Line, or for an arc an Arc (which runs counter-clockwise).</summary>
+        public Curve ToCurve()
+        {
+            if (Bulge == 0) return new Line(A, B);
+            var c = Center; var r = c.DistanceTo(A); double a0 = Math.Atan2(A.Y - c.Y, A.X - c.X), a1 = Math.Atan2(B.Y - c.Y, B.X - c.X);
+            return Bulge > 0 ? new Arc(c, r, a0, a1) : new Arc(c, r, a1, a0);
         }
     }
 
@@ -158,23 +168,24 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public Vector3d GetFirstDerivative(Point3d p) => GetFirstDerivative(GetParameterAtPoint(p));
         public override void Explode(DBObjectCollection items)
         {
-            foreach (var s in Segs())
-            {
-                Entity e;
-                if (s.Bulge == 0) e = new Line(s.A, s.B);
-                else { var c = s.Center; var r = c.DistanceTo(s.A); double a0 = Math.Atan2(s.A.Y - c.Y, s.A.X - c.X), a1 = Math.Atan2(s.B.Y - c.Y, s.B.X - c.X); e = s.Bulge > 0 ? new Arc(c, r, a0, a1) : new Arc(c, r, a1, a0); }
-                e.SetPropertiesFrom(this); items.Add(e);
-            }
+            foreach (var s in Segs()) { var e = s.ToCurve(); e.SetPropertiesFrom(this); items.Add(e); }
         }
+        /// <summary>The pieces between the points, of the curve's kind: Lines, Arcs, Polylines (their vertices and bulges
+        /// between the points) or Polyline3ds; any other curve gives 3-D polylines through 17 points.</summary>
         public DBObjectCollection GetSplitCurves(Point3dCollection pts)
         {
             var ps = pts.Select(GetParameterAtPoint).Concat(new[] { StartParam, EndParam }).Distinct().OrderBy(x => x).ToList();
-            var r = new DBObjectCollection();
+            var r = new DBObjectCollection(); var s = Segs();
             for (int k = 0; k + 1 < ps.Count; k++)
             {
-                var pl = new Polyline3d(); pl.SetPropertiesFrom(this);
-                int steps = 16; for (int j = 0; j <= steps; j++) pl.Pts.Add(GetPointAtParameter(ps[k] + (ps[k + 1] - ps[k]) * j / steps));
-                r.Add(pl);
+                FromParam(ps[k], out var i0, out var f0); FromParam(ps[k + 1], out var i1, out var f1); if (f1 == 0 && i1 > i0) { i1--; f1 = 1; }
+                var g = Enumerable.Range(i0, i1 - i0 + 1).Select(i => s[i].Part(i == i0 ? f0 : 0, i == i1 ? f1 : 1)).ToList();
+                var v = g.Select(x => x.A).Concat(new[] { g[g.Count - 1].B }).ToList();
+                Curve c;
+                if (this is Line || this is Arc) c = g[0].ToCurve();
+                else if (this is Polyline) { var pl = new Polyline { Elevation = v[0].Z }; for (int j = 0; j < v.Count; j++) pl.Verts.Add(new PolyVertex(new Point2d(v[j].X, v[j].Y), j < g.Count ? g[j].Bulge : 0, 0, 0)); c = pl; }
+                else c = new Polyline3d(Poly3dType.SimplePoly, new Point3dCollection((this is Polyline3d ? v : Enumerable.Range(0, 17).Select(j => GetPointAtParameter(ps[k] + (ps[k + 1] - ps[k]) * j / 16))).ToArray()), false);
+                c.SetPropertiesFrom(this); r.Add(c);
             }
             return r;
         }

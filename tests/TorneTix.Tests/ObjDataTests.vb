@@ -21,10 +21,12 @@ Public Class ObjDataTests
 
     <Fact>
     Public Sub BreakAndExplodeHandTheDataOnToThePieces()
-        Using Run As New HostRun(Drawing, "command ObjDatBrk", "> 1A", "> 5,0", "> 10,5")
+        Using Run As New HostRun(Drawing & vbLf & "Line 1D StartPoint=0,30,0 EndPoint=10,30,0 XData=[1001:DSMW_XDATA;1000:""Zone¦South""]",
+                                 "command ObjDatBrk", "> 1A", "> 5,0", "> 10,5", "command ObjDatBrk", "> 1D", "> 4,30", "> 6,30")
             Dim Dwg As String = Run.Drawing()
             Assert.Contains("Polyline 1A Owner=58 IsErased=True", Dwg)
-            Assert.Equal(3, Count(Dwg, "Polyline3d .*XData=\[1001:DSMW_XDATA;1000:Zone¦North;1000:Height¦3.5\]"))
+            Assert.Equal(3, Count(Dwg, "Polyline \w+ .*Verts=\[(0,0;5,0|5,0;10,0;10,5|10,5;10,10)\] XData=\[1001:DSMW_XDATA;1000:Zone¦North;1000:Height¦3.5\]"))
+            Assert.Equal(3, Count(Dwg, "Line \w+ Owner=58 EndPoint=(4|6|10),30,0 StartPoint=(0|4|6),30,0 XData=\[1001:DSMW_XDATA;1000:Zone¦South\]"))
             Assert.Equal(3, Count(Dwg, "ODRecord \w+ Owner=0 Entity=(?!1A)\w+ Table=Parcels Values=\[Owner=Smith;Elev=12.5\]"))
             Assert.Equal(3, Count(Dwg, "PropertySet \w+ Owner=0 Entity=(?!1A)\w+ SetName=Soil Values=\[Kind=Gravel\]"))
         End Using
