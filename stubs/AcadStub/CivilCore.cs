@@ -165,7 +165,6 @@ namespace Autodesk.Civil.DatabaseServices
     {
         public override bool Closed { get => Get<bool>(); set => Set(value); }
         internal override bool Ring => Closed;
-        public override double EndParam => Closed ? Pts.Count : Math.Max(0, Pts.Count - 1);
         public ObjectId SiteId { get => Get<ObjectId>(); set => Set(value); }
         /// <summary>A feature line through the vertices of a curve (line, polyline, 3-D polyline).</summary>
         public static ObjectId Create(string name, ObjectId entityId, ObjectId siteId)

@@ -1,8 +1,10 @@
 // Stand-in for the host's feature lines, 3D faces, overrules and world drawing (Autodesk.Civil.DatabaseServices,
-// Autodesk.AutoCAD.Runtime/GraphicsInterface). A feature line is its PI points (Pts) with elevation points (Elvs)
-// between them, placed by their 2-D distance along the PI points: "FeatureLine 30 Pts=[0,0,100;50,0,101]
-// Elvs=[25,0,100.4]". A registered DrawableOverrule draws every entity of its classes while Overrule.Overruling is
-// on; what it draws is written under the entity as "#  drawn:" comment lines by list / save.
+// Autodesk.AutoCAD.Runtime/GraphicsInterface). A feature line is its PI points (Pts), a bulge per segment between
+// them (Bulges, as a polyline vertex keeps the bulge of the segment it starts: tan(sweep/4), + counter-clockwise; 0
+// or missing is straight) and elevation points (Elvs) placed where they lie in plan along the PI segments:
+// "FeatureLine 30 Pts=[0,0,100;50,0,101;90,0,101] Bulges=[0;0.5] Elvs=[25,0,100.4]". A registered DrawableOverrule
+// draws every entity of its classes while Overrule.Overruling is on; what it draws is written under the entity as
+// "#  drawn:" comment lines by list / save.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -22,34 +24,34 @@ namespace Autodesk.Civil.DatabaseServices
     public partial class FeatureLine
     {
         internal List<Point3d> Elvs => List<Point3d>("Elvs");
-        static double Along(List<Point3d> pis, Point3d p)
+        internal List<double> Bulges => List<double>("Bulges");
+        static Seg Flat(Seg s) => new Seg(new Point3d(s.A.X, s.A.Y, 0), new Point3d(s.B.X, s.B.Y, 0), s.Bulge);
+        /// <summary>The segments between the PI points, arcs by their bulges.</summary>
+        List<Seg> PiSegs() => base.Segs().Select((s, i) => new Seg(s.A, s.B, i < Bulges.Count ? Bulges[i] : 0)).ToList();
+        /// <summary>Where a point lies in plan along the PI segments: segment index plus fraction.</summary>
+        static double Along(List<Seg> pis, Point3d p)
         {
-            double run = 0, best = 0, bd = double.MaxValue;
-            for (int i = 1; i < pis.Count; i++)
-            {
-                var s = new Seg(new Point3d(pis[i - 1].X, pis[i - 1].Y, 0), new Point3d(pis[i].X, pis[i].Y, 0), 0);
-                var f = s.Closest(new Point3d(p.X, p.Y, 0)); var d = s.At(f).DistanceTo(new Point3d(p.X, p.Y, 0));
-                if (d < bd) { bd = d; best = run + f * s.Length; }
-                run += s.Length;
-            }
+            double best = 0, bd = double.MaxValue; var flat = new Point3d(p.X, p.Y, 0);
+            for (int i = 0; i < pis.Count; i++) { var s = Flat(pis[i]); var f = s.Closest(flat); var d = s.At(f).DistanceTo(flat); if (d < bd) { bd = d; best = i + f; } }
             return best;
         }
-        /// <summary>PI and elevation points in their order along the line.</summary>
-        List<Point3d> All()
+        /// <summary>PI and elevation points in their order along the line, each with where it lies.</summary>
+        List<Tuple<double, Point3d>> All(List<Seg> pis) => Pts.Select((p, i) => Tuple.Create((double)i, p)).Concat(Elvs.Select(e => Tuple.Create(Along(pis, e), e))).OrderBy(k => k.Item1).ToList();
+        /// <summary>The segments between consecutive points; a piece of an arc keeps its circle.</summary>
+        internal override List<Seg> Segs()
         {
-            var pis = Pts; double run = 0; var keyed = new List<Tuple<double, Point3d>>();
-            for (int i = 0; i < pis.Count; i++) { if (i > 0) run += new Point2d(pis[i - 1].X, pis[i - 1].Y).GetDistanceTo(new Point2d(pis[i].X, pis[i].Y)); keyed.Add(Tuple.Create(run, pis[i])); }
-            keyed.AddRange(Elvs.Select(e => Tuple.Create(Along(pis, e), e)));
-            return keyed.OrderBy(k => k.Item1).Select(k => k.Item2).ToList();
+            var pis = PiSegs(); var a = All(pis); var r = new List<Seg>();
+            if (Closed && a.Count > 2) a.Add(Tuple.Create((double)pis.Count, a[0].Item2));
+            for (int i = 1; i < a.Count; i++) { var k = a[i - 1].Item1; int j = Math.Min((int)k, pis.Count - 1); r.Add(new Seg(a[i - 1].Item2, a[i].Item2, pis[j].Part(k - j, a[i].Item1 - j).Bulge)); }
+            return r;
         }
-        internal override List<Seg> Segs() { var a = All(); var r = new List<Seg>(); for (int i = 1; i < a.Count; i++) r.Add(new Seg(a[i - 1], a[i], 0)); if (Closed && a.Count > 2) r.Add(new Seg(a[a.Count - 1], a[0], 0)); return r; }
         /// <summary>The point of the line nearest in plan (a feature line is a plan path with elevations).</summary>
         public new Point3d GetClosestPointTo(Point3d p, bool extend)
         {
             var flat = new Point3d(p.X, p.Y, 0); Point3d best = p; double bd = double.MaxValue;
             foreach (var s in Segs())
             {
-                var f = new Seg(new Point3d(s.A.X, s.A.Y, 0), new Point3d(s.B.X, s.B.Y, 0), 0).Closest(flat); var q = s.At(f);
+                var q = s.At(Flat(s).Closest(flat));
                 var d = new Point3d(q.X, q.Y, 0).DistanceTo(flat); if (d < bd) { bd = d; best = q; }
             }
             return best;
@@ -60,7 +62,7 @@ namespace Autodesk.Civil.DatabaseServices
         public Point3dCollection GetPoints(FeatureLinePointType t)
         {
             var r = new Point3dCollection();
-            r.AddRange(t == FeatureLinePointType.PIPoint ? Pts : t == FeatureLinePointType.ElevationPoint ? Elvs : All());
+            r.AddRange(t == FeatureLinePointType.PIPoint ? Pts : t == FeatureLinePointType.ElevationPoint ? Elvs : All(PiSegs()).Select(k => k.Item2));
             return r;
         }
         /// <summary>Adds an elevation point at the XY of p on the line, with p's elevation.</summary>
@@ -68,8 +70,8 @@ namespace Autodesk.Civil.DatabaseServices
         {
             AssertWriteEnabled();
             var flat = new Point3d(p.X, p.Y, 0);
-            var off = Segs().Min(s => { var g = new Seg(new Point3d(s.A.X, s.A.Y, 0), new Point3d(s.B.X, s.B.Y, 0), 0); return g.At(g.Closest(flat)).DistanceTo(flat); });
-            if (off > 1e-6 || All().Any(q => new Point2d(q.X, q.Y).GetDistanceTo(new Point2d(p.X, p.Y)) < 1e-6))
+            var off = Segs().Min(s => { var g = Flat(s); return g.At(g.Closest(flat)).DistanceTo(flat); });
+            if (off > 1e-6 || GetPoints(FeatureLinePointType.AllPoints).Any(q => new Point2d(q.X, q.Y).GetDistanceTo(new Point2d(p.X, p.Y)) < 1e-6))
                 throw new Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.InvalidInput, "no place for an elevation point");
             Elvs.Add(p);
         }
@@ -85,7 +87,7 @@ namespace Autodesk.Civil.DatabaseServices
             AssertWriteEnabled();
             int i = Pts.FindIndex(q => q.DistanceTo(p) < 1e-6);
             if (i < 0 || Pts.Count < 3) throw new Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.InvalidInput, "not a PI point that can go");
-            Pts.RemoveAt(i);
+            Pts.RemoveAt(i); if (i < Bulges.Count) Bulges.RemoveAt(i);
         }
     }
 }

@@ -1,5 +1,6 @@
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.GraphicsInterface
+Imports System.Text.RegularExpressions
 
 ''' <summary>C1 figure labels, C2 collinear vertices, C4 feature-line elevation points, S8 profiles from a figure, S23 section views.</summary>
 Public Class FigureTests
@@ -39,6 +40,18 @@ Public Class FigureTests
             Assert.Contains("Elvs=[10,0,102;20,0,102;30,0,102]", File.ReadAllText(Run.FilePath("added.dwg")))
             Assert.DoesNotContain("Elvs=[1", Run.Drawing())
             Assert.Contains("Pts=[0,0,100;40,0,100]", Run.Drawing())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CurvesPutElevationPointsAlongTheArcsAtTheInterval()
+        Using Run As New HostRun("FeatureLine 30 Pts=[0,0,100;40,0,100;80,0,100] Bulges=[0;1]",
+                                 "command FeaEdtCmd", "> Elevation", "> Add", "> Curves", "> 30", "> 10")
+            Assert.Empty(Run.Errors)
+            'the arc turns about 60,0 from 40,0 (radius 20, through 60,-20): D along it lies at 60 - 20 cos(D/20), -20 sin(D/20)
+            Dim Elvs = Regex.Match(Run.Drawing(), "Elvs=\[(.*?)\]").Groups(1).Value.Split(";"c).Select(Function(P) P.Split(","c).Select(Function(V) Val(V)).ToArray).ToList
+            Assert.Equal({10.0, 20, 30, 40, 50}, Elvs.Select(Function(P) Math.Round(20 * Math.Atan2(-P(1), 60 - P(0)), 6)))
+            Assert.All(Elvs, Sub(P) Assert.Equal(20, Math.Sqrt((60 - P(0)) ^ 2 + P(1) ^ 2), 6))
         End Using
     End Sub
 
