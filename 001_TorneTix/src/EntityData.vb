@@ -137,6 +137,7 @@ Public Module EntityData
                         Next
                     Next
                 End If
+                records.Dispose()
                 ' Bumped for every object, with or without records, so the count given to
                 ' ProgressInit is reached.
                 SupExtEditor.ProgressBump(SupExtEditor.ActEdt)
@@ -168,14 +169,13 @@ Public Module EntityData
 
                 DatRowActual("_ObjectID_") = objId
 
-                ' Every property set on the object is written, not only the one named DatNam, and
-                ' assigning to a name with no column throws. So every set on these objects must
-                ' use property names that exist in DatNam's definition with one of the four mapped
-                ' types.
+                ' Only the property set named DatNam is written, and assigning to a name with no
+                ' column throws. So that set's properties must have one of the four mapped types.
                 For Each Psdid As ObjectId In Aec.PropertyData.DatabaseServices.PropertyDataServices.GetPropertySets(dbo)
                     Dim ps As Aec.PropertyData.DatabaseServices.PropertySet = Psdid.GetObject(OpenMode.ForRead)
                     Dim psdId2 As ObjectId = ps.PropertySetDefinition
                     Dim psd As Aec.PropertyData.DatabaseServices.PropertySetDefinition = psdId2.GetObject(OpenMode.ForRead)
+                    If psd.Name <> DatNam Then Continue For
                     Dim psdc As Aec.PropertyData.DatabaseServices.PropertySetDataCollection = ps.PropertySetData
 
                     For iCnt As Integer = 0 To psdc.Count - 1
@@ -254,10 +254,10 @@ Public Module EntityData
                                             Dim pVal As Double = MapVal.DoubleValue 'as a double
                                             typeName = pVal.ToString
                                     End Select 'the 'end select' ends the value extraction
-                                    ' Unlike the XD branch, Add throws on a field name already in
-                                    ' PrpDic. That includes the same field coming from a second
-                                    ' record of this table.
-                                    PrpDic.Add(FieldDefin2.Name, typeName)
+                                    ' Unlike the XD branch, a field name already in PrpDic is
+                                    ' overwritten, so with several records of this table the
+                                    ' last record's value wins.
+                                    PrpDic(FieldDefin2.Name) = typeName
                                 End Using
                             Next
                         Next
@@ -465,7 +465,7 @@ Public Module EntityData
                         Dim ColNam As String = Nam & "¦" 'Add an empty value using the name appended with a separator
                         Rb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, ColNam))
                     Next
-                    Ent.UpgradeOpen() 'Agregado 29 de Agosto 2019
+                    If Not Ent.IsWriteEnabled Then Ent.UpgradeOpen() 'Agregado 29 de Agosto 2019
                     Ent.XData = Rb 'Add data for all columns
                     Result = True
                 End Using
@@ -480,6 +480,7 @@ Public Module EntityData
                     'there is nothing here, we will create a record
                     Using rec As Autodesk.Gis.Map.ObjectData.Record = Autodesk.Gis.Map.ObjectData.Record.Create
                         Table.InitRecord(rec)
+                        Table.AddRecord(rec, EntOid)
                     End Using
                 End If
             End Using
@@ -533,6 +534,7 @@ Public Module EntityData
                 Next
                 Result = True
             End If
+            Recs.Dispose()
 
         ElseIf DatPfx = "PS" Then
 
@@ -571,7 +573,7 @@ Public Module EntityData
                     Dim Texto As String = Cla.Key & "¦" & Cla.Value
                     Rb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, Texto))
                 Next
-                Ent.UpgradeOpen() 'Agregado 29 de Agosto 2019
+                If Not Ent.IsWriteEnabled Then Ent.UpgradeOpen() 'Agregado 29 de Agosto 2019
                 Ent.XData = Rb 'Add data for all columns
                 Result = True
             End Using
