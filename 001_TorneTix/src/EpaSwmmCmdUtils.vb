@@ -33,7 +33,7 @@ Module EpaSwmmCmdUtils
         If PSRC.Value Is Nothing Then Exit Sub
         Dim OIDS As New Generic.List(Of AM.ObjectId)(PSRC.Value.GetObjectIds)
         Dim NamesUsed As New Generic.List(Of String)
-        ' Keys compare ignoring case, while NamesUsed.Contains compares with case.
+        ' Keys compare ignoring case, so names that differ only in case are one item.
         Dim AreaDict As New Generic.Dictionary(Of String, Double)(StringComparer.CurrentCultureIgnoreCase)
         Dim VrtDict As New Generic.Dictionary(Of String, Generic.List(Of AG.Point3d))(StringComparer.CurrentCultureIgnoreCase)
         Dim XdtDict As New Generic.Dictionary(Of String, Generic.Dictionary(Of String, String))(StringComparer.CurrentCultureIgnoreCase)
@@ -61,21 +61,21 @@ Module EpaSwmmCmdUtils
                         If XDT.ContainsKey("Name") Then SID = XDT("Name").ToUpper
                         ' The first object with a given name wins and later ones add no area or
                         ' vertices. Exit Select still reaches the table lookup below.
-                        If NamesUsed.Contains(SID) Then Exit Select
+                        If AreaDict.ContainsKey(SID) Then Exit Select
                         NamesUsed.Add(SID)
                         AreaDict.Add(SID, PLY.Area)
                         VrtDict.Add(SID, SupExtEntity.Points(PLY, 0))
                     Case "AeccDbFeatureLine"
                         Dim FLN As C3D.FeatureLine = OID.GetObject(AM.OpenMode.ForRead)
                         If SupExtStrings.IsValid(FLN.Name) Then SID = FLN.Name
-                        If NamesUsed.Contains(SID) Then Exit Select
+                        If AreaDict.ContainsKey(SID) Then Exit Select
                         NamesUsed.Add(SID)
                         AreaDict.Add(SID, FLN.Area)
                         VrtDict.Add(SID, SupExtEntity.Points(FLN, 0))
                     Case "AeccDbCatchmentArea"
                         Dim CCA As C3D.Catchment = OID.GetObject(AM.OpenMode.ForRead)
                         If SupExtStrings.IsValid(CCA.Name) Then SID = CCA.Name
-                        If Not NamesUsed.Contains(SID) Then
+                        If Not AreaDict.ContainsKey(SID) Then
                             NamesUsed.Add(SID)
                             AreaDict.Add(SID, CCA.Area2d)
                             VrtDict.Add(SID, SupExtEntity.Points(CCA, 0))
@@ -122,11 +122,11 @@ Module EpaSwmmCmdUtils
                 SRW.WriteLine(SupExtStrings.LeftSet("SKIP_STEADY_STATE", 20, " ") & vbTab & "NO")
                 SRW.WriteLine("")
                 SRW.WriteLine(SupExtStrings.LeftSet("START_DATE", 20, " ") & vbTab & CDT.ToString("MM/dd/yyyy"))
-                SRW.WriteLine(SupExtStrings.LeftSet("START_TIME", 20, " ") & vbTab & CDT.ToString("hh:mm:ss"))
+                SRW.WriteLine(SupExtStrings.LeftSet("START_TIME", 20, " ") & vbTab & CDT.ToString("HH:mm:ss"))
                 SRW.WriteLine(SupExtStrings.LeftSet("REPORT_START_DATE", 20, " ") & vbTab & CDT.ToString("MM/dd/yyyy"))
-                SRW.WriteLine(SupExtStrings.LeftSet("REPORT_START_TIME", 20, " ") & vbTab & CDT.ToString("hh:mm:ss"))
+                SRW.WriteLine(SupExtStrings.LeftSet("REPORT_START_TIME", 20, " ") & vbTab & CDT.ToString("HH:mm:ss"))
                 SRW.WriteLine(SupExtStrings.LeftSet("END_DATE", 20, " ") & vbTab & CDT.ToString("MM/dd/yyyy"))
-                SRW.WriteLine(SupExtStrings.LeftSet("END_TIME", 20, " ") & vbTab & CDT.ToString("hh:mm:ss"))
+                SRW.WriteLine(SupExtStrings.LeftSet("END_TIME", 20, " ") & vbTab & CDT.ToString("HH:mm:ss"))
                 SRW.WriteLine(SupExtStrings.LeftSet("SWEEP_START", 20, " ") & vbTab & "1/1")
                 SRW.WriteLine(SupExtStrings.LeftSet("SWEEP_END", 20, " ") & vbTab & "12/31")
                 SRW.WriteLine(SupExtStrings.LeftSet("DRY_DAYS", 20, " ") & vbTab & "0")
