@@ -147,7 +147,7 @@ Public Class LidarReader
       '
       ' Get the intensity value
       '
-      PntInf.I = CShort(_LazObj.point.intensity)
+      PntInf.I = CShort(Math.Min(CInt(_LazObj.point.intensity), CInt(Short.MaxValue)))
       '
       ' Get the RGB color value and test the value for being scaled to greater
       ' than one byte values (0-255).
@@ -306,7 +306,7 @@ Public Class LidarReader
     '
     LowPnt = New Point3d(_LazObj.header.min_x, _LazObj.header.min_y, _LazObj.header.min_z)
     TopPnt = New Point3d(_LazObj.header.max_x, _LazObj.header.max_y, _LazObj.header.max_z)
-    _FilExt.AddExtents(New Extents3d(LowPnt, TopPnt))
+    _FilExt = New Extents3d(LowPnt, TopPnt)
     '
     ' Set the version of the file
     '
@@ -316,9 +316,9 @@ Public Class LidarReader
     '
     If _LazObj.header.file_creation_year > 0 Then
       ' A creation year of zero means the header carries no date, and Flight then keeps the
-      ' DateTime default. Otherwise the day count is added to January 1 of that year.
+      ' DateTime default. Otherwise the day of year, counted from 1, is applied to January 1 of that year.
       _FltDat = New DateTime(_LazObj.header.file_creation_year, 1, 1)
-      _FltDat = _FltDat.AddDays(_LazObj.header.file_creation_day)
+      _FltDat = _FltDat.AddDays(_LazObj.header.file_creation_day - 1)
     End If
     '
     ' Set the number of point records available within the file.  This is required
@@ -360,6 +360,7 @@ Public Class LidarReader
 
   Protected Overridable Overloads Sub Dispose(ByVal Disposing As Boolean)
     If Not Disposed Then
+      If Disposing AndAlso _LazObj IsNot Nothing Then Close()
     End If
     Disposed = True
   End Sub
@@ -444,7 +445,7 @@ Public Class LidarWriter
     ' well as closing the stream.
     _BegTim = Now
 
-    _TmpFil = Path.GetTempPath() & "tempfile.txt"
+    _TmpFil = Path.GetTempPath() & "tempfile" & Guid.NewGuid().ToString("N") & ".txt"
     ' Append is False, so an existing file at this path is truncated. Encoding.Default is the
     ' system ANSI code page.
     _TarStr = New StreamWriter(_TmpFil, False, System.Text.Encoding.Default)
@@ -682,6 +683,7 @@ Public Class LidarWriter
                                " -iparse " & ParStr
         .StartInfo.FileName = LazCli
         .Start()
+        .StandardOutput.ReadToEnd()
         ' WaitForExit blocks until the tool ends, so the temporary input and the executable are
         ' not deleted while in use. The exit code is not read, and success is judged only by
         ' whether the output file exists.
@@ -705,6 +707,7 @@ Public Class LidarWriter
 
   Protected Overridable Overloads Sub Dispose(ByVal Disposing As Boolean)
     If Not Disposed Then
+      If Disposing AndAlso _TarStr IsNot Nothing Then _TarStr.Dispose()
     End If
     Disposed = True
   End Sub
