@@ -104,6 +104,7 @@ Partial Public Class MapPublish
             dlg.Filter = "Portable Network Graphics Files (*.png)|*.png"
             dlg.Title = "Select Image File"
             If dlg.ShowDialog = Windows.Forms.DialogResult.OK Then
+                If KmlGrd.CurrentCell Is Nothing Then KmlGrd.CurrentCell = KmlGrd.Rows(KmlGrd.Rows.Add(1)).Cells(0)
                 KmlGrd.Item("ImgFil", KmlGrd.CurrentCell.RowIndex).Value = dlg.FileName
                 KmlGrd.NotifyCurrentCellDirty(True)
             End If
