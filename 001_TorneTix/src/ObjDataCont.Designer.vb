@@ -220,7 +220,7 @@ Partial Class ObjDataCont
     '
     'Help
     '
-    Me.Help.DialogResult = System.Windows.Forms.DialogResult.Cancel
+    Me.Help.DialogResult = System.Windows.Forms.DialogResult.None
     Me.Help.Dock = System.Windows.Forms.DockStyle.Fill
     Me.Help.Location = New System.Drawing.Point(143, 3)
     Me.Help.Name = "Help"
