@@ -93,8 +93,8 @@ Partial Public Class PntAddTraverse
     Private Sub MainForm_Load(sender As Object, e As EventArgs)
 
         If DarkTheme(ActEdt) = True Then Call SetDark(Me)
-        If Debugger.IsAttached = False Then Text = "C3DTools " & Text
         Text = FrmCap
+        If Debugger.IsAttached = False Then Text = "C3DTools " & Text
 
         ' The last argument is the default used when no stored value exists yet.
         ColBsp.Checked = RegGetValue("C3DTools", ObjKey, "ColBsp", True)
