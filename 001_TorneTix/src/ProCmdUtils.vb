@@ -51,7 +51,7 @@ Module ProCmdUtils
                         optFmt.Keywords.Add("Csv")
                         optFmt.Keywords.Add("dXf")
                         optFmt.Keywords.Add("dWg")
-                        optFmt.Keywords.Default = RegGetValue("C3DTools", sRegSec, "OutOpt", "dXf")
+                        optFmt.Keywords.Default = sFilTyp
                         Dim prFmt As PromptResult = ActEdt.GetKeywords(optFmt)
                         If prFmt.Status = PromptStatus.OK Or prFmt.Status = PromptStatus.Keyword Then
                             sFilTyp = prFmt.StringResult
@@ -158,14 +158,14 @@ Module ProCmdUtils
                                             Using swCsvFil As New IO.StreamWriter(sFilPth + "\" + sDwgNam + ".csv", False, Text.Encoding.Default)
                                                 swCsvFil.WriteLine("Station,Elevation")
                                                 For Each sPrfPnt As Point2d In oPntLst
-                                                    swCsvFil.WriteLine("{0},{1}", sPrfPnt.X, sPrfPnt.Y)
+                                                    swCsvFil.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1}", sPrfPnt.X, sPrfPnt.Y))
                                                 Next
                                                 swCsvFil.Close()
                                             End Using
                                         ElseIf sFilTyp = "dXf" OrElse sFilTyp = "dWg" Then
                                             ' Each object gets its own new database with default
                                             ' contents, separate from any open document.
-                                            Dim oDwgDbs As New Database(True, False)
+                                            Using oDwgDbs As New Database(True, False)
                                             ' An open outline is closed down to the profile view's
                                             ' lowest elevation. With points (0,100), (50,105),
                                             ' (100,102) and bottom 90, it adds (100,90) then
@@ -207,6 +207,7 @@ Module ProCmdUtils
                                                 ZoomExtents(oDwgDbs)
                                                 oDwgDbs.SaveAs(sFilPth + "\" + sDwgNam + ".dwg", DwgVersEnum(sDwgVer))
                                             End If
+                                            End Using
                                         End If
                                     Else
                                         EchoString(ActEdt, "DS> Object (" + AsString(oPrfObjId) + ") No Profile Points Found !!!", True)
@@ -265,7 +266,13 @@ Module ProCmdUtils
                             oVtxLst.Add(oVtxE)
                         End If
                     Next
+                    For Each oBlkObj As DBObject In oBlkObjCol
+                        oBlkObj.Dispose()
+                    Next
                 End Using
+                For i As Integer = 1 To oObjCol.Count - 1
+                    oObjCol.Item(i).Dispose()
+                Next
                 ' Nothing was changed in the drawing, so the read transaction is discarded.
                 opTrans.Abort()
             End Using
