@@ -78,6 +78,7 @@ Partial Public Module SurCmdUtils
                             '---------------------------------------------
                             Dim mPtyBeg As New PromptDoubleOptions(vbCrLf & "DS> Begin Station:")
                             mPtyBeg.DefaultValue = mAlignInfo.BegSta
+                            mPtyBeg.UseDefaultValue = True
                             Dim mPtySta As PromptDoubleResult = ActEdt().GetDouble(mPtyBeg)
                             If mPtySta.Status <> PromptStatus.OK Then GoTo Sub2Go
                             mBegSta = mPtySta.Value
@@ -86,6 +87,7 @@ Partial Public Module SurCmdUtils
                             '---------------------------------------------
                             Dim mPtyEnd As New PromptDoubleOptions(vbCrLf & "DS> Ending Station:")
                             mPtyEnd.DefaultValue = mAlignInfo.EndSta
+                            mPtyEnd.UseDefaultValue = True
                             Dim mPtyRes5 As PromptDoubleResult = ActEdt().GetDouble(mPtyEnd)
                             If mPtyRes5.Status <> PromptStatus.OK Then GoTo Sub2Go
                             mEndSta = mPtyRes5.Value
@@ -94,6 +96,7 @@ Partial Public Module SurCmdUtils
                             '---------------------------------------------
                             Dim mPtyInt As New PromptDoubleOptions(vbCrLf & "DS> Station Interval:")
                             mPtyInt.DefaultValue = RegGetValue("C3DTools", CmdPtySta, "StaInt", 25.0)
+                            mPtyInt.UseDefaultValue = True
                             ' A zero interval is refused here because the station loop below would
                             ' never finish.
                             mPtyInt.AllowZero = False
@@ -105,6 +108,7 @@ Partial Public Module SurCmdUtils
                             '---------------------------------------------
                             Dim mPtyOfs As New PromptStringOptions(vbCrLf & "DS> Offsets (Comma Separated):")
                             mPtyOfs.DefaultValue = RegGetValue("C3DTools", CmdPtySta, "OfsLst", "-10.0,0.0,10.0")
+                            mPtyOfs.UseDefaultValue = True
                             Dim mPtyRes7 As PromptResult = ActEdt().GetString(mPtyOfs)
                             If mPtyRes7.Status <> PromptStatus.OK Then GoTo Sub2Go
                             '---------------------------------------------
@@ -162,6 +166,7 @@ Partial Public Module SurCmdUtils
                             mPtyDst.AllowNegative = False
                             mPtyDst.AllowNone = True
                             mPtyDst.DefaultValue = RegGetValue("C3DTools", CmdPtySta, "AddInc", 0.0)
+                            mPtyDst.UseDefaultValue = True
                             Dim mPtyRes4 As PromptDoubleResult = ActEdt().GetDistance(mPtyDst)
                             If mPtyRes4.Status <> PromptStatus.OK Then GoTo Sub2Go
                             Dim mPts3d As New List(Of Point3d)
@@ -271,9 +276,9 @@ Partial Public Module SurCmdUtils
                             ' below leaves the copies visible whenever the current layer is not
                             ' one of them.
                             mSectVobj.LayerId = ActDbs.Clayer
+                            '-----------------------------------------------------
+                            Call CheckAdd(mLayOids, mESeleva.LayerId)
                         End If
-                        '-----------------------------------------------------
-                        Call CheckAdd(mLayOids, mESeleva.LayerId)
                     Next
                     ' Any answer other than "Yes" ends here without freezing.
                     If mPyKeyRes.StringResult <> "Yes" Then GoTo Sub2Go
@@ -429,13 +434,14 @@ Partial Public Module SurCmdUtils
                                                 mPtxIdx = 1
                                                 mPtzIdx = 2
                                         End Select
-                                        mPtyVal = CDbl(mStrLst(mPtyIdx))
-                                        mPtxVal = CDbl(mStrLst(mPtxIdx))
-                                        mPtzVal = CDbl(mStrLst(mPtzIdx))
-                                        ' The point is built as (X, Y) whichever column order the
-                                        ' file used.
-                                        mPtxFil = New Point2d(mPtxVal, mPtyVal)
-                                        Dim mSpotElevId As ObjectId = SurfaceElevationLabel.Create(mSurOid, mPtxFil)
+                                        If Double.TryParse(mStrLst(mPtyIdx), mPtyVal) AndAlso
+                                                Double.TryParse(mStrLst(mPtxIdx), mPtxVal) AndAlso
+                                                Double.TryParse(mStrLst(mPtzIdx), mPtzVal) Then
+                                            ' The point is built as (X, Y) whichever column order the
+                                            ' file used.
+                                            mPtxFil = New Point2d(mPtxVal, mPtyVal)
+                                            Dim mSpotElevId As ObjectId = SurfaceElevationLabel.Create(mSurOid, mPtxFil)
+                                        End If
                                     End If
                                 Loop
                                 mInpFil.Close()
@@ -458,6 +464,7 @@ Partial Public Module SurCmdUtils
                     Dim mObjidLst As New List(Of ObjectId)(mSelOpts.Value.GetObjectIds())
                     Dim mPtyDou1 As New PromptDoubleOptions(vbCrLf & "DS> Relative Rotation Angle:")
                     mPtyDou1.DefaultValue = 0.0
+                    mPtyDou1.UseDefaultValue = True
                     Dim mPtyRes4 As PromptDoubleResult = ActEdt().GetDouble(mPtyDou1)
                     If mPtyRes4.Status <> PromptStatus.OK Then GoTo Sub2Go
                     Dim mPtyOpt4 As New PromptKeywordOptions(vbCrLf & "DS> Rotate Option:")
@@ -593,6 +600,7 @@ Partial Public Module SurCmdUtils
                             Case "Template"
                                 Dim mPtyStr As New PromptStringOptions(vbCrLf & "DS> Template:")
                                 mPtyStr.DefaultValue = mTemStr
+                                mPtyStr.UseDefaultValue = True
                                 Dim mPtyStrRes As PromptResult = ActEdt().GetString(mPtyStr)
                                 If mPtyStrRes.Status = PromptStatus.OK Then
                                     mTemStr = mPtyStrRes.StringResult
