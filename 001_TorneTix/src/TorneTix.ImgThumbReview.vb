@@ -97,6 +97,9 @@ Public Class ImgThumbReview
     End Sub
 
     Private Sub MainForm_HandleDestroyed(sender As Object, e As EventArgs) Handles Me.HandleDestroyed
+        RemoveHandler Application.DocumentManager.DocumentCreated, AddressOf DocCreated
+        RemoveHandler Application.DocumentManager.DocumentBecameCurrent, AddressOf DocActivated
+        RemoveHandler Application.DocumentManager.DocumentToBeDestroyed, AddressOf DocToBeDestroyed
         SupExtRegistry.RegPutValue("C3DTools", ObjKey, "LstFol", LstFol)
         SupExtRegistry.RegPutValue("C3DTools", ObjKey, "ImgInf", ImgInf.Checked)
         SupExtRegistry.RegPutValue("C3DTools", ObjKey, "ZomOpt", ZomOpt.Checked)
@@ -167,7 +170,16 @@ Public Class ImgThumbReview
         LstFil1.Sort()
 
         FilGrd.SuspendLayout()
+        Dim OldImgs As New List(Of Image)
+        For Each OldRow As DataGridViewRow In FilGrd.Rows
+            If OldRow.IsNewRow Then Continue For
+            Dim OldImg As Image = TryCast(OldRow.Cells(0).Value, Image)
+            If OldImg IsNot Nothing Then OldImgs.Add(OldImg)
+        Next
         FilGrd.Rows.Clear()
+        For Each OldImg As Image In OldImgs
+            OldImg.Dispose()
+        Next
 
         If LstFil1.Count > 0 Then
 
