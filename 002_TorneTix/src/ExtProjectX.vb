@@ -33,6 +33,7 @@ Public Class ProjectX : Implements IDisposable
         ' The unit ratio is worked out once, from the units of the two systems, and is later
         ' passed to SetPoints for every object.
         Me.AvgScl = SupGenUnits.UnitScale(SrcCsy.Unit, TarCsy.Unit)
+        SrcCsy.Dispose() : TarCsy.Dispose()
         Exit Sub
     End Sub
     '
@@ -167,10 +168,10 @@ Module ComSections
             If LinObj.Name.ToUpper = SerNam.ToUpper Then
                 For Each SmpId In LinObj.GetSampleLineIds
                     Dim SmpObj = CType(CType(SmpId, ObjectId).GetObject(OpenMode.ForRead), Autodesk.Civil.DatabaseServices.SampleLine)
-                    ' Keys are stations, so two sample lines at the same station raise a
-                    ' duplicate-key error. Groups whose names match without regard to case are
+                    ' Keys are stations, so only the first sample line at a given station is
+                    ' kept. Groups whose names match without regard to case are
                     ' merged into one result.
-                    SerDic.Add(SmpObj.Station, CType(SmpId, ObjectId))
+                    If Not SerDic.ContainsKey(SmpObj.Station) Then SerDic.Add(SmpObj.Station, CType(SmpId, ObjectId))
                 Next
             End If
         Next
@@ -302,7 +303,7 @@ Module ComSections
 
     Public Function ViewGetParameters(ByVal VueOid As ObjectID) As SectViewData
         Dim DatRec As New SectViewData
-        Dim VueObj = CType(VueOid.GetObject(OpenMode.ForWrite), Autodesk.Civil.DatabaseServices.SectionView)
+        Dim VueObj = CType(VueOid.GetObject(OpenMode.ForRead), Autodesk.Civil.DatabaseServices.SectionView)
         DatRec.NamStr = VueObj.Name
         DatRec.DesStr = VueObj.Description
         DatRec.OidVal = VueObj.ObjectId
@@ -380,13 +381,12 @@ Module ComSections
                 SupExtEditor.EchoString(SupExtEditor.ActEdt, Format(SerNdx + 1, "") + ". " + SerItm, True)
                 SerNdx += 1 : Next
             Dim PrmPti As New Autodesk.AutoCAD.EditorInput.PromptIntegerOptions(vbCrLf + "DS> Process Group:") : With PrmPti
-                .AllowZero = False : .AllowNegative = False
+                .AllowZero = False : .AllowNegative = False : .UpperLimit = SerLst.Count
                 .DefaultValue = 1 : .UseDefaultValue = True : End With
             Dim ResPti = SupExtEditor.ActEdt.GetInteger(PrmPti)
             If ResPti.Status = Autodesk.AutoCAD.EditorInput.PromptStatus.OK Then
                 ' Entries are numbered from 1, so the index is shifted down by one. The prompt
-                ' sets no upper bound, so a number above the list count raises an out-of-range
-                ' error here.
+                ' caps the value at the list count, so the index stays in range.
                 SerNam = SerLst(ResPti.Value - 1)
             End If
         ElseIf SerLst.Count = 1 Then
