@@ -52,6 +52,8 @@ Public Module SupExtRichTextBox
             Dim Html As String = "<html>"
             Dim EndFlag As Boolean = False
 
+            RtfBox.Select(0, 1)
+
             ' Determine Beginning Font Settings
             Dim BegBold As Boolean = RtfBox.SelectionFont.Bold
             Dim BegItalic As Boolean = RtfBox.SelectionFont.Italic
@@ -80,7 +82,7 @@ Public Module SupExtRichTextBox
                     (RtfBox.SelectionFont.Size <> BegFontSiz) Or
                     (SupExtColorSys.ToHtmlRGB(RtfBox.SelectionColor) <> BegFontClr) Or
                     (SupExtColorSys.ToHtmlRGB(RtfBox.SelectionBackColor) <> BegFontBkg) Then _
-                    Html &=
+                    Html &= "</font>" &
                     String.Format(CmbFntTyp,
                                   RtfBox.SelectionFont.FontFamily.Name, RtfBox.SelectionFont.Size,
                                   SupExtColorSys.ToHtmlRGB(RtfBox.SelectionColor),
@@ -133,7 +135,7 @@ Public Module SupExtRichTextBox
             Html &= "</font></html>"
 
             RtfBox.Enabled = True
-            RtfBox.Select(0, 0)
+            RtfBox.Select(BegPos, EndPos)
 
             RetVal = Html
         End If
@@ -299,6 +301,11 @@ Public Module SupExtRichTextBox
             Do
                 Dim EndPos As Integer = HtmTxt.IndexOf(">", BegPos)
 
+                If EndPos = -1 Then
+                    HtmCol.Add(HtmTxt.Substring(BegPos))
+                    Exit Do
+                End If
+
                 If EndPos > -1 Then _
                     HtmCol.Add(HtmTxt.Substring(BegPos, (EndPos - BegPos) + 1))
                 BegPos = EndPos
@@ -325,6 +332,7 @@ Public Module SupExtRichTextBox
                 'Reconstruct Flash Control-Friendly string of delimited characters
                 Dim HtmDlm As String = ""
                 Dim BegBld As Integer
+                Dim BegItl As Integer
                 Dim BegPar As New List(Of Integer)
                 Dim BldPrm As New List(Of String)
 
@@ -345,9 +353,9 @@ Public Module SupExtRichTextBox
                                 ' recorded once.
                                 If SrcPos > 0 Then If Not BegPar.Contains(SrcPos) Then BegPar.Add(SrcPos)
                             Case "<B>"
-                                ' <b> and <i> share BegBld, so a closing tag measures from the
-                                ' latest opening tag of either kind: in "<b>ab<i>c</i>d</b>"
-                                ' bold is recorded as start 2, length 2.
+                                ' <b> and <i> keep separate start offsets, so a closing tag
+                                ' measures from its own opening tag: in "<b>ab<i>c</i>d</b>"
+                                ' bold is recorded as start 0, length 4.
                                 BegBld = HtmDlm.Length
                             Case "</B>"
                                 ' Each entry is "Kind,start,length". The third value is a
@@ -356,10 +364,10 @@ Public Module SupExtRichTextBox
 
                                 BldPrm.Add("Bold," & BegBld.ToString & "," & EndBld.ToString)
                             Case "<I>"
-                                BegBld = HtmDlm.Length
+                                BegItl = HtmDlm.Length
                             Case "</I>"
-                                Dim EndBld As Integer = HtmDlm.Length - BegBld
-                                BldPrm.Add("Italic," & BegBld.ToString & "," & EndBld.ToString)
+                                Dim EndBld As Integer = HtmDlm.Length - BegItl
+                                BldPrm.Add("Italic," & BegItl.ToString & "," & EndBld.ToString)
                         End Select
                     Else
                         HtmDlm &= HtmElm
@@ -425,7 +433,7 @@ Public Module SupExtRichTextBox
         Dim SngStr As String = ""
         Dim BegPos As Integer = 0
         Dim EndPos As Integer = 0
-        Dim ChrPos As Integer = 0
+        Dim ChrPos As Integer = -1
         Dim ExtFlg As Boolean = False
         Dim HtmCol As New Collection
 
@@ -434,14 +442,19 @@ Public Module SupExtRichTextBox
 
             If BegPos > -1 Then
                 EndPos = HtmTxt.IndexOf(">", BegPos)
+            End If
+
+            If BegPos > -1 AndAlso EndPos > -1 Then
                 ElmStr = HtmTxt.Substring(BegPos, (EndPos - BegPos) + 1)
             Else
                 ExtFlg = True
+                If ChrPos + 1 < HtmTxt.Length Then HtmCol.Add(HtmTxt.Substring(ChrPos + 1))
+                Exit Do
             End If
 
-            ' ChrPos is the index of the previous '>', so this is true only when at least one
-            ' character lies before this tag: ChrPos + tag length < EndPos is the same as
-            ' ChrPos < BegPos - 1.
+            ' ChrPos is the index of the previous '>', or -1 before the first tag, so this is
+            ' true only when at least one character lies before this tag: ChrPos + tag length
+            ' < EndPos is the same as ChrPos < BegPos - 1.
             If ChrPos + ElmStr.Length < EndPos Then
                 SngStr = HtmTxt.Substring(ChrPos + 1, (BegPos - ChrPos) - 1)
                 HtmCol.Add(SngStr)
@@ -532,6 +545,7 @@ Public Module SupExtRichTextBox
 
             ' Finally return the Rtf of the RichTextBox
             RtfStr = NewBox.Rtf
+            NewBox.Dispose()
         End If
 
         Return RtfStr
@@ -589,9 +603,9 @@ Public Module SupExtRichTextBox
                 Dim bold As Boolean = rtb.SelectionFont.Bold
                 Dim italic As Boolean = rtb.SelectionFont.Italic
                 Dim fontFamily As String = rtb.SelectionFont.FontFamily.Name
-                ' Size is narrowed to Short with banker's rounding: 10.5 becomes 10 and 11.5
-                ' becomes 12.
-                Dim fontsize As Short = rtb.SelectionFont.Size
+                ' Size is kept as Single so fractional sizes compare exactly. HtmlFontSize
+                ' rounds it with banker's rounding: 10.5 becomes 10 and 11.5 becomes 12.
+                Dim fontsize As Single = rtb.SelectionFont.Size
                 strHTML += "<font face=""" & fontFamily & """ size=""" & HtmlFontSize(fontsize) & """>"
 
                 'put bold and italic on if they start on character 1
@@ -599,7 +613,7 @@ Public Module SupExtRichTextBox
                 If italic Then strHTML += "<i>"
 
                 'walk through the RTB, one char at a time, adding HTML
-                strHTML += rtb.Text.Substring(0, 1) ' the first char - already positioned on
+                strHTML += rtb.Text.Substring(0, 1).Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;") ' the first char - already positioned on
                 For i = 2 To rtb.Text.Length '2nd char onward.....
                     rtb.Select((i - 1), 1) ' select one char at a time to check the formatting
                     ' Go to next line in HTML if RTB has a line break
@@ -629,7 +643,7 @@ Public Module SupExtRichTextBox
                         End If
                     End If
                     ' finally add the character to the string
-                    strHTML += Mid(rtb.Text, i, 1)
+                    strHTML += Mid(rtb.Text, i, 1).Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;")
 
                     ' reset the variables
                     bold = rtb.SelectionFont.Bold
@@ -643,6 +657,7 @@ Public Module SupExtRichTextBox
                 If italic Then strHTML += "</i>"
                 strHTML += "</font></html>" 'always end with </font> to close the first <font> tag
             End If
+            rtb.Dispose()
         End If
         Return strHTML
     End Function
@@ -754,13 +769,15 @@ Public Module SupExtRichTextBox
 
             ' Remove Fraction
             If (PrcOpt And 8192) <> 0 Then
-                Dim Frc1 As String = SupExtStrings.Remove(TxtStr, "\S", ";", False)
-                Dim Frc2 As String = Frc1.Replace("^", " ")
+                For Each FrcMat As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(TxtStr, "\\S([^;]*);")
+                    Dim Frc1 As String = FrcMat.Groups(1).Value
+                    Dim Frc2 As String = Frc1.Replace("^", " ")
 
-                ' The replacement applies only where '\S', Frc1 and ';' appear together
-                ' verbatim in TxtStr.
-                If Frc2.Length > 0 Then _
-                    TxtStr = TxtStr.Replace("\S" & Frc1 & ";", Frc2)
+                    ' The replacement applies only where '\S', Frc1 and ';' appear together
+                    ' verbatim in TxtStr.
+                    If Frc2.Length > 0 Then _
+                        TxtStr = TxtStr.Replace("\S" & Frc1 & ";", Frc2)
+                Next FrcMat
             End If
         End If
 
