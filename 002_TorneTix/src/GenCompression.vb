@@ -14,25 +14,29 @@ End Sub
 #Region "Subroutine Compress Gzip"
 Public Sub CompressGzip(ByVal SrcFil As String, ByVal TarZip As String)
 
-    Dim SrcStrm As FileStream = File.OpenRead(SrcFil)
+    Using SrcStrm As FileStream = File.OpenRead(SrcFil)
 
-    Dim TarStrm As FileStream = File.Create(TarZip)
+        Using TarStrm As FileStream = File.Create(TarZip)
 
-    ' The whole source file is read into one array, so its length must fit in an Integer.
-    Dim SrcByt As Byte() = New Byte(CInt(SrcStrm.Length - 1)) {}
+            ' The whole source file is read into one array, so its length must fit in an Integer.
+            Dim SrcByt As Byte() = New Byte(CInt(SrcStrm.Length - 1)) {}
 
-    SrcStrm.Read(SrcByt, 0, SrcByt.Length)
+            SrcStrm.Read(SrcByt, 0, SrcByt.Length)
 
-    ' Ending this block writes the gzip trailer. Because leaveOpen is not set, it also closes
-    ' TarStrm.
-    Using CmpStrm As GZipStream = New GZipStream(TarStrm, CompressionMode.Compress)
+            ' Ending this block writes the gzip trailer. Because leaveOpen is not set, it also closes
+            ' TarStrm.
+            Using CmpStrm As GZipStream = New GZipStream(TarStrm, CompressionMode.Compress)
 
-        CmpStrm.Write(SrcByt, 0, SrcByt.Length)
+                CmpStrm.Write(SrcByt, 0, SrcByt.Length)
+
+            End Using
+
+            SrcStrm.Close()
+            TarStrm.Close()
+
+        End Using
 
     End Using
-
-    SrcStrm.Close()
-    TarStrm.Close()
 
 End Sub
 #End Region
