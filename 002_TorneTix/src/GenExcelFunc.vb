@@ -43,7 +43,7 @@ Public Module GenExcelFunc
     Public Function ExcelNameExpand(ByVal RngStr As String) As String
 
         Dim RngUpr As String = RngStr.ToUpper
-        Dim CelAdr As New List(Of String)(RngStr.Split(":")) 'Get the Column
+        Dim CelAdr As New List(Of String)(RngUpr.Split(":")) 'Get the Column
         If CelAdr(0).StartsWith("R") AndAlso CelAdr(0).Contains("R") Then
             If CelAdr(1).StartsWith("R") AndAlso CelAdr(1).Contains("R") Then
 
@@ -94,7 +94,7 @@ Public Module GenExcelFunc
         Dim NamStr As String = ""
         Dim AdrStr As String = ""
 
-        If Clipboard.ContainsData(DataFormats.Html) Then
+        If Clipboard.ContainsData(DataFormats.Html) AndAlso Clipboard.ContainsData("Link Source") Then
             Dim htmlStream As IO.Stream = Clipboard.GetData("Link Source")
             Dim htmlByte(512) As Byte
             htmlStream.Read(htmlByte, 0, 512)
