@@ -791,7 +791,7 @@ Partial Class GeoBoreImport
         Me.GinLyo.ColumnCount = 2
         Me.GinLyo.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
         Me.GinLyo.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
-        Me.GinLyo.Controls.Add(Me.GinStf, 0, 1)
+        Me.GinLyo.Controls.Add(Me.GinStf, 1, 1)
         Me.GinLyo.Controls.Add(Me.GinDbf, 0, 0)
         Me.GinLyo.Controls.Add(Me.GinPtf, 0, 1)
         Me.GinLyo.Dock = System.Windows.Forms.DockStyle.Fill
