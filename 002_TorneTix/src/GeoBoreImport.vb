@@ -222,7 +222,7 @@ Public Class GeoBoreImport
 
                 ' Single quotes in the ID are doubled so the Select filter string stays valid.
                 ' Rows are taken in file order, with no sort by depth.
-                Dim TmpSel As DataRow() = GeoTbl.Select(AscIds.Text & " = '" & Convert.ToString(HdrRow.Item(AscIds.Text)).Replace("'", "''") & "'")
+                Dim TmpSel As DataRow() = GeoTbl.Select("[" & AscIds.Text.Replace("]", "\]") & "] = '" & Convert.ToString(HdrRow.Item(AscIds.Text)).Replace("'", "''") & "'")
                 If TmpSel.Length > 0 Then
                     Dim TotDep As Double = 0
                     ' Elevation is the layer bottom, working down from the collar. With collar 100
@@ -547,7 +547,7 @@ Public Class GeoBoreImport
                             Dim NewRow As DataRow = BorTbl.NewRow
                             NewRow.Item("Code") = TmpRow.Item("GEOL_LEG")
 
-                            Dim AbrRows As DataRow() = AbrTbl.Select("ABBR_CODE = '" & Convert.ToString(TmpRow.Item("GEOL_LEG")).Replace("'", "''") & "'")
+                            Dim AbrRows As DataRow() = If(AbrTbl.Columns.Contains("ABBR_CODE"), AbrTbl.Select("ABBR_CODE = '" & Convert.ToString(TmpRow.Item("GEOL_LEG")).Replace("'", "''") & "'"), New DataRow() {})
                             ' The ABBR description is used only when exactly one ABBR_CODE
                             ' matches. Otherwise the GEOL_GEOL text is kept.
                             If AbrRows.Length = 1 Then
@@ -727,7 +727,7 @@ Public Class GeoBoreImport
                                             ' = 2.5. Depth is the running sum of thicknesses, so
                                             ' samples 0–2 and 3–5 give depths 2 and 4.
                                             TmpThk = InpTil - InpFrm
-                                            Dim InpCod As String = TmpRow.Item(GinCod.Text)
+                                            Dim InpCod As String = Convert.ToString(TmpRow.Item(GinCod.Text))
                                             If InpCod.Length = 0 Then InpCod = "???"
                                             Dim InpDes As String = ""
                                             ' A mapped description column wins. Otherwise the code
@@ -735,7 +735,7 @@ Public Class GeoBoreImport
                                             ' on a single exact match. Failing both, the text is
                                             ' NO DESCRIPTION.
                                             If GinDes.Text.Length > 0 Then
-                                                InpDes = TmpRow.Item(GinDes.Text)
+                                                InpDes = Convert.ToString(TmpRow.Item(GinDes.Text))
                                             Else
                                                 If StrTbl IsNot Nothing Then
                                                     Dim Fnd As DataRow() = StrTbl.Select("Code = '" & InpCod.Replace("'", "''") & "'")
@@ -744,9 +744,9 @@ Public Class GeoBoreImport
                                             End If
                                             If InpDes.Length = 0 Then InpDes = "NO DESCRIPTION"
                                             Dim InpStr As String = ""
-                                            If GinStr.Text.Length > 0 Then InpStr = TmpRow.Item(GinStr.Text)
+                                            If GinStr.Text.Length > 0 Then InpStr = Convert.ToString(TmpRow.Item(GinStr.Text))
                                             Dim InpCom As String = ""
-                                            If GinCom.Text.Length > 0 Then InpCom = TmpRow.Item(GinCom.Text)
+                                            If GinCom.Text.Length > 0 Then InpCom = Convert.ToString(TmpRow.Item(GinCom.Text))
 
                                             Dim NewRow As DataRow = BorTbl.NewRow
                                             NewRow.Item("Code") = InpCod
@@ -821,8 +821,10 @@ Public Class GeoBoreImport
                 Call SupGenSystem.DoEvents()
 
                 Dim TblLst As List(Of String) = AppSupport.DbGetTableList(GinDbs.Text)
+                GinPts.Items.Clear()
                 GinPts.Items.AddRange(TblLst.ToArray)
                 If SupGenForms.Includes(GinPts, "POINT") Then GinPts.Text = "POINT"
+                GinSmp.Items.Clear()
                 GinSmp.Items.AddRange(TblLst.ToArray)
                 ' A LITHOLOGY table is preferred over SAMPLE as the default sample table.
                 If SupGenForms.Includes(GinSmp, "LITHOLOGY") Then
@@ -850,6 +852,11 @@ Public Class GeoBoreImport
         Call SupGenSystem.DoEvents()
 
         Dim FldLst As List(Of String) = AppSupport.DbGetFieldList(GinDbs.Text, GinPts.Text)
+        GinNam.Items.Clear()
+        GinNor.Items.Clear()
+        GinEas.Items.Clear()
+        GinElv.Items.Clear()
+        GinTot.Items.Clear()
         GinNam.Items.AddRange(FldLst.ToArray)
         GinNor.Items.AddRange(FldLst.ToArray)
         GinEas.Items.AddRange(FldLst.ToArray)
@@ -887,6 +894,12 @@ Public Class GeoBoreImport
         Call SupGenSystem.DoEvents()
 
         Dim FldLst As List(Of String) = AppSupport.DbGetFieldList(GinDbs.Text, GinSmp.Text)
+        GinCod.Items.Clear()
+        GinDes.Items.Clear()
+        GinDep.Items.Clear()
+        GinBot.Items.Clear()
+        GinStr.Items.Clear()
+        GinCom.Items.Clear()
         GinCod.Items.AddRange(FldLst.ToArray)
         GinDes.Items.AddRange(FldLst.ToArray)
         GinDep.Items.AddRange(FldLst.ToArray)
