@@ -155,7 +155,7 @@ Partial Class ImgWmsBuild
         Me.TopLyo.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle())
         Me.TopLyo.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 100.0!))
         Me.TopLyo.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle())
-        Me.TopLyo.Controls.Add(Me.HlpBar, 4, 0)
+        Me.TopLyo.Controls.Add(Me.HlpBar, 3, 0)
         Me.TopLyo.Controls.Add(Me.TopBar, 0, 0)
         Me.TopLyo.Controls.Add(Me.WmsBar, 2, 0)
         Me.TopLyo.Dock = System.Windows.Forms.DockStyle.Top
