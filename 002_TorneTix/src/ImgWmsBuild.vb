@@ -44,6 +44,7 @@ Public Class ImgWmsBuild
         Dim TmpUrc As Age.Point3d = UrcPnt
         ' The copy has to be made before inserting, because FormClosing deletes TmpFil and the
         ' drawing must reference a file that survives.
+        If System.IO.File.Exists(TmpFil) = False Then Exit Sub
         System.IO.File.Copy(TmpFil, OutFil, True)
         If DwgCod <> "LL84" Then
             TmpLlc = Project.TransformPoint("LL84", DwgCod, TmpLlc)
@@ -219,7 +220,9 @@ Public Class ImgWmsBuild
     End Sub
 
     Private Sub WmsCap_Click(sender As Object, e As EventArgs) Handles WmsCap.Click
-        Dim SrvRec As DataRow = DatSet.Tables("WmsServers").Select("KEY = '" + WmsSrv.Text + "'")(0)
+        Dim SrvRws As DataRow() = DatSet.Tables("WmsServers").Select("KEY = '" + WmsSrv.Text.Replace("'", "''") + "'")
+        If SrvRws.Length = 0 Then Exit Sub
+        Dim SrvRec As DataRow = SrvRws(0)
         Dim XmlDoc As Xml.XmlDocument
         Dim RtnStr As String
         Dim LayNod As Xml.XmlNodeList
@@ -350,10 +353,10 @@ Public Class ImgWmsBuild
             Dim GetMap As String = SrvRec.Item("GetMap")
             ' The server's GetMap template holds placeholders filled from the LL84 corners, layer
             ' list and pixel size.
-            GetMap = GetMap.Replace("[x1]", LlcPnt.X)
-            GetMap = GetMap.Replace("[y1]", LlcPnt.Y)
-            GetMap = GetMap.Replace("[x2]", UrcPnt.X)
-            GetMap = GetMap.Replace("[y2]", UrcPnt.Y)
+            GetMap = GetMap.Replace("[x1]", LlcPnt.X.ToString("R", System.Globalization.CultureInfo.InvariantCulture))
+            GetMap = GetMap.Replace("[y1]", LlcPnt.Y.ToString("R", System.Globalization.CultureInfo.InvariantCulture))
+            GetMap = GetMap.Replace("[x2]", UrcPnt.X.ToString("R", System.Globalization.CultureInfo.InvariantCulture))
+            GetMap = GetMap.Replace("[y2]", UrcPnt.Y.ToString("R", System.Globalization.CultureInfo.InvariantCulture))
             GetMap = GetMap.Replace("[LayStr]", LayStr)
             GetMap = GetMap.Replace("[ImgWid]", ImgWid)
             GetMap = GetMap.Replace("[ImgHgt]", ImgHgt)
@@ -366,7 +369,9 @@ Public Class ImgWmsBuild
             TmpFil = System.IO.Path.GetTempPath + "tempfile." & IIf(GetMap.ToLower.Contains("image/png"), "png", "jpg")
             If WmsGetMap(GetMap, TmpFil) = True Then
                 Using LclFil As FileStream = New FileStream(TmpFil, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                    VuePic.Image = System.Drawing.Image.FromStream(LclFil)
+                    Using LclImg As System.Drawing.Image = System.Drawing.Image.FromStream(LclFil)
+                        VuePic.Image = New Bitmap(LclImg)
+                    End Using
                     LclFil.Close()
                 End Using
             End If
@@ -487,8 +492,13 @@ Public Class ImgWmsBuild
             If UsrNam.Length > 0 AndAlso PasWrd.Length > 0 Then
                 WmsReq.Credentials = New System.Net.NetworkCredential(UsrNam, PasWrd)
             End If
-            Dim FilRes As Bitmap = New Bitmap(WmsReq.GetResponse().GetResponseStream)
-            FilRes.Save(FilNam, SupExtImage.FormatByExt(IO.Path.GetExtension(FilNam)))
+            Using WmsRsp As System.Net.WebResponse = WmsReq.GetResponse()
+                Using RspStr As IO.Stream = WmsRsp.GetResponseStream()
+                    Using FilRes As Bitmap = New Bitmap(RspStr)
+                        FilRes.Save(FilNam, SupExtImage.FormatByExt(IO.Path.GetExtension(FilNam)))
+                    End Using
+                End Using
+            End Using
             WmsGetMap = True
         Catch ex As Exception
             MsgBox(ex.ToString)
