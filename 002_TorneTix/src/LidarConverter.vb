@@ -27,6 +27,7 @@ Public Module LidarConverter
 				'
 				'
 				.Start()
+				.StandardOutput.ReadToEnd()
 				.WaitForExit()
 				'
 				'
