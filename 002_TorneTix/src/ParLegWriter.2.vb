@@ -271,13 +271,14 @@ skipitem:
                         If spOrg.Equals(BndPln.StartPoint) = False Then
                             SetOrigin(BndPln, spOrg)
                         End If
-                        ' Compares the picked direction with the first segment's direction. If
-                        ' they differ by more than 1E-8, the boundary is reversed so the
-                        ' description runs the way the user pointed.
-                        Dim rfAzm As Double = Azimuth(spOrg, rbRb.Value)        'Determine what direction should be 0
-                        ' Needs at least two vertices on the built boundary.
-                        Dim plAzm As Double = Azimuth(BndPln.StartPoint, BndPln.GetPoint3dAt(1))
-                        If FuzzEqual(rfAzm, plAzm, 1.0E-8) = False Then
+                        ' Compares the picked direction with the boundary's direction at its
+                        ' start and with the way back along its closing segment. If it is nearer
+                        ' the way back, the boundary is reversed so the description runs the way
+                        ' the user pointed.
+                        Dim rfVec As Vector3d = rbRb.Value - spOrg        'Determine what direction should be 0
+                        Dim plVec As Vector3d = BndPln.GetFirstDerivative(BndPln.StartParam)
+                        Dim bkVec As Vector3d = If(BndPln.Closed, BndPln.GetFirstDerivative(BndPln.EndParam).Negate, plVec.Negate)
+                        If rfVec.GetAngleTo(bkVec) < rfVec.GetAngleTo(plVec) Then
                             BndPln.ReverseCurve()
                         End If
                         If RefPln IsNot Nothing Then
