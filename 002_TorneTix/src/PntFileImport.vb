@@ -120,6 +120,7 @@ Public Class PntFileImport
                         ' otherwise they are updated. Each file is posted in its own call with its
                         ' own group name.
                         Points.Add(MatPts, ExiIgn.Checked, MatNum)
+                        If PntCnt = 0 Then ObjExt = New Extents3d(MatPts(0).Location, MatPts(0).Location)
                         For Each SrvPnt As SurveyPoint In MatPts
                             ' The extents gather only posted points, across all files, for the
                             ' zoom.
@@ -282,6 +283,7 @@ Public Class PntFileImport
             Accept.Enabled = True
 
         End If
+        FilDlg.Dispose()
 
     End Sub
 
