@@ -130,8 +130,8 @@ Public Class PrjCursorTrack
         AddHandler Core.Application.DocumentManager.DocumentCreated, AddressOf DocCreated
         AddHandler Core.Application.DocumentManager.DocumentBecameCurrent, AddressOf DocActivated
         AddHandler Core.Application.DocumentManager.DocumentToBeDestroyed, AddressOf DocToBeDestroyed
-        ' Document events fire only for documents opened later, so the current document is
-        ' attached and read here directly.
+        ' Document events fire only for documents opened later, so the open documents are
+        ' attached and the current one read here directly.
         DocCreated(Nothing, Nothing)
         DocActivated(Nothing, Nothing)
         If SupExtEditor.ProductType(SupExtEditor.ActEdt) = SupExtEditor.ProductEnum.IntelliCAD Then CrdDec.Enabled = False
@@ -165,8 +165,15 @@ Public Class PrjCursorTrack
         End If
     End Sub
     Private Sub DocCreated(sender As Object, e As DocumentCollectionEventArgs)
-        AddHandler Core.Application.DocumentManager.MdiActiveDocument.CommandEnded, AddressOf DocCommandEnded
-        AddHandler Core.Application.DocumentManager.MdiActiveDocument.Editor.PointMonitor, AddressOf HoverCallBack
+        If e IsNot Nothing Then
+            AddHandler e.Document.CommandEnded, AddressOf DocCommandEnded
+            AddHandler e.Document.Editor.PointMonitor, AddressOf HoverCallBack
+        Else
+            For Each Doc As Document In Core.Application.DocumentManager
+                AddHandler Doc.CommandEnded, AddressOf DocCommandEnded
+                AddHandler Doc.Editor.PointMonitor, AddressOf HoverCallBack
+            Next
+        End If
         Me.Enabled = True
     End Sub
     ''' <summary>
@@ -175,12 +182,12 @@ Public Class PrjCursorTrack
     ''' </summary>
     Private Sub DocCommandEnded(sender As Object, e As CommandEventArgs)
         If SysEna.Checked Then
-            If CrdEch.Checked Then
-                If e.GlobalCommandName.ToUpper = "ADESETCRDSYS" Then
-                    DocActivated(Nothing, Nothing)
-                ElseIf e.GlobalCommandName.ToUpper = "PRJDWGSYS" Then
-                    DocActivated(Nothing, Nothing)
-                ElseIf e.GlobalCommandName.ToUpper = "ID" Then
+            If e.GlobalCommandName.ToUpper = "ADESETCRDSYS" Then
+                DocActivated(Nothing, Nothing)
+            ElseIf e.GlobalCommandName.ToUpper = "PRJDWGSYS" Then
+                DocActivated(Nothing, Nothing)
+            ElseIf CrdEch.Checked Then
+                If e.GlobalCommandName.ToUpper = "ID" Then
                     If SysEna.Checked And AppCommand.CurTrk.Visible Then
                         Dim IdPnt As Point3d = CType(Core.Application.GetSystemVariable("LASTPOINT"), Point3d)
                         For Idx As Integer = 0 To CrdGrd.RowCount - 1
