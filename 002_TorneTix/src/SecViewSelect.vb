@@ -16,7 +16,12 @@ Public Class SecViewSelect
 #Region " Control Events "
 
     Private Sub MainForm_HandleDestroyed(sender As Object, e As EventArgs) Handles Me.HandleDestroyed
-
+        RemoveHandler Acdb.Application.DocumentManager.DocumentCreated, AddressOf DocCreated
+        RemoveHandler Acdb.Application.DocumentManager.DocumentBecameCurrent, AddressOf DocActivated
+        RemoveHandler Acdb.Application.DocumentManager.DocumentToBeDestroyed, AddressOf DocToBeDestroyed
+        For Each D As Document In Acdb.Application.DocumentManager
+            RemoveHandler D.CommandEnded, AddressOf DocCommandEnded
+        Next
     End Sub
 
     Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles Me.Load
@@ -53,11 +58,11 @@ Public Class SecViewSelect
     End Sub
 
     Private Sub BakFst_Click(sender As Object, e As EventArgs) Handles BakFst.Click
-        SecLst.SelectedIndex = 0
+        If SecLst.Items.Count > 0 Then SecLst.SelectedIndex = 0
     End Sub
 
     Private Sub BakOne_Click(sender As Object, e As EventArgs) Handles BakOne.Click
-        SecLst.SelectedIndex -= 1
+        If SecLst.SelectedIndex > 0 Then SecLst.SelectedIndex -= 1
     End Sub
 
     Private Sub ForOne_Click(sender As Object, e As EventArgs) Handles ForOne.Click
@@ -125,7 +130,10 @@ Public Class SecViewSelect
     End Sub
 
     Private Sub DocCreated(sender As Object, e As DocumentCollectionEventArgs)
-        AddHandler Acdb.Application.DocumentManager.MdiActiveDocument.CommandEnded, AddressOf DocCommandEnded
+        Dim Doc As Document = If(e IsNot Nothing, e.Document, Acdb.Application.DocumentManager.MdiActiveDocument)
+        If Doc IsNot Nothing Then
+            AddHandler Doc.CommandEnded, AddressOf DocCommandEnded
+        End If
         Me.Enabled = True
     End Sub
 
@@ -134,7 +142,7 @@ Public Class SecViewSelect
     End Sub
 
     Private Sub DocToBeDestroyed(sender As Object, e As DocumentCollectionEventArgs)
-
+        RemoveHandler e.Document.CommandEnded, AddressOf DocCommandEnded
     End Sub
 
 #End Region
