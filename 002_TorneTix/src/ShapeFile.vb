@@ -181,19 +181,16 @@ Public Class ShapeFile
                     SupGenSystem.DoEvents()
                 End If
                 Dim RecInd As Integer = 1
-                ' Records are numbered from 1, and a record is indexed only when its number
-                ' matches the running counter.
+                ' Every record is indexed in file order, whatever number it stores.
                 Do Until _ShpStr.Position >= LenFil
                     Dim RndNum As Integer = ReadInt32(_ShpRed, True)
                     ' Content length is stored in words but kept here in bytes.
                     Dim ConLen As Integer = ReadInt32(_ShpRed, True) * 2
-                    If RndNum = RecInd Then
-                        ' In read mode positions point past the 8-byte record header and the
-                        ' 4-byte shape type, so ReadPoint and ReadPoints start at the coordinates.
-                        _PosLst.Add(_ShpStr.Position + 4)
-                        _ConLst.Add(ConLen)
-                        _ShpStr.Seek(ConLen, SeekOrigin.Current)
-                    End If
+                    ' In read mode positions point past the 8-byte record header and the
+                    ' 4-byte shape type, so ReadPoint and ReadPoints start at the coordinates.
+                    _PosLst.Add(_ShpStr.Position + 4)
+                    _ConLst.Add(ConLen)
+                    _ShpStr.Seek(ConLen, SeekOrigin.Current)
                     RecInd += 1
                 Loop
                 If EchoCmds Then
@@ -401,7 +398,7 @@ Public Class ShapeFile
                         Case "F"
                             Dim DblVal As Double = SupExtStrings.ToDouble(KvpDat.Value.Trim)
                             ColVal = DblVal.ToString("F" & DatFld.FldDec)
-                        Case "L" : ColVal = KvpDat.Value.ToString.Substring(0, 1)
+                        Case "L" : ColVal = Left(KvpDat.Value, 1)
                         Case "N"
                             Dim IntVal As Integer = SupExtStrings.ToInteger(KvpDat.Value.Trim)
                             ColVal = IntVal.ToString
