@@ -52,7 +52,7 @@ Public Module SupExtHatch
                     For VerIdx = 0 To VerCol.Count - 1
                         Dim CurVer As BulgeVertex
                         CurVer = VerCol(VerIdx)
-                        Bndry.AddVertexAt(VerIdx, CurVer.Vertex, CurVer.Bulge, 1.0, 1.0)
+                        Bndry.AddVertexAt(VerIdx, CurVer.Vertex, CurVer.Bulge, 0, 0)
                     Next
                     OwnBlk.AppendEntity(Bndry)
                     ActTrn.AddNewlyCreatedDBObject(Bndry, True)
@@ -97,7 +97,7 @@ Public Module SupExtHatch
                         ' When the chain comes back to its first point, the repeated last vertex
                         ' is dropped and the polyline is closed, so the closing segment is not
                         ' stored twice.
-                        If Hatply.GetPoint2dAt(Hatply.NumberOfVertices - 1) = Hatply.GetPoint2dAt(0) Then
+                        If Hatply.NumberOfVertices > 1 AndAlso Hatply.GetPoint2dAt(Hatply.NumberOfVertices - 1) = Hatply.GetPoint2dAt(0) Then
                             Hatply.RemoveVertexAt(Hatply.NumberOfVertices - 1)
                             Hatply.Closed = True
                         End If
@@ -146,7 +146,7 @@ Public Module SupExtHatch
                 For VerIdx As Integer = 0 To VerCol.Count - 1
                     Dim CurVer As BulgeVertex
                     CurVer = VerCol(VerIdx)
-                    HatPly.AddVertexAt(VerIdx, CurVer.Vertex, CurVer.Bulge, 1.0, 1.0)
+                    HatPly.AddVertexAt(VerIdx, CurVer.Vertex, CurVer.Bulge, 0, 0)
                 Next
 
                 ' A loop whose type text contains "External" is outer ("O"). Every other loop
@@ -218,6 +218,8 @@ Public Module SupExtHatch
                         Using LinCur As Line = CType(TmpObj, Line)
                             RetLst.Add(New Segment(LinCur.StartPoint, LinCur.EndPoint))
                         End Using
+                    Else
+                        TmpObj.Dispose()
                     End If
                 Next
             End If
