@@ -32,7 +32,9 @@ Public Module SupExtImage
         Dim FilBuf() As Byte = IO.File.ReadAllBytes(ImgFil)
 
         Using memStm As New System.IO.MemoryStream(FilBuf)
-            RetVal = System.Drawing.Image.FromStream(memStm)
+            Using TmpImg As System.Drawing.Image = System.Drawing.Image.FromStream(memStm)
+                RetVal = New Bitmap(TmpImg)
+            End Using
         End Using
 
         Return RetVal
@@ -54,7 +56,7 @@ Public Module SupExtImage
                 SrcBmp.Save(ImgFil, System.Drawing.Imaging.ImageFormat.Gif)
             Case ".JPG"
                 ' Declared as Int64 so that the EncoderParameter(Encoder, Long) overload is used.
-                Dim LngQty As Int64 = 130
+                Dim LngQty As Int64 = JpgQty
                 Dim QtyEnc As System.Drawing.Imaging.ImageCodecInfo = GetEncoder(System.Drawing.Imaging.ImageFormat.Jpeg)
                 Dim CurJpg As System.Drawing.Imaging.Encoder = System.Drawing.Imaging.Encoder.Quality
                 Dim CurPrm As System.Drawing.Imaging.EncoderParameter = New System.Drawing.Imaging.EncoderParameter(CurJpg, LngQty)
@@ -165,8 +167,9 @@ Public Module SupExtImage
         Dim FilBuf() As Byte = IO.File.ReadAllBytes(ImgFil)
 
         Using memStm As New System.IO.MemoryStream(FilBuf)
-            Dim SrcBmp As Bitmap = System.Drawing.Image.FromStream(memStm)
-            CurSiz = New Size(SrcBmp.Width, SrcBmp.Height)
+            Using SrcBmp As Bitmap = System.Drawing.Image.FromStream(memStm)
+                CurSiz = New Size(SrcBmp.Width, SrcBmp.Height)
+            End Using
         End Using
         Return CurSiz
     End Function
@@ -362,7 +365,7 @@ Public Module SupExtImage
         Dim UseDen As Integer = 0
 
         Dim DcmLen As Integer = 0
-        Dim SrcStr As String = SrcDbl.ToString
+        Dim SrcStr As String = SrcDbl.ToString(Globalization.CultureInfo.InvariantCulture)
 
         If SrcStr.Contains(".") Then
             DcmLen = SrcStr.Substring(SrcStr.IndexOf(".") + 1).Length
@@ -376,8 +379,8 @@ Public Module SupExtImage
                 UseNum = CInt(SrcDbl * UseDen)
             Case Else
                 Try
-                    If SrcDbl > 1 Then
-                        UseDen = CInt(Int32.MaxValue / SrcDbl - 1)
+                    If Math.Abs(SrcDbl) > 1 Then
+                        UseDen = CInt(Int32.MaxValue / Math.Abs(SrcDbl) - 1)
                     Else
                         UseDen = Int32.MaxValue
                     End If
