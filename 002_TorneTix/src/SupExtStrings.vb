@@ -108,10 +108,10 @@ Public Module SupExtStrings
 
             Select Case FacSym
                 Case "=" : If Resval > 0.00000001 Then IsTru = False
-                Case "<" : If SecVal >= PriVal Then IsTru = False
-                Case "<=" : If SecVal > PriVal Then IsTru = False
-                Case ">" : If SecVal <= PriVal Then IsTru = False
-                Case ">=" : If SecVal < PriVal Then IsTru = False
+                Case "<" : If PriVal >= SecVal Then IsTru = False
+                Case "<=" : If PriVal > SecVal Then IsTru = False
+                Case ">" : If PriVal <= SecVal Then IsTru = False
+                Case ">=" : If PriVal < SecVal Then IsTru = False
                 Case "<>" : If Resval < 0.00000001 Then IsTru = False
                 Case "*" : If InStr(1, PriStr, SecStr, vbTextCompare) = 0 Then IsTru = False
             End Select
@@ -166,7 +166,7 @@ Public Module SupExtStrings
         Dim BakStr As String = PrcStr.ToUpper
 
         If BakStr.Contains(FndStr.ToUpper) Then
-            PrcStr = PrcStr.Replace(FndStr, RepStr)
+            PrcStr = Microsoft.VisualBasic.Strings.Replace(PrcStr, FndStr, RepStr, 1, -1, CompareMethod.Text)
         End If
 
     End Sub
@@ -186,7 +186,12 @@ Public Module SupExtStrings
             Dim OriAry(LenVal - 1) As Byte
             SrcStm.Position = 0
             Using Uncompressed As New GZipStream(SrcStm, CompressionMode.Decompress)
-                Uncompressed.Read(OriAry, 0, OriAry.Length)
+                Dim RedTot As Integer = 0
+                Do While RedTot < OriAry.Length
+                    Dim RedCnt As Integer = Uncompressed.Read(OriAry, RedTot, OriAry.Length - RedTot)
+                    If RedCnt = 0 Then Exit Do
+                    RedTot += RedCnt
+                Loop
             End Using
 
             Return Encoding.Unicode.GetString(OriAry, 0, OriAry.Length)
@@ -424,7 +429,7 @@ Public Module SupExtStrings
 
         If OrgStr.Contains(DecStr) Then
             Dim DecInd As Integer = OrgStr.IndexOf(DecStr), IdxIni As Integer, IdxEnd As Integer
-            If DecInd > 0 Then
+            If DecInd >= 0 Then
                 For IdxIni = DecInd - 1 To 0 Step -1
                     If Not IsNumeric(OrgStr.Substring(IdxIni, 1)) Then Exit For
                 Next
@@ -477,7 +482,7 @@ Public Module SupExtStrings
                     Dim TmpPs2 As Integer = IIf(RemPrm, FinInd + EndStr.Length, FinInd)
                     ModStr = ModStr.Substring(0, TmpPs1) & ModStr.Substring(TmpPs2)
                 End If
-                If ModStr.Length > FinInd Then
+                If FinInd > -1 AndAlso ModStr.Length > FinInd Then
                     SttInd = ModStr.IndexOf(BegStr, FinInd)
                 Else
                     SttInd = -1
@@ -508,13 +513,16 @@ Public Module SupExtStrings
                 NewPos = InStr(SttPos, PrcStr, MidStr)
                 If SttPos > 0 And FinPos > 0 Then
                     PrcStr = Mid(PrcStr, 1, SttPos - 1) & Mid(PrcStr, NewPos + 1, FinPos - NewPos - 1) & Mid(PrcStr, FinPos + 1, Len(PrcStr) - FinPos + 1)
+                Else
+                    Exit Do
                 End If
             Loop
         Else
             Do While InStr(PrcStr, BegStr) <> 0
                 SttPos = InStr(PrcStr, BegStr)
                 FinPos = InStr(SttPos, PrcStr, EndStr)
-                PrcStr = Mid(PrcStr, 1, SttPos - 1) & Mid(PrcStr, SttPos + 3, FinPos - SttPos - 3) & Mid(PrcStr, FinPos + 1, Len(PrcStr) - FinPos + 1)
+                If FinPos = 0 Then Exit Do
+                PrcStr = Mid(PrcStr, 1, SttPos - 1) & Mid(PrcStr, SttPos + Len(BegStr), FinPos - SttPos - Len(BegStr)) & Mid(PrcStr, FinPos + 1, Len(PrcStr) - FinPos + 1)
             Loop
         End If
 
@@ -533,6 +541,7 @@ Public Module SupExtStrings
 
         Do While NewStr.Contains(FndStr)
             NewStr = NewStr.Replace(FndStr, RepStr)
+            If IsValid(RepStr) AndAlso RepStr.Contains(FndStr) Then Exit Do
         Loop
 
         Return NewStr
@@ -587,7 +596,7 @@ Public Module SupExtStrings
     ''' <param name="StrLen">String length</param>
     ''' <param name="PutStr">String to be put</param>
     Public Sub SetMiddle(ByRef PrcStr As String, ByVal BegPos As Integer, ByVal StrLen As Integer, ByVal PutStr As String)
-        If PrcStr.Length >= BegPos + StrLen Then
+        If PrcStr.Length >= BegPos + StrLen - 1 Then
             Dim CodArr() As Char = PrcStr.ToCharArray
             For Ind As Integer = 0 To StrLen - 1
                 CodArr(BegPos + Ind - 1) = PutStr.Substring(Ind)
@@ -661,7 +670,7 @@ Public Module SupExtStrings
     Public Function SplitLength(ByVal SrcStr As String, ByVal SplLen As Integer, Optional ByVal IncBlk As Boolean = True) As List(Of String)
         Dim SpaLst As New List(Of String)
 
-        For Ind As Integer = 0 To SrcStr.Length Step SplLen
+        For Ind As Integer = 0 To SrcStr.Length - 1 Step SplLen
             Dim SubStr As String = ""
             If SrcStr.Length >= Ind + SplLen Then
                 SubStr = SrcStr.Substring(Ind, SplLen)
