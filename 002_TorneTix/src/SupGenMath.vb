@@ -104,7 +104,7 @@ Public Module SupGenMath
         ' At |InVal| = 1 the root is zero, and the check below replaces the division.
         Dim TanVal As Double = Math.Sqrt(-InVal * InVal + 1)
         If Math.Abs(TanVal) = 0 Then
-            Return Math.PI / 2
+            Return If(InVal < 0, -Math.PI / 2, Math.PI / 2)
         Else
             Return Math.Atan(InVal / TanVal)
         End If
@@ -616,7 +616,7 @@ Public Module SupGenMath
         Dim OutX As Double = PrjPnt.X - U * (EndPnt.Y - BegPnt.Y)
         Dim OutY As Double = PrjPnt.Y + U * (EndPnt.X - BegPnt.X)
 
-        Dim HorDis As Double = Distance(BegPnt, PrjPnt)
+        Dim HorDis As Double = Distance(BegPnt, New Point3d(OutX, OutY, 0))
         Dim TotHor As Double = Distance(BegPnt, EndPnt)
         Dim OutZ As Double = BegPnt.Z + (HorDis / TotHor) * (EndPnt.Z - BegPnt.Z)
         Return New Point3d(OutX, OutY, OutZ)
@@ -716,7 +716,7 @@ Public Module SupGenMath
                 c23 = VecTwo.X * VecThr.X + VecTwo.Y * VecThr.Y + VecTwo.Z * VecThr.Z
                 c31 = VecThr.X * VecOne.X + VecThr.Y * VecOne.Y + VecThr.Z * VecOne.Z
 
-                AngSum = (ArcCosine(c12) + ArcCosine(c23) + ArcCosine(c31)) * (180 / Math.PI)
+                AngSum = (Math.Acos(Math.Max(-1.0, Math.Min(1.0, c12))) + Math.Acos(Math.Max(-1.0, Math.Min(1.0, c23))) + Math.Acos(Math.Max(-1.0, Math.Min(1.0, c31)))) * (180 / Math.PI)
                 'The angles between the three vectors total 360 degress (2Pi) when the point is in the triangle
                 If Math.Abs(AngSum - 360) > 0.00000001 Then
                     'The point lies outside the triangle and the ray does not intersect with the triangle
