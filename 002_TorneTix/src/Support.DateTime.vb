@@ -41,12 +41,15 @@ Public Module SupExtDateTime
             ' eight minutes.
             WebReq.Timeout = WebReq.Timeout * 5
             'get a response from the web request
-            Dim HttpRes As HttpWebResponse = WebReq.GetResponse
-            Dim HttpStr As Stream = HttpRes.GetResponseStream
-            'get a stream reader to read in from the stream
-            Dim StrRdr As New StreamReader(HttpStr, System.Text.Encoding.ASCII)
-            'get the string value from the stream. The date time value is from the body tags
-            Dim RespStr As String = StrRdr.ReadToEnd
+            Dim RespStr As String
+            Using HttpRes As HttpWebResponse = WebReq.GetResponse
+                Dim HttpStr As Stream = HttpRes.GetResponseStream
+                'get a stream reader to read in from the stream
+                Using StrRdr As New StreamReader(HttpStr, System.Text.Encoding.ASCII)
+                    'get the string value from the stream. The date time value is from the body tags
+                    RespStr = StrRdr.ReadToEnd
+                End Using
+            End Using
             'get the server date start and end points
             Dim TmpStrtInt As Integer = RespStr.IndexOf("<body>")
             ' The tags must appear in lowercase, exactly as written. If either is missing, IndexOf
