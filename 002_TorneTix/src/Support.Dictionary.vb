@@ -239,18 +239,18 @@ Public Module SupExtDictionary
             'ENSURE THE REQUIRED HEADER VALUE IS PRESENT
             If Not SR.ReadLine.ToUpper.Equals(ReqHdr.ToUpper) Then Exit Sub
             'READ IN UNTIL THE END OF THE FILE IS REACHED
-            Do
+            Do Until SR.EndOfStream
                 'READ IN THE CURRENT LINE
                 Dim KeyStr As String = SR.ReadLine
                 ' Lines after the header are read as a key and then its value, matching
                 ' WriteIniFile, so a value containing a line break shifts every later pair. The
-                ' end is tested only after each pair, so a trailing key without a value line is
+                ' end is tested before each pair, so a trailing key without a value line is
                 ' stored with Nothing. The header match ignores case, but keys are stored exactly
                 ' as read, and a key already present keeps its old value.
                 Dim ValStr As String = SR.ReadLine
                 'ADD THE VALUE TO THE DICTIONARY IF THE KEY ISN'T IN THERE ALREADY
                 If Not PrcDic.ContainsKey(KeyStr) Then PrcDic.Add(KeyStr, ValStr)
-            Loop Until SR.EndOfStream
+            Loop
             'CLOSE THE READER
             SR.Close()
         End Using
