@@ -117,6 +117,9 @@ Partial Public Module SupGenDouble
         ElseIf PriVal > SecVal Then
             'get the absolute value
             AbsVal = Math.Abs(PriVal - SecVal)
+        ElseIf PriVal <> SecVal Then
+            'NaN is never equal to anything
+            AbsVal = Double.NaN
         End If
         'now check for equality is the absolute value is small
         FuzzEqual = AbsVal <= FuzAmt
@@ -221,7 +224,7 @@ Partial Public Module SupGenDouble
             'ENSURE DECIMAL ROUNDING IS MINIMIZED
             If OrgVal > 0 Then
                 'WHOLE NUMBER LOW BASED ON ROUNDING FACTOR
-                LowInt = Fix(OrgVal / RndFac)
+                LowInt = FixFuzz(OrgVal, RndFac)
                 'HIGH IS ALWAYS ONE HIGHER
                 HigInt = LowInt + 1
                 'LOW AND HIGH DOUBLES IN ORIGINAL REALM BASED ON SIGN
@@ -231,7 +234,7 @@ Partial Public Module SupGenDouble
                 HigVal = CDbl(HigInt * RndFac)
             ElseIf OrgVal < 0 Then
                 'WHOLE NUMBER LOW BASED ON ROUNDING FACTOR
-                LowInt = -Fix(Math.Abs(OrgVal) / Math.Abs(RndFac))
+                LowInt = -FixFuzz(Math.Abs(OrgVal), Math.Abs(RndFac))
                 'HIGH IS ALWAYS ONE HIGHER
                 HigInt = LowInt - 1
                 'LOW AND HIGH DOUBLES IN ORIGINAL REALM BASED ON SIGN
@@ -264,6 +267,13 @@ Partial Public Module SupGenDouble
         End If
         'LEAVE THE VALUE AS IS
         Return OrgVal
+    End Function
+
+    'Whole multiples of RndFac in OrgVal, taking the nearest one when OrgVal lies within the fuzz of it
+    Private Function FixFuzz(ByVal OrgVal As Double, ByVal RndFac As Double) As Double
+        Dim NeaQuo As Double = Math.Round(OrgVal / RndFac)
+        If Math.Abs(OrgVal - NeaQuo * RndFac) <= 0.00000001 Then Return NeaQuo
+        Return Fix(OrgVal / RndFac)
     End Function
 
     '-------------------------------------------------------------------------------
