@@ -11,9 +11,11 @@ Partial Public Module SupGenDouble
                         ByVal IncVal As Double)
 
         'LOOP THROUGH THE RANGE BY THE INCREMENT
-        For I As Double = BegVal To EndVal Step IncVal
+        Dim StpRat As Double = RoundTo((EndVal - BegVal) / IncVal, 8)
+        Dim StpCnt As Long = CLng(Math.Floor(StpRat))
+        For K As Long = 0 To StpCnt
             'ADD EACH VALUE IN THE RANGE
-            ChkLst.Add(I)
+            ChkLst.Add(If(K = StpRat, EndVal, BegVal + K * IncVal))
         Next
 
     End Sub
