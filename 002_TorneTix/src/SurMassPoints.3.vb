@@ -65,6 +65,8 @@ Partial Public Class SurMassPoints
     Dim BegSrv As Date = Now
     Dim BinFil As String = IO.Path.GetTempFileName
 
+    Try
+
     EchoString(ActEdt, "DS> Reading [" & PrcGrd.RowCount.ToString & "] File(s) ... ", False)
 
     DoEvents()
@@ -535,7 +537,8 @@ Partial Public Class SurMassPoints
           Dim TmpGrd As New GridSurface(SupExtDateTime.DateTimeKey(Nothing), New Extents3d(TmpTin.Extents.MinPoint, TmpTin.Extents.MaxPoint), CDbl(GrdSiz.Value))
           TmpGrd.ApplyTriangulation(TmpTin)
 
-          Dim TmpGrdNam As String = String.Concat(IO.Path.GetTempFileName, ".asc")
+          Dim TmpBasNam As String = IO.Path.GetTempFileName
+          Dim TmpGrdNam As String = String.Concat(TmpBasNam, ".asc")
           TmpGrd.SaveFile(TmpGrdNam, FilTyps.FilAscNew)
 
           Using BegTrn As Transaction = ActDbs.TransactionManager.StartTransaction
@@ -548,6 +551,7 @@ Partial Public Class SurMassPoints
           End Using
 
           File.Delete(TmpGrdNam)
+          File.Delete(TmpBasNam)
 
           TmpGrd = Nothing
 
@@ -653,7 +657,7 @@ Partial Public Class SurMassPoints
               BovStr.WriteLine("BNDACT=TRUE")
               BovStr.WriteLine("BNDCNT=" & BndPts.Count.ToString)
               For Each ThsPnt As Point3d In BndPts
-                BovStr.WriteLine(String.Format("{0},{1}", ThsPnt.X, ThsPnt.Y))
+                BovStr.WriteLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0},{1}", ThsPnt.X, ThsPnt.Y))
               Next
 
             Else
@@ -895,7 +899,7 @@ Partial Public Class SurMassPoints
 
             'Add Boundary...
 
-            If BndPts.Count > 0 Then
+            If (BndApp.Checked) AndAlso (BndPts.Count > 0) Then
               TinSur.BoundariesDefinition.AddBoundaries(SupExtPntCollection.ToCollection(BndPts), 0.1, Autodesk.Civil.SurfaceBoundaryType.DataClip, True)
             End If
 
@@ -945,6 +949,8 @@ Partial Public Class SurMassPoints
 
     ActEdt.UpdateScreen()
 
+    Finally
+
     StaLab.Text = "Ready"
 
     PrcTog.Text = "Start"
@@ -954,6 +960,8 @@ Partial Public Class SurMassPoints
 
     ' PrcAct is cleared last, together with the Start caption, so a new run can begin.
     PrcAct = False
+
+    End Try
 
   End Sub
 
