@@ -82,7 +82,7 @@ Public Module EntityData
 
                     Dim Ent As Entity = Oid.GetObject()
 
-                    Dim XdaTyp = Ent.GetXDataForApplication(XdaNam)
+                    Dim XdaTyp = Ent.GetXDataForApplication(Nam)
 
                     If XdaTyp IsNot Nothing Then
 
@@ -161,7 +161,7 @@ Public Module EntityData
 
                 For Each Oid As ObjectId In OidLst
 
-                    Dim Recs As ObjectData.Records = OdTab.GetObjectTableRecords(0, Oid, Autodesk.Gis.Map.Constants.OpenMode.OpenForNotify, True)
+                    Using Recs As ObjectData.Records = OdTab.GetObjectTableRecords(0, Oid, Autodesk.Gis.Map.Constants.OpenMode.OpenForNotify, True)
                     ' There is one row per entity with at least one record. With several records,
                     ' later ones overwrite the same columns.
                     If Recs.Count > 0 Then
@@ -195,6 +195,7 @@ Public Module EntityData
                         Next
 
                     End If
+                    End Using
 
                     SupExtEditor.ProgressBump(SupExtEditor.ActEdt)
 
@@ -220,6 +221,8 @@ Public Module EntityData
                             DatTab.Columns.Add(Def.Name, GetType(Double))
                         Case Autodesk.Aec.PropertyData.DataType.TrueFalse
                             DatTab.Columns.Add(Def.Name, GetType(Boolean))
+                        Case Else
+                            DatTab.Columns.Add(Def.Name, GetType(String))
                     End Select
                 Next
 
@@ -343,7 +346,7 @@ Public Module EntityData
                                                         Ele = Val.DoubleValue.ToString
                                                 End Select
 
-                                                Dic.Add(Fld.Name, Ele)
+                                                Dic(Fld.Name) = Ele
                                             End Using
 
                                         Next
@@ -371,7 +374,9 @@ Public Module EntityData
                         Dim PdObj = PsdDef.Definitions(PsIdx)
                         Dim PsDat As PropertySetData = PsdSet(PsIdx)
                         Dim ValStr As String = PsDat.GetData.ToString
-                        Dic.Add(PdObj.Name, ValStr)
+                        If Not Dic.ContainsKey(PdObj.Name) Then
+                            Dic.Add(PdObj.Name, ValStr)
+                        End If
 
                     Next
 
@@ -639,6 +644,7 @@ Public Module EntityData
                         If ODRs.Count = 0 Then
                             Using Rec As ObjectData.Record = ObjectData.Record.Create
                                 OdTab.InitRecord(Rec)
+                                OdTab.AddRecord(Rec, EntOid)
                             End Using
                         End If
                     End Using
@@ -695,16 +701,18 @@ Public Module EntityData
 
                 Dim MapApp As MapApplication = Autodesk.Gis.Map.HostMapApplicationServices.Application
 
-                Dim OdTab As ObjectData.Table = MapApp.ActiveProject.ODTables(Nam)
+                Using OdTab As ObjectData.Table = MapApp.ActiveProject.ODTables(Nam)
 
-                Dim ODRs As ObjectData.Records = OdTab.GetObjectTableRecords(0, Ent.ObjectId, Autodesk.Gis.Map.Constants.OpenMode.OpenForWrite, True)
-                If ODRs.Count > 0 Then
-                    Dim RecEnu As IEnumerator = ODRs.GetEnumerator()
-                    While RecEnu.MoveNext()
-                        ODRs.RemoveRecord()
-                    End While
-                    Suc = True
-                End If
+                    Using ODRs As ObjectData.Records = OdTab.GetObjectTableRecords(0, Ent.ObjectId, Autodesk.Gis.Map.Constants.OpenMode.OpenForWrite, True)
+                        If ODRs.Count > 0 Then
+                            Dim RecEnu As IEnumerator = ODRs.GetEnumerator()
+                            While RecEnu.MoveNext()
+                                ODRs.RemoveRecord()
+                            End While
+                            Suc = True
+                        End If
+                    End Using
+                End Using
 
             Case "PS"   ' Property Sets
 
