@@ -3,6 +3,7 @@
 Imports System.IO '-| Read & Write files
 Imports System.Text '-| Convert files
 Imports System.Math '-| System Math
+Imports System.Globalization
 
 #End Region
 #Region "   Imports AutoCAD "
@@ -70,7 +71,7 @@ Module EpaSwmmCmdUtils
             Dim ObjIds As New List(Of ObjectId)(PmtSel.Value.GetObjectIds)
             '   Get Area List
             Dim IdList As New List(Of String)
-            ' These maps compare keys ignoring case, while IdList.Contains compares them exactly.
+            ' These maps compare keys ignoring case, so names that differ only in case are one item.
             Dim AreLst As New Dictionary(Of String, Double)(StringComparer.CurrentCultureIgnoreCase)
             Dim PntLst As New Dictionary(Of String, List(Of Point3d))(StringComparer.CurrentCultureIgnoreCase)
 
@@ -99,10 +100,9 @@ Module EpaSwmmCmdUtils
                             ' upper-cased. That makes it the subcatchment name written in every
                             ' section below.
                             If Paras.ContainsKey("Name") Then Handle = Paras.Item("Name").ToUpper
-                            ' IdList is the only duplicate guard. An exact repeat of a key is
-                            ' skipped, so the first object with that name supplies the area and
-                            ' vertices.
-                            If Not IdList.Contains(Handle) Then
+                            ' A repeat of a key, in any case, is skipped, so the first object
+                            ' with that name supplies the area and vertices.
+                            If Not AreLst.ContainsKey(Handle) Then
                                 IdList.Add(Handle)
                                 AreLst.Add(Handle, Obj.Area)
                                 PntLst.Add(Handle, SupExtEntity.Points(Obj, 0))
@@ -110,7 +110,7 @@ Module EpaSwmmCmdUtils
                         Case "AeccDbFeatureLine"
                             Dim Obj As FeatureLine = CType(OId.GetObject(OpenMode.ForRead), FeatureLine)
                             If SupExtStrings.IsValid(Obj.Name) Then Handle = Obj.Name
-                            If Not IdList.Contains(Handle) Then
+                            If Not AreLst.ContainsKey(Handle) Then
                                 IdList.Add(Handle)
                                 AreLst.Add(Handle, Obj.Area)
                                 PntLst.Add(Handle, SupExtEntity.Points(Obj, 0))
@@ -118,7 +118,7 @@ Module EpaSwmmCmdUtils
                         Case "AeccDbCatchmentArea"
                             Dim Obj As Catchment = CType(OId.GetObject(OpenMode.ForRead), Catchment)
                             If SupExtStrings.IsValid(Obj.Name) Then Handle = Obj.Name
-                            If Not IdList.Contains(Handle) Then
+                            If Not AreLst.ContainsKey(Handle) Then
                                 IdList.Add(Handle)
                                 ' Catchment area is taken as the 2D plan area, the same basis as
                                 ' the polyline and feature line areas.
@@ -131,7 +131,7 @@ Module EpaSwmmCmdUtils
                     ' by the same Handle as the area and points, so the subcatchment loop below
                     ' can join them by name.
                     Dim Tables As List(Of String) = EntityData.GetTables(OId)
-                    If Tables.Count > 0 Then Params.Add(Handle, EntityData.GetData(OId, Tables.Item(0)))
+                    If Tables.Count > 0 AndAlso Not Params.ContainsKey(Handle) Then Params.Add(Handle, EntityData.GetData(OId, Tables.Item(0)))
 
                 Next
                 '   Close The Transaction
@@ -176,12 +176,12 @@ Module EpaSwmmCmdUtils
                             sw.WriteLine(LeftSet("ALLOW_PONDING", 20, " ") & vbTab & "NO")
                             sw.WriteLine(LeftSet("SKIP_STEADY_STATE", 20, " ") & vbTab & "NO")
                             sw.WriteLine("")
-                            sw.WriteLine(LeftSet("START_DATE", 20, " ") & vbTab & RunDate.ToString("MM/dd/yyyy"))
-                            sw.WriteLine(LeftSet("START_TIME", 20, " ") & vbTab & RunDate.ToString("hh:mm:ss"))
-                            sw.WriteLine(LeftSet("REPORT_START_DATE", 20, " ") & vbTab & RunDate.ToString("MM/dd/yyyy"))
-                            sw.WriteLine(LeftSet("REPORT_START_TIME", 20, " ") & vbTab & RunDate.ToString("hh:mm:ss"))
-                            sw.WriteLine(LeftSet("END_DATE", 20, " ") & vbTab & RunDate.ToString("MM/dd/yyyy"))
-                            sw.WriteLine(LeftSet("END_TIME", 20, " ") & vbTab & RunDate.ToString("hh:mm:ss"))
+                            sw.WriteLine(LeftSet("START_DATE", 20, " ") & vbTab & RunDate.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture))
+                            sw.WriteLine(LeftSet("START_TIME", 20, " ") & vbTab & RunDate.ToString("HH:mm:ss", CultureInfo.InvariantCulture))
+                            sw.WriteLine(LeftSet("REPORT_START_DATE", 20, " ") & vbTab & RunDate.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture))
+                            sw.WriteLine(LeftSet("REPORT_START_TIME", 20, " ") & vbTab & RunDate.ToString("HH:mm:ss", CultureInfo.InvariantCulture))
+                            sw.WriteLine(LeftSet("END_DATE", 20, " ") & vbTab & RunDate.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture))
+                            sw.WriteLine(LeftSet("END_TIME", 20, " ") & vbTab & RunDate.ToString("HH:mm:ss", CultureInfo.InvariantCulture))
                             sw.WriteLine(LeftSet("SWEEP_START", 20, " ") & vbTab & "1/1")
                             sw.WriteLine(LeftSet("SWEEP_END", 20, " ") & vbTab & "12/31")
                             sw.WriteLine(LeftSet("DRY_DAYS", 20, " ") & vbTab & "0")
@@ -232,18 +232,18 @@ Module EpaSwmmCmdUtils
                                      "--------" & vbTab &
                                      "----------------")
                             ' Dividing by the factor turns square drawing units into acres. That
-                            ' is 43560 square feet per acre, or 4046.8594 square meters per acre
+                            ' is 43560 square feet per acre, or 4046.8564224 square meters per acre
                             ' when UniVal is 6. For example, 87120 sq ft / 43560 gives "2.000".
                             Dim Facts As Double = 1.0
                             Dim Sys As PrjDatRec = SystemDetails("")
                             If Sys.UniVal = 6 Then
-                                Facts = 4046.8594
+                                Facts = 4046.8564224
                             Else
                                 Facts = 43560.0
                             End If
                             For Each Item As String In IdList
                                 ' Area is written with three decimals.
-                                Dim Area As String = SupGenDouble.DivideBy(AreLst.Item(Item), Facts).ToString("0.000")
+                                Dim Area As String = SupGenDouble.DivideBy(AreLst.Item(Item), Facts).ToString("0.000", CultureInfo.InvariantCulture)
                                 ' These are the defaults used when the object has no attribute
                                 ' table or lacks a field. A missing outlet is written as "*".
                                 Dim IPerc As String = "0"
@@ -401,8 +401,8 @@ Module EpaSwmmCmdUtils
                                     ' One row is written per vertex, repeating the subcatchment
                                     ' name. Z is dropped and X and Y are rounded to three
                                     ' decimals.
-                                    Dim XPos As String = Pnt.X.ToString("0.000")
-                                    Dim YPos As String = Pnt.Y.ToString("0.000")
+                                    Dim XPos As String = Pnt.X.ToString("0.000", CultureInfo.InvariantCulture)
+                                    Dim YPos As String = Pnt.Y.ToString("0.000", CultureInfo.InvariantCulture)
 
                                     sw.Write(LeftSet(Item, 16, " ") & vbTab)
                                     sw.Write(LeftSet(XPos, 18, " ") & vbTab)
