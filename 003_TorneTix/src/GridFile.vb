@@ -514,12 +514,13 @@ Public Class GridFile
                         End If
                         _NulVal = -32768.0
                         _PrjCod = IIf(DatGrd > 100, DatGrd.ToString, "")
-                        _DesStr = "Horz Units: " & Choose(XYunts, "Degrees", "Meters", "International Feet", "US Survey Feet")
+                        _DesStr = "Horz Units: " & Choose(XYunts + 1, "Degrees", "Meters", "International Feet", "US Survey Feet")
+                        _ValSur = True
                     End If
                     binReadr.Close()
                 End Using
-                _ValSur = True
             Case ".DT0", ".DT1" '** Digital Terrain Elevation Data
+                FileOpen(1, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
                 Dim strVal As String = InputString(1, 3)
                 If strVal = "UHL" Then
                     Seek(1, 1)
@@ -555,19 +556,21 @@ Public Class GridFile
                             If Asc(Sentinel) <> 170 Then Exit For
 
                             Dim strRec As String = InputString(1, 3) '** Data Record #
-                            Dim iRow, iCol As Long
+                            Dim iRow, iCol As Short
                             Dim intVal As Int16
                             FileGet(1, iCol, -1) '** Column Index #
                             FileGet(1, iRow, -1) '** Number of Elevations in Column
                             For iR As Long = 1 To _NumRow
                                 FileGet(1, intVal, -1)
-                                intVal = CShort(SupGenConvert.EndianInt32(intVal))
-                                _ElvDat(iR, iC) = intVal
+                                intVal = CShort(SupGenConvert.EndianInt32(intVal And &HFFFF) >> 16)
+                                If intVal < 0 Then intVal = -(intVal And &H7FFF)
+                                _ElvDat(iR - 1, iC) = intVal
                             Next
                             Dim strChk As String = InputString(1, 4) '** Checksum
                         Next
                     End If
                 End If
+                FileClose(1)
                 _ValSur = True
             Case ".E00" ' USGS ASCII GRID
                 Using sR As New StreamReader(FilNam, System.Text.Encoding.Default)
@@ -873,8 +876,10 @@ Public Class GridFile
                                         Else
                                             GrdFnd = True
                                         End If
-                                    Case "49544c46" '** Filter and Lookup Records (FTLR)
+                                    Case "49544C46" '** Filter and Lookup Records (FTLR)
                                         GrdFnd = True
+                                    Case Else
+                                        binReadr.BaseStream.Seek(HdrLen, SeekOrigin.Current)
                                 End Select
                             End While
                             binReadr.Close()
@@ -888,8 +893,8 @@ Public Class GridFile
                             _MaxEas = sR.ReadLine.ToDouble
                             _NumRow = sR.ReadLine.ToInteger
                             _NumCol = sR.ReadLine.ToInteger
-                            _CelHgt = (_MaxNor - _MinNor) / SupExtInteger.ToDouble(_NumCol)
-                            _CelWid = (_MaxEas - _MinEas) / SupExtInteger.ToDouble(_NumRow)
+                            _CelHgt = (_MaxNor - _MinNor) / SupExtInteger.ToDouble(_NumRow)
+                            _CelWid = (_MaxEas - _MinEas) / SupExtInteger.ToDouble(_NumCol)
                             _NumRow += 1
                             _NumCol += 1
                             _NulVal = -32767
@@ -951,7 +956,7 @@ Public Class GridFile
                                         'Floating Point Data Values are Arranged in n 
                                         'Columns or Fixed Fields of 12 Characters Each
                                         Dim nxtLin As String = sR.ReadLine
-                                        Dim nxtLst As New List(Of String)(nxtLin.Split(" "c))
+                                        Dim nxtLst As New List(Of String)(nxtLin.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries))
                                         For iCnt = 0 To nxtLst.Count - 1
                                             _ElvDat(rowInd, colInd + iCnt) = Val(nxtLst(iCnt))
                                         Next
@@ -1115,11 +1120,18 @@ Public Class GridFile
                                             If Not Single.IsNaN(nVal) Then
                                                 _ElvDat(_NumRow - (fstRow + 1), iPos) = nVal
                                                 _NulVal = Math.Min(_NulVal, nVal)
+                                            Else
+                                                _ElvDat(_NumRow - (fstRow + 1), iPos) = Double.NaN
                                             End If
                                             iSiz += 4 : iPos += 1
                                         End While
                                         fstRow += 1
                                     End While
+                                    For rIdx As Integer = 0 To _NumRow - 1
+                                        For cIdx As Integer = 0 To _NumCol - 1
+                                            If Double.IsNaN(_ElvDat(rIdx, cIdx)) Then _ElvDat(rIdx, cIdx) = _NulVal
+                                        Next
+                                    Next
                                 Case 43 '** DEM FILE
                                     Dim iBos As FieldValue() = Tiff.GetField(DirectCast(325, TiffTag))
                                     Dim iBw() As Long = iBos(0).TolongArray()
@@ -1152,13 +1164,13 @@ Public Class GridFile
                                                 nByt = New Byte(nBit) {}
                                                 Tiff.ReadTile(nByt, 0, iCol, iRow, 0, 0)
                                                 ' convert buffer to doubles and bump it into Surface
-                                                For cntX = 0 To iTileWidth - 1
+                                                For cntX = 0 To iTileHeight - 1
                                                     Dim curRow As Integer = iRow + cntX
-                                                    If curRow > _NumCol - 1 Then Exit For
-                                                    For cntY = 0 To iTileHeight - 1
+                                                    If curRow > _NumRow - 1 Then Exit For
+                                                    For cntY = 0 To iTileWidth - 1
                                                         Dim curCol As Integer = iCol + cntY
-                                                        If curCol > _NumRow - 1 Then Exit For
-                                                        nVal = BitConverter.ToSingle(nByt, ((cntX * iTileHeight) + cntY) * 4)
+                                                        If curCol > _NumCol - 1 Then Exit For
+                                                        nVal = BitConverter.ToSingle(nByt, ((cntX * iTileWidth) + cntY) * 4)
                                                         _ElvDat(_NumRow - (curRow + 1), curCol) = SupExtSingle.ToDouble(nVal)
                                                         _NulVal = Math.Min(_NulVal, nVal)
                                                     Next
