@@ -75,16 +75,16 @@ Implements IDisposable
             CldPnt.Y = _CrdArr(1)
             CldPnt.Z = _CrdArr(2)
             CldPnt.C = _LazObj.point.classification
-            CldPnt.I = CShort(_LazObj.point.intensity)
+            CldPnt.I = CShort(Math.Min(CInt(_LazObj.point.intensity), CInt(Short.MaxValue)))
             Dim RbgCol() As UShort = _LazObj.point.rgb
-            RbgCol(0) = Math.Min(RbgCol(0), 255)
-            RbgCol(1) = Math.Min(RbgCol(1), 255)
-            RbgCol(2) = Math.Min(RbgCol(2), 255)
             If RbgCol(0) > 2 ^ 8 OrElse RbgCol(1) > 2 ^ 8 OrElse RbgCol(2) > 2 ^ 8 Then
                 RbgCol(0) = CUShort(RbgCol(0) / 256)
                 RbgCol(1) = CUShort(RbgCol(1) / 256)
                 RbgCol(2) = CUShort(RbgCol(2) / 256)
             End If
+            RbgCol(0) = Math.Min(RbgCol(0), 255)
+            RbgCol(1) = Math.Min(RbgCol(1), 255)
+            RbgCol(2) = Math.Min(RbgCol(2), 255)
 
             CldPnt.R = CByte(RbgCol(0))
             CldPnt.G = CByte(RbgCol(1))
@@ -101,7 +101,7 @@ Implements IDisposable
     End Property
 
     ''' <summary>
-    ''' Must be called after reading, because Dispose does not close the reader.
+    ''' Closes the reader after reading. Dispose also closes it if it is still open.
     ''' </summary>
     Public Sub Close()
         _LazObj.close_reader()
@@ -152,19 +152,19 @@ Implements IDisposable
 
     ''' <summary>
     ''' Caches the header's extents, version, creation date and point count. Returns False when the
-    ''' header reports no points.
+    ''' file cannot be opened or the header reports no points.
     ''' </summary>
     Public Function Open(LazFil As String) As Boolean
         Dim BegPnt3d As Point3d
         Dim EndPnt3d As Point3d
         _LazObj = New LASzip.Net.laszip
-        Call _LazObj.open_reader(LazFil, True)
+        If _LazObj.open_reader(LazFil, True) <> 0 Then Return False
         BegPnt3d = New Point3d(_LazObj.header.min_x, _LazObj.header.min_y, _LazObj.header.min_z)
         EndPnt3d = New Point3d(_LazObj.header.max_x, _LazObj.header.max_y, _LazObj.header.max_z)
-        _FilExt.AddExtents(New Extents3d(BegPnt3d, EndPnt3d))
+        _FilExt = New Extents3d(BegPnt3d, EndPnt3d)
         _FilVer = New Version(_LazObj.header.version_major, _LazObj.header.version_minor)
         ' Year 0 means the date is not set, and Flight then keeps the default Date.
-        If _LazObj.header.file_creation_year > 0 Then _FltDat = New Date(_LazObj.header.file_creation_year, 1, 1).AddDays(_LazObj.header.file_creation_day)
+        If _LazObj.header.file_creation_year > 0 Then _FltDat = New Date(_LazObj.header.file_creation_year, 1, 1).AddDays(_LazObj.header.file_creation_day - 1)
         _PntCnt = _LazObj.header.number_of_point_records
         ' Files that fill only the extended 64-bit count leave the legacy count at zero. CUInt
         ' throws if the extended count exceeds the UInt32 range.
@@ -191,6 +191,7 @@ Implements IDisposable
 
     Protected Overridable Sub Dispose(Disposing As Boolean)
         If Not Me.Disposed Then
+            If Disposing AndAlso _LazObj IsNot Nothing Then Close()
         End If
         Me.Disposed = True
     End Sub
