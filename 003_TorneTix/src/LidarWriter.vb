@@ -1,4 +1,5 @@
 Imports System.Drawing
+Imports System.Globalization
 Imports System.IO
 Imports System.Text
 ''' <summary>
@@ -35,7 +36,7 @@ Implements IDisposable
 
     Public Sub New()
         _BegTim = Now()
-        _TmpFil = IO.Path.GetTempPath & "tempfile.txt"
+        _TmpFil = IO.Path.GetTempPath & Guid.NewGuid().ToString("N") & ".txt"
         ' The temp file stays open from construction, so either Abort or SaveAs must follow to
         ' close it.
         _TarStr = New StreamWriter(_TmpFil, False, Encoding.Default)
@@ -54,13 +55,13 @@ Implements IDisposable
     ''' </summary>
     Public Sub AddPoint()
         If _HasInt = False AndAlso _HasCol = False Then
-            Call _TarStr.WriteLine(String.Format("{0},{1},{2},{3}", _PntEas, _PntNor, _PntElv, _PntCla))
+            Call _TarStr.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2},{3}", _PntEas, _PntNor, _PntElv, _PntCla))
         ElseIf _HasInt = False AndAlso _HasCol = True Then
-            Call _TarStr.WriteLine(String.Format("{0},{1},{2},{3},{4},{5},{6}", _PntEas, _PntNor, _PntElv, _PntCla, _PntCol.R, _PntCol.G, _PntCol.B))
+            Call _TarStr.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2},{3},{4},{5},{6}", _PntEas, _PntNor, _PntElv, _PntCla, _PntCol.R, _PntCol.G, _PntCol.B))
         ElseIf _HasInt = True AndAlso _HasCol = False Then
-            Call _TarStr.WriteLine(String.Format("{0},{1},{2},{3},{4}", _PntEas, _PntNor, _PntElv, _PntInt, _PntCla))
+            Call _TarStr.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2},{3},{4}", _PntEas, _PntNor, _PntElv, _PntInt, _PntCla))
         ElseIf _HasInt = True AndAlso _HasCol = True Then
-            Call _TarStr.WriteLine(String.Format("{0},{1},{2},{3},{4},{5},{6},{7}", _PntEas, _PntNor, _PntElv, _PntInt, _PntCla, _PntCol.R, _PntCol.G, _PntCol.B))
+            Call _TarStr.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2},{3},{4},{5},{6},{7}", _PntEas, _PntNor, _PntElv, _PntInt, _PntCla, _PntCol.R, _PntCol.G, _PntCol.B))
         End If
         _PntCnt = _PntCnt + 1
     End Sub
@@ -188,6 +189,9 @@ Implements IDisposable
 #Region " IDisposable Support"
     Protected Overridable Sub Dispose(ByVal Disposing As Boolean)
         If Not Me.Disposed Then
+            If Disposing AndAlso _TarStr IsNot Nothing Then
+                _TarStr.Dispose()
+            End If
         End If
         Me.Disposed = True
     End Sub
