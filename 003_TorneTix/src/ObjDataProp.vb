@@ -119,18 +119,16 @@ Public Class ObjDataProp
         WrkGrd.Rows.Clear()
         Using CurTrn As Transaction = ActDbs.TransactionManager.StartTransaction
             Dim TblLst As List(Of String) = EntityData.GetTables(ObjectId.Null)
-            Using ColCrt As DataGridViewComboBoxColumn = WrkGrd.Columns("_EntData")
+            Dim ColCrt As DataGridViewComboBoxColumn = WrkGrd.Columns("_EntData")
                 ColCrt.Items.Clear()
                 For Each CurTbl As String In TblLst
                     ColCrt.Items.Add(CurTbl)
                 Next
-            End Using
             CurTrn.Commit()
         End Using
-        Using ColCrt As DataGridViewComboBoxColumn = WrkGrd.Columns("_Property")
-            ColCrt.Items.Clear()
-            ColCrt.Items.AddRange("Color", "Diameter", "Elevation", "EndPointZ", "Layer", "Length2D", "Length3D", "Linetype", "NodeZ", "Radius", "StartPointZ", "Thickness")
-        End Using
+        Dim ColPrp As DataGridViewComboBoxColumn = WrkGrd.Columns("_Property")
+            ColPrp.Items.Clear()
+            ColPrp.Items.AddRange("Color", "Diameter", "Elevation", "EndPointZ", "Layer", "Length2D", "Length3D", "Linetype", "NodeZ", "Radius", "StartPointZ", "Thickness")
     End Sub
 
 End Class
