@@ -43,7 +43,7 @@ Public Class ObjGridEdit
                             If WrkGrd(j, i).Style.ForeColor = Color.Red Then
                                 ' Assign current values
                                 Dim Key As String = WrkGrd.Columns(j).Name
-                                ' Only cells coloured red by WrkGrd_CellEndEdit reach this point.
+                                ' Only cells coloured red by WrkGrd_CellEndEdit or MarkEdited reach this point.
                                 ' A key missing from the object's data is added by the assignment
                                 ' below.
                                 Dim Val As String = WrkGrd.Rows(i).Cells(j).Value
@@ -180,6 +180,7 @@ Public Class ObjGridEdit
                     Dim Row As Integer = WrkGrd.SelectedCells(I).RowIndex
                     Dim Col As Integer = WrkGrd.SelectedCells(I).ColumnIndex
                     WrkGrd(Col, Row).Value = WrkGrd.Item(Col, Row).Value.ToString.ToCase(C)
+                    MarkEdited(Col, Row)
                 Next
 
             ElseIf ActLst.Text.Equals("Find/Replace") Then
@@ -192,6 +193,7 @@ Public Class ObjGridEdit
                     Dim Str2 As String = Str1.Replace(ValOne.Text, ValTwo.Text)
 
                     WrkGrd(Col, Row).Value = Str2
+                    MarkEdited(Col, Row)
 
                 Next
 
@@ -206,6 +208,7 @@ Public Class ObjGridEdit
 
 
                     WrkGrd(Col, Row).Value = Str2
+                    MarkEdited(Col, Row)
 
                 Next
 
@@ -257,6 +260,7 @@ Public Class ObjGridEdit
                     Dim Col As Integer = WrkGrd.SelectedCells(I).ColumnIndex
                     ' Assign the value
                     WrkGrd(Col, Row).Value = ValOne.Text
+                    MarkEdited(Col, Row)
                 Next
 
 
@@ -294,6 +298,7 @@ Public Class ObjGridEdit
 
                     ' With a cell of 2.5, Multiply by 3 and Round 8, the cell becomes 7.5.
                     WrkGrd(Col, Row).Value = New1.RoundTo(CInt(Dec))
+                    MarkEdited(Col, Row)
 
 
                 Next
@@ -418,6 +423,14 @@ Public Class ObjGridEdit
         ' Mark rows with edits with a *
         WrkGrd(0, e.RowIndex).Tag = "*"
 
+    End Sub
+
+    ''' <summary>
+    ''' Marks a cell set in code the same way WrkGrd_CellEndEdit marks a cell edited by hand.
+    ''' </summary>
+    Private Sub MarkEdited(Col As Integer, Row As Integer)
+        WrkGrd(Col, Row).Style.ForeColor = Color.Red
+        WrkGrd(0, Row).Tag = "*"
     End Sub
 
     ''' <summary>
