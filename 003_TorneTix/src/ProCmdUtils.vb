@@ -150,12 +150,17 @@ Module ProCmdUtils
                                         For Each oPVI As ProfilePVI In oPVIs : ptDatVec.Add(New Point2d(oPVI.Station, oPVI.Elevation)) : Next
 
                                         'conversions
-                                        Dim oAlgn As Alignment = DirectCast(oPrfl.AlignmentId.GetObject(OpenMode.ForRead), Alignment) : Dim oPrfV As ProfileView = DirectCast(oAlgn.GetProfileViewIds(0).GetObject(OpenMode.ForRead), ProfileView)
-                                        ' The file is named after the alignment's first profile
-                                        ' view and the profile, so two objects giving the same
-                                        ' names write to the same path. Export needs more than two
-                                        ' points; otherwise the object is reported and skipped.
-                                        sFile = oPrfV.Name & "-" & oPrfl.Name : dBtm = oPrfV.ElevationMin : sHdr = oPrfl.Name
+                                        Dim oAlgn As Alignment = DirectCast(oPrfl.AlignmentId.GetObject(OpenMode.ForRead), Alignment) : Dim oPrfVIds As ObjectIdCollection = oAlgn.GetProfileViewIds()
+                                        If oPrfVIds.Count > 0 Then
+                                            Dim oPrfV As ProfileView = DirectCast(oPrfVIds(0).GetObject(OpenMode.ForRead), ProfileView)
+                                            ' The file is named after the alignment's first profile
+                                            ' view and the profile, so two objects giving the same
+                                            ' names write to the same path. Export needs more than two
+                                            ' points; otherwise the object is reported and skipped.
+                                            sFile = oPrfV.Name & "-" & oPrfl.Name : dBtm = oPrfV.ElevationMin : sHdr = oPrfl.Name
+                                        Else
+                                            ptDatVec.Clear()
+                                        End If
 
                                         'check if polyline
                                     ElseIf ObjID.ObjectClass.DxfName = "LWPOLYLINE" Then
@@ -241,7 +246,7 @@ Module ProCmdUtils
                                             Case "dXf", "dWg"
 
                                                 'open new database
-                                                Dim dwg As New Database(True, False)
+                                                Using dwg As New Database(True, False)
 
                                                 'check close condition
                                                 If sAddBot = "Yes" Then
@@ -309,6 +314,8 @@ Module ProCmdUtils
                                                     ZoomExtents(dwg) : dwg.SaveAs(sDirPth & "\" & sFile & ".dwg", DwgVersEnum(sDwgVer))
 
                                                 End If
+
+                                                End Using
 
                                         End Select
 
@@ -407,8 +414,10 @@ Module ProCmdUtils
 
                         End If
                     Next
+                    For Each oObj As DBObject In colObjsBlk : oObj.Dispose() : Next
 
                 End Using
+                For nObj As Integer = 1 To colObjs.Count - 1 : colObjs.Item(nObj).Dispose() : Next
 
                 'abort transaction
                 TRANS_DB.Abort()
