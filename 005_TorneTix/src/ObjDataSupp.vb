@@ -126,9 +126,10 @@ Public Module ObjDataSupp
         Next
 
         Dim acBlkRec As BlockTableRecord = SupExtDatabase.ModelSpace(SupExtDatabase.ActDbs(), OpenMode.ForRead)
-        ' These records are read for the model space block record's ObjectId and then filtered by
+        ' These records are read for the ObjectId of each entity in model space and then filtered by
         ' table name, ignoring case.
-        Dim recs As ODT.Records = mapApp.ActiveProject.ODTables.GetObjectRecords(0, acBlkRec.ObjectId, Constants.OpenMode.OpenForRead, False)
+        For Each entId As ObjectId In acBlkRec
+        Dim recs As ODT.Records = mapApp.ActiveProject.ODTables.GetObjectRecords(0, entId, Constants.OpenMode.OpenForRead, False)
         If recs.Count > 0 Then
             For Each rec As ODT.Record In recs
                 If rec.TableName.ToUpper = OdaTbn.ToUpper Then
@@ -153,6 +154,7 @@ Public Module ObjDataSupp
                 End If
             Next
         End If
+        Next
 
         Return t
     End Function
@@ -180,15 +182,15 @@ Public Module ObjDataSupp
                         Select Case mv.Type
                             Case Constants.DataType.Character
                                 ' Keys take the form "table|field", for example "Parcels|Area".
-                                t.Add(ost + "|" + fdn.Name, mv.StrValue)
+                                t(ost + "|" + fdn.Name) = mv.StrValue
                             Case Constants.DataType.Integer
-                                t.Add(ost + "|" + fdn.Name, mv.Int32Value.ToString)
+                                t(ost + "|" + fdn.Name) = mv.Int32Value.ToString
                             Case Constants.DataType.Point
-                                t.Add(ost + "|" + fdn.Name, mv.Point.ToStringXYZ(""))
+                                t(ost + "|" + fdn.Name) = mv.Point.ToStringXYZ("")
                             Case Constants.DataType.Real
                                 ' ToString uses the current culture, so the decimal separator can
                                 ' differ between machines.
-                                t.Add(ost + "|" + fdn.Name, mv.DoubleValue.ToString)
+                                t(ost + "|" + fdn.Name) = mv.DoubleValue.ToString
                         End Select
                     Next
                 Next
