@@ -73,6 +73,7 @@ Public Class ObjDataEdit
                             Rcs.UpdateRecord(record)
                         Next
                     End If
+                    Rcs.Dispose()
                 End If
             Next
 
@@ -139,6 +140,7 @@ Public Class ObjDataEdit
                     Dim Row As Integer = WrkGrd.SelectedCells.Item(cIdx).RowIndex
                     Dim Col As Integer = WrkGrd.SelectedCells.Item(cIdx).ColumnIndex
                     WrkGrd.Item(Col, Row).Value = SupExtStrings.ToCase(WrkGrd.Item(Col, Row).Value.ToString, Opt)
+                    WrkGrd.Item(Col, Row).Style.ForeColor = Color.Red : WrkGrd.Item(0, Row).Tag = "*"
                 Next
             ElseIf ActLst.Text.Equals("Find/Replace") Then
                 For cIdx = 0 To selCnt - 1
@@ -147,6 +149,7 @@ Public Class ObjDataEdit
                     Dim OldVal As String = CStr(WrkGrd.Item(Col, Row).Value)
                     Dim NewVal = OldVal.Replace(ValOne.Text, ValTwo.Text)
                     WrkGrd.Item(Col, Row).Value = NewVal
+                    WrkGrd.Item(Col, Row).Style.ForeColor = Color.Red : WrkGrd.Item(0, Row).Tag = "*"
                 Next
             ElseIf ActLst.Text.Equals("Prefix/Suffix") Then
                 For cIdx = 0 To selCnt - 1
@@ -155,6 +158,7 @@ Public Class ObjDataEdit
                     Dim OldVal As String = CStr(WrkGrd.Item(Col, Row).Value)
                     Dim NewVal = ValOne.Text & OldVal & ValTwo.Text
                     WrkGrd.Item(Col, Row).Value = NewVal
+                    WrkGrd.Item(Col, Row).Style.ForeColor = Color.Red : WrkGrd.Item(0, Row).Tag = "*"
                 Next
             ElseIf ActLst.Text.Equals("Select Range") Then
                 ' Selected cells are copied first, because changing Selected below alters
@@ -194,6 +198,7 @@ Public Class ObjDataEdit
                     Dim Row As Integer = WrkGrd.SelectedCells.Item(cIdx).RowIndex
                     Dim Col As Integer = WrkGrd.SelectedCells.Item(cIdx).ColumnIndex
                     WrkGrd.Item(Col, Row).Value = ValOne.Text
+                    WrkGrd.Item(Col, Row).Style.ForeColor = Color.Red : WrkGrd.Item(0, Row).Tag = "*"
                 Next
             ElseIf ActLst.Text.EndsWith("Value") Then
                 Dim Opt As String = SupExtStrings.SplitFirst(ActLst.Text, "").ToUpper
@@ -213,6 +218,7 @@ Public Class ObjDataEdit
                         Case "INVERT" : VlO = SupGenDouble.Inverted(VlO)
                     End Select
                     WrkGrd.Item(Col, Row).Value = SupGenDouble.RoundTo(VlO, CInt(Vl2))
+                    WrkGrd.Item(Col, Row).Style.ForeColor = Color.Red : WrkGrd.Item(0, Row).Tag = "*"
                 Next
             End If
         Else
@@ -331,6 +337,7 @@ Public Class ObjDataEdit
                     Next
                     Grd.Rows.Add(Row)
                 End If
+                rtb.Dispose()
             Next
             WrkGrd.DataSource = Grd
             WrkGrd.AutoResizeColumns()
