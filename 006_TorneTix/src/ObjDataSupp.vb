@@ -35,6 +35,7 @@ Public Module ObjDataSupp
                 '---------------------------------------------------------
                 BnOk = True
             End If
+            RecCol.Dispose()
         Next
         '---------------------------------------------------------
         Return BnOk
@@ -84,6 +85,7 @@ Public Module ObjDataSupp
                 Next
                 BnOk = True
             End If
+            RecTemp.Dispose()
             ' 添加新记录
             For Each OdaRec As Record In RecCol
                 ' Table names are matched case-insensitively. A record whose table name matches no
@@ -131,9 +133,10 @@ Public Module ObjDataSupp
         Next
         '2. 设置表的数据
         Dim ObjBrn As BlockTableRecord = ModelSpace(ActDbs, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
-        ' Records are fetched against the model-space block record. Rows are then filtered below
+        ' Records are fetched for each entity in model space. Rows are then filtered below
         ' by table name, compared case-insensitively.
-        Dim RecCol As Records = MapApp.ActiveProject.ODTables.GetObjectRecords(0&, ObjBrn.ObjectId, (OpenMode.OpenForRead), False)
+        For Each EntId As ObjectId In ObjBrn
+        Dim RecCol As Records = MapApp.ActiveProject.ODTables.GetObjectRecords(0&, EntId, (OpenMode.OpenForRead), False)
         ' With no matching records, the table keeps its columns but has no rows.
         If RecCol.Count > 0 Then
             '---------------------------------------------------------
@@ -165,6 +168,8 @@ Public Module ObjDataSupp
                 '---------------------------------------------------------
             Next
         End If
+        RecCol.Dispose()
+        Next
         '---------------------------------------------------------
         Return DatTbl
     End Function
@@ -180,9 +185,8 @@ Public Module ObjDataSupp
         For Each OdaTbn As String In MapApp.ActiveProject.ODTables.GetTableNames
             '---------------------------------------------------------
             Dim OdaTab As Table = MapApp.ActiveProject.ODTables(OdaTbn)
-            ' Each key is "table|field", for example "Parcels|Area". Dictionary.Add throws on a
-            ' repeated key. Two records from the same table on one entity would therefore raise an
-            ' ArgumentException on the second.
+            ' Each key is "table|field", for example "Parcels|Area". With two records from the same
+            ' table on one entity, a repeated key takes the value of the later record.
             Dim OdaRecs As Records = OdaTab.GetObjectTableRecords(0, EntOid, OpenMode.OpenForRead, True)
             If OdaRecs.Count > 0 Then
                 Dim OdaFds As Autodesk.Gis.Map.ObjectData.FieldDefinitions = OdaTab.FieldDefinitions
@@ -192,15 +196,15 @@ Public Module ObjDataSupp
                         Dim RecFld As Autodesk.Gis.Map.ObjectData.FieldDefinition = OdaFds.Item(i)
                         Select Case RecVal.Type
                             Case Autodesk.Gis.Map.Constants.DataType.Character
-                                ObjDict.Add(OdaTbn & "|" & RecFld.Name, RecVal.StrValue)
+                                ObjDict(OdaTbn & "|" & RecFld.Name) = RecVal.StrValue
                             Case Autodesk.Gis.Map.Constants.DataType.Integer
                                 ' Numbers are formatted with the current culture, so decimal
                                 ' separators follow the user's locale.
-                                ObjDict.Add(OdaTbn & "|" & RecFld.Name, RecVal.Int32Value.ToString)
+                                ObjDict(OdaTbn & "|" & RecFld.Name) = RecVal.Int32Value.ToString
                             Case Autodesk.Gis.Map.Constants.DataType.Point
-                                ObjDict.Add(OdaTbn & "|" & RecFld.Name, ToStringXYZ(RecVal.Point, ""))
+                                ObjDict(OdaTbn & "|" & RecFld.Name) = ToStringXYZ(RecVal.Point, "")
                             Case Autodesk.Gis.Map.Constants.DataType.Real
-                                ObjDict.Add(OdaTbn & "|" & RecFld.Name, RecVal.DoubleValue.ToString)
+                                ObjDict(OdaTbn & "|" & RecFld.Name) = RecVal.DoubleValue.ToString
                         End Select
                     Next
                 Next
