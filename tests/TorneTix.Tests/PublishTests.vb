@@ -95,6 +95,15 @@ Public Class PublishTests
     End Sub
 
     <Fact>
+    Public Sub KmlImagePickedWithNoCurrentCellIsStoredInANewRow()
+        Using Run As New HostRun(New Dictionary(Of String, String) From {{"tree.png", ""}}, "", "command MapPub", "click KmlImg", "set FileName tree.png", "click Open",
+                                 "click KmlSav", "set FileName icons.mks", "click Save", "close")
+            Assert.Empty(Run.Errors)
+            Assert.Contains("tree.png", File.ReadAllText(Run.FilePath("icons.mks")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WebMapOfTwoLayersIsWrittenAsKmlAndAsLeafletPage()
         Const Drawing As String = "GeoLocationData 10 Code=UTM84-18N" & vbLf & "Layer 30 Name=Roads Color=1" & vbLf & "Layer 31 Name=Lots Color=3" & vbLf &
             "Polyline 40 Layer=Roads Verts=[579000,5040000;581000,5041000]" & vbLf & "Polyline 41 Layer=Lots Closed=True Verts=[579100,5040100;579200,5040100;579200,5040200]"
