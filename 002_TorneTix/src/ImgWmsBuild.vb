@@ -349,7 +349,7 @@ Public Class ImgWmsBuild
                 ImgHgt = WmsMax.Text
             End If
 
-            Dim SrvRec As DataRow = DatSet.Tables("WmsServers").Select("KEY = '" + WmsSrv.Text + "'")(0)
+            Dim SrvRec As DataRow = DatSet.Tables("WmsServers").Select("KEY = '" + WmsSrv.Text.Replace("'", "''") + "'")(0)
             Dim GetMap As String = SrvRec.Item("GetMap")
             ' The server's GetMap template holds placeholders filled from the LL84 corners, layer
             ' list and pixel size.
@@ -392,7 +392,7 @@ Public Class ImgWmsBuild
 
     Private Sub WmsSrv_SelectedIndexChanged(sender As Object, e As EventArgs) Handles WmsSrv.SelectedIndexChanged
         If WmsSrv.SelectedIndex > -1 Then
-            Dim SrvRec As DataRow = DatSet.Tables("WmsServers").Select("KEY = '" + WmsSrv.Text + "'")(0)
+            Dim SrvRec As DataRow = DatSet.Tables("WmsServers").Select("KEY = '" + WmsSrv.Text.Replace("'", "''") + "'")(0)
             WmsDes.Text = SrvRec.Item("Desc")
 
         End If
