@@ -95,6 +95,18 @@ Public Class PublishTests
     End Sub
 
     <Fact>
+    Public Sub WmsCapabilitiesWithNoServerAndInsertBeforeAPreviewDoNothing()
+        Dim Kept = RegSnap("AppGenSet")
+        TorneTix.MapDefault.GenDatFol = Path.Combine(Path.GetDirectoryName(GetType(TorneTix.AppStart).Assembly.Location), "Data")
+        TorneTix.SupExtRegistry.RegPutValue("C3DTools", "ImgWmsGet", "WmsSrv", "")
+        Using Run As New HostRun("GeoLocationData 10 Code=UTM84-18N", "command ImgWmsGet", "click WmsCap", "click ImgIns", "close")
+            RegBack("AppGenSet", Kept)
+            Assert.Empty(Run.Errors)
+            Assert.DoesNotContain("RasterImage", Run.Drawing())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub KmlImagePickedWithNoCurrentCellIsStoredInANewRow()
         Using Run As New HostRun(New Dictionary(Of String, String) From {{"tree.png", ""}}, "", "command MapPub", "click KmlImg", "set FileName tree.png", "click Open",
                                  "click KmlSav", "set FileName icons.mks", "click Save", "close")
