@@ -181,7 +181,7 @@ Public Module SupExtHatch
                         End If
                     Next
 
-                    If HatPly.GetPoint2dAt(HatPly.NumberOfVertices - 1) = HatPly.GetPoint2dAt(0) Then
+                    If HatPly.NumberOfVertices > 1 AndAlso HatPly.GetPoint2dAt(HatPly.NumberOfVertices - 1) = HatPly.GetPoint2dAt(0) Then
                         HatPly.RemoveVertexAt(HatPly.NumberOfVertices - 1)
                         HatPly.Closed = True
                     End If
