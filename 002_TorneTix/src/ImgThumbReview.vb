@@ -206,7 +206,9 @@ Public Class ImgThumbReview
 
         'Clear and refill grid
         FilGrd.SuspendLayout()
+        Dim OldThm As List(Of Image) = FilGrd.Rows.Cast(Of DataGridViewRow).Select(Function(OldRow) TryCast(OldRow.Cells(0).Value, Image)).ToList
         FilGrd.Rows.Clear()
+        OldThm.ForEach(Sub(OldImg) If OldImg IsNot Nothing Then OldImg.Dispose())
         If FolLst.Count > 0 Then
             For Each ImgFil As String In FolLst
                 Dim RawImg As Image = Image.FromFile(ImgFil)
