@@ -467,6 +467,7 @@ Public Module SupExtRichTextBox
             'Reconstruct Flash Control-Friendly string of delimited characters
             Dim HtmDlm As String = ""
             Dim BegBld As Integer
+            Dim BegItl As Integer
             Dim BldPrm As New Collection
             Dim BegPar As New Collection
 
@@ -492,10 +493,10 @@ Public Module SupExtRichTextBox
 
                             BldPrm.Add("Bold," & BegBld.ToString & "," & EndBld.ToString)
                         Case "<I>"
-                            BegBld = HtmDlm.Length
+                            BegItl = HtmDlm.Length
                         Case "</I>"
-                            Dim EndBld As Integer = HtmDlm.Length - BegBld
-                            BldPrm.Add("Italic," & BegBld.ToString & "," & EndBld.ToString)
+                            Dim EndBld As Integer = HtmDlm.Length - BegItl
+                            BldPrm.Add("Italic," & BegItl.ToString & "," & EndBld.ToString)
                     End Select
                 Else
                     HtmDlm &= SngStr
