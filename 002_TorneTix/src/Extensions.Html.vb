@@ -69,7 +69,7 @@ Public Module SupExtRichTextBox
             Html &= IIf(BegItalic, "<i>", "")
 
             ' Process first character.
-            Html &= RtfBox.Text.Substring(0, 1)
+            Html &= RtfBox.Text.Substring(0, 1).Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;")
             RtfBox.Select(0, 1)
 
             ' Process remaining text.
