@@ -25,9 +25,7 @@ Public Class SurVolumeIncr
         If IncrVal > 0 Then
             Dim DblLst As New List(Of Double)
             ' From 100.0 to 110.0 with step 5.0 this gives 100, 105 and 110.
-            For I As Double = BegVal To EndVal Step IncrVal
-                DblLst.Add(I)
-            Next
+            SupGenDouble.AddRange(DblLst, BegVal, EndVal, IncrVal)
 
             AddToList(DblLst)
 
