@@ -31,6 +31,13 @@ Public Class SurfaceTests
             Assert.Empty(Run.Errors)
             Assert.Contains("Elevation;Rise;Cut;Fill;100.00;0.00;2666.67;0.00;105.00;5.00;833.33;166.67;110.00;10.00;0.00;1333.33]", Run.Drawing())
         End Using
+        ' A fractional interval keeps the end elevation: 100 to 102 by 0.2 gives 11 rows, 102.00 the last
+        Using Run As New HostRun("TinSurface 30 Name=Pond Pts=[0,0,110;20,0,110;20,20,110;0,20,110;10,10,100]",
+                                 "command SurIncVol", "set BegElv 100", "set EndElv 102", "set IntVal 0.2", "click AddInt",
+                                 "click PrcLst", "> 50,50", "click TbrTbl", "click Cancel")
+            Assert.Empty(Run.Errors)
+            Assert.Matches(";101.80;1.80;[\d.]+;[\d.]+;102.00;2.00;[\d.]+;[\d.]+\]", Run.Drawing())
+        End Using
     End Sub
 
     <Fact>
