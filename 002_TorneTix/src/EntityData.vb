@@ -208,6 +208,7 @@ Public Module EntityData
                             Next
                         Next
                     End If
+                    ODRecs.Dispose()
 
                     'Bump up progress editor
                     SupExtEditor.ProgressBump(SupExtEditor.ActEdt)
@@ -226,7 +227,7 @@ Public Module EntityData
                 Dim PsDic As DictionaryPropertySetDefinitions = New DictionaryPropertySetDefinitions(SupExtDatabase.ActDbs())
                 Dim PscId As ObjectId = PsDic.GetAt(DatNam)
                 Dim PscDef As PropertySetDefinition = PscId.GetObject(OpenMode.ForRead)
-                ' Only Text, Integer, Real and TrueFalse properties get a column.
+                ' Text, Integer, Real and TrueFalse properties get typed columns, others a text column.
                 For Each PscItm As PropertyDefinition In PscDef.Definitions
                     Select Case PscItm.DataType
                         Case Autodesk.Aec.PropertyData.DataType.Text
@@ -237,6 +238,8 @@ Public Module EntityData
                             dTbl.Columns.Add(PscItm.Name, GetType(Double))
                         Case Autodesk.Aec.PropertyData.DataType.TrueFalse
                             dTbl.Columns.Add(PscItm.Name, GetType(Boolean))
+                        Case Else
+                            dTbl.Columns.Add(PscItm.Name, GetType(String))
                     End Select
                 Next
 
@@ -259,6 +262,7 @@ Public Module EntityData
                         Dim Pss As PropertySet = PssOid.GetObject(OpenMode.ForRead)
                         Dim PssDefId As ObjectId = Pss.PropertySetDefinition
                         Dim PssDef As PropertySetDefinition = PssDefId.GetObject(OpenMode.ForRead)
+                        If PssDef.Name <> DatNam Then Continue For
                         Dim PscDat As PropertySetDataCollection = Pss.PropertySetData
 
                         'Convert to dictionary
@@ -372,10 +376,9 @@ Public Module EntityData
                                                     Case MapConstants.DataType.Real
                                                         ValStr = ODFldVal.DoubleValue.ToString()
                                                 End Select
-                                                ' Add throws ArgumentException if a field name
-                                                ' repeats, as it does when the object holds more
-                                                ' than one record in this table.
-                                                DatDic.Add(ODFld.Name, ValStr)
+                                                ' With more than one record in this table, a
+                                                ' later record's value replaces an earlier one.
+                                                DatDic(ODFld.Name) = ValStr
                                             End Using
                                         Next
                                     Next
@@ -401,9 +404,9 @@ Public Module EntityData
                         Dim FldDef As Object = PscDef.Definitions.Item(i)
                         Dim FldDat = PscDat.Item(i)
                         Dim FldVal As String = FldDat.GetData.ToString
-                        ' Values from every attached property set go into one dictionary. The same
-                        ' property name in two sets makes Add throw.
-                        DatDic.Add(FldDef.Name, FldVal)
+                        ' Values from every attached property set go into one dictionary. For the same
+                        ' property name in two sets the first value is kept.
+                        If DatDic.ContainsKey(FldDef.Name) = False Then DatDic.Add(FldDef.Name, FldVal)
                     Next
 
                 Next
@@ -676,7 +679,7 @@ Public Module EntityData
                         Next
 
                         'Update xdata
-                        Ent.UpgradeOpen()
+                        If Ent.IsWriteEnabled = False Then Ent.UpgradeOpen()
                         Ent.XData = XdaDat
 
                         'Set flag
@@ -768,6 +771,7 @@ Public Module EntityData
                     End While
                     bRemove = True
                 End If
+                ODRecs.Dispose()
 
             Case "PS"
 
@@ -832,7 +836,7 @@ Public Module EntityData
                     Next
 
                     'Upgrade directory entity
-                    Ent.UpgradeOpen()
+                    If Ent.IsWriteEnabled = False Then Ent.UpgradeOpen()
                     Ent.XData = ResBuf
 
                     'Set flag
