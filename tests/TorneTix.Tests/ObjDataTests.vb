@@ -46,6 +46,12 @@ Public Class ObjDataTests
             Assert.Equal(1, Count(Dwg, "ODRecord \w+ Owner=0 Entity=1C Table=Parcels Values=\[Owner=Smith;Elev=12.5\]"))
             Assert.Equal(1, Count(Dwg, "PropertySet \w+ Owner=0 Entity=1C SetName=Soil Values=\[Kind=Gravel\]"))
         End Using
+        ' Two records of one table on the source: the target gets one, with the later record's values.
+        Using Run As New HostRun(Drawing & vbLf & "ODRecord 32 Table=Parcels Entity=1A Values=[Owner=Smith;Elev=14]", "command ObjDatCpy", "> 1A", "> 1C")
+            Dim Dwg As String = Run.Drawing()
+            Assert.Equal(1, Count(Dwg, "ODRecord \w+ Owner=0 Entity=1C Table=Parcels Values=\[Owner=Smith;Elev=14\]"))
+            Assert.Equal(1, Count(Dwg, "PropertySet \w+ Owner=0 Entity=1C SetName=Soil Values=\[Kind=Gravel\]"))
+        End Using
     End Sub
 
     <Fact>
@@ -111,6 +117,11 @@ Public Class ObjDataTests
             Dim Dwg As String = Run.Drawing()
             Assert.Contains("Entity=1A Table=Parcels Values=[Owner=Brown;Elev=12.5]", Dwg)
             Assert.Contains("Entity=1B Table=Parcels Values=[Owner=JONES;Elev=7]", Dwg)
+        End Using
+        ' A property set table of objects that carry another set too.
+        Using Run As New HostRun(Drawing & vbLf & "PropertySetDefinition 22 Name=Pipe Props=[Size=Real]" & vbLf & "PropertySet 41 Entity=1A SetName=Pipe Values=[Size=300]",
+                                 "command ObjDatGrd", "set TblNam PS¦Soil", "click SelObj", "> 1A", "set WrkGrd[0,Kind] Sand", "click Accept")
+            Assert.Contains("Entity=1A SetName=Soil Values=[Kind=Sand]", Run.Drawing())
         End Using
     End Sub
     <Fact>
