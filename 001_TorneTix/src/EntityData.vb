@@ -50,7 +50,7 @@ Public Module EntityData
             For Each Oid As ObjectId In OidLst
                 Dim Ent As Entity = Oid.GetObject(OpenMode.ForRead)
                 If (Not Ent.GetXDataForApplication(XdaNam) Is Nothing) Then
-                    Dim TypeVal() As TypedValue = Ent.GetXDataForApplication(DatNam).AsArray
+                    Dim TypeVal() As TypedValue = Ent.GetXDataForApplication(XdaNam).AsArray
                     If TypeVal.Length > 0 Then
                         Dim NewRow As Data.DataRow = Tmp.Rows.Add
                         NewRow("_ObjectID_") = Oid
@@ -158,6 +158,7 @@ Public Module EntityData
                     Case Aec.PropertyData.DataType.Integer : DatTbl.Columns.Add(PropDef.Name, GetType(Integer))
                     Case Aec.PropertyData.DataType.Real : DatTbl.Columns.Add(PropDef.Name, GetType(Double))
                     Case Aec.PropertyData.DataType.TrueFalse : DatTbl.Columns.Add(PropDef.Name, GetType(Boolean))
+                    Case Else : DatTbl.Columns.Add(PropDef.Name, GetType(String))
                 End Select
             Next
 
@@ -169,8 +170,7 @@ Public Module EntityData
 
                 DatRowActual("_ObjectID_") = objId
 
-                ' Only the property set named DatNam is written, and assigning to a name with no
-                ' column throws. So that set's properties must have one of the four mapped types.
+                ' Only the property set named DatNam is written.
                 For Each Psdid As ObjectId In Aec.PropertyData.DatabaseServices.PropertyDataServices.GetPropertySets(dbo)
                     Dim ps As Aec.PropertyData.DatabaseServices.PropertySet = Psdid.GetObject(OpenMode.ForRead)
                     Dim psdId2 As ObjectId = ps.PropertySetDefinition
@@ -267,8 +267,8 @@ Public Module EntityData
 
         ElseIf DatPfx = "PS" Then
 
-            ' Every property set on the entity is read, whatever its definition name. A property
-            ' name repeated across sets, ignoring case, makes Add throw.
+            ' Every property set on the entity is read, whatever its definition name. For a property
+            ' name repeated across sets, ignoring case, the first value is kept.
             For Each Psdid As ObjectId In Aec.PropertyData.DatabaseServices.PropertyDataServices.GetPropertySets(Ent)
 
                 Dim ps As Aec.PropertyData.DatabaseServices.PropertySet = Psdid.GetObject(OpenMode.ForRead)
@@ -279,7 +279,7 @@ Public Module EntityData
                 For iCnt As Integer = 0 To psdc.Count - 1
                     Dim propdef = psd.Definitions(iCnt)
                     Dim propval As String = psdc(iCnt).GetData.ToString
-                    PrpDic.Add(propdef.Name, propval)
+                    If Not PrpDic.ContainsKey(propdef.Name) Then PrpDic.Add(propdef.Name, propval)
                 Next
 
             Next
