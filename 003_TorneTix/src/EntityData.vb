@@ -627,7 +627,7 @@ Public Module EntityData
                             rb.Add(New TypedValue(1000, V))
                         Next
 
-                        Ent.UpgradeOpen()
+                        If Not Ent.IsWriteEnabled Then Ent.UpgradeOpen()
                         Ent.XData = rb
 
                         Suc = True
@@ -767,7 +767,7 @@ Public Module EntityData
                         Xda.Add(New TypedValue(1000, XdaVal))
                     Next
 
-                    Ent.UpgradeOpen()
+                    If Not Ent.IsWriteEnabled Then Ent.UpgradeOpen()
                     ' This replaces all xdata of the application, so fields not present in DatDic
                     ' are lost.
                     Ent.XData = Xda
