@@ -310,7 +310,7 @@ Partial Class ObjDataProp
         Me.OptionLayout.ColumnCount = 2
         Me.OptionLayout.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
         Me.OptionLayout.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
-        Me.OptionLayout.Controls.Add(Me.PrpObj, 0, 0)
+        Me.OptionLayout.Controls.Add(Me.PrpObj, 1, 0)
         Me.OptionLayout.Controls.Add(Me.ObjPrp, 0, 0)
         Me.OptionLayout.Dock = System.Windows.Forms.DockStyle.Fill
         Me.OptionLayout.Location = New System.Drawing.Point(3, 16)
