@@ -239,7 +239,7 @@ Public Class ObjDataProp
 
             Dim TblNams As List(Of String) = EntityData.GetFields(TblNam.Text)
 
-            Using EntDats As DataGridViewComboBoxColumn = WrkGrd.Columns("_EntData")
+            Dim EntDats As DataGridViewComboBoxColumn = WrkGrd.Columns("_EntData")
 
                 EntDats.Items.Clear()
 
@@ -249,13 +249,11 @@ Public Class ObjDataProp
 
                 Next
 
-            End Using
-
             Tx.Commit()
 
         End Using
 
-        Using Prps As DataGridViewComboBoxColumn = WrkGrd.Columns("_Property")
+        Dim Prps As DataGridViewComboBoxColumn = WrkGrd.Columns("_Property")
 
             Prps.Items.Clear()
 
@@ -271,8 +269,6 @@ Public Class ObjDataProp
                                  "Radius",
                                  "StartPointZ",
                                  "Thickness"})
-
-        End Using
 
     End Sub
 
