@@ -133,6 +133,10 @@ Public Class ObjDataTests
         Using Run As New HostRun(Bounded, "command ObjDatCon", "set OptLay True", "click ObjSel", "> 1E", "click Accept")
             Assert.Contains("Entity=1E Table=Parcels Values=[Owner=Green;Elev=1]", Run.Drawing())
         End Using
+        ' Help leaves the dialog open.
+        Using Run As New HostRun(Bounded, "command ObjDatCon", "set OptLay True", "click Help", "click ObjSel", "> 1E", "click Accept")
+            Assert.Contains("Entity=1E Table=Parcels Values=[Owner=Green;Elev=1]", Run.Drawing())
+        End Using
     End Sub
     <Fact>
     Public Sub ContainedSlopeLabelsGiveTheirLengthWeightedAverage()
