@@ -36,6 +36,7 @@ Public Module ObjDataSupp
                 ' an entity with no data gives False.
                 ReVal = True
             End If
+            recs.Dispose()
         Next
         Return ReVal
     End Function
@@ -83,6 +84,7 @@ Public Module ObjDataSupp
                 Loop
                 ReVal = True
             End If
+            recs.Dispose()
 
             ' Records are matched to tables by name, ignoring case, and a record whose table name
             ' matches no table is dropped.
