@@ -1127,11 +1127,6 @@ Public Class GridFile
                                         End While
                                         fstRow += 1
                                     End While
-                                    For rIdx As Integer = 0 To _NumRow - 1
-                                        For cIdx As Integer = 0 To _NumCol - 1
-                                            If Double.IsNaN(_ElvDat(rIdx, cIdx)) Then _ElvDat(rIdx, cIdx) = _NulVal
-                                        Next
-                                    Next
                                 Case 43 '** DEM FILE
                                     Dim iBos As FieldValue() = Tiff.GetField(DirectCast(325, TiffTag))
                                     Dim iBw() As Long = iBos(0).TolongArray()
@@ -1172,7 +1167,7 @@ Public Class GridFile
                                                         If curCol > _NumCol - 1 Then Exit For
                                                         nVal = BitConverter.ToSingle(nByt, ((cntX * iTileWidth) + cntY) * 4)
                                                         _ElvDat(_NumRow - (curRow + 1), curCol) = SupExtSingle.ToDouble(nVal)
-                                                        _NulVal = Math.Min(_NulVal, nVal)
+                                                        If Not Single.IsNaN(nVal) Then _NulVal = Math.Min(_NulVal, nVal)
                                                     Next
                                                 Next
                                                 iRow = iRow + iTileHeight
@@ -1181,6 +1176,11 @@ Public Class GridFile
                                         End While
                                     End If
                             End Select
+                            For rIdx As Integer = 0 To _NumRow - 1
+                                For cIdx As Integer = 0 To _NumCol - 1
+                                    If Double.IsNaN(_ElvDat(rIdx, cIdx)) Then _ElvDat(rIdx, cIdx) = _NulVal
+                                Next
+                            Next
                         End If
                         Tiff.Close()
                     End Using
