@@ -298,7 +298,7 @@ Public Class LidarReader
     Dim IsCmp As Boolean = True
     ' The reader is left open whether Open returns True or False, so Close is needed in both
     ' cases.
-    _LazObj.open_reader(LazFil, IsCmp)
+    If _LazObj.open_reader(LazFil, IsCmp) <> 0 Then Return False
     '
     ' Set the extents for the file.  The extents are computed from the header
     ' supplied within the file and read at load.  This should allow for faster
@@ -478,13 +478,13 @@ Public Class LidarWriter
       ' is x,y,z,c; with intensity it is x,y,z,i,c, so intensity comes before classification.
       ' Colour adds R,G,B at the end. Any value not set since the previous AddPoint is written
       ' again unchanged.
-      _TarStr.WriteLine(String.Format("{0},{1},{2},{3}",
+      _TarStr.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1},{2},{3}",
                                       _PntEas,
                                       _PntNor,
                                       _PntElv,
                                       _PntCla))
     ElseIf Not _HasInt AndAlso _HasCol Then
-      _TarStr.WriteLine(String.Format("{0},{1},{2},{3},{4},{5},{6}",
+      _TarStr.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1},{2},{3},{4},{5},{6}",
                                       _PntEas,
                                       _PntNor,
                                       _PntElv,
@@ -493,14 +493,14 @@ Public Class LidarWriter
                                       _PntCol.G,
                                       _PntCol.B))
     ElseIf _HasInt AndAlso Not _HasCol Then
-      _TarStr.WriteLine(String.Format("{0},{1},{2},{3},{4}",
+      _TarStr.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1},{2},{3},{4}",
                                       _PntEas,
                                       _PntNor,
                                       _PntElv,
                                       _PntInt,
                                       _PntCla))
     ElseIf _HasInt AndAlso _HasCol Then
-      _TarStr.WriteLine(String.Format("{0},{1},{2},{3},{4},{5},{6},{7}",
+      _TarStr.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1},{2},{3},{4},{5},{6},{7}",
                                       _PntEas,
                                       _PntNor,
                                       _PntElv,
@@ -763,6 +763,7 @@ Public Module LidarConverter
         .StartInfo.Arguments = "-i " & SupExtStrings.InQuotes(SrcFil, """") & " -compatible -o " & SupExtStrings.InQuotes(TarFil, """")
         .StartInfo.FileName = LazExe
         .Start()
+        .StandardOutput.ReadToEnd()
         .WaitForExit()
       End With
     End Using
