@@ -6,7 +6,7 @@ Imports TorneTix.CloudSupport
 
 ''' <summary>
 ''' Reads a LAS or LAZ file one point at a time. GetPoint and GetRecord share one position, so
-''' mixing them skips points. Close must be called to release the reader.
+''' mixing them skips points. Close (or Dispose) releases the reader.
 ''' </summary>
 Public Class LidarReader
 	Implements IDisposable
@@ -161,7 +161,7 @@ Public Class LidarReader
 	End Property
 	Public Function Open(ByVal LazFil As String) As Boolean
 		_LazObj = New LASzip.Net.laszip
-		_LazObj.open_reader(LazFil, True)
+		If _LazObj.open_reader(LazFil, True) <> 0 Then Return False
 		'
 		'
 		Dim _MinPnt As New Point3d(_LazObj.header.min_x, _LazObj.header.min_y, _LazObj.header.min_z)
@@ -204,6 +204,7 @@ Public Class LidarReader
 	Protected Overridable Sub Dispose(ByVal Disposing As Boolean)
 		If Not Disposed Then
 			If Disposing Then
+				If _LazObj IsNot Nothing Then Close()
 				'
 				'
 			End If
