@@ -157,6 +157,7 @@ Public Class LidarWriter
 				'
 				'
 				.Start()
+				.StandardOutput.ReadToEnd()
 				.WaitForExit()
 				'
 				'
@@ -178,6 +179,7 @@ Public Class LidarWriter
 	Protected Overridable Sub Dispose(ByVal Disposing As Boolean)
 		If Not Disposed Then
 			If Disposing Then
+				If _TarStr IsNot Nothing Then _TarStr.Dispose()
 				'
 				'
 			End If
