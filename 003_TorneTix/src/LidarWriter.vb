@@ -169,6 +169,7 @@ Implements IDisposable
                 .StartInfo.Arguments = "-i " & InQuotes(_TmpFil, """") & " -o " & InQuotes(LazFil, """") & " -iparse " & ComStr
                 .StartInfo.FileName = BexExe
                 .Start()
+                .StandardOutput.ReadToEnd()
                 .WaitForExit()
             End With
         End Using
