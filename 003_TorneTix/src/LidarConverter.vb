@@ -18,6 +18,7 @@ Public Sub ProcessFile(SrcFil As String, TarFil As String)
             .StartInfo.Arguments = "-i " & InQuotes(SrcFil, """") & " -compatible -o " & InQuotes(TarFil, """")
             .StartInfo.FileName = PakExeNam
             .Start()
+            .StandardOutput.ReadToEnd()
             ' Waiting for exit lets the delete below run only after the packer has released its
             ' executable.
             .WaitForExit()
