@@ -1200,6 +1200,7 @@ Public Class GridFile
                         .StartInfo.Arguments = "-i " & FilNam.InQuotes("""") & " -o " & tmpFil.InQuotes("""")
                         .StartInfo.FileName = zipExe
                         .Start()
+                        .StandardOutput.ReadToEnd()
                         .WaitForExit()
                     End With
                 End Using
