@@ -231,6 +231,25 @@ Public Class LidarFileTests
         Assert.Equal(6, LasCloud.At(Grd, 125, 205).Value.Z, 3)
         Assert.False(LasCloud.At(Grd, 125, 215).HasValue)
     End Sub
+
+    ''' <summary>Grids read in the plug-in: DTED level 1 (big-endian posts), GXF (12-character fields), a headerless .grd of 1 x 4 cells.</summary>
+    <Fact>
+    Public Sub ConvertReadsDtedGxfAndHeaderlessGrids()
+        Dim Dsi As String = New String(" "c, 185) & "400000.0N0750000.0W".PadRight(96) & "00020003".PadRight(367)
+        Dim Dted As New List(Of Byte)(Text.Encoding.ASCII.GetBytes("UHL".PadRight(80) & Dsi & "ACC".PadRight(2700)))
+        For Lin As Integer = 0 To 2 ' a longitude line: sentinel, block, counts, posts south to north, checksum
+            Dted.AddRange(New Byte() {&HAA, 0, 0, CByte(Lin), 0, CByte(Lin), 0, 2, 0, CByte(100 + Lin), 0, CByte(110 + Lin), 0, 0, 0, 0})
+        Next
+        File.WriteAllBytes(Las.FilePath("n40.dt1"), Dted.ToArray)
+        File.WriteAllLines(Las.FilePath("g.gxf"), {"#POINTS", "3", "#ROWS", "2", "#PTSEPARATION", "10", "#RWSEPARATION", "10", "#XORIGIN", "0", "#YORIGIN", "0", "#GRID",
+                                                   "       1.000       2.000       3.000", "       4.000       5.000       6.000"})
+        File.WriteAllLines(Las.FilePath("c.grd"), {"0", "0", "10", "40", "1", "4"}.Concat(Enumerable.Range(1, 10).Select(Function(I) CStr(I))))
+        Ran("Var INSUNITS=6", "command SurLidCnv", "set FileName """ & Las.FilePath("n40.dt1") & """ """ & Las.FilePath("g.gxf") & """ """ & Las.FilePath("c.grd") & """", "click Open", "> 1")
+        Assert.Equal({100.0, 101, 102, 110, 111, 112}, LasCloud.Read(Las.FilePath("n40.laz")).Select(Function(P) Math.Round(P.Z, 3)).OrderBy(Function(Z) Z))
+        Assert.Equal(6, LasCloud.At(LasCloud.Read(Las.FilePath("g.laz")), 25, 15).Value.Z, 3)
+        ' 1 row of 4 cells over 40 x 10: the last node (value 10) at x 40, y 10
+        Assert.Equal(10, LasCloud.At(LasCloud.Read(Las.FilePath("c.laz")), 40, 10).Value.Z, 3)
+    End Sub
 End Class
 
 ''' <summary>C27 SurLidPlt, C25 SurLidTil, C26 SurLidLst, C18 SurLidPad, C24 SurLidDwg, C20 SurLidClr: lidar files and drawing objects.</summary>
