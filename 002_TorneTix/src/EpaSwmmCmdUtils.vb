@@ -162,12 +162,12 @@ Module EpaSwmmCmdUtils
 
                         swStrm.WriteLine("")
                         ' Dates are written month first and times on a 24-hour clock.
-                        swStrm.WriteLine(LeftSet("START_DATE", 20, " ") & vbTab & sNow.ToString("MM/dd/yyyy"))
-                        swStrm.WriteLine(LeftSet("START_TIME", 20, " ") & vbTab & sNow.ToString("HH:mm:ss"))
-                        swStrm.WriteLine(LeftSet("REPORT_START_DATE", 20, " ") & vbTab & sNow.ToString("MM/dd/yyyy"))
-                        swStrm.WriteLine(LeftSet("REPORT_START_TIME", 20, " ") & vbTab & sNow.ToString("HH:mm:ss"))
-                        swStrm.WriteLine(LeftSet("END_DATE", 20, " ") & vbTab & sNow.ToString("MM/dd/yyyy"))
-                        swStrm.WriteLine(LeftSet("END_TIME", 20, " ") & vbTab & sNow.ToString("HH:mm:ss"))
+                        swStrm.WriteLine(LeftSet("START_DATE", 20, " ") & vbTab & sNow.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture))
+                        swStrm.WriteLine(LeftSet("START_TIME", 20, " ") & vbTab & sNow.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
+                        swStrm.WriteLine(LeftSet("REPORT_START_DATE", 20, " ") & vbTab & sNow.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture))
+                        swStrm.WriteLine(LeftSet("REPORT_START_TIME", 20, " ") & vbTab & sNow.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
+                        swStrm.WriteLine(LeftSet("END_DATE", 20, " ") & vbTab & sNow.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture))
+                        swStrm.WriteLine(LeftSet("END_TIME", 20, " ") & vbTab & sNow.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
 
                         swStrm.WriteLine(LeftSet("SWEEP_START", 20, " ") & vbTab & "1/1")
                         swStrm.WriteLine(LeftSet("SWEEP_END", 20, " ") & vbTab & "12/31")
@@ -223,18 +223,18 @@ Module EpaSwmmCmdUtils
                                          "----------------")
 
                         ' Areas come out in acres, matching CFS flow units. Drawing units are
-                        ' taken as square meters (4046.8594 per acre) or otherwise square feet
+                        ' taken as square meters (4046.8564224 per acre) or otherwise square feet
                         ' (43560 per acre). For example, 87120 square feet gives 2.000.
                         Dim dDiv As Double = 1
                         If Project.SystemDetails("").UniVal = vvAutoCADUnitNames.eMeters Then
-                            dDiv = 4046.8594
+                            dDiv = 4046.8564224
                         Else
                             dDiv = 43560
                         End If
 
                         For Each item As String In TheItems
 
-                            Dim sArea As String = DivideBy(Areas.Item(item), dDiv).ToString("0.000")
+                            Dim sArea As String = DivideBy(Areas.Item(item), dDiv).ToString("0.000", Globalization.CultureInfo.InvariantCulture)
 
                             ' These defaults apply when the outline has no attributes or lacks a
                             ' field. "*" is the outlet placeholder. The field names must match
@@ -395,8 +395,8 @@ Module EpaSwmmCmdUtils
                         For Each item As String In TheItems
                             Dim ipts As List(Of Point3d) = Verts.Item(item)
                             For Each ptx As Point3d In ipts
-                                Dim sPtx As String = ptx.X.ToString("0.000")
-                                Dim sPty As String = ptx.Y.ToString("0.000")
+                                Dim sPtx As String = ptx.X.ToString("0.000", Globalization.CultureInfo.InvariantCulture)
+                                Dim sPty As String = ptx.Y.ToString("0.000", Globalization.CultureInfo.InvariantCulture)
 
                                 swStrm.Write(LeftSet(item, 16, " ") & vbTab)
                                 swStrm.Write(LeftSet(sPtx, 18, " ") & vbTab)
