@@ -121,12 +121,12 @@ Module EpaSwmmCmdUtils
                 SRW.WriteLine(SupExtStrings.LeftSet("ALLOW_PONDING", 20, " ") & vbTab & "NO")
                 SRW.WriteLine(SupExtStrings.LeftSet("SKIP_STEADY_STATE", 20, " ") & vbTab & "NO")
                 SRW.WriteLine("")
-                SRW.WriteLine(SupExtStrings.LeftSet("START_DATE", 20, " ") & vbTab & CDT.ToString("MM/dd/yyyy"))
-                SRW.WriteLine(SupExtStrings.LeftSet("START_TIME", 20, " ") & vbTab & CDT.ToString("HH:mm:ss"))
-                SRW.WriteLine(SupExtStrings.LeftSet("REPORT_START_DATE", 20, " ") & vbTab & CDT.ToString("MM/dd/yyyy"))
-                SRW.WriteLine(SupExtStrings.LeftSet("REPORT_START_TIME", 20, " ") & vbTab & CDT.ToString("HH:mm:ss"))
-                SRW.WriteLine(SupExtStrings.LeftSet("END_DATE", 20, " ") & vbTab & CDT.ToString("MM/dd/yyyy"))
-                SRW.WriteLine(SupExtStrings.LeftSet("END_TIME", 20, " ") & vbTab & CDT.ToString("HH:mm:ss"))
+                SRW.WriteLine(SupExtStrings.LeftSet("START_DATE", 20, " ") & vbTab & CDT.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture))
+                SRW.WriteLine(SupExtStrings.LeftSet("START_TIME", 20, " ") & vbTab & CDT.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
+                SRW.WriteLine(SupExtStrings.LeftSet("REPORT_START_DATE", 20, " ") & vbTab & CDT.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture))
+                SRW.WriteLine(SupExtStrings.LeftSet("REPORT_START_TIME", 20, " ") & vbTab & CDT.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
+                SRW.WriteLine(SupExtStrings.LeftSet("END_DATE", 20, " ") & vbTab & CDT.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture))
+                SRW.WriteLine(SupExtStrings.LeftSet("END_TIME", 20, " ") & vbTab & CDT.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
                 SRW.WriteLine(SupExtStrings.LeftSet("SWEEP_START", 20, " ") & vbTab & "1/1")
                 SRW.WriteLine(SupExtStrings.LeftSet("SWEEP_END", 20, " ") & vbTab & "12/31")
                 SRW.WriteLine(SupExtStrings.LeftSet("DRY_DAYS", 20, " ") & vbTab & "0")
@@ -167,14 +167,14 @@ Module EpaSwmmCmdUtils
                               SupExtStrings.LeftSet("SnowPack", 16, " "))
                 SRW.WriteLine(";;--------------" & vbTab & "----------------" & vbTab & "----------------" & vbTab & "--------" & vbTab & "--------" & vbTab & "--------" & vbTab & "--------" & vbTab & "--------" & vbTab & "----------------")
                 ' Divisor turning drawing area into acres. For example, 87120 square feet / 43560
-                ' = 2.000 acres, and with UniVal 6, 10000 / 4046.8594 = 2.471 acres.
+                ' = 2.000 acres, and with UniVal 6, 10000 / 4046.8564224 = 2.471 acres.
                 Dim AB2 As Double = 1
                 Select Case Project.SystemDetails("").UniVal
-                    Case 6 : AB2 = 4046.8594
+                    Case 6 : AB2 = 4046.8564224
                     Case Else : AB2 = 43560
                 End Select
                 For Each CNM As String In NamesUsed
-                    Dim CVL As String = SupGenDouble.DivideBy(AreaDict.Item(CNM), AB2).ToString("0.000")
+                    Dim CVL As String = SupGenDouble.DivideBy(AreaDict.Item(CNM), AB2).ToString("0.000", Globalization.CultureInfo.InvariantCulture)
                     Dim ICVL As String = "0"
                     ' Defaults used when an object has no table data or lacks a field:
                     ' imperviousness "0", outlet "*", slope "0", width "0". IQRY, OUTL, SLQR and
@@ -280,8 +280,8 @@ Module EpaSwmmCmdUtils
                 For Each CNM As String In NamesUsed
                     Dim PLY As Generic.List(Of AG.Point3d) = VrtDict.Item(CNM)
                     For Each Pt As AG.Point3d In PLY
-                        Dim XCV As String = Pt.X.ToString("0.000")
-                        Dim YCV As String = Pt.Y.ToString("0.000")
+                        Dim XCV As String = Pt.X.ToString("0.000", Globalization.CultureInfo.InvariantCulture)
+                        Dim YCV As String = Pt.Y.ToString("0.000", Globalization.CultureInfo.InvariantCulture)
                         SRW.Write(SupExtStrings.LeftSet(CNM, 16, " ") & vbTab)   '"Subcatchment
                         SRW.Write(SupExtStrings.LeftSet(XCV, 18, " ") & vbTab)  '"X-Coord
                         SRW.Write(SupExtStrings.LeftSet(YCV, 18, " "))           '"Y-Coord
