@@ -235,7 +235,7 @@ Module ProCmdUtils
                                                     sw.WriteLine("Station,Elevation")
 
                                                     'write each propertie to file, seperated by commas
-                                                    For Each Pnt As Point2d In ptDatVec : sw.WriteLine("{0},{1}", Pnt.X, Pnt.Y) : Next
+                                                    For Each Pnt As Point2d In ptDatVec : sw.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1}", Pnt.X, Pnt.Y)) : Next
 
                                                     'close dataset
                                                     sw.Close()
