@@ -109,11 +109,15 @@ Module ProCmdUtils
                                         ' Only the first profile view of the profile's alignment
                                         ' is used; its name forms the file name and its minimum
                                         ' elevation sets the bottom line.
-                                        oNwAln = CType(oNwAln.GetObject(OpenMode.ForRead), Alignment).GetProfileViewIds()(0)
-                                        Dim oPrfNwPrv As ProfileView = oNwAln.GetObject(OpenMode.ForRead)
-                                        sDwgNam = oPrfNwPrv.Name & "-" & oNwPrf.Name
-                                        pBotElv = oPrfNwPrv.ElevationMin
-                                        sPrfNam = oNwPrf.Name
+                                        Dim oPrvIds As ObjectIdCollection = CType(oNwAln.GetObject(OpenMode.ForRead), Alignment).GetProfileViewIds()
+                                        If oPrvIds.Count > 0 Then
+                                            Dim oPrfNwPrv As ProfileView = oPrvIds(0).GetObject(OpenMode.ForRead)
+                                            sDwgNam = oPrfNwPrv.Name & "-" & oNwPrf.Name
+                                            pBotElv = oPrfNwPrv.ElevationMin
+                                            sPrfNam = oNwPrf.Name
+                                        Else
+                                            oPntLst.Clear()
+                                        End If
                                     ElseIf oPrfObjId.ObjectClass.DxfName = "LWPOLYLINE" Then 'Support Polyline
                                         Dim oNwPl As Polyline = oPrfObjId.GetObject(OpenMode.ForRead)
                                         bIsClosed = oNwPl.Closed
