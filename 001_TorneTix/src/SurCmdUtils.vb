@@ -69,6 +69,7 @@ Partial Public Module SurCmdUtils
                 'Interval
                 Dim pdoInt As New PromptDoubleOptions(vbCrLf & "DS> Interval:")
                 pdoInt.DefaultValue = RegGetValue("C3DTools", sCmd, "IntVal", 0.1)
+                pdoInt.UseDefaultValue = True
                 pdoInt.AllowNegative = False
                 Dim pdrInt As PromptDoubleResult = ActEdt.GetDouble(pdoInt)
                 If pdrInt.Status <> PromptStatus.OK Then Exit Sub
@@ -76,6 +77,7 @@ Partial Public Module SurCmdUtils
                 'Tolerance
                 Dim pdoTol As New PromptDistanceOptions(vbCrLf & "DS> Tolerance:")
                 pdoTol.DefaultValue = RegGetValue("C3DTools", sCmd, "TolVal", 0.01)
+                pdoTol.UseDefaultValue = True
                 pdoTol.AllowNegative = False
                 Dim pdrTol As PromptDoubleResult = ActEdt.GetDistance(pdoTol)
                 If pdrTol.Status <> PromptStatus.OK Then Exit Sub
@@ -185,6 +187,7 @@ Partial Public Module SurCmdUtils
                 'Horizontal Tolerance
                 Dim pdoHT As New PromptDistanceOptions(vbCrLf & "DS> Horizontal Tolerance:")
                 pdoHT.DefaultValue = RegGetValue("C3DTools", sCmd, "HorDis", 0.1)
+                pdoHT.UseDefaultValue = True
                 pdoHT.AllowNegative = False
                 Dim pdrHT As PromptDoubleResult = ActEdt.GetDistance(pdoHT)
                 If pdrHT.Status <> PromptStatus.OK Then Exit Sub
@@ -192,6 +195,7 @@ Partial Public Module SurCmdUtils
                 'Vertical Tolerance
                 Dim pdoVT As New PromptDistanceOptions(vbCrLf & "DS> Vertical Tolerance:")
                 pdoVT.DefaultValue = RegGetValue("C3DTools", sCmd, "VerDis", 0.6)
+                pdoVT.UseDefaultValue = True
                 pdoVT.AllowNegative = False
                 Dim pdrVT As PromptDoubleResult = ActEdt.GetDistance(pdoVT)
                 If pdrVT.Status <> PromptStatus.OK Then Exit Sub
