@@ -63,6 +63,8 @@ Partial Public Class SurMassPoints
         'Set up the temporary working file
         Dim strTmpFil As String = System.IO.Path.GetTempFileName
 
+        Try
+
         'Update status
         SupExtEditor.EchoString(SupExtEditor.ActEdt(), "DS> Reading [" + PrcGrd.RowCount.ToString + "] File(s) ... ", False)
         ' DoEvents lets the message appear before the long read loop blocks the interface.
@@ -451,7 +453,8 @@ Partial Public Class SurMassPoints
                     OutGrd.ApplyTriangulation(TinSur)
 
                     'Save the file
-                    Dim ascFile As String = System.IO.Path.GetTempFileName & ".asc"
+                    Dim ascBas As String = System.IO.Path.GetTempFileName
+                    Dim ascFile As String = ascBas & ".asc"
                     OutGrd.SaveFile(ascFile, 0)
 
                     'Import the grid
@@ -462,6 +465,7 @@ Partial Public Class SurMassPoints
 
                     'Delete the grid
                     File.Delete(ascFile)
+                    File.Delete(ascBas)
 
                     SupGenForms.SetValue(OutPro, 100)
 
@@ -559,7 +563,7 @@ Partial Public Class SurMassPoints
                             ' written.
                             adSW.WriteLine("BNDCNT=" + BndPts.Count.ToString)
                             For Each coor As Point3d In BndPts
-                                adSW.WriteLine(String.Format("{0},{1}", coor.X, coor.Y))
+                                adSW.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1}", coor.X, coor.Y))
                             Next
                         Else
                             adSW.WriteLine("BNDACT=FALSE")
@@ -756,7 +760,7 @@ Partial Public Class SurMassPoints
                             End If
 
                             'Add the Boundary
-                            If BndPts.Count > 0 Then .BoundariesDefinition.AddBoundaries(SupExtPntCollection.ToCollection(BndPts), 0.1, CType(4, Autodesk.Civil.SurfaceBoundaryType), True)
+                            If BndApp.Checked AndAlso BndPts.Count > 0 Then .BoundariesDefinition.AddBoundaries(SupExtPntCollection.ToCollection(BndPts), 0.1, CType(4, Autodesk.Civil.SurfaceBoundaryType), True)
 
                             ' The contour style is only set while a debugger is attached.
                             ' Otherwise the surface keeps the Border Only style.
@@ -799,12 +803,14 @@ Partial Public Class SurMassPoints
         SupExtEditor.EchoString(SupExtEditor.ActEdt(), "", True)
         SupGenSystem.DoEvents()
         SupExtEditor.ActEdt.UpdateScreen()
+        Finally
         StaLab.Text = "Ready"
         PrcTog.Text = "Start"
         ' The temporary file is deleted only after every output has read it. PrcAct is then
         ' cleared so the toggle can start a new run.
         IO.File.Delete(strTmpFil)
         PrcAct = False
+        End Try
     End Sub
 
 #End Region
