@@ -23,9 +23,9 @@ Partial Public Module SurPostProc
         End If
         If SupExtStrings.IsValid(MpzFil) = True Then
             SurNam = System.IO.Path.GetFileNameWithoutExtension(MpzFil)
-            ' The archive is unpacked into a temp folder named after the file, so later calls on
-            ' the same database reuse it.
-            SrcFol = IO.Path.GetTempPath() & "MPZ-" & SurNam
+            ' The archive is unpacked into a temp folder named after the file and its full path, so
+            ' later calls on the same database reuse it.
+            SrcFol = IO.Path.GetTempPath() & "MPZ-" & SurNam & "-" & BitConverter.ToString(System.Security.Cryptography.SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(IO.Path.GetFullPath(MpzFil).ToUpperInvariant()))).Replace("-", "").Substring(0, 16)
             HdrFil = SrcFol & "\" & SurNam & ".mpi"
             PntFil = SrcFol & "\" & SurNam & ".mpc"
             TriFil = SrcFol & "\" & SurNam & ".mpt"
