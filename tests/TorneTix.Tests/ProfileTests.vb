@@ -17,6 +17,16 @@ Public Class ProfileTests
     End Sub
 
     <Fact>
+    Public Sub ExportReportsAProfileWhoseAlignmentHasNoViewAndGoesOn()
+        Using Run As New HostRun(Drawing & vbLf & "Alignment 24 Name=Side" & vbLf & "Profile 25 Name=PG AlignmentId=24 Pvis=[0,10;50,12;90,11]",
+                                 "command ProExtOpt", "> Type", "> Csv", "> Proceed", "> 25 22")
+            Assert.Empty(Run.Errors)
+            Assert.Contains("No Profile Points Found", Run.Output)
+            Assert.True(File.Exists(Run.FilePath("PV1-EG.csv")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DxfExportClosesTheOutlineDownToTheViewBottom()
         Using Run As New HostRun(Drawing, "command ProExtOpt", "> Type", "> dXf", "> Bottom", "> Yes", "> Proceed", "> 22")
             Dim Dxf As String() = File.ReadAllLines(Run.FilePath("PV1-EG.dxf"))
