@@ -24,6 +24,16 @@ Public Class SurfaceTests
     End Sub
 
     <Fact>
+    Public Sub ElevationLabelsAlongAnAlignmentTakeItsStationsOnEnter()
+        Using Run As New HostRun("TinSurface 30 Name=EG Pts=[0,0,10;10,0,11;10,10,13;0,10,12]" & vbLf & "Alignment 20 Name=Main Pts=[0,5,0;10,5,0]",
+                                 "command SurElvLab", "> 30", "> Add", "> Alignment", "> 20", ">", ">", "> 5", "> 0")
+            Assert.Empty(Run.Errors)
+            Dim Labels = Run.Drawing().Split(vbLf).Where(Function(L) L.StartsWith("SurfaceElevationLabel")).ToList
+            Assert.Equal({"0,5", "5,5", "10,5"}, Labels.Select(Function(L) L.Substring(L.IndexOf("Location=") + 9).Split(" "c)(0)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StageStorageTableListsTheVolumeAtEachElevation()
         Using Run As New HostRun("TinSurface 30 Name=Pond Pts=[0,0,110;20,0,110;20,20,110;0,20,110;10,10,100]",
                                  "command SurIncVol", "set BegElv 100", "set EndElv 110", "set IntVal 5", "click AddInt",
