@@ -51,8 +51,8 @@ Public Class MassPointsTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.SetCurrentDirectory(Path.GetTempPath())
         Directory.Delete(Src, True)
-        ' the form's MPZ output and SurQueDbs work in %TEMP%\MPZ-site
-        If Directory.Exists(Path.Combine(Path.GetTempPath(), "MPZ-site")) Then Directory.Delete(Path.Combine(Path.GetTempPath(), "MPZ-site"), True)
+        ' the form's MPZ output works in %TEMP%\MPZ-site, SurQueDbs in %TEMP%\MPZ-site-<path hash>
+        For Each Fol As String In Directory.GetDirectories(Path.GetTempPath(), "MPZ-site*") : Directory.Delete(Fol, True) : Next
     End Sub
 
     ''' <summary>Tin and Grid make a Civil surface of the picked window; Update remakes a picked surface of the database over a new window.</summary>
@@ -75,6 +75,32 @@ Public Class MassPointsTests
             Assert.Contains("IsErased=True Name=old", Text)
             Assert.Matches("TinSurface \w+ .*Name=site Pts=\[([\d.]+,[\d.]+,[\d.]+;){8}10,10,101.5\]", Text)
         End Using
+    End Sub
+
+    ''' <summary>A database of the same name in another folder is read from its own extract, not from the first one's.</summary>
+    <Fact>
+    Public Sub MpzDatabaseOfTheSameNameInAnotherFolderIsReadFromItsOwnExtract()
+        Dim MpzFil As String = Mpz()
+        Dim Other As String = Path.Combine(Directory.CreateDirectory(Path.Combine(Src, "b")).FullName, "site.mpz")
+        File.Copy(MpzFil, Other)
+        Using Zip = IO.Compression.ZipFile.Open(Other, IO.Compression.ZipArchiveMode.Update)
+            Dim Mpc = Zip.Entries.Single(Function(E) E.Name = "site.mpc")
+            Dim Pts As New MemoryStream
+            Using Str = Mpc.Open() : Str.CopyTo(Pts) : End Using
+            Dim Bytes As Byte() = Pts.ToArray
+            ' every elevation (the third double of each 24-byte record) 10 higher
+            For Ofs As Integer = 16 To Bytes.Length - 8 Step 24
+                BitConverter.GetBytes(BitConverter.ToDouble(Bytes, Ofs) + 10).CopyTo(Bytes, Ofs)
+            Next
+            Using Str = Mpc.Open() : Str.Write(Bytes, 0, Bytes.Length) : End Using
+        End Using
+        File.SetLastWriteTime(Other, File.GetLastWriteTime(MpzFil))
+        For Each Db In {New With {.Fil = MpzFil, .Elv = "106"}, New With {.Fil = Other, .Elv = "116"}}
+            Using Qry As New HostRun(Drawing, "command SurQueDbs", "> Tin", "set FileName " & Db.Fil, "click Open", "> -1,-1", "> 41,41")
+                Assert.True(Qry.Errors.Count = 0, Qry.Output)
+                Assert.Matches("TinSurface \w+ .*Name=site .*40,40," & Db.Elv, Qry.Drawing())
+            End Using
+        Next
     End Sub
 
     ''' <summary>Export writes the type its file name gives (cloud, ASCII grid, LandXML TIN) from the picked window; Bounds draws the database's tile.</summary>
