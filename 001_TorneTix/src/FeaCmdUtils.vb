@@ -175,6 +175,7 @@ Module FeaCmdUtils
                                                                sCmd, _
                                                                "DisInt", _
                                                                10.0#)
+                                rdo.UseDefaultValue = True
 
                                 'Get distance value from user
                                 Dim res9 As PromptDoubleResult =  ActEdt.GetDistance(rdo)
@@ -322,6 +323,7 @@ Module FeaCmdUtils
                                                                sCmd, _
                                                                "DisInt", _
                                                                10.0#)
+                                rdo.UseDefaultValue = True
 
                                 'Get distance value from user
                                 Dim res9 As PromptDoubleResult = _
@@ -440,6 +442,7 @@ Module FeaCmdUtils
                                                                sCmd, _
                                                                "DisInt", _
                                                                10.0#)
+                                rdo.UseDefaultValue = True
 
                                 'Get distance value from user
                                 Dim res9 As PromptDoubleResult = _

@@ -217,6 +217,7 @@ Partial Friend Module FigCmdUtils
             'request deflection tolerance
             Dim CurTolOpt As New PromptDoubleOptions(vbCrLf & "DS> Deflection Tolerance:")
             CurTolOpt.DefaultValue = CDbl(SupExtRegistry.RegGetValue("C3DTools", CurSec, "DefTol", 0.05))
+            CurTolOpt.UseDefaultValue = True
             Dim CurTolRes As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(CurTolOpt)
 
             'set values

@@ -266,6 +266,7 @@ Public Module ObjDataCmds
         Dim pso As PromptStringOptions = New PromptStringOptions(vbCrLf & "DS> Field Name: ")
         ' The default "*" matches every field name under the Like comparison below.
         pso.DefaultValue = "*"
+        pso.UseDefaultValue = True
         Dim psr As PromptResult = ActEdt.GetString(pso)
         If psr.Status <> PromptStatus.OK Then Exit Sub
         Dim fld As String = psr.StringResult

@@ -121,6 +121,7 @@ Public Module SurPostProc
                                                 Dim DefSiz As Double = SupExtRegistry.RegGetValue("C3DTools", RegSub, "CelSiz", 10.0)
                                                 Dim DblOpt As New PromptDoubleOptions(vbCrLf & "DS> Grid Cell Size:")
                                                 DblOpt.DefaultValue = DefSiz
+                                                DblOpt.UseDefaultValue = True
                                                 Dim DblRes As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(DblOpt)
                                                 If DblRes.Status = PromptStatus.OK Then
                                                     CelSiz = DblRes.Value
@@ -178,6 +179,7 @@ Public Module SurPostProc
                                     Dim DefSiz As Double = SupExtRegistry.RegGetValue("C3DTools", RegSub, "CelSiz", 10.0)
                                     Dim DblOpt As New PromptDoubleOptions(vbCrLf & "DS> Grid Cell Size:")
                                     DblOpt.DefaultValue = DefSiz
+                                    DblOpt.UseDefaultValue = True
                                     Dim DblRes As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(DblOpt)
                                     If DblRes.Status = PromptStatus.OK Then
                                         If ObtainData(MapExt) = True Then
@@ -250,6 +252,7 @@ Public Module SurPostProc
                                                         Dim GrdSiz As Double = (SupExtStrings.ToDouble(StaDic!CellHeight) + SupExtStrings.ToDouble(StaDic!CellWidth)) / 2
                                                         Dim DblOpt As New PromptDoubleOptions(vbCrLf & "DS> Grid Cell Size:")
                                                         DblOpt.DefaultValue = GrdSiz
+                                                        DblOpt.UseDefaultValue = True
                                                         Dim DblRes As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(DblOpt)
                                                         If DblRes.Status = PromptStatus.OK Then
                                                             If ObtainData(BndExt) = True Then

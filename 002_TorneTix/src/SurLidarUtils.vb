@@ -63,6 +63,7 @@ Public Module SurLidarUtils
             ' Default values come from the registry, 5.0 on first use. They are saved back
             ' only after both prompts succeed.
             oDyn.DefaultValue = SupExtRegistry.RegGetValue("C3DTools", sCmd, "MinLen", 5.0)
+            oDyn.UseDefaultValue = True
             oLen = SupExtEditor.ActEdt.GetDouble(oDyn)
             If oLen.Status <> PromptStatus.OK Then Exit Sub
 
@@ -71,6 +72,7 @@ Public Module SurLidarUtils
             ' -----------------------------------------------------------------------------------
             oDyn1 = New PromptDoubleOptions(vbNewLine & "DS> Minimum Area:")
             oDyn1.DefaultValue = SupExtRegistry.RegGetValue("C3DTools", sCmd, "MinAre", 100.0)
+            oDyn1.UseDefaultValue = True
             oAre = SupExtEditor.ActEdt.GetDouble(oDyn1)
             If oAre.Status <> PromptStatus.OK Then Exit Sub
 
@@ -280,6 +282,7 @@ Public Module SurLidarUtils
             ' -----------------------------------------------------------------------------------
             Dim oDyn1 As New PromptDoubleOptions(vbNewLine & "DS> Elevation Tolerance:")
             oDyn1.DefaultValue = SupExtRegistry.RegGetValue("C3DTools", sCmd, "ElvTol", 1.0)
+            oDyn1.UseDefaultValue = True
             Dim oTol As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(oDyn1)
             ' Cancelling the tolerance prompt ends the command before any file is processed or
             ' the registry is updated.
@@ -836,6 +839,7 @@ Public Module SurLidarUtils
                 oInt.AllowZero = False
                 oInt.AllowNegative = False
                 oInt.DefaultValue = iStp
+                oInt.UseDefaultValue = True
                 Dim oRes As PromptIntegerResult
                 oRes = SupExtEditor.ActEdt.GetInteger(oInt)
                 If oRes.Status = PromptStatus.OK Then
@@ -1067,6 +1071,7 @@ Public Module SurLidarUtils
                                 oRes2.AllowNegative = False
                                 oRes2.AllowNone = True
                                 oRes2.DefaultValue = 10.0
+                                oRes2.UseDefaultValue = True
                                 Dim oRes3 As PromptDoubleResult = SupExtEditor.ActEdt.GetDistance(oRes2)
                                 If oRes3.Status = PromptStatus.OK Then
                                     Dim dtmStart As DateTime = Now
@@ -1804,6 +1809,7 @@ Public Module SurLidarUtils
                 ' -----------------------------------------------------------------------------------
                 Dim oDyn = New PromptStringOptions(vbNewLine & "DS> Classes (Comma Separated):")
                 oDyn.DefaultValue = "2"
+                oDyn.UseDefaultValue = True
                 Dim oCls As PromptResult = SupExtEditor.ActEdt.GetString(oDyn)
                 Dim lstCls As New List(Of String)
                 ' An asterisk expands to every class number as a string, so the Contains test
@@ -2277,6 +2283,7 @@ Public Module SurLidarUtils
                 ' -----------------------------------------------------------------------------------
                 Dim oDyn1 = New PromptDoubleOptions(vbNewLine & "DS> Scale Factor:")
                 oDyn1.DefaultValue = 1.0
+                oDyn1.UseDefaultValue = True
                 Dim oDbl1 As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(oDyn1)
                 If oDbl1.Status = PromptStatus.OK Then
                     ' A factor of exactly 1.0 writes nothing.
@@ -2401,11 +2408,13 @@ Public Module SurLidarUtils
                 ' Defaults to 1000 by 1000 on first use and saves both values once both
                 ' prompts succeed.
                 oRes1.DefaultValue = SupExtRegistry.RegGetValue("C3DTools", sCmd, "TilWid", 1000.0)
+                oRes1.UseDefaultValue = True
                 Dim oWid As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(oRes1)
                 If oWid.Status <> PromptStatus.OK Then Exit Sub
 
                 Dim oRes2 As New PromptDoubleOptions(vbNewLine & "DS> Tile Height: ")
                 oRes2.DefaultValue = SupExtRegistry.RegGetValue("C3DTools", sCmd, "TilHgt", 1000.0)
+                oRes2.UseDefaultValue = True
                 Dim oHgt As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(oRes2)
                 If oHgt.Status <> PromptStatus.OK Then Exit Sub
 

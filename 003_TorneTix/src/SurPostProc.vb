@@ -166,6 +166,7 @@ Public Partial Module SurPostProc
                                         If (NewTyp = "GRD") Then
                                             Dim DblOpts As New Autodesk.AutoCAD.EditorInput.PromptDoubleOptions(vbCrLf & "DS> Grid Cell Size:")
                                             DblOpts.DefaultValue = CDbl(SupExtRegistry.RegGetValue("C3DTools", RegSct, "CelSiz", 10.0))
+                                            DblOpts.UseDefaultValue = True
 
                                             Dim DblResult As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(DblOpts)
 
@@ -256,6 +257,7 @@ Public Partial Module SurPostProc
                                 Dim CelOpts As New Autodesk.AutoCAD.EditorInput.PromptDoubleOptions(vbCrLf & "DS> Grid Cell Size:")
 
                                 CelOpts.DefaultValue = CDbl(SupExtRegistry.RegGetValue("C3DTools", RegSct, "CelSiz", 10.0))
+                                CelOpts.UseDefaultValue = True
                                 Dim CelRes As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(CelOpts)
 
                                 If (CelRes.Status = PromptStatus.OK) Then
@@ -353,6 +355,7 @@ Public Partial Module SurPostProc
 
                                                     Dim DblOpts As New Autodesk.AutoCAD.EditorInput.PromptDoubleOptions(vbCrLf & "DS> Grid Cell Size:")
                                                     DblOpts.DefaultValue = CelSiz
+                                                    DblOpts.UseDefaultValue = True
 
                                                     Dim DblResult As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(DblOpts)
 
