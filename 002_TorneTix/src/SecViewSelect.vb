@@ -66,7 +66,7 @@ Public Class SecViewSelect
     End Sub
 
     Private Sub ForOne_Click(sender As Object, e As EventArgs) Handles ForOne.Click
-        SecLst.SelectedIndex += 1
+        If SecLst.SelectedIndex < SecLst.Items.Count - 1 Then SecLst.SelectedIndex += 1
     End Sub
 
     Private Sub ForLst_Click(sender As Object, e As EventArgs) Handles ForLst.Click
