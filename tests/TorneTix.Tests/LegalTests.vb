@@ -29,6 +29,22 @@ Public Class LegalTests
         End Using
     End Sub
 
+    ''' <summary>Picked lines and arc: the picked direction sets the way round, along a curve and at a right-angle corner.</summary>
+    <Fact>
+    Public Sub PickedDirectionSetsTheWayRound()
+        Dim Lines As String = String.Join(vbLf, "Line 40 StartPoint=1000,1000 EndPoint=1100,1000", "Line 41 StartPoint=1100,1000 EndPoint=1100,1050",
+            "Arc 42 Center=1050,1050 Radius=50 StartAngle=0 EndAngle=1.5707963267949", "Line 43 StartPoint=1050,1100 EndPoint=1000,1100", "Line 44 StartPoint=1000,1100 EndPoint=1000,1000")
+        Using Run As New HostRun(Lines, "command ParLegWrt", "click SelGeo", "> 42 40 41 43 44", "> 1100,1050", "> 1085.3553,1085.3553", "> ESC", "show RtfBox",
+                                 "click SelGeo", "> 40 41 42 43 44", "> 1000,1000", "> 1000,1050", "> ESC", "show RtfBox", "click CloBtn")
+            Assert.Empty(Run.Errors)
+            Dim Shown As String() = Run.Output.Split({"RtfBox: "}, StringSplitOptions.None)
+            ' Pointed at the middle of the arc: the arc is the first call.
+            Assert.Contains("E:1100.00; thence in a northwesterly direction with a tangent curve", Shown(1))
+            ' Pointed north from the south-west corner: the lot is run clockwise, so its south line runs west.
+            Assert.Contains("N 90°00'00"" W a distance of 100.00 feet", Shown(2))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub SettingsExportedAndImportedComeBackTheSame()
         Dim Mine As New Dictionary(Of String, String) From {{"mine.txt", "*LinSeg*" & vbCrLf & "thence [Bearing], [Distance];" & vbCrLf & "*PrcDis*" & vbCrLf & "3" & vbCrLf}}
