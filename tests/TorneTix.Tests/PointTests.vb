@@ -63,6 +63,28 @@ Public Class PointTests
         End Using
     End Sub
 
+    ''' <summary>S19 AGS: a file with HOLE and GEOL groups but no ABBR group keeps the GEOL_GEOL text.</summary>
+    <Fact>
+    Public Sub BoreholeIsInsertedFromAnAgsFileWithoutAbbreviations()
+        Dim Ags As String = String.Join(vbCrLf, """**HOLE""", """*HOLE_ID"",""*HOLE_NATE"",""*HOLE_NATN"",""*HOLE_GL""", """BH1"",""300"",""500"",""50""", "",
+                                        """**GEOL""", """*HOLE_ID"",""*GEOL_TOP"",""*GEOL_BASE"",""*GEOL_DESC"",""*GEOL_LEG"",""*GEOL_GEOL""", """BH1"",""0"",""1.5"",""loose"",""SP"",""Sand""")
+        ' The dialog opens on the page it was closed on.
+        Const Key As String = "HKEY_CURRENT_USER\Software\C3DTools\GeoBorImp"
+        Dim Was As Object = If(Microsoft.Win32.Registry.GetValue(Key, "LstPag", Nothing), "ImpHol")
+        Microsoft.Win32.Registry.SetValue(Key, "LstPag", "ImpAgs")
+        Try
+            Using Run As New HostRun(New Dictionary(Of String, String) From {{"site.ags", Ags}}, "", "command GeoBorImp",
+                                     "click AgsSel", "set FileName site.ags", "click Open", "click Accept")
+                Assert.Empty(Run.Errors)
+                Dim Dwg As String = Run.Drawing()
+                Assert.Contains("Layer=Boreholes Position=300,500,50 ", Dwg)
+                Assert.Contains("1000:SP¦Sand¦", Dwg)
+            End Using
+        Finally
+            Microsoft.Win32.Registry.SetValue(Key, "LstPag", Was)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub RangeStringClosesARunBeforeANamedPoint()
         Assert.Equal("1-3,A", TorneTix.Points.RangeString(New List(Of String) From {"A", "3", "1", "2"}))
