@@ -73,6 +73,18 @@ Public Class ProjectTests
         End Using
     End Sub
 
+    ''' <summary>S22: a drawing opened after the palette is tracked too, and the system set there is read.</summary>
+    <Fact>
+    Public Sub CursorTrackFollowsADrawingOpenedLater()
+        Using Run As New HostRun(New Dictionary(Of String, String) From {{"b.dwg", Drawing}}, Drawing, "command PrjCurTrk", "open b.dwg",
+                                 "command PrjDwgSys", "set SysNam CA83-6F", "click Accept", "cursor 6300000,1850000")
+            Assert.Empty(Run.Errors)
+            Dim Grid As DataGridView = Application.OpenForms.OfType(Of Form).Select(Function(F) F.Controls.Find("CrdGrd", True).FirstOrDefault).OfType(Of DataGridView).Last
+            Assert.Equal("CA83-6F", Grid(0, 0).Value)
+            Assert.Equal({1850000.0, 6300000.0}, {CDbl(Grid(1, 0).Value), CDbl(Grid(2, 0).Value)})
+        End Using
+    End Sub
+
     ''' <summary>S22 display: seconds that show as 60 at the asked decimals carry into minutes and degrees.</summary>
     <Fact>
     Public Sub DmsSecondsShownAsSixtyCarry()
