@@ -121,6 +121,7 @@ Public Module SurPostProc
                                                 Dim DefSiz As Double = SupExtRegistry.RegGetValue("C3DTools", RegSub, "CelSiz", 10.0)
                                                 Dim DblOpt As New PromptDoubleOptions(vbCrLf & "DS> Grid Cell Size:")
                                                 DblOpt.DefaultValue = DefSiz
+                                                DblOpt.UseDefaultValue = True
                                                 Dim DblRes As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(DblOpt)
                                                 If DblRes.Status = PromptStatus.OK Then
                                                     CelSiz = DblRes.Value
@@ -178,6 +179,7 @@ Public Module SurPostProc
                                     Dim DefSiz As Double = SupExtRegistry.RegGetValue("C3DTools", RegSub, "CelSiz", 10.0)
                                     Dim DblOpt As New PromptDoubleOptions(vbCrLf & "DS> Grid Cell Size:")
                                     DblOpt.DefaultValue = DefSiz
+                                    DblOpt.UseDefaultValue = True
                                     Dim DblRes As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(DblOpt)
                                     If DblRes.Status = PromptStatus.OK Then
                                         If ObtainData(MapExt) = True Then
@@ -250,6 +252,7 @@ Public Module SurPostProc
                                                         Dim GrdSiz As Double = (SupExtStrings.ToDouble(StaDic!CellHeight) + SupExtStrings.ToDouble(StaDic!CellWidth)) / 2
                                                         Dim DblOpt As New PromptDoubleOptions(vbCrLf & "DS> Grid Cell Size:")
                                                         DblOpt.DefaultValue = GrdSiz
+                                                        DblOpt.UseDefaultValue = True
                                                         Dim DblRes As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(DblOpt)
                                                         If DblRes.Status = PromptStatus.OK Then
                                                             If ObtainData(BndExt) = True Then
@@ -326,9 +329,9 @@ Public Module SurPostProc
         End If
         If SupExtStrings.IsValid(MpzFil) = True Then
             SurNam = System.IO.Path.GetFileNameWithoutExtension(MpzFil)
-            ' The archive is unpacked into a temp folder named after the file, so later calls on
-            ' the same database reuse it.
-            SrcFol = IO.Path.GetTempPath() & "MPZ-" & SurNam
+            ' The archive is unpacked into a temp folder named after the file and its full path, so
+            ' later calls on the same database reuse it.
+            SrcFol = IO.Path.GetTempPath() & "MPZ-" & SurNam & "-" & BitConverter.ToString(System.Security.Cryptography.SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(IO.Path.GetFullPath(MpzFil).ToUpperInvariant()))).Replace("-", "").Substring(0, 16)
             HdrFil = SrcFol & "\" & SurNam & ".mpi"
             PntFil = SrcFol & "\" & SurNam & ".mpc"
             TriFil = SrcFol & "\" & SurNam & ".mpt"

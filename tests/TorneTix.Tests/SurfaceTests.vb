@@ -24,12 +24,29 @@ Public Class SurfaceTests
     End Sub
 
     <Fact>
+    Public Sub ElevationLabelsAlongAnAlignmentTakeItsStationsOnEnter()
+        Using Run As New HostRun("TinSurface 30 Name=EG Pts=[0,0,10;10,0,11;10,10,13;0,10,12]" & vbLf & "Alignment 20 Name=Main Pts=[0,5,0;10,5,0]",
+                                 "command SurElvLab", "> 30", "> Add", "> Alignment", "> 20", ">", ">", "> 5", "> 0")
+            Assert.Empty(Run.Errors)
+            Dim Labels = Run.Drawing().Split(vbLf).Where(Function(L) L.StartsWith("SurfaceElevationLabel")).ToList
+            Assert.Equal({"0,5", "5,5", "10,5"}, Labels.Select(Function(L) L.Substring(L.IndexOf("Location=") + 9).Split(" "c)(0)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StageStorageTableListsTheVolumeAtEachElevation()
         Using Run As New HostRun("TinSurface 30 Name=Pond Pts=[0,0,110;20,0,110;20,20,110;0,20,110;10,10,100]",
                                  "command SurIncVol", "set BegElv 100", "set EndElv 110", "set IntVal 5", "click AddInt",
                                  "click PrcLst", "> 50,50", "click TbrTbl", "click Cancel")
             Assert.Empty(Run.Errors)
             Assert.Contains("Elevation;Rise;Cut;Fill;100.00;0.00;2666.67;0.00;105.00;5.00;833.33;166.67;110.00;10.00;0.00;1333.33]", Run.Drawing())
+        End Using
+        ' A fractional interval keeps the end elevation: 100 to 102 by 0.2 gives 11 rows, 102.00 the last
+        Using Run As New HostRun("TinSurface 30 Name=Pond Pts=[0,0,110;20,0,110;20,20,110;0,20,110;10,10,100]",
+                                 "command SurIncVol", "set BegElv 100", "set EndElv 102", "set IntVal 0.2", "click AddInt",
+                                 "click PrcLst", "> 50,50", "click TbrTbl", "click Cancel")
+            Assert.Empty(Run.Errors)
+            Assert.Matches(";101.80;1.80;[\d.]+;[\d.]+;102.00;2.00;[\d.]+;[\d.]+\]", Run.Drawing())
         End Using
     End Sub
 
