@@ -38,8 +38,8 @@ Public Module SurLidarUtils
         Dim tinSur As TinSurface
         Dim dtmStartPads As DateTime
         Dim iScaPow As Double
-        Dim oClpEng As ClipEngine.Clipper
-        Dim pths As List(Of List(Of ClipEngine.IntPoint))
+        Dim oClpEng As ClipperLib.Clipper
+        Dim pths As List(Of List(Of ClipperLib.IntPoint))
 
         ' -----------------------------------------------------------------------------------
         ' Get file from user.
@@ -151,28 +151,28 @@ Public Module SurLidarUtils
                 ' example, X = 123456.78912 becomes 1234567891 and comes back below as
                 ' 123456.7891. The same factor must be used in both directions, or the pads
                 ' are drawn at the wrong scale.
-                oClpEng = New ClipEngine.Clipper(0)
+                oClpEng = New ClipperLib.Clipper(0)
                 For Each tri As Triangle In tris
-                    Dim pth As New List(Of ClipEngine.IntPoint)
-                    pth.Add(New ClipEngine.IntPoint(CLng(tri.PointA.X * iScaPow), CLng(tri.PointA.Y * iScaPow)))
-                    pth.Add(New ClipEngine.IntPoint(CLng(tri.PointB.X * iScaPow), CLng(tri.PointB.Y * iScaPow)))
-                    pth.Add(New ClipEngine.IntPoint(CLng(tri.PointC.X * iScaPow), CLng(tri.PointC.Y * iScaPow)))
+                    Dim pth As New List(Of ClipperLib.IntPoint)
+                    pth.Add(New ClipperLib.IntPoint(CLng(tri.PointA.X * iScaPow), CLng(tri.PointA.Y * iScaPow)))
+                    pth.Add(New ClipperLib.IntPoint(CLng(tri.PointB.X * iScaPow), CLng(tri.PointB.Y * iScaPow)))
+                    pth.Add(New ClipperLib.IntPoint(CLng(tri.PointC.X * iScaPow), CLng(tri.PointC.Y * iScaPow)))
                     ' Every triangle is added as a closed subject path. A union needs no clip
                     ' paths.
-                    oClpEng.AddPath(pth, ClipEngine.PolyType.ptSubject, True)
+                    oClpEng.AddPath(pth, ClipperLib.PolyType.ptSubject, True)
                 Next
 
                 ' -----------------------------------------------------------------------------------
                 ' Join triangles.
                 ' -----------------------------------------------------------------------------------
-                pths = New List(Of List(Of ClipEngine.IntPoint))
+                pths = New List(Of List(Of ClipperLib.IntPoint))
                 ' A union with even-odd fill treats an area covered an even number of times as
                 ' outside. Triangles that only touch along shared edges merge into one outline
                 ' per connected patch. If Execute returns False, nothing is drawn, but the
                 ' transaction still commits.
-                If oClpEng.Execute(ClipEngine.ClipType.ctUnion, pths, ClipEngine.PolyFillType.pftEvenOdd) Then
+                If oClpEng.Execute(ClipperLib.ClipType.ctUnion, pths, ClipperLib.PolyFillType.pftEvenOdd) Then
                     If pths.Count > 0 Then
-                        For Each pth As List(Of ClipEngine.IntPoint) In pths
+                        For Each pth As List(Of ClipperLib.IntPoint) In pths
                             Dim ent As New Polyline
                             For i As Integer = 0 To pth.Count - 1
                                 ' Coordinates are divided by the same iScaPow used when the
