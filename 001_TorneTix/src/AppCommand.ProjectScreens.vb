@@ -2,7 +2,7 @@ Imports Autodesk.AutoCAD.Runtime
 Imports Autodesk.AutoCAD.Windows
 
 ''' <summary>
-''' Commands of the alternate-grid and cursor-track screens (out of the build until My.Resources is in).
+''' Commands of the alternate-grid and cursor-track screens.
 ''' </summary>
 Partial Public Module AppCommand
 
