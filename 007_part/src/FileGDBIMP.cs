@@ -239,7 +239,7 @@ class FileGDBIMP
                                         // vertex table's row count right after the row is added.
                                         // "_CRDBEG_" and "_CRDEND_" therefore refer to these ids,
                                         // both ends inclusive.
-                                        int BeginRow1 = (int)(VertexDataTable.Rows.Count + 1);
+                                        int BeginRow1 = VertexDataTable.Rows.Count + 1;
                                         Row1["_CRDBEG_"] = BeginRow1;
                                         Row1["_CRDEND_"] = BeginRow1;
                                         Row1["Shape_Part"] = "All";
