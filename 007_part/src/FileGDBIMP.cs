@@ -164,14 +164,14 @@ class FileGDBIMP
                             ShapeDataTable.Columns.Add("_CRDBEG_", typeof(int));
                             ShapeDataTable.Columns.Add("_CRDEND_", typeof(int));
 
-                            FieldInfo xyz = FeatureTable.FieldInformation;
+                            FieldInfo Fields = FeatureTable.FieldInformation;
 
                             // Create columns within the new table
-                            for (int i = 0; i <= xyz.Count - 1; i++)
+                            for (int i = 0; i <= Fields.Count - 1; i++)
                             {
-                                string Name = xyz.GetFieldName(i);
-                                int Length = xyz.GetFieldLength(i);
-                                FieldType Type2 = xyz.GetFieldType(i);
+                                string Name = Fields.GetFieldName(i);
+                                int Length = Fields.GetFieldLength(i);
+                                FieldType Type2 = Fields.GetFieldType(i);
 
                                 switch (Type2)
                                 {
