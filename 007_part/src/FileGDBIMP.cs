@@ -226,9 +226,9 @@ class FileGDBIMP
                                 // little-endian short. Only types 1, 3, 5 and 20 produce rows.
                                 // Every other type, including those listed with empty cases, adds
                                 // nothing for that feature.
-                                int BufferVersion = BitConverter.ToInt16(SB.shapeBuffer, 0);
+                                int ShapeTypeCode = BitConverter.ToInt16(SB.shapeBuffer, 0);
 
-                                switch (BufferVersion)
+                                switch (ShapeTypeCode)
                                 {
                                     // Point
                                     case 1:
