@@ -2,7 +2,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.GraphicsInterface
 Imports System.Text.RegularExpressions
 
-''' <summary>C1 figure labels, C2 collinear vertices, C4 feature-line elevation points, S8 profiles from a figure, S23 section views.</summary>
+''' <summary>Figure labels, collinear vertices, feature-line elevation points, profiles from a figure, section views.</summary>
 Public Class FigureTests
 
     <Fact>

@@ -1,4 +1,4 @@
-''' <summary>S16 ParLegWriter (command ParLegWrt): a parcel's legal description, closure and RW5 traverse; settings files.</summary>
+''' <summary>ParLegWriter (command ParLegWrt): a parcel's legal description, closure and RW5 traverse; settings files.</summary>
 Public Class LegalTests
     ' Lot1: lines east 100 and north 50, a quarter arc (radius 50, turning left) to the north-west, lines west 50 and south 100.
     Private Const Drawing As String =

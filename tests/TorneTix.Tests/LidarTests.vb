@@ -74,7 +74,7 @@ Public Class LasCloud
     End Sub
 End Class
 
-''' <summary>C29 SurLidRot, C30 SurLidScl, C28 SurLidPrj: copies of one LAS file moved point by point; C19 SurLidGnd classes it.</summary>
+''' <summary>SurLidRot, SurLidScl, SurLidPrj: copies of one LAS file moved point by point; SurLidGnd classes it.</summary>
 Public Class LidarTransformTests
     Implements IDisposable
     Private ReadOnly Las As New LasCloud
@@ -151,7 +151,7 @@ Public Class LidarTransformTests
     End Sub
 End Class
 
-''' <summary>C21 SurLidCom, C23 SurLidCrp, C31 SurLidSpl, C22 SurLidCnv: files made from the points of others.</summary>
+''' <summary>SurLidCom, SurLidCrp, SurLidSpl, SurLidCnv: files made from the points of others.</summary>
 Public Class LidarFileTests
     Implements IDisposable
     Private ReadOnly Las As New LasCloud
@@ -252,7 +252,7 @@ Public Class LidarFileTests
     End Sub
 End Class
 
-''' <summary>C27 SurLidPlt, C25 SurLidTil, C26 SurLidLst, C18 SurLidPad, C24 SurLidDwg, C20 SurLidClr: lidar files and drawing objects.</summary>
+''' <summary>SurLidPlt, SurLidTil, SurLidLst, SurLidPad, SurLidDwg, SurLidClr: lidar files and drawing objects.</summary>
 Public Class LidarDrawingTests
     Implements IDisposable
     Private ReadOnly Las As New LasCloud

@@ -1,4 +1,4 @@
-''' <summary>S9 SurMasPts (the mass-points form) and C6 SurQueDbs (its .mpz database read back into a TIN or grid).</summary>
+''' <summary>SurMasPts (the mass-points form) and SurQueDbs (its .mpz database read back into a TIN or grid).</summary>
 Public Class MassPointsTests
     Implements IDisposable
     Private Const Drawing As String = "Var INSUNITS=6" & vbLf & "Polyline 30 Closed=True Verts=[5,5;35,5;35,35;5,35]" & vbLf & "Polyline3d 31 Pts=[5,15,120;25,15,121]"

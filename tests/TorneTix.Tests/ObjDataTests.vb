@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-''' <summary>C11-C17 the ObjDataCmds commands on a polyline (XD, OD and PS data), a block insert (OD data) and a bare polyline.</summary>
+''' <summary>The ObjDataCmds commands on a polyline (XD, OD and PS data), a block insert (OD data) and a bare polyline.</summary>
 Public Class ObjDataTests
     Private Const Drawing As String =
         "RegApp 10 Name=DSMW_XDATA" & vbLf &

@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-''' <summary>C9 PipStrRen, C10 EpaSwmInp and S2 EpaSwmSur.</summary>
+''' <summary>PipStrRen, EpaSwmInp and EpaSwmSur.</summary>
 Public Class PipeTests
     ''' <summary>A network along alignment 20 (west to east) with structures at stations 80, 10 and 50.</summary>
     Private Const Network As String =

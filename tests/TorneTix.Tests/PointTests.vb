@@ -1,4 +1,4 @@
-''' <summary>S15, S17, S18, S19: the point and survey screens.</summary>
+''' <summary>The point and survey screens.</summary>
 Public Class PointTests
 
     <Fact>
@@ -63,7 +63,7 @@ Public Class PointTests
         End Using
     End Sub
 
-    ''' <summary>S19 AGS: a file with HOLE and GEOL groups but no ABBR group keeps the GEOL_GEOL text.</summary>
+    ''' <summary>AGS: a file with HOLE and GEOL groups but no ABBR group keeps the GEOL_GEOL text.</summary>
     <Fact>
     Public Sub BoreholeIsInsertedFromAnAgsFileWithoutAbbreviations()
         Dim Ags As String = String.Join(vbCrLf, """**HOLE""", """*HOLE_ID"",""*HOLE_NATE"",""*HOLE_NATN"",""*HOLE_GL""", """BH1"",""300"",""500"",""50""", "",

@@ -1,4 +1,4 @@
-''' <summary>C7 ProExtOpt and C8 ProGenPln on an alignment with a profile view (vertical exaggeration 2) and a profile.</summary>
+''' <summary>ProExtOpt and ProGenPln on an alignment with a profile view (vertical exaggeration 2) and a profile.</summary>
 Public Class ProfileTests
     Private Const Drawing As String =
         "Alignment 20 Name=Main" & vbLf &

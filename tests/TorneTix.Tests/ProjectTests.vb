@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
 
-''' <summary>S7 PrjDwgSys: the drawing's coordinate system set from the dialog, by code and by EPSG number.</summary>
+''' <summary>PrjDwgSys: the drawing's coordinate system set from the dialog, by code and by EPSG number.</summary>
 Public Class ProjectTests
     Private Const Drawing As String = "Var INSUNITS=6"
 
@@ -28,7 +28,7 @@ Public Class ProjectTests
         End Using
     End Sub
 
-    ''' <summary>S21 PrjAltGrd: a lat/long grid over a UTM drawing, saved as a block and opened again from its XData.</summary>
+    ''' <summary>PrjAltGrd: a lat/long grid over a UTM drawing, saved as a block and opened again from its XData.</summary>
     <Fact>
     Public Sub AlternateGridIsDrawnWithLatLongLabelsAndOpensAgain()
         Dim Saved As String
@@ -57,7 +57,7 @@ Public Class ProjectTests
         End Using
     End Sub
 
-    ''' <summary>S22 PrjCurTrk: the palette shows the cursor in the drawing's system and in two others.</summary>
+    ''' <summary>PrjCurTrk: the palette shows the cursor in the drawing's system and in two others.</summary>
     <Fact>
     Public Sub CursorTrackShowsThePointInThreeSystems()
         Using Run As New HostRun(Drawing, "command PrjDwgSys", "set SysNam CA83-6F", "click Accept", "command PrjCurTrk",
@@ -73,7 +73,7 @@ Public Class ProjectTests
         End Using
     End Sub
 
-    ''' <summary>S22: a drawing opened after the palette is tracked too, and the system set there is read.</summary>
+    ''' <summary>PrjCurTrk: a drawing opened after the palette is tracked too, and the system set there is read.</summary>
     <Fact>
     Public Sub CursorTrackFollowsADrawingOpenedLater()
         Using Run As New HostRun(New Dictionary(Of String, String) From {{"b.dwg", Drawing}}, Drawing, "command PrjCurTrk", "open b.dwg",
@@ -85,13 +85,13 @@ Public Class ProjectTests
         End Using
     End Sub
 
-    ''' <summary>S22 display: seconds that show as 60 at the asked decimals carry into minutes and degrees.</summary>
+    ''' <summary>PrjCurTrk display: seconds that show as 60 at the asked decimals carry into minutes and degrees.</summary>
     <Fact>
     Public Sub DmsSecondsShownAsSixtyCarry()
         Assert.Equal("34°00'00.000000""", TorneTix.SupGenFormat.FmtDmsAng(33.9999999999, 6))
     End Sub
 
-    ''' <summary>S7 error path: an unknown system is refused with a message and the dialog stays open for another entry.</summary>
+    ''' <summary>PrjDwgSys error path: an unknown system is refused with a message and the dialog stays open for another entry.</summary>
     <Fact>
     Public Sub UnknownSystemIsRefusedAndTheDialogStaysOpen()
         Using Run As New HostRun(Drawing, "command PrjDwgSys", "set SysNam XX99", "click Accept", "click OK", "set SysNam 32611", "click Accept")

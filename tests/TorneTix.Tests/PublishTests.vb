@@ -1,6 +1,6 @@
 Imports System.Drawing
 
-''' <summary>S12 photo review, S13 options page, S20 WMS image import, S14 web-map publishing.</summary>
+''' <summary>Photo review, options page, WMS image import, web-map publishing.</summary>
 Public Class PublishTests
 
     ''' <summary>A small JPEG whose EXIF GPS tags place it at 45°30'36"N 73°59'00"W.</summary>

@@ -1,4 +1,4 @@
-''' <summary>P1: the host loads the plug-in, Initialize runs and every command of the jobs is registered.</summary>
+''' <summary>The host loads the plug-in, Initialize runs and every command of the jobs is registered.</summary>
 Public Class StartTests
     Private Shared ReadOnly JobCommands As String() = {
         "_-TORRERO_FIGLABINF", "_-TORRERO_FIGVTXLIN", "SurElvLab", "FeaEdtCmd", "SurDelPts", "SurQueDbs", "ProExtOpt", "ProGenPln",
