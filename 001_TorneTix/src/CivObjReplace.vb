@@ -166,8 +166,7 @@ Public Class CivObjReplace
                     Next
                 End If
                 If PrcSur.Checked = True Then
-                    For Each Ids As ObjectId In CivDoc.GetSurfaceIds
-                        Dim ObjId As ObjectId = Ids
+                    For Each ObjId As ObjectId In CivDoc.GetSurfaceIds
                         Dim Surf As Autodesk.Civil.DatabaseServices.Surface = ObjId.GetObject(OpenMode.ForWrite)
                         Surf.Name = ObjectCheckAdd(SplitLast(Surf.GetType.ToString, "."),
                                                    Surf.Name, IncNam)
