@@ -368,8 +368,7 @@ Public Module EntityData
 
         Dim TblLst As New List(Of String)
 
-        Dim Tmp As ObjectId = SupExtDatabase.ActDbs.RegAppTableId
-        Dim RegAppTbl As RegAppTable = Tmp.GetObject(OpenMode.ForRead)
+        Dim RegAppTbl As RegAppTable = SupExtDatabase.ActDbs.RegAppTableId.GetObject(OpenMode.ForRead)
         ' Xdata can only be attached under a registered application name. When XdaNam is not
         ' registered no entity can have any, so the XD check is skipped.
         If RegAppTbl.Has(XdaNam) Then
