@@ -91,8 +91,7 @@ Public Class ObjGridEdit
                 For IdxRow = 0 To Cnt - 1
                     Row = WrkGrd.SelectedCells(IdxRow).RowIndex
                     Col = WrkGrd.SelectedCells(IdxRow).ColumnIndex
-                    Dim Tmp As String = CStr(WrkGrd(Col, Row).Value).Replace(ValOne.Text, ValTwo.Text)
-                    WrkGrd(Col, Row).Value = Tmp
+                    WrkGrd(Col, Row).Value = CStr(WrkGrd(Col, Row).Value).Replace(ValOne.Text, ValTwo.Text)
                 Next
             ElseIf ActLst.Text.Equals("Prefix/Suffix") Then
                 For IdxRow = 0 To Cnt - 1
