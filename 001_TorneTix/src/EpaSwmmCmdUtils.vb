@@ -26,7 +26,7 @@ Module EpaSwmmCmdUtils
         Dim RbList As New Generic.List(Of AM.TypedValue)
         ' Type code 0 with a comma list admits any of these three entity types. Everything else is
         ' left out of the selection.
-        RbList.Add(New AM.TypedValue(0, "AECC_CATCHMENT,AECC_FEATURE_LINE,LWPOLYLINE"))
+        RbList.Add(New AM.TypedValue(AM.DxfCode.Start, "AECC_CATCHMENT,AECC_FEATURE_LINE,LWPOLYLINE"))
         Dim Filter As New AR.SelectionFilter(RbList.ToArray)
         Dim PSRC As AR.PromptSelectionResult = SupExtEditor.ActEdt.GetSelection(Filter)
         ' A cancelled or empty selection has no Value, so nothing is done.

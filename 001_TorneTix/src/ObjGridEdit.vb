@@ -202,7 +202,7 @@ Public Class ObjGridEdit
         SupExtEditor.ActEdt.WriteMessage(vbLf & "DS> Select Objects ...")
         Dim TypVal As New List(Of TypedValue)
         ' DXF group code 0 with "*" matches any entity type.
-        TypVal.Add(New TypedValue(0, "*"))
+        TypVal.Add(New TypedValue(DxfCode.Start, "*"))
         Dim SelFlt As New SelectionFilter(TypVal.ToArray)
         Dim SelRes = SupExtEditor.ActEdt.GetSelection(SelFlt)
         If SelRes.Status = PromptStatus.OK Then
