@@ -218,7 +218,7 @@ Public Class ObjDataCont
   End Sub
   Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
     If DarkTheme(ActEdt) = True Then
-      SetDark(CType(Me, Control))
+      SetDark(Me)
     End If
     If Not Debugger.IsAttached Then Me.Text = "C3DTools " & Me.Text
     ' Each assignment can raise CheckedChanged and run DoGray. Setting one radio to True unchecks

@@ -74,7 +74,7 @@ Public Class ObjDataProp
 
     Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
-        If ActEdt.DarkTheme() Then CType(Me, Control).SetDark()
+        If ActEdt.DarkTheme() Then Me.SetDark()
 
         Using Tx As Transaction = ActDbs.TransactionManager.StartTransaction
 

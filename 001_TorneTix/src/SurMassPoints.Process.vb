@@ -743,7 +743,7 @@ Partial Public Class SurMassPoints
                         End If
 
                         'Create the tinsurface
-                        Dim litSid As ObjectId = CType(adDoc.Styles.SurfaceStyles("Border Only"), ObjectId)
+                        Dim litSid As ObjectId = adDoc.Styles.SurfaceStyles("Border Only")
                         Dim surSid As ObjectId = Autodesk.Civil.DatabaseServices.TinSurface.Create(TinNam.Text, litSid)
                         Dim totSur As Autodesk.Civil.DatabaseServices.TinSurface = CType(surSid.GetObject(OpenMode.ForWrite), Autodesk.Civil.DatabaseServices.TinSurface)
                         With totSur

@@ -48,7 +48,7 @@ Public Class SurVolumeIncr
     Private Sub BasUse_Click(sender As Object, e As EventArgs) Handles BasUse.Click
 
         If Not IsInit Then
-            If IsValid(CStr(BasElv.Text)) Then
+            If IsValid(BasElv.Text) Then
                 Dim ElvAdj As Double = 0.0
 
                 ' Checking subtracts the base value and unchecking adds it back, so two clicks
