@@ -340,7 +340,7 @@ Public Class SurVolumeIncr
 
         Else
 
-            MsgBox("No Elevations Specified", 48, Me.Text)
+            MsgBox("No Elevations Specified", MsgBoxStyle.Exclamation, Me.Text)
 
         End If
 
