@@ -237,15 +237,15 @@ Public Class ObjDataProp
 
         Using Tx As Transaction = ActDbs.TransactionManager.StartTransaction
 
-            Dim TblNams As List(Of String) = EntityData.GetFields(TblNam.Text)
+            Dim FldNams As List(Of String) = EntityData.GetFields(TblNam.Text)
 
             Dim EntDats As DataGridViewComboBoxColumn = WrkGrd.Columns("_EntData")
 
                 EntDats.Items.Clear()
 
-                For Each TblNam As String In TblNams
+                For Each FldNam As String In FldNams
 
-                    EntDats.Items.Add(TblNam)
+                    EntDats.Items.Add(FldNam)
 
                 Next
 
