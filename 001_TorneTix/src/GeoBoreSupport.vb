@@ -77,9 +77,9 @@ Public Module GeoBoreSupport
         Dim BorObj As DBObject = BorOid.GetObject(OpenMode.ForWrite)
         BorObj.CreateExtensionDictionary()
         Dim ExtDic As DBDictionary = BorObj.ExtensionDictionary.GetObject(OpenMode.ForWrite)
-        Dim DatLst As New List(Of TypedValue) From {New TypedValue(1000, String.Join("¦", LayTbl.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName)))}
+        Dim DatLst As New List(Of TypedValue) From {New TypedValue(DxfCode.ExtendedDataAsciiString, String.Join("¦", LayTbl.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName)))}
         For Each LayRow As DataRow In LayTbl.Rows
-            DatLst.Add(New TypedValue(1000, String.Join("¦", LayRow.ItemArray.Select(Function(v) Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)))))
+            DatLst.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, String.Join("¦", LayRow.ItemArray.Select(Function(v) Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)))))
         Next
         Dim BorRec As New Xrecord With {.Data = New ResultBuffer(DatLst.ToArray)}
         ExtDic.SetAt(GeoDatNam, BorRec)

@@ -37,7 +37,7 @@ Public Module SupExtEntity
         Dim XdtBuf As ResultBuffer = EntObj.GetXDataForApplication(AppNam)
         If XdtBuf Is Nothing Then Return RetDic
         For Each XdtVal As TypedValue In XdtBuf
-            If XdtVal.TypeCode <> 1000 Then Continue For
+            If XdtVal.TypeCode <> DxfCode.ExtendedDataAsciiString Then Continue For
             Dim PrtArr() As String = CStr(XdtVal.Value).Split(New Char() {"¦"c}, 2)
             RetDic(PrtArr(0)) = If(PrtArr.Length > 1, PrtArr(1), "")
         Next
@@ -46,7 +46,7 @@ Public Module SupExtEntity
 
     ''' <summary>Sets the entity's XData from the codes and values (the first pair names the application: 1001).</summary>
     Public Sub XdataSet(ByVal EntObj As Entity, ByVal CodArr() As Integer, ByVal ValArr() As Object)
-        If CodArr.Length > 0 AndAlso CodArr(0) = 1001 Then SupExtDatabase.RegAppAdd(EntObj.Database, CStr(ValArr(0)))
+        If CodArr.Length > 0 AndAlso CodArr(0) = DxfCode.ExtendedDataRegAppName Then SupExtDatabase.RegAppAdd(EntObj.Database, CStr(ValArr(0)))
         If Not EntObj.IsWriteEnabled Then EntObj.UpgradeOpen()
         EntObj.XData = New ResultBuffer(CodArr.Select(Function(C, I) New TypedValue(C, ValArr(I))).ToArray)
     End Sub
