@@ -1,4 +1,5 @@
 Imports Autodesk.AutoCAD.ApplicationServices
+Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
 
 Partial Public Module AppSupport
@@ -14,7 +15,7 @@ Partial Public Module AppSupport
     ''' <summary>A registry value name kept apart for metric drawings (INSUNITS 4 to 6), whose templates differ.</summary>
     Public Function InsUniNam(ByVal ValNam As String) As String
         Dim InsUni As Integer = CInt(Application.GetSystemVariable("INSUNITS"))
-        Return If(InsUni >= 4 AndAlso InsUni <= 6, ValNam & "Met", ValNam)
+        Return If(InsUni >= UnitsValue.Millimeters AndAlso InsUni <= UnitsValue.Meters, ValNam & "Met", ValNam)
     End Function
 
 End Module

@@ -53,8 +53,8 @@ Public Class TinFile
         For Each CurTri As TinSupport.TinTriangle In Triangles
             FacEle.Add(New XElement(XmlNs + "F", String.Format("{0} {1} {2}", CurTri.Id1 + 1, CurTri.Id2 + 1, CurTri.Id3 + 1)))
         Next
-        Dim UniEle As XElement = If(Units = 2 OrElse Units = 21,
-            New XElement(XmlNs + "Imperial", New XAttribute("linearUnit", If(Units = 2, "foot", "USSurveyFoot"))),
+        Dim UniEle As XElement = If(Units = UnitsValue.Feet OrElse Units = UnitsValue.USSurveyFeet,
+            New XElement(XmlNs + "Imperial", New XAttribute("linearUnit", If(Units = UnitsValue.Feet, "foot", "USSurveyFoot"))),
             New XElement(XmlNs + "Metric", New XAttribute("linearUnit", "meter")))
         Try
             Dim XmlDoc As New XDocument(New XElement(XmlNs + "LandXML", New XAttribute("version", "1.2"),
