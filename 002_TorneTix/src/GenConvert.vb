@@ -145,9 +145,7 @@ End Function
 #Region "Function 32 Bit Integer"
 Public Function CInt32(ByVal PrcVal As Object) As Integer
 
-    Dim PrcInt As Integer = CInt(PrcVal)
-
-    Return CType(PrcInt, Integer)
+    Return CInt(PrcVal)
 
 End Function
 #End Region
@@ -155,9 +153,7 @@ End Function
 #Region "Function 64 Bit Integer"
 Public Function CInt64(ByVal PrcVal As Object) As Long
 
-    Dim PrcInt As Long = CLng(PrcVal)
-
-    Return CType(PrcInt, Long)
+    Return CLng(PrcVal)
 
 End Function
 #End Region
