@@ -228,20 +228,20 @@ Partial Public Module SupGenDouble
                 'HIGH IS ALWAYS ONE HIGHER
                 HigInt = LowInt + 1
                 'LOW AND HIGH DOUBLES IN ORIGINAL REALM BASED ON SIGN
-                LowVal = CDbl(LowInt * RndFac)
+                LowVal = LowInt * RndFac
                 ' With OrgVal 7.3, RndFac 2 gives LowVal 6 and HigVal 8. RndFac -2 gives LowInt -3
                 ' and HigInt -2, so LowVal is 6 and HigVal is 4.
-                HigVal = CDbl(HigInt * RndFac)
+                HigVal = HigInt * RndFac
             ElseIf OrgVal < 0 Then
                 'WHOLE NUMBER LOW BASED ON ROUNDING FACTOR
                 LowInt = -FixFuzz(Math.Abs(OrgVal), Math.Abs(RndFac))
                 'HIGH IS ALWAYS ONE HIGHER
                 HigInt = LowInt - 1
                 'LOW AND HIGH DOUBLES IN ORIGINAL REALM BASED ON SIGN
-                LowVal = -Math.Abs(CDbl(LowInt * RndFac))
+                LowVal = -Math.Abs(LowInt * RndFac)
                 ' With OrgVal -7.3, either sign of RndFac gives LowVal -6 and HigVal -8, since
                 ' Math.Abs forces both negative.
-                HigVal = -Math.Abs(CDbl(HigInt * RndFac))
+                HigVal = -Math.Abs(HigInt * RndFac)
             End If
             'CONVERT THE VALUE TO A POSITIVE THEN SEE IF IT IS A WHOLE NUMBER
             Dim DecAmt As Double = OrgVal - LowVal
