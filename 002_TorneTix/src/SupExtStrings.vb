@@ -970,9 +970,8 @@ Public Module SupExtStrings
             MinInt = DatStr.Substring(10, 2)
             SecInt = DatStr.Substring(12, 2)
         End If
-        Dim StrDat As DateTime = New Date(YeaInt, MonInt, DayInt, HouInt, MinInt, SecInt)
 
-        Return StrDat
+        Return New Date(YeaInt, MonInt, DayInt, HouInt, MinInt, SecInt)
     End Function
 
     ''' <summary>
