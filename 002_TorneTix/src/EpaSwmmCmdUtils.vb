@@ -129,16 +129,16 @@ Module EpaSwmmCmdUtils
             ' lists sub-catchments in the same order.
             TheItems.Sort()
 
-            Using Dioxx As New SaveFileDialog
-                Dioxx.Filter = "SWMM Input Files (*.inp)|*.inp"
-                Dioxx.Title = "Specify Output File"
-                If Dioxx.ShowDialog = DialogResult.OK Then
+            Using SavDlg As New SaveFileDialog
+                SavDlg.Filter = "SWMM Input Files (*.inp)|*.inp"
+                SavDlg.Title = "Specify Output File"
+                If SavDlg.ShowDialog = DialogResult.OK Then
 
                     ' One timestamp is used for the start, report start and end settings, so all
                     ' six date and time values agree.
                     Dim sNow As Date = Now
 
-                    Dim sFile As String = Dioxx.FileName
+                    Dim sFile As String = SavDlg.FileName
 
                     ' Passing False overwrites any existing file. The text is written in the
                     ' system's default ANSI code page.
