@@ -1058,13 +1058,13 @@ Public Class GridFile
                 If SupExtInteger.Between(shfTyp, 42, 43) Then
                     Using Tiff As Tiff = Tiff.Open(FilNam, "r")
                         Dim iTg As FieldValue() = Nothing
-                        iTg = Tiff.GetField(DirectCast(34737, TiffTag))
+                        iTg = Tiff.GetField(TiffTag.GEOTIFF_GEOASCIIPARAMSTAG)
                         If Not iTg Is Nothing Then
                             Dim sPrj As String = Text.Encoding.ASCII.GetString(iTg(1).GetBytes)
                             _PrjCod = Project.EvaluatePrjString(sPrj)
                         End If
                         If SupExtStrings.IsInvalid(_PrjCod) Then
-                            iTg = Tiff.GetField(DirectCast(34735, TiffTag))
+                            iTg = Tiff.GetField(TiffTag.GEOTIFF_GEOKEYDIRECTORYTAG)
                             If Not iTg Is Nothing Then
                                 Dim byA() As Byte = iTg(1).GetBytes
                                 Dim iLst As New List(Of Short)()
@@ -1078,14 +1078,14 @@ Public Class GridFile
                                 If epsg > 0 Then _PrjCod = Project.FindAliasFromEpsg(epsg)
                             End If
                         End If
-                        iTg = Tiff.GetField(DirectCast(305, TiffTag))
+                        iTg = Tiff.GetField(TiffTag.SOFTWARE)
                         If Not iTg Is Nothing Then _CreNam = Text.Encoding.ASCII.GetString(iTg(0).GetBytes)
-                        iTg = Tiff.GetField(DirectCast(270, TiffTag)) 'NOTE: MSG MAPS ALWAYS WRITE THIS TAG THIS WAY
+                        iTg = Tiff.GetField(TiffTag.IMAGEDESCRIPTION) 'NOTE: MSG MAPS ALWAYS WRITE THIS TAG THIS WAY
                         If Not iTg Is Nothing Then _DesStr = Text.Encoding.ASCII.GetString(iTg(0).GetBytes)
                         Dim startRow As Integer
 
-                        Dim iTh As FieldValue() = Tiff.GetField(DirectCast(33550, TiffTag)) 'ModelPixelScaleTag = 33550
-                        Dim iTt As FieldValue() = Tiff.GetField(DirectCast(33922, TiffTag)) 'ModelTiePointTag = 33922
+                        Dim iTh As FieldValue() = Tiff.GetField(TiffTag.GEOTIFF_MODELPIXELSCALETAG) 'ModelPixelScaleTag = 33550
+                        Dim iTt As FieldValue() = Tiff.GetField(TiffTag.GEOTIFF_MODELTIEPOINTTAG) 'ModelTiePointTag = 33922
                         Dim bTh() As Byte = iTh(1).GetBytes
                         _CelWid = Math.Abs(BitConverter.ToDouble(bTh, 0))
                         _CelHgt = Math.Abs(BitConverter.ToDouble(bTh, 8) * -1)
@@ -1128,7 +1128,7 @@ Public Class GridFile
                                         fstRow += 1
                                     End While
                                 Case 43 '** DEM FILE
-                                    Dim iBos As FieldValue() = Tiff.GetField(DirectCast(325, TiffTag))
+                                    Dim iBos As FieldValue() = Tiff.GetField(TiffTag.TILEBYTECOUNTS)
                                     Dim iBw() As Long = iBos(0).TolongArray()
                                     Dim iBi As FieldValue() = Tiff.GetField(TiffTag.BITSPERSAMPLE)
                                     Dim bpp As Integer = CInt(iBi(0).ToInt / 8)
@@ -1234,8 +1234,8 @@ Public Class GridFile
         'Tag TiffTag.MODELTILEPOINTTAG
         'Tag TiffTag.MODELPIXELSCALETAG
         Dim tagsXtnd() As TiffFieldInfo = {
-        New TiffFieldInfo(DirectCast(33922, TiffTag), 6, 6, TiffType.DOUBLE, FieldBit.Custom, False, True, "MODELTILEPOINTTAG"),
-        New TiffFieldInfo(DirectCast(33550, TiffTag), 3, 3, TiffType.DOUBLE, FieldBit.Custom, False, True, "MODELPIXELSCALETAG")}
+        New TiffFieldInfo(TiffTag.GEOTIFF_MODELTIEPOINTTAG, 6, 6, TiffType.DOUBLE, FieldBit.Custom, False, True, "MODELTILEPOINTTAG"),
+        New TiffFieldInfo(TiffTag.GEOTIFF_MODELPIXELSCALETAG, 3, 3, TiffType.DOUBLE, FieldBit.Custom, False, True, "MODELPIXELSCALETAG")}
         tiff.MergeFieldInfo(tagsXtnd, tagsXtnd.Length)
     End Sub
     Public Function GridNodePnt(ByVal RowInd As Long, ByVal ColInd As Long) As Point3d
