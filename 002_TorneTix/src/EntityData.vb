@@ -101,7 +101,7 @@ Public Module EntityData
                             Dim ArrDatVal As TypedValue = CType(ObjDatVal, TypedValue)
 
                             'Only string
-                            If ArrDatVal.TypeCode = 1000 Then
+                            If ArrDatVal.TypeCode = DxfCode.ExtendedDataAsciiString Then
 
                                 'Get field and value
                                 Dim ArrDatStr As String = ArrDatVal.Value
@@ -327,7 +327,7 @@ Public Module EntityData
                         Dim ArrDatVal As TypedValue = CType(ObjDatVal, TypedValue)
 
                         'Only string
-                        If ArrDatVal.TypeCode = 1000 Then
+                        If ArrDatVal.TypeCode = DxfCode.ExtendedDataAsciiString Then
 
                             'Get field and value
                             Dim ArrDatStr As String = ArrDatVal.Value
@@ -436,7 +436,7 @@ Public Module EntityData
                 Dim flt As List(Of TypedValue) = New List(Of TypedValue)
                 ' Group code 1001 with an application name matches every entity carrying xdata for
                 ' that application. SelectAll scans the whole drawing.
-                flt.Add(New TypedValue(1001, DatNam))
+                flt.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, DatNam))
                 Dim fltsel As New SelectionFilter(flt.ToArray)
 
                 'Retrieve the whole selection-set
@@ -462,7 +462,7 @@ Public Module EntityData
                                 Dim ArrDatVal As TypedValue = CType(ObjDatVal, TypedValue)
 
                                 'Only string
-                                If ArrDatVal.TypeCode = 1000 Then
+                                If ArrDatVal.TypeCode = DxfCode.ExtendedDataAsciiString Then
 
                                     'Get field and value
                                     Dim ArrDatStr As String = ArrDatVal.Value
@@ -543,7 +543,7 @@ Public Module EntityData
 
                 'Create filter
                 Dim flt As List(Of TypedValue) = New List(Of TypedValue)
-                flt.Add(New TypedValue(1001, XdaNam))
+                flt.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, XdaNam))
                 Dim fltsel As New SelectionFilter(flt.ToArray)
 
                 'Retrieve the whole selection-set
@@ -670,12 +670,12 @@ Public Module EntityData
                     'Add record
                     Using XdaDat As ResultBuffer = New ResultBuffer()
                         ' The 1001 application-name entry must come first in the buffer.
-                        XdaDat.Add(New TypedValue(1001, XdaNam))
+                        XdaDat.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, XdaNam))
 
                         'Add empty fields
                         For Each XdaFld As String In XdaLst
                             Dim XdaVar As String = XdaFld & "¦" & ""
-                            XdaDat.Add(New TypedValue(1000, XdaVar))
+                            XdaDat.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, XdaVar))
                         Next
 
                         'Update xdata
@@ -752,7 +752,7 @@ Public Module EntityData
             Case "XD"
 
                 'Validate if XDa has been set-up
-                Ent.XData = New ResultBuffer(New TypedValue() {(New TypedValue(1001, XdaNam))})
+                Ent.XData = New ResultBuffer(New TypedValue() {(New TypedValue(DxfCode.ExtendedDataRegAppName, XdaNam))})
 
                 'Set flag
                 bRemove = True
@@ -823,7 +823,7 @@ Public Module EntityData
 
                 'Create new buffer
                 Using ResBuf As ResultBuffer = New ResultBuffer()
-                    ResBuf.Add(New TypedValue(1001, XdaNam))
+                    ResBuf.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, XdaNam))
 
                     'Add information
                     For Each datvar As KeyValuePair(Of String, String) In DatDic
@@ -832,7 +832,7 @@ Public Module EntityData
                         ' read back as "A" / "x¦y". A key that contains "¦" would be split at the
                         ' wrong place.
                         Dim VarStr As String = datvar.Key & "¦" & datvar.Value
-                        ResBuf.Add(New TypedValue(1000, VarStr))
+                        ResBuf.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, VarStr))
                     Next
 
                     'Upgrade directory entity

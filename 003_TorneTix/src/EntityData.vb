@@ -95,7 +95,7 @@ Public Module EntityData
                             Rec("_ObjectID_") = Oid
 
                             For Each Val As TypedValue In Vla
-                                If Val.TypeCode = 1000 Then
+                                If Val.TypeCode = DxfCode.ExtendedDataAsciiString Then
                                     Dim XdaVal As String = CStr(Val.Value)
                                     Dim Id As Integer = XdaVal.IndexOf("¦")
                                     ' The split is at the first separator only, so "Width¦2¦5"
@@ -299,7 +299,7 @@ Public Module EntityData
 
                     If Vla.Length > 0 Then
                         For Each Val As TypedValue In Vla
-                            If Val.TypeCode = 1000 Then
+                            If Val.TypeCode = DxfCode.ExtendedDataAsciiString Then
                                 Dim XdaVal As String = CStr(Val.Value)
                                 Dim Id As Integer = XdaVal.IndexOf("¦")
                                 If Id > 0 Then
@@ -404,7 +404,7 @@ Public Module EntityData
             Case "XD"   ' Extended data
 
                 Dim XDa As New List(Of TypedValue)
-                XDa.Add(New TypedValue(1001, Nam))
+                XDa.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, Nam))
                 Dim SelFtr As New SelectionFilter(XDa.ToArray)
 
                 ' The whole drawing is scanned for entities carrying xdata for Nam (group 1001
@@ -417,7 +417,7 @@ Public Module EntityData
 
                         If Vla.Length > 0 Then
                             For Each Val As TypedValue In Vla
-                                If Val.TypeCode = 1000 Then
+                                If Val.TypeCode = DxfCode.ExtendedDataAsciiString Then
                                     Dim XdaVal As String = CStr(Val.Value)
                                     Dim Id As Integer = XdaVal.IndexOf("¦")
                                     If Id > 0 Then
@@ -497,7 +497,7 @@ Public Module EntityData
             If EntOid.IsValid = False Then
 
                 Dim XDa As New List(Of TypedValue)
-                XDa.Add(New TypedValue(1001, XdaNam))
+                XDa.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, XdaNam))
                 Dim SelFtr As New SelectionFilter(XDa.ToArray)
 
                 Dim SelRes As PromptSelectionResult = SupExtEditor.ActEdt.SelectAll(New SelectionFilter(XDa.ToArray))
@@ -620,11 +620,11 @@ Public Module EntityData
                     ' key's name. Each name is written with an empty value, for example "Width¦".
                     Dim Fields As List(Of String) = GetFields(DatKey)
                     Using rb As New ResultBuffer()
-                        rb.Add(New TypedValue(1001, XdaNam))
+                        rb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, XdaNam))
 
                         For Each Field As String In Fields
                             Dim V As String = Field & "¦"
-                            rb.Add(New TypedValue(1000, V))
+                            rb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, V))
                         Next
 
                         If Not Ent.IsWriteEnabled Then Ent.UpgradeOpen()
@@ -694,7 +694,7 @@ Public Module EntityData
 
                 ' A buffer holding only the 1001 application name and no data makes AutoCAD drop
                 ' that application's xdata from the entity. Xdata of other applications stays.
-                Ent.XData = New ResultBuffer(New TypedValue() {New TypedValue(1001, XdaNam)})
+                Ent.XData = New ResultBuffer(New TypedValue() {New TypedValue(DxfCode.ExtendedDataRegAppName, XdaNam)})
                 Suc = True
 
             Case "OD"   ' Object Data
@@ -757,14 +757,14 @@ Public Module EntityData
                 ' assigned.
                 SupExtDatabase.RegAppAdd(SupExtDatabase.ActDbs, XdaNam)
                 Using Xda As New ResultBuffer()
-                    Xda.Add(New TypedValue(1001, XdaNam))
+                    Xda.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, XdaNam))
                     ' Entries are written in the dictionary's enumeration order. Keys must be
                     ' non-empty and free of "¦", because reading splits at the first separator and
                     ' skips an empty name. Values may contain "¦". An empty dictionary leaves only
                     ' the 1001 item, which clears this application's xdata as Remove does.
                     For Each kvp As KeyValuePair(Of String, String) In DatDic
                         Dim XdaVal As String = kvp.Key & "¦" & kvp.Value
-                        Xda.Add(New TypedValue(1000, XdaVal))
+                        Xda.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, XdaVal))
                     Next
 
                     If Not Ent.IsWriteEnabled Then Ent.UpgradeOpen()
