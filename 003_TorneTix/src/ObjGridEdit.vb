@@ -375,7 +375,7 @@ Public Class ObjGridEdit
         ' Set the selection settings
         Dim Filter1 As New List(Of TypedValue)
         ' DXF group 0 with "*" accepts every entity type.
-        Filter1.Add(New TypedValue(0, "*"))
+        Filter1.Add(New TypedValue(DxfCode.Start, "*"))
         Dim Filter2 As New SelectionFilter(Filter1.ToArray)
 
         ' Prompt for selection

@@ -119,7 +119,7 @@ Module ProCmdUtils
                         Dim fScs As PromptSelectionResult
 
                         'set the object selection filter
-                        Dim tvDat As New List(Of TypedValue) : tvDat.Add(New TypedValue(0, "AECC_PROFILE,LWPOLYLINE"))
+                        Dim tvDat As New List(Of TypedValue) : tvDat.Add(New TypedValue(DxfCode.Start, "AECC_PROFILE,LWPOLYLINE"))
                         ' Code 0 filters by entity type name; the comma list lets profiles and
                         ' lightweight polylines through together, and each type is handled by its
                         ' own branch below.
@@ -169,7 +169,7 @@ Module ProCmdUtils
                                         Dim oText As Polyline = DirectCast(ObjID.GetObject(OpenMode.ForRead), Polyline) : bXcls = oText.Closed
 
                                         'set the object selection filter
-                                        Dim tvDatPv As New List(Of TypedValue) : tvDatPv.Add(New TypedValue(0, "AECC_PROFILE_VIEW"))
+                                        Dim tvDatPv As New List(Of TypedValue) : tvDatPv.Add(New TypedValue(DxfCode.Start, "AECC_PROFILE_VIEW"))
 
                                         'select filter
                                         Dim fSPv As PromptSelectionResult : Dim ofDePv As New SelectionFilter(tvDatPv.ToArray) : fSPv = ActEdt.SelectAll(ofDePv)
