@@ -50,7 +50,7 @@ Public Class ObjDataEdit
                                     Dim Val = WrkGrd.Item(Fld.Name, Row).Value.ToString
                                     Select Case Vlu.Type
                                         Case Autodesk.Gis.Map.Constants.DataType.Character
-                                            Vlu.Assign(CStr(Val))
+                                            Vlu.Assign(Val)
                                         Case Autodesk.Gis.Map.Constants.DataType.Integer
                                             Vlu.Assign(SupExtStrings.ToInteger(Val))
                                         Case Autodesk.Gis.Map.Constants.DataType.Point
