@@ -191,8 +191,8 @@ Public Class PrjCursorTrack
                     If SysEna.Checked And AppCommand.CurTrk.Visible Then
                         Dim IdPnt As Point3d = CType(Core.Application.GetSystemVariable("LASTPOINT"), Point3d)
                         For Idx As Integer = 0 To CrdGrd.RowCount - 1
-                            Dim TmpVar1 As String = CrdGrd(0, Idx).Value
-                            Dim TmpVar4 As String = CrdGrd.Rows(Idx).Tag
+                            Dim SysNam As String = CrdGrd(0, Idx).Value
+                            Dim SysTyp As String = CrdGrd.Rows(Idx).Tag
                             Dim DspSth As String = ""
                             Dim DspEst As String = ""
                             Dim DspElv As String = ""
@@ -201,7 +201,7 @@ Public Class PrjCursorTrack
                             If DwgSys.Length > 0 Then
                                 Dim TmpSys As String = CrdGrd(0, Idx).Value
                                 Dim TrnPnt As Point3d = Project.TransformPoint(DwgSys, TmpSys, IdPnt)
-                                If CrdDms.Checked AndAlso TmpVar4 = "G" Then
+                                If CrdDms.Checked AndAlso SysTyp = "G" Then
                                     DspEst = SupGenFormat.FmtDmsAng(TrnPnt.X, CrdDec.Text.ToInteger)
                                     DspSth = SupGenFormat.FmtDmsAng(TrnPnt.Y, CrdDec.Text.ToInteger)
                                 Else
@@ -210,7 +210,7 @@ Public Class PrjCursorTrack
                                 End If
                                 DspElv = Format(TrnPnt.Z, FmtStr)
                             End If
-                            SupExtEditor.EchoString(SupExtEditor.ActEdt, $"{TmpVar1}  N:{DspSth}  E:{DspEst}", True)
+                            SupExtEditor.EchoString(SupExtEditor.ActEdt, $"{SysNam}  N:{DspSth}  E:{DspEst}", True)
                         Next
                     End If
                 End If
@@ -240,8 +240,8 @@ Public Class PrjCursorTrack
             Try
                 CrdGrd.SuspendLayout()
                 For Idx As Integer = 0 To CrdGrd.RowCount - 1
-                    Dim TmpVar1 As String = CrdGrd(0, Idx).Value
-                    Dim TmpVar4 As String = CrdGrd.Rows(Idx).Tag
+                    Dim SysNam As String = CrdGrd(0, Idx).Value
+                    Dim SysTyp As String = CrdGrd.Rows(Idx).Tag
                     If Idx = 0 Then
                         ' The row 0 name is reset on every move so it follows the active drawing's
                         ' code.
@@ -261,7 +261,7 @@ Public Class PrjCursorTrack
                             Dim TrnPnt As Point3d = Project.TransformPoint(DwgSys, TmpSys, InnPnt)
                             ' DMS output applies only to rows tagged "G". All other rows use the
                             ' numeric format.
-                            If CrdDms.Checked AndAlso TmpVar4 = "G" Then
+                            If CrdDms.Checked AndAlso SysTyp = "G" Then
                                 DspEst = SupGenFormat.FmtLongitude(TrnPnt.X, DirectCast(CrdDec, ToolStripControlHost).Text.ToInteger)
                                 DspSth = SupGenFormat.FmtLatitude(TrnPnt.Y, DirectCast(CrdDec, ToolStripControlHost).Text.ToInteger)
                             Else
