@@ -166,7 +166,7 @@ Module ProCmdUtils
                                     ElseIf ObjID.ObjectClass.DxfName = "LWPOLYLINE" Then
 
                                         'cast to polyline
-                                        Dim oText As Polyline = DirectCast(ObjID.GetObject(OpenMode.ForRead), Polyline) : bXcls = oText.Closed
+                                        Dim oPln As Polyline = DirectCast(ObjID.GetObject(OpenMode.ForRead), Polyline) : bXcls = oPln.Closed
 
                                         'set the object selection filter
                                         Dim tvDatPv As New List(Of TypedValue) : tvDatPv.Add(New TypedValue(DxfCode.Start, "AECC_PROFILE_VIEW"))
@@ -181,13 +181,13 @@ Module ProCmdUtils
                                             Dim oPrfV As ProfileView = DirectCast(fSPv.Value.GetObjectIds(0).GetObject(OpenMode.ForRead), ProfileView)
 
                                             'check envelope
-                                            If oPrfV.GeometricExtents.Encloses(oText.GeometricExtents, False) Then
+                                            If oPrfV.GeometricExtents.Encloses(oPln.GeometricExtents, False) Then
 
                                                 'loop through each polyline vertex
-                                                For nId As Integer = 0 To oText.NumberOfVertices - 1
+                                                For nId As Integer = 0 To oPln.NumberOfVertices - 1
 
                                                     'point
-                                                    Dim Pnt As Point2d = oText.GetPoint2dAt(nId)
+                                                    Dim Pnt As Point2d = oPln.GetPoint2dAt(nId)
 
                                                     'definition points for a station and elevation
                                                     Dim dSt As Double = Double.MinValue : Dim dEl As Double = Double.MinValue
@@ -203,7 +203,7 @@ Module ProCmdUtils
                                                 Next
 
                                                 'set the export values
-                                                sFile = oPrfV.Name & "-" & oText.ObjectId.AsString
+                                                sFile = oPrfV.Name & "-" & oPln.ObjectId.AsString
                                                 ' Only the first profile view returned by SelectAll
                                                 ' is tried. If its extents do not enclose the
                                                 ' polyline, or no vertex maps to a station and
