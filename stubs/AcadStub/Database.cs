@@ -240,7 +240,7 @@ namespace Autodesk.AutoCAD.DatabaseServices
             var l0 = new LayerTableRecord(); l0.Name = "0"; ((LayerTable)Lookup(LayerTableId.H)).Add(l0); Clayer = l0.ObjectId;
             var ts = new TextStyleTableRecord(); ts.Name = "Standard"; ((TextStyleTable)Lookup(TextStyleTableId.H)).Add(ts); Textstyle = ts.ObjectId;
             var lt = new LinetypeTableRecord(); lt.Name = "Continuous"; ((LinetypeTable)Lookup(LinetypeTableId.H)).Add(lt);
-            CurrentSpaceId = ((BlockTable)bt)[BlockTableRecord.ModelSpace];
+            CurrentSpaceId = bt[BlockTableRecord.ModelSpace];
         }
         ObjectId AddTable(DBObject t) { Add(t, ObjectId.Null); return t.ObjectId; }
 
