@@ -168,7 +168,7 @@ namespace Autodesk.Civil.DatabaseServices
         }
         public bool Contains(uint number) => All.Any(p => p.PointNumber == number);
         public ObjectId GetPointByPointNumber(uint number) => All.FirstOrDefault(p => p.PointNumber == number)?.ObjectId ?? throw new ArgumentException("no point " + number);
-        public void Remove(ObjectId id) { var p = (CogoPoint)id.GetObject(OpenMode.ForWrite); p.Erase(); }
+        public void Remove(ObjectId id) { ((CogoPoint)id.GetObject(OpenMode.ForWrite)).Erase(); }
         public IEnumerator<ObjectId> GetEnumerator() => All.Select(p => p.ObjectId).ToList().GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
