@@ -105,8 +105,7 @@ namespace Autodesk.Aec.PropertyData.DatabaseServices
         public void SetData(object value)
         {
             set.AssertWriteEnabled();
-            var d = new Dictionary<string, string>(set.Values) { [name] = Convert.ToString(value is double x ? x.ToString("R", Inv) : value, Inv) };
-            set.Values = d;
+            set.Values = new Dictionary<string, string>(set.Values) { [name] = Convert.ToString(value is double x ? x.ToString("R", Inv) : value, Inv) };
         }
     }
 
