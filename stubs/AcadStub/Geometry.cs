@@ -123,8 +123,7 @@ namespace Autodesk.AutoCAD.Geometry
                 t*u.X*u.X+cs, t*u.X*u.Y-sn*u.Z, t*u.X*u.Z+sn*u.Y, 0,
                 t*u.X*u.Y+sn*u.Z, t*u.Y*u.Y+cs, t*u.Y*u.Z-sn*u.X, 0,
                 t*u.X*u.Z-sn*u.Y, t*u.Y*u.Z+sn*u.X, t*u.Z*u.Z+cs, 0, 0, 0, 0, 1 };
-            var mr = new Matrix3d(r);
-            return Displacement(c.GetAsVector()).PostMultiplyBy(mr).PostMultiplyBy(Displacement(c.GetAsVector().Negate()));
+            return Displacement(c.GetAsVector()).PostMultiplyBy(new Matrix3d(r)).PostMultiplyBy(Displacement(c.GetAsVector().Negate()));
         }
         public Matrix3d PostMultiplyBy(Matrix3d o)
         {
