@@ -69,7 +69,7 @@ Public Module SupExtRichTextBox
             Html &= IIf(BegItalic, "<i>", "")
 
             ' Process first character.
-            Html &= RtfBox.Text.Substring(0, 1).Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;")
+            Html &= HtmlEscape(RtfBox.Text.Substring(0, 1))
             RtfBox.Select(0, 1)
 
             ' Process remaining text.
@@ -583,6 +583,11 @@ Public Module SupExtRichTextBox
         Return HtmVal
     End Function
 
+    ''' <summary>The text with &amp;, &lt; and &gt; written as HTML entities.</summary>
+    Private Function HtmlEscape(ByVal TxtStr As String) As String
+        Return TxtStr.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;")
+    End Function
+
     ''' <summary>
     '''     Converts a Rtf Control-Compatibel string to Html
     ''' </summary>
@@ -614,7 +619,7 @@ Public Module SupExtRichTextBox
                 If italic Then strHTML += "<i>"
 
                 'walk through the RTB, one char at a time, adding HTML
-                strHTML += rtb.Text.Substring(0, 1).Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;") ' the first char - already positioned on
+                strHTML += HtmlEscape(rtb.Text.Substring(0, 1)) ' the first char - already positioned on
                 For i = 2 To rtb.Text.Length '2nd char onward.....
                     rtb.Select((i - 1), 1) ' select one char at a time to check the formatting
                     ' Go to next line in HTML if RTB has a line break
@@ -644,7 +649,7 @@ Public Module SupExtRichTextBox
                         End If
                     End If
                     ' finally add the character to the string
-                    strHTML += Mid(rtb.Text, i, 1).Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;")
+                    strHTML += HtmlEscape(Mid(rtb.Text, i, 1))
 
                     ' reset the variables
                     bold = rtb.SelectionFont.Bold
