@@ -198,7 +198,7 @@ Module FeaCmdUtils
                                     For Each aId As ObjectId In aFeatureLines
 
                                         Dim aFeatureline As _
-                                        FeatureLine = aId.GetObject(OpenMode.ForRead)
+                                        FeatureLine = aId.GetObject(OpenMode.ForWrite)
 
                                         Dim aFeaVertices As _
                                         List(Of Vertex3d) = SupExtFigures.GetData(aFeatureline)
@@ -344,7 +344,7 @@ Module FeaCmdUtils
                                     For Each aId As ObjectId In aFeatureLines
 
                                         Dim aFeatureline As _
-                                        FeatureLine = aId.GetObject(OpenMode.ForRead)
+                                        FeatureLine = aId.GetObject(OpenMode.ForWrite)
 
                                         'Get the vertices from the featureline.
                                         Dim aFeaVertices As _
@@ -469,7 +469,7 @@ Module FeaCmdUtils
                                     For Each aId As ObjectId In aFeatureLines
 
                                         Dim aFeatureline As _
-                                        FeatureLine = aId.GetObject(OpenMode.ForRead)
+                                        FeatureLine = aId.GetObject(OpenMode.ForWrite)
 
                                         ' The base curve is flattened so that stations along it
                                         ' measure plan distance. The flattened copy is disposed

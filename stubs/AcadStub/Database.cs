@@ -91,8 +91,8 @@ namespace Autodesk.AutoCAD.DatabaseServices
         public bool IsReadEnabled => true;
         internal void OpenAs(OpenMode m)
         {
-            // inside a transaction an object already open for write stays so when it is opened again for read
-            if (!(m == OpenMode.ForRead && mode == OpenMode.ForWrite && Db?.TransactionManager.TopTransaction != null)) mode = m;
+            // an object opened for write in a transaction still open stays so when it is opened again for read
+            if (!(m == OpenMode.ForRead && mode == OpenMode.ForWrite && Db != null && Db.TransactionManager.Open.Any(t => t.Undo.ContainsKey(this) || t.Created.Contains(this)))) mode = m;
             if (m == OpenMode.ForWrite) Db?.TransactionManager.Track(this);
         }
         public void AssertWriteEnabled() { if (mode != OpenMode.ForWrite) throw new Runtime.Exception(ErrorStatus.NotOpenForWrite); }

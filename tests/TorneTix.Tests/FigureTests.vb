@@ -53,6 +53,12 @@ Public Class FigureTests
             Assert.Equal({10.0, 20, 30, 40, 50}, Elvs.Select(Function(P) Math.Round(20 * Math.Atan2(-P(1), 60 - P(0)), 6)))
             Assert.All(Elvs, Sub(P) Assert.Equal(20, Math.Sqrt((60 - P(0)) ^ 2 + P(1) ^ 2), 6))
         End Using
+        ' Increment puts them along the whole line
+        Using Run As New HostRun("FeatureLine 30 Pts=[0,0,100;40,0,104]", "command FeaEdtCmd", "> Elevation", "> Add", "> Increment", "> 30", "> 10")
+            Assert.Empty(Run.Errors)
+            Dim Elvs = Regex.Match(Run.Drawing(), "Elvs=\[(.*?)\]").Groups(1).Value.Split(";"c).Select(Function(P) P.Split(","c).Select(Function(V) Math.Round(Val(V), 6)).ToArray).ToList
+            Assert.Equal({"8,0,100.8", "16,0,101.6", "24,0,102.4", "32,0,103.2"}, Elvs.Select(Function(P) String.Join(",", P)))
+        End Using
     End Sub
 
     <Fact>
