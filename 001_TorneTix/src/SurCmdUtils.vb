@@ -118,11 +118,11 @@ Partial Public Module SurCmdUtils
 
                     For i As Integer = 0 To iEndInc
                         oScrPnt = aSurPts(i)
-                        ' This measures how far Z sits above the interval multiple at or below it.
+                        ' This measures how far Z sits from the nearest interval multiple.
                         ' For example, with an interval of 0.5 and a tolerance of 0.01, Z 10.26
-                        ' gives Int(20.52)*0.5 = 10.0 and a distance of 0.26, so the point is
-                        ' marked. Z 10.005 is kept.
-                        If Math.Abs(oScrPnt.Z - (Int(oScrPnt.Z / dInt) * dInt)) > dTol Then aDelPts.Add(oScrPnt)
+                        ' gives Round(20.52)*0.5 = 10.5 and a distance of 0.24, so the point is
+                        ' marked. Z 10.005 and Z 10.495 are kept.
+                        If Math.Abs(oScrPnt.Z - (Math.Round(oScrPnt.Z / dInt) * dInt)) > dTol Then aDelPts.Add(oScrPnt)
 
                         ' The percentage uses floating division and is rounded into an Integer.
                         ' For example, with 200 points, i = 100 gives 100/199*100, which is about

@@ -3,10 +3,10 @@ Public Class SurfaceTests
 
     <Fact>
     Public Sub DeletePointsRemovesVerticesOffTheContourInterval()
-        Using Run As New HostRun("TinSurface 30 Name=EG Pts=[0,0,10;10,0,10.26;10,10,10.5;0,10,11.005;5,5,10.3]",
+        Using Run As New HostRun("TinSurface 30 Name=EG Pts=[0,0,10;10,0,10.26;10,10,10.5;0,10,11.005;5,5,10.3;5,10,10.495]",
                                  "command SurDelPts", "> 30", ">", "> Contour", "> 0.5", "> 0.01")
             Assert.Empty(Run.Errors)
-            Assert.Contains("Pts=[0,0,10;10,10,10.5;0,10,11.005]", Run.Drawing())
+            Assert.Contains("Pts=[0,0,10;10,10,10.5;0,10,11.005;5,10,10.495]", Run.Drawing())
         End Using
     End Sub
 
