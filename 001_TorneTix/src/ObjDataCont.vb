@@ -128,7 +128,7 @@ Public Class ObjDataCont
           If Items.Count > 0 Then
             ' Stacked text only: the Nth checked field name goes to the Nth text from the top. For
             ' example, texts at Y 30, 20 and 10 with fields A and B checked give 30→A and 20→B.
-            ' The text at 10 keeps whatever FldNam it already carried.
+            ' The text at 10 keeps the FldNam it already carried, none, and is written nowhere.
             If OptSta.Checked And FldLst.CheckedIndices.Count > 0 Then
               Items.Sort(AddressOf CompareVerPos)
               Items.Reverse()
@@ -153,7 +153,7 @@ Public Class ObjDataCont
               EntityData.Initialize(ObjId, TblEnt)
               Dim Flds As Dictionary(Of String, String) = EntityData.GetData(ObjId, TblEnt)
               For Each TmpTab As TxtRec In Items
-                If Flds.ContainsKey(TmpTab.FldNam) Then
+                If TmpTab.FldNam IsNot Nothing AndAlso Flds.ContainsKey(TmpTab.FldNam) Then
                   Flds.Item(TmpTab.FldNam) = TmpTab.FldVal
                   IsMod = True
                 End If
@@ -202,7 +202,7 @@ Public Class ObjDataCont
     End If
   End Sub
   Private Sub MovDnn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MovDnn.Click
-    If FldLst.SelectedIndex < FldLst.Items.Count - 1 Then
+    If FldLst.SelectedIndex >= 0 And FldLst.SelectedIndex < FldLst.Items.Count - 1 Then
       Dim DstChk As Boolean = FldLst.GetItemChecked(FldLst.SelectedIndex + 1)
       FldLst.Items.Insert(FldLst.SelectedIndex, FldLst.Items(FldLst.SelectedIndex + 1))
       FldLst.Items.RemoveAt(FldLst.SelectedIndex + 1)

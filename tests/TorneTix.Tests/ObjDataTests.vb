@@ -137,6 +137,13 @@ Public Class ObjDataTests
         Using Run As New HostRun(Bounded, "command ObjDatCon", "set OptLay True", "click Help", "click ObjSel", "> 1E", "click Accept")
             Assert.Contains("Entity=1E Table=Parcels Values=[Owner=Green;Elev=1]", Run.Drawing())
         End Using
+        ' Stacked text: the checked fields take the texts from the top, a text left over is passed over;
+        ' moving a field down with none selected does nothing.
+        Using Run As New HostRun(Bounded & vbLf & "Text 22 Position=10,30,0 TextString=Brown" & vbLf & "Text 23 Position=10,20,0 TextString=2",
+                                 "command ObjDatCon", "set OptSta True", "click MovDnn", "click ObjSel", "> 1E", "click Accept")
+            Assert.Empty(Run.Errors)
+            Assert.Contains("Entity=1E Table=Parcels Values=[Owner=Brown;Elev=2]", Run.Drawing())
+        End Using
     End Sub
     <Fact>
     Public Sub ContainedSlopeLabelsGiveTheirLengthWeightedAverage()
