@@ -451,15 +451,15 @@ Public Class TinPostProc
     End Sub
 
     ''' <summary>
-    ''' Runs on the UI thread after DoWork ends, including after an exception. Success is judged
-    ''' only by whether the triangle file exists.
+    ''' Runs on the UI thread after DoWork ends, including after an exception. Success needs no
+    ''' error from DoWork and the triangle file to exist.
     ''' </summary>
     Private Sub BakWrk_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles BakWrk.RunWorkerCompleted
         Dim Complete As String
         Dim CmpTim As TimeSpan = Now.Subtract(BegTim)
         ' %h is the hours component only, so whole days are not shown.
         Complete = String.Format("{0:%h} hours, {0:%m} minutes, {0:%s} seconds", CmpTim)
-        If File.Exists(TriFil) Then
+        If e.Error Is Nothing AndAlso File.Exists(TriFil) Then
             AppIcon.Icon = SystemIcons.Information
             AppIcon.BalloonTipTitle = My.Application.Info.AssemblyName
             AppIcon.BalloonTipText = "Completed Successfully " & Environment.NewLine & Complete
