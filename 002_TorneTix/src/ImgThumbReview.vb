@@ -216,6 +216,7 @@ Public Class ImgThumbReview
                 ' 205*3000/4000 = 153.75, which rounds to 154.
                 Dim ImgHit As Integer = CType(ImgLen * RawImg.Height / RawImg.Width, Integer)
                 Dim ImgThm As Bitmap = CType(RawImg.GetThumbnailImage(ImgLen, ImgHit, Nothing, Nothing), Bitmap)
+                RawImg.Dispose()
                 Dim ImgInd As Integer = FilGrd.Rows.Add(ImgThm)
                 FilGrd.Rows.Item(ImgInd).Tag = ImgFil
                 ' Rows are 5% taller than the thumbnail, e.g. 154 * 1.05 = 161.7, which rounds to
