@@ -691,6 +691,7 @@ Public Class PntDescKeys
                     End Using
                 Next
                 CivDoc.Dispose()
+                WrkGrd.AllowUserToAddRows = True
                 SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Evaluating (" & DatTbl.Rows.Count & ") Rows of Data ... " & Now.Subtract(StrTmr).TotalSeconds.ToString("0.0000 Seconds"), True)
                 SupGenSystem.DoEvents()
             End If

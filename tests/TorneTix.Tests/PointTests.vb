@@ -22,7 +22,7 @@ Public Class PointTests
         Dim Drawing As String = "Layer 11 Name=TREES" & vbLf & "PointDescriptionKeySet 32 Name=Keys" & vbLf &
             "PointDescriptionKey 33 Owner=32 SetId=32 Code=TR* Format=$* LayerId=11 ApplyLayerId=True ScaleParameter=3 ApplyScaleParameter=True"
         Using Run As New HostRun(Drawing, "command PntDesKey", "set WrkGrd[0,Format] TREE $1", "click TbrExp", "set FileName keys.dkz", "click Save",
-                                 "click TbrNew", "click Yes", "click TbrImp", "set FileName keys.dkz", "click Open", "click Accept")
+                                 "click TbrNew", "click Yes", "click TbrImp", "set FileName keys.dkz", "click Open", "click WrkGrd[1,1]", "click Accept")
             Assert.Empty(Run.Errors)
             Dim Dwg As String = Run.Drawing()
             Assert.Contains("Code=TR* Format=""TREE $1"" IsErased=True", Dwg)
