@@ -181,13 +181,13 @@ Public Module SupGenFormat
     Public Function FormatSig(ByVal DblVal As Double, Optional ByVal MaxPre As Integer = 16) As String
 
         ' Formats to exactly MaxPre decimals, then trims trailing zeros. 1234.5 gives "1234.5" and
-        ' 1234 gives "1234.0". The trim stops at the decimal point, which is present only when
-        ' MaxPre is 1 or more.
+        ' 1234 gives "1234.0". The trim stops at the decimal point; with MaxPre 0 there is none and
+        ' nothing is trimmed, so 1200 stays "1200".
         Dim TmpStr As String = DblVal.ToString("0." & New String("0", MaxPre))
         Dim rngCount As Integer
 
         For rngCount = TmpStr.Length - 1 To 0 Step -1
-            If TmpStr.Substring(rngCount, 1) <> "0" Then Exit For
+            If TmpStr.Substring(rngCount, 1) <> "0" OrElse MaxPre = 0 Then Exit For
         Next
 
         TmpStr = TmpStr.Substring(0, rngCount + 1)

@@ -91,6 +91,12 @@ Public Class ProjectTests
         Assert.Equal("34°00'00.000000""", TorneTix.SupGenFormat.FmtDmsAng(33.9999999999, 6))
     End Sub
 
+    ''' <summary>FormatSig with no decimals keeps the zeros of a whole number.</summary>
+    <Fact>
+    Public Sub FormatSigWithNoDecimalsKeepsWholeZeros()
+        Assert.Equal("1200", TorneTix.SupGenFormat.FormatSig(1200, 0))
+    End Sub
+
     ''' <summary>PrjDwgSys error path: an unknown system is refused with a message and the dialog stays open for another entry.</summary>
     <Fact>
     Public Sub UnknownSystemIsRefusedAndTheDialogStaysOpen()
