@@ -180,10 +180,10 @@ class FileGDBIMP
                                     case FieldType.fieldTypeBlob:
                                         break;
                                     case FieldType.fieldTypeDate:
-                                        // Date fields get a string column, but CopyDataFields has
+                                        // Date fields get a date column, and CopyDataFields has
                                         // no case for reading a date, so these cells are left
                                         // unset.
-                                        ShapeDataTable.Columns.Add(Name, typeof(string));
+                                        ShapeDataTable.Columns.Add(Name, typeof(DateTime));
                                         break;
                                     case FieldType.fieldTypeDouble:
                                         ShapeDataTable.Columns.Add(Name, typeof(double));

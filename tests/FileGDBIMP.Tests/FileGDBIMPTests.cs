@@ -52,7 +52,7 @@ public class FileGDBIMPTests : IDisposable
     public void ExportsPointsPolylinePartsAndMultipointZ()
     {
         FeatureClass("test.gdb", "Lines", "Polyline", false, "CODE:Integer", "1|0 0, 4 0, 4 3; 10 10, 12 11|7");
-        FeatureClass("test.gdb", "Points", "Point", false, "NAME:String,ELEV:Double", "1|5 6|P1|410.5", "2|7 8|P2|412");
+        FeatureClass("test.gdb", "Points", "Point", false, "NAME:String,ELEV:Double,SEEN:Date", "1|5 6|P1|410.5|2020-05-01", "2|7 8|P2|412|");
         FeatureClass("test.gdb", "Wells", "Multipoint", true, "DEPTH:SmallInteger", "1|20 21 1.5, 22 23 2.5|30");
 
         DataSet result = Export();
@@ -68,6 +68,7 @@ public class FileGDBIMPTests : IDisposable
         Assert.Equal(new[] { "1..3 1 of 2 7", "4..5 2 of 2 7" }, result.Tables["Lines"].Select().Select(r => Range(r) + " " + r["Shape_Part"] + " " + r["CODE"]));
         Assert.Equal(new[] { "6..6 1 P1 410.5", "7..7 2 P2 412" }, result.Tables["Points"].Select().Select(r => Range(r) + " " + r["OBJECTID"] + " " + r["NAME"] + " " + r["ELEV"]));
         Assert.False(result.Tables["Points"].Columns.Contains("Shape_Part"));
+        Assert.True(result.Tables["Points"].Select().All(r => r.IsNull("SEEN")));
         Assert.Equal(new[] { "8..8 1 of 2 30", "9..9 2 of 2 30" }, result.Tables["Wells"].Select().Select(r => Range(r) + " " + r["Shape_Part"] + " " + r["DEPTH"]));
     }
 
