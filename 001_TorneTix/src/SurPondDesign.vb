@@ -211,12 +211,12 @@ Public Class SurPondDesign
         EntOpt.AddAllowedClass(GetType(FeatureLine), True)
         Dim EntRes As PromptEntityResult = DocEdt.GetEntity(EntOpt)
         If EntRes.Status = PromptStatus.OK Then
-            FeaOid = EntRes.ObjectId
             Using LocTrx As Transaction = Core.Application.DocumentManager.MdiActiveDocument.Database.TransactionManager.StartTransaction
-                Dim FeaLin As FeatureLine = LocTrx.GetObject(FeaOid, OpenMode.ForRead)
+                Dim FeaLin As FeatureLine = LocTrx.GetObject(EntRes.ObjectId, OpenMode.ForRead)
                 If FeaLin.Closed Then
                     ' A zero area would make the target check and the default volume meaningless.
                     If FeaLin.Area > 0.0 Then
+                        FeaOid = EntRes.ObjectId
                         FeaNam.Text = FeaLin.Name
                         FeaSit.Text = SiteName(FeaLin)
                         FeaAre.Text = FeaLin.Area.ToString("0.00")

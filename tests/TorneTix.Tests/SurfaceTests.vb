@@ -76,6 +76,12 @@ Public Class SurfaceTests
             Dim H = E - 100, Top = (20 + 2 * H) ^ 2
             Assert.InRange(H / 3 * (400 + Top + Math.Sqrt(400 * Top)), 1980, 2020)
         End Using
+        ' An open line picked after the pond is refused: Accept still designs on the pond.
+        Using Run As New HostRun("FeatureLine 30 Name=Pond Closed=True Pts=[100,100,100;120,100,100;120,120,100;100,120,100]" & vbLf & "FeatureLine 31 Name=Ditch Pts=[0,0,100;50,0,100]",
+                                 "command SurPndDes", "click FeaPik", "> 30", "click FeaPik", "> 31", "set TarVol 2000", "click Accept")
+            Assert.Empty(Run.Errors)
+            Assert.Single(Run.Drawing().Split(vbLf).Where(Function(L) L.StartsWith("Polyline") AndAlso Not L.Contains("IsErased=True")))
+        End Using
     End Sub
 
     <Fact>
