@@ -387,6 +387,8 @@ Public Class PrjAltGrid
         'Cleanup Local Things
         IntVal.Tag = 0.0
         WinPik = False
+        BlkOid = ObjectId.Null
+        RefOid = ObjectId.Null
 
     End Sub
 

@@ -55,6 +55,13 @@ Public Class ProjectTests
             Assert.Equal(Regex.Matches(Saved, "Owner=" & Block & " ").Count * 2, Regex.Matches(Text, "Owner=" & Block & " ").Count)
             Assert.Equal(Regex.Matches(Saved, "Contents=""40°39'30").Count * 2, Regex.Matches(Text, "Contents=""40°39'30").Count)
         End Using
+        ' New after Open: the save makes a second grid and leaves the opened one as it was.
+        Using Run As New HostRun(Saved, "command PrjAltGrd", "click TbrOpn", "> " & Ref, "click TbrNew", "set SysNam LL84", "set IntVal 30",
+                                 "click CrdPik", "> 500000,4500000", "> 500500,4500500", "click TbrSav")
+            Dim Text As String = Run.Drawing()
+            Assert.Equal(2, Regex.Matches(Text, "BlockReference ").Count)
+            Assert.Equal(Regex.Matches(Saved, "Owner=" & Block & " ").Count, Regex.Matches(Text, "Owner=" & Block & " ").Count)
+        End Using
     End Sub
 
     ''' <summary>PrjCurTrk: the palette shows the cursor in the drawing's system and in two others.</summary>
