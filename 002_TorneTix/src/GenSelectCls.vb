@@ -1,6 +1,6 @@
 Public Class GenSelectCls
     Private IsInit As Boolean = True
-    Private TagLst As List(Of String) = New List(Of String)
+    Friend TagLst As List(Of String) = New List(Of String)
 
     Private Sub Accept_Click(sender As Object, e As EventArgs) Handles Accept.Click
         DialogResult = DialogResult.OK : Close()

@@ -32,8 +32,8 @@ Public Module GenSelectMod
             .Top = Deskt.Top + (Deskt.Height - .Height) / 2
             .Left = Deskt.Left + (Deskt.Width - .Width) / 2
             .Text = Title
-            ' Each value set here is stored by the form as the description of the key just added.
-            For Each KeyVal As KeyValuePair(Of String, String) In StrDic : .LstBox.Items.Add(KeyVal.Key) : .DesTxt.Text = KeyVal.Value : Next
+            ' Each value is stored in the form's list as the description of the key just added.
+            For Each KeyVal As KeyValuePair(Of String, String) In StrDic : .LstBox.Items.Add(KeyVal.Key) : .TagLst.Add(KeyVal.Value) : Next
             If RetMul Then .LstBox.SelectionMode = SelectionMode.MultiExtended Else .LstBox.SelectionMode = SelectionMode.One
             Autodesk.AutoCAD.ApplicationServices.Application.ShowModalDialog(SelFrm)
             If .DialogResult = DialogResult.OK Then

@@ -104,6 +104,25 @@ Public Class ProjectTests
         Assert.Equal("1200", TorneTix.SupGenFormat.FormatSig(1200, 0))
     End Sub
 
+    ''' <summary>The pick list with descriptions (the system pick of PrjDwgSys and others): each item shows its own description, after an empty or a repeated one too.</summary>
+    <Fact>
+    Public Sub PickListShowsTheDescriptionOfEachItem()
+        Dim Shown As New List(Of String)
+        Using Run As New HostRun(Drawing), Tmr As New Timer With {.Interval = 30}
+            AddHandler Tmr.Tick, Sub()
+                                     Dim Frm As Form = Application.OpenForms.OfType(Of TorneTix.GenSelectCls).FirstOrDefault
+                                     If Frm Is Nothing OrElse CType(Frm.Controls.Find("LstBar", True)(0), ToolStrip).Items("SelAll").Enabled Then Return
+                                     Tmr.Stop()
+                                     Dim Lst As ListBox = Frm.Controls.Find("LstBox", True)(0)
+                                     For Ind = 0 To 2 : Lst.SelectedIndex = Ind : Shown.Add(Frm.Controls.Find("DesTxt", True)(0).Text) : Next
+                                     Frm.Close()
+                                 End Sub
+            Tmr.Start()
+            TorneTix.GenSelectMod.SelectItem("Pick", New Dictionary(Of String, String) From {{"A", ""}, {"B", "Road"}, {"C", "Road"}}, False)
+        End Using
+        Assert.Equal({"", "Road", "Road"}, Shown)
+    End Sub
+
     ''' <summary>PrjDwgSys error path: an unknown system is refused with a message and the dialog stays open for another entry.</summary>
     <Fact>
     Public Sub UnknownSystemIsRefusedAndTheDialogStaysOpen()
