@@ -111,9 +111,9 @@ Public Class PrjDwgSysSet
                 Dim SrcSys As String = ""
                 Dim DwgFil As String = AcOpnFlt.FileName
                 Using AcDbs As New Database(False, True)
-                    ' The file is opened without sharing. CloseInput(True) reads it fully so the
-                    ' file is released before the transaction.
-                    AcDbs.ReadDwgFile(DwgFil, FileOpenMode.OpenForReadAndWriteNoShare, True, "")
+                    ' The file is only read, so it is opened shared. CloseInput(True) reads it fully
+                    ' so the file is released before the transaction.
+                    AcDbs.ReadDwgFile(DwgFil, FileOpenMode.OpenForReadAndAllShare, True, "")
                     AcDbs.CloseInput(True)
                     Using Trans As Transaction = AcDbs.TransactionManager.StartTransaction()
                         EchoString(ActEdt, "DS> Obtaining External Drawing System ... ", False)
