@@ -32,8 +32,6 @@ Public Class GenSelectCls
         Else
             SelNon.Enabled = False : SelAll.Enabled = False
         End If
-        ' IsInit is cleared before emptying DesTxt, so the clearing is not stored as a
-        ' description.
         IsInit = False : DesTxt.Text = "" : DoEvents()
     End Sub
 
@@ -43,12 +41,6 @@ Public Class GenSelectCls
 
     Private Sub SelNon_Click(sender As Object, e As EventArgs) Handles SelNon.Click
         LstBox.Focus() : For i As Integer = 0 To LstBox.Items.Count - 1 : LstBox.SetSelected(i, False) : Next
-    End Sub
-
-    Private Sub DesTxt_TextChanged(sender As Object, e As EventArgs) Handles DesTxt.TextChanged
-        ' While loading, each change of DesTxt is stored as the description of the item added
-        ' last, so TagLst follows list order.
-        If IsInit Then TagLst.Add(DesTxt.Text)
     End Sub
 
 End Class
