@@ -175,6 +175,7 @@ Public Module ObjDataCmds
             ' ordering.
             fds.Sort()
             Dim pir As PromptIntegerResult = ListSelect(ActEdt, fds, "Enter Choice")
+            If pir.Status <> PromptStatus.OK Then Exit Sub
             ' The choice is treated as 1-based, so a choice of 1 selects fds(0).
             Dim fld As String = fds(pir.Value - 1)
 

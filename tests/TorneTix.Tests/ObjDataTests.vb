@@ -71,6 +71,11 @@ Public Class ObjDataTests
             Assert.Contains("Polyline 1A Owner=58 Elevation=3.5 ", Run.Drawing())
             Assert.Contains("Total of (1) Objects Elevated.", Run.Output)
         End Using
+        ' Escape at the field choice ends the command with nothing changed.
+        Using Run As New HostRun(Drawing, "command ObjDatElv", "> 1A", "> ESC")
+            Assert.Empty(Run.Errors)
+            Assert.Contains("Polyline 1A Owner=58 Verts=", Run.Drawing())
+        End Using
     End Sub
 
     <Fact>
