@@ -1965,7 +1965,7 @@ Public Module SurLidarUtils
                                                 ' A point whose four color entries are all zero is
                                                 ' treated as uncolored. It gets no dictionary entry
                                                 ' and is drawn with the default color.
-                                                If rgb(0) + rgb(1) + rgb(2) + rgb(3) > 0 Then
+                                                If CLng(rgb(0)) + CLng(rgb(1)) + CLng(rgb(2)) + CLng(rgb(3)) > 0 Then
                                                     rgb(0) = Math.Min(rgb(0), 255)
                                                     rgb(1) = Math.Min(rgb(1), 255)
                                                     rgb(2) = Math.Min(rgb(2), 255)

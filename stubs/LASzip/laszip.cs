@@ -1,5 +1,5 @@
 // Stand-in for the LASzip.Net library: the members the plug-in calls, reading and writing plain
-// (uncompressed) LAS 1.0-1.4 files, point data formats 0-10 (coordinates, intensity, class, GPS time, RGB).
+// (uncompressed) LAS 1.0-1.4 files, point data formats 0-10 (coordinates, intensity, class, GPS time, RGB, NIR).
 // LAZ compression is beyond it: a compressed file is refused on reading, and the writer writes plain LAS
 // even where compression is asked for (the file keeps the name it is given).
 using System;
@@ -51,6 +51,7 @@ namespace LASzip.Net
 
         static int RecordLength(int fmt) => new[] { 20, 28, 26, 34, 57, 63, 30, 36, 38, 59, 67 }[fmt];
         static int RgbOffset(int fmt) => fmt == 2 ? 20 : fmt == 3 || fmt == 5 ? 28 : fmt >= 7 && fmt != 9 ? 30 : -1;
+        static int Channels(int fmt) => fmt == 8 || fmt == 10 ? 4 : 3;
         static int GpsOffset(int fmt) => fmt >= 6 ? 22 : fmt == 1 || fmt >= 3 ? 20 : -1;
 
         public int open_reader(string file_name, ref bool is_compressed)
@@ -101,7 +102,7 @@ namespace LASzip.Net
             point.classification = fmt >= 6 ? b[16] : (byte)(b[15] & 0x1F);
             int g = GpsOffset(fmt), c = RgbOffset(fmt);
             point.gps_time = g < 0 ? 0 : BitConverter.ToDouble(b, g);
-            for (int i = 0; i < 3; i++) point.rgb[i] = c < 0 ? (ushort)0 : BitConverter.ToUInt16(b, c + 2 * i);
+            for (int i = 0; i < Channels(fmt); i++) point.rgb[i] = c < 0 ? (ushort)0 : BitConverter.ToUInt16(b, c + 2 * i);
             read++;
             return 0;
         }
@@ -159,7 +160,7 @@ namespace LASzip.Net
             if (fmt >= 6) { b[14] = 0x11; b[16] = point.classification; } else { b[14] = 0x09; b[15] = (byte)(point.classification & 0x1F); }
             int g = GpsOffset(fmt), c = RgbOffset(fmt);
             if (g >= 0) BitConverter.GetBytes(point.gps_time).CopyTo(b, g);
-            for (int i = 0; c >= 0 && i < 3; i++) BitConverter.GetBytes(point.rgb[i]).CopyTo(b, c + 2 * i);
+            for (int i = 0; c >= 0 && i < Channels(fmt); i++) BitConverter.GetBytes(point.rgb[i]).CopyTo(b, c + 2 * i);
             writer.Write(b);
             var xyz = new double[3];
             get_coordinates(xyz);

@@ -32,16 +32,16 @@ Public Class LasCloud
         Return Path.Combine(Dir, Name)
     End Function
 
-    ''' <summary>Writes a LAS 1.2 file, point format 3 (GPS time and RGB).</summary>
-    Public Function Write(ByVal Name As String, ByVal Pnts As List(Of LasPoint)) As String
+    ''' <summary>Writes a LAS 1.2 file, point format 3 (GPS time and RGB), or format 8 (LAS 1.4, RGB and NIR) with NIR on every point.</summary>
+    Public Function Write(ByVal Name As String, ByVal Pnts As List(Of LasPoint), Optional ByVal Nir As UShort? = Nothing) As String
         Dim Las As New Global.LASzip.Net.laszip
-        Las.header.point_data_format = 3
+        Las.header.point_data_format = If(Nir.HasValue, 8, 3)
         Las.header.x_offset = Math.Floor(Pnts(0).X) : Las.header.y_offset = Math.Floor(Pnts(0).Y)
         Assert.Equal(0, Las.open_writer(FilePath(Name), False))
         For Each Pnt As LasPoint In Pnts
             Las.set_coordinates({Pnt.X, Pnt.Y, Pnt.Z})
             Las.point.classification = Pnt.C : Las.point.intensity = Pnt.I
-            Las.point.rgb = {Pnt.R, Pnt.G, Pnt.B, 0}
+            Las.point.rgb = {Pnt.R, Pnt.G, Pnt.B, Nir.GetValueOrDefault}
             Las.write_point()
         Next
         Las.close_writer()
@@ -270,6 +270,11 @@ Public Class LidarDrawingTests
             Assert.Equal(8, Pts.Count)
             Assert.True(Pts.All(Function(L) L.Contains("Color=RGB:200,100,50")), Pts.First)
             Assert.Contains(Pts, Function(L) L.Contains("Position=20,40,102"))
+        End Using
+        ' A near-infrared channel at its top value is not added into the colour sum's 16 bits.
+        Using Run As New HostRun("Var INSUNITS=6", "command SurLidPlt", "click Yes", "set FileName " & Las.Write("nir.las", LasCloud.Grid(0, 0), 65535US), "click Open", "> 2", "> 5,5", "> 45,45")
+            Assert.True(Run.Errors.Count = 0, Run.Output)
+            Assert.Equal(8, Text.RegularExpressions.Regex.Matches(Run.Drawing(), "^DBPoint .*Color=RGB:200,100,50", Text.RegularExpressions.RegexOptions.Multiline).Count)
         End Using
     End Sub
 
