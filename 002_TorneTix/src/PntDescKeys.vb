@@ -97,6 +97,7 @@ Public Class PntDescKeys
                         WrkEnt = SupExtObjectId.ObjMix2Oid(WrkRow.Cells(HndCol).Value)
                         Using WrkObj As PointDescriptionKey = WrkEnt.GetObject(OpenMode.ForWrite)
                             WrkObj.LabelStyleId = LabDat(FldOne.Text)
+                            WrkObj.ApplyLabelStyleId = True
                             ' The grid cell is updated together with the key so the display
                             ' matches without a refill.
                             WrkGrd(LstCol, WrkRow.Index).Value = FldOne.Text
@@ -115,6 +116,7 @@ Public Class PntDescKeys
                         WrkEnt = SupExtObjectId.ObjMix2Oid(WrkRow.Cells(HndCol).Value)
                         Using WrkObj As PointDescriptionKey = WrkEnt.GetObject(OpenMode.ForWrite)
                             WrkObj.StyleId = StyDat(FldOne.Text)
+                            WrkObj.ApplyStyleId = True
                             WrkGrd(PstCol, WrkRow.Index).Value = FldOne.Text
                         End Using
                     Next
@@ -459,6 +461,7 @@ Public Class PntDescKeys
                             SouKey.Erase()                            'remove the old key
                             SouKey.Dispose()
                             TarKey.Dispose()
+                            WrkGrd(HndCol, e.RowIndex).Value = TarEtt.Handle.Value.ToString("X")    'the row now edits the key in the target set
                         End Using
 
                     Case CodCol
@@ -471,13 +474,13 @@ Public Class PntDescKeys
                     Case PstCol
                         Using EttKey As PointDescriptionKey = DscEtt.GetObject(OpenMode.ForWrite)
                             Dim StyDat As Dictionary(Of String, ObjectId) = CivCommon.PointStyleReference(CivDoc)
-                            If StyDat.ContainsKey(WrkStr) Then EttKey.StyleId() = StyDat(WrkStr)
+                            If StyDat.ContainsKey(WrkStr) Then EttKey.StyleId() = StyDat(WrkStr) : EttKey.ApplyStyleId = True
                         End Using
 
                     Case LstCol
                         Using EttKey As PointDescriptionKey = DscEtt.GetObject(OpenMode.ForWrite)
                             Dim LabDat As Dictionary(Of String, ObjectId) = CivCommon.PointLabelReference(CivDoc)
-                            If LabDat.ContainsKey(WrkStr) Then EttKey.LabelStyleId() = LabDat(WrkStr)
+                            If LabDat.ContainsKey(WrkStr) Then EttKey.LabelStyleId() = LabDat(WrkStr) : EttKey.ApplyLabelStyleId = True
                         End Using
 
                     Case FmtCol
@@ -490,7 +493,7 @@ Public Class PntDescKeys
                     Case LayCol
                         Using EttKey As PointDescriptionKey = DscEtt.GetObject(OpenMode.ForWrite)
                             Dim LayDat As Dictionary(Of String, ObjectId) = SupExtDatabase.LayerNameReference(SupExtDatabase.ActDbs)   'Layer ID by Name
-                            If LayDat.ContainsKey(WrkStr) Then EttKey.LayerId() = LayDat(WrkStr)
+                            If LayDat.ContainsKey(WrkStr) Then EttKey.LayerId() = LayDat(WrkStr) : EttKey.ApplyLayerId = True
                         End Using
 
                     Case SclCol

@@ -353,7 +353,7 @@ namespace Autodesk.Civil.DatabaseServices
         public ObjectId Add(string code)
         {
             if (Contains(code)) throw new Autodesk.AutoCAD.Runtime.Exception(ErrorStatus.DuplicateKey, code);
-            var k = new PointDescriptionKey(); k.SetId = ObjectId; Database.Add(k, ObjectId); return k.ObjectId;
+            var k = new PointDescriptionKey(); k.SetId = ObjectId; k.Code = code; Database.Add(k, ObjectId); return k.ObjectId;
         }
         public ObjectId this[string code] => Keys.FirstOrDefault(k => k.Code == code)?.ObjectId ?? throw new ArgumentException("no key " + code);
         public void Clear() { foreach (var k in Keys.ToList()) { k.UpgradeOpen(); k.Erase(); } }

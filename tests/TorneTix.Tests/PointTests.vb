@@ -33,6 +33,16 @@ Public Class PointTests
         End Using
     End Sub
 
+    ''' <summary>A point style typed into the grid is applied; a row moved to another set by its group keeps editing the moved key.</summary>
+    <Fact>
+    Public Sub KeyEditorCellEditsReachTheKeyOfTheRow()
+        Dim Drawing As String = "PointStyle 50 Name=Tree" & vbLf & "PointDescriptionKeySet 32 Name=Keys" & vbLf & "PointDescriptionKey 33 Owner=32 SetId=32 Code=TR* Format=$*"
+        Using Run As New HostRun(Drawing, "command PntDesKey", "set WrkGrd[0,PointStyle] Tree", "set WrkGrd[0,Group] Other", "set WrkGrd[0,Format] TREE $1", "click Accept")
+            Assert.Empty(Run.Errors)
+            Assert.Matches("PointDescriptionKey \w+ Owner=(\w+) .*ApplyStyleId=True Code=TR\* Format=""TREE \$1"" .*SetId=\1 StyleId=50", Run.Drawing())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TraverseComputesCoordinatesAndClosureAndSaves()
         ' Two known points, then three legs turning 90 degrees right; the last leg overshoots by 0.02.
