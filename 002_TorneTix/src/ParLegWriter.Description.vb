@@ -349,30 +349,31 @@ Partial Public Class ParLegWriter
 						End If
 					End If
 				End If
-			Else
-				Dim PntPos As Point3d = PrcPln.GetPoint3dAt(SegInd)
-				AllStr = AllStr.Replace("[PntNorth]", SpecFormat(PntPos.Y, CrdMsk, CType(VarDic("WrdCrd"), Boolean)))
-				AllStr = AllStr.Replace("[PntEast]", SpecFormat(PntPos.X, CrdMsk, CType(VarDic("WrdCrd"), Boolean)))
-				If InStr(AllStr, "[PntDesc]") > 0 Then
-					Dim PntDes As String
-					PntDes = GetPointDes(PntPos.Y, PntPos.X, CType(VarDic("DesRad"), Double))
-					AllStr = AllStr.Replace("[PntDesc]", ToCase(PntDes, CType(VarDic("DesCas"), SupExtStrings.CaseMethod)))
-				End If
-				If AliLst.SelectedIndex > -1 Then
-					Dim PntSta As Double
-					Dim PntOff As Double
-					Dim AliObj As ObjectId = GetObjectId(AliLst.Text)
-					If StationOffset(AliObj, PntPos.Y, PntPos.X, PntSta, PntOff) Then
-						Dim GooOut As Boolean = CType(IIf(Convert.ToDouble(TolVal.Value) > 0.0 AndAlso Math.Abs(PntOff) > Convert.ToDouble(TolVal.Value), False, True), Boolean)
-						If GooOut Then
-							AllStr = AllStr.Replace("[AliName]", CType(IIf(AliLst.Text.Contains("|"), AliLst.Text.Substring(AliLst.Text.IndexOf("|") + 2), AliLst.Text), String))
-							AllStr = AllStr.Replace("[AliSide]", CType(IIf(PntOff < 0, "left", "right"), String))
-							AllStr = AllStr.Replace("[AliStation]", Format(PntSta, AliStaFmt))
-							AllStr = AllStr.Replace("[AliOffset]", Format(PntOff, DisMsk))
-							AllStr = AllStr.Replace("{", "").Replace("}", "")
-						Else
-							If AllStr.Contains("{") AndAlso AllStr.Contains("}") Then AllStr = Extract(AllStr, "{", "}")
-						End If
+			End If
+			' Every call fills the tokens of the point it ends at. For the closing call that is the point
+			' of beginning, and its description is looked up there only when EndStr is empty.
+			Dim PntPos As Point3d = CurEnd
+			AllStr = AllStr.Replace("[PntNorth]", SpecFormat(PntPos.Y, CrdMsk, CType(VarDic("WrdCrd"), Boolean)))
+			AllStr = AllStr.Replace("[PntEast]", SpecFormat(PntPos.X, CrdMsk, CType(VarDic("WrdCrd"), Boolean)))
+			If InStr(AllStr, "[PntDesc]") > 0 Then
+				Dim PntDes As String
+				PntDes = GetPointDes(PntPos.Y, PntPos.X, CType(VarDic("DesRad"), Double))
+				AllStr = AllStr.Replace("[PntDesc]", ToCase(PntDes, CType(VarDic("DesCas"), SupExtStrings.CaseMethod)))
+			End If
+			If AliLst.SelectedIndex > -1 Then
+				Dim PntSta As Double
+				Dim PntOff As Double
+				Dim AliObj As ObjectId = GetObjectId(AliLst.Text)
+				If StationOffset(AliObj, PntPos.Y, PntPos.X, PntSta, PntOff) Then
+					Dim GooOut As Boolean = CType(IIf(Convert.ToDouble(TolVal.Value) > 0.0 AndAlso Math.Abs(PntOff) > Convert.ToDouble(TolVal.Value), False, True), Boolean)
+					If GooOut Then
+						AllStr = AllStr.Replace("[AliName]", CType(IIf(AliLst.Text.Contains("|"), AliLst.Text.Substring(AliLst.Text.IndexOf("|") + 2), AliLst.Text), String))
+						AllStr = AllStr.Replace("[AliSide]", CType(IIf(PntOff < 0, "left", "right"), String))
+						AllStr = AllStr.Replace("[AliStation]", Format(PntSta, AliStaFmt))
+						AllStr = AllStr.Replace("[AliOffset]", Format(PntOff, DisMsk))
+						AllStr = AllStr.Replace("{", "").Replace("}", "")
+					Else
+						If AllStr.Contains("{") AndAlso AllStr.Contains("}") Then AllStr = Extract(AllStr, "{", "}")
 					End If
 				End If
 			End If

@@ -29,6 +29,19 @@ Public Class LegalTests
         End Using
     End Sub
 
+    ''' <summary>The closing call fills the point of beginning's coordinates, and its description when no closing words are set.</summary>
+    <Fact>
+    Public Sub ClosingCallFillsThePointTokensOfThePointOfBeginning()
+        For Each Setting As String In {"*LinSeg*" & vbCrLf & "thence [Bearing] to N:[PntNorth];", "*LinSeg*" & vbCrLf & "thence [Bearing] to a [PntDesc] at N:[PntNorth];" & vbCrLf & "*EndStr*" & vbCrLf}
+            Using Run As New HostRun(New Dictionary(Of String, String) From {{"legal.txt", Setting & vbCrLf}}, Drawing, "command ParLegWrt", "click ActMod", "click SetImp",
+                                     "set FileName legal.txt", "click Open", "click ActMod", "set ParLst Lot1", "click RtfFil", "set FileName desc.txt", "click Save", "click CloBtn")
+                Assert.Empty(Run.Errors)
+                Assert.Contains(If(Setting.Contains("EndStr"), "thence S 00°00'00"" E to a point at N:1000.00; ", "thence S 00°00'00"" E to N:1000.00 to the point of beginning. "),
+                                File.ReadAllText(Run.FilePath("desc.txt")))
+            End Using
+        Next
+    End Sub
+
     ''' <summary>Picked lines and arc: the picked direction sets the way round, along a curve and at a right-angle corner.</summary>
     <Fact>
     Public Sub PickedDirectionSetsTheWayRound()
