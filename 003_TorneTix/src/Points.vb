@@ -810,7 +810,7 @@ Partial Public Module Points
             WrkEnt.Dispose()
         End If
 
-        Return True
+        Return RetVal
     End Function
 
     ' Re-locates Points, given a list of SurveyPoint
@@ -1404,6 +1404,7 @@ Partial Public Module Points
 
             ' An existing target group has its query replaced by the source query.
             TarGrp.SetQuery(SrcGrp.GetQuery)
+            RetVal = True
         End If
 
         Return RetVal

@@ -100,6 +100,24 @@ Public Class PointTests
         Assert.Equal("1-3,A", TorneTix.Points.RangeString(New List(Of String) From {"A", "3", "1", "2"}))
     End Sub
 
+    ''' <summary>Relocate reports a point that it leaves in place; a group copy reports success and takes the source's query.</summary>
+    <Fact>
+    Public Sub RelocateAndGroupCopyReportWhatTheyDid()
+        Using Run As New HostRun("Layer 11 Name=Fixed IsLocked=True" & vbLf & "CogoPoint 30 PointNumber=1 Layer=Fixed" & vbLf & "CogoPoint 31 PointNumber=2" & vbLf & "PointGroup 40 Name=G1 IncludeNumbers=1-2")
+            Using Trn = TorneTix.SupExtDatabase.ActDbs.TransactionManager.StartTransaction
+                Dim Locked As TorneTix.SurveyPoint = TorneTix.Points.GetPoint("1"), Free As TorneTix.SurveyPoint = TorneTix.Points.GetPoint("2")
+                Locked.Northing = 50 : Free.Northing = 50
+                Assert.False(TorneTix.Points.Relocate(Locked))
+                Assert.True(TorneTix.Points.Relocate(Free))
+                Assert.True(TorneTix.Points.GroupCopy("G1", "G2"))
+                Trn.Commit()
+            End Using
+            Dim Dwg As String = Run.Drawing()
+            Assert.Matches("CogoPoint 31 .*Northing=50 ", Dwg)
+            Assert.Matches("PointGroup \w+ .*IncludeNumbers=1-2 Name=G2", Dwg)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub PointsFillAnExistingClassifiedProperty()
         Using Run As New HostRun("UDPClassification 40 Name=Soil Props=[Depth:Double]")
