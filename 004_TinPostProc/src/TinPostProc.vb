@@ -472,8 +472,14 @@ Public Class TinPostProc
             AppIcon.BalloonTipIcon = ToolTipIcon.Error
             AppIcon.ShowBalloonTip(2000)
         End If
-        AppIcon.Visible = False
-        Application.Exit()
+        ' Hiding the icon closes its balloon, so the icon and the process stay for the five seconds
+        ' that the system shows a notification by default.
+        Dim EndTmr As New Timer With {.Interval = 5000}
+        AddHandler EndTmr.Tick, Sub()
+                                    AppIcon.Visible = False
+                                    Application.Exit()
+                                End Sub
+        EndTmr.Start()
     End Sub
 
     Private Sub SysEnd_Click(sender As Object, e As EventArgs) Handles SysEnd.Click
