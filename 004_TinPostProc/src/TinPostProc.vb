@@ -473,12 +473,9 @@ Public Class TinPostProc
             AppIcon.ShowBalloonTip(2000)
         End If
         ' Hiding the icon closes its balloon, so the icon and the process stay for the five seconds
-        ' that the system shows a notification by default.
+        ' that the system shows a notification by default, then end as the Exit item does.
         Dim EndTmr As New Timer With {.Interval = 5000}
-        AddHandler EndTmr.Tick, Sub()
-                                    AppIcon.Visible = False
-                                    Application.Exit()
-                                End Sub
+        AddHandler EndTmr.Tick, AddressOf SysEnd_Click
         EndTmr.Start()
     End Sub
 
