@@ -32,12 +32,15 @@ Public Class LegalTests
     ''' <summary>The closing call fills the point of beginning's coordinates, and its description when no closing words are set.</summary>
     <Fact>
     Public Sub ClosingCallFillsThePointTokensOfThePointOfBeginning()
-        For Each Setting As String In {"*LinSeg*" & vbCrLf & "thence [Bearing] to N:[PntNorth];", "*LinSeg*" & vbCrLf & "thence [Bearing] to a [PntDesc] at N:[PntNorth];" & vbCrLf & "*EndStr*" & vbCrLf}
-            Using Run As New HostRun(New Dictionary(Of String, String) From {{"legal.txt", Setting & vbCrLf}}, Drawing, "command ParLegWrt", "click ActMod", "click SetImp",
+        ' Settings file -> the closing call it gives.
+        Dim Cases As New Dictionary(Of String, String) From {
+            {"*LinSeg*" & vbCrLf & "thence [Bearing] to N:[PntNorth];", "thence S 00°00'00"" E to N:1000.00 to the point of beginning. "},
+            {"*LinSeg*" & vbCrLf & "thence [Bearing] to a [PntDesc] at N:[PntNorth];" & vbCrLf & "*EndStr*" & vbCrLf, "thence S 00°00'00"" E to a point at N:1000.00; "}}
+        For Each Setting As KeyValuePair(Of String, String) In Cases
+            Using Run As New HostRun(New Dictionary(Of String, String) From {{"legal.txt", Setting.Key & vbCrLf}}, Drawing, "command ParLegWrt", "click ActMod", "click SetImp",
                                      "set FileName legal.txt", "click Open", "click ActMod", "set ParLst Lot1", "click RtfFil", "set FileName desc.txt", "click Save", "click CloBtn")
                 Assert.Empty(Run.Errors)
-                Assert.Contains(If(Setting.Contains("EndStr"), "thence S 00°00'00"" E to a point at N:1000.00; ", "thence S 00°00'00"" E to N:1000.00 to the point of beginning. "),
-                                File.ReadAllText(Run.FilePath("desc.txt")))
+                Assert.Contains(Setting.Value, File.ReadAllText(Run.FilePath("desc.txt")))
             End Using
         Next
     End Sub
